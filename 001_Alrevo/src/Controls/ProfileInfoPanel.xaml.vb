@@ -1,0 +1,7 @@
+Namespace Alrevo.Controls
+
+Partial Public Class ProfileInfoPanel
+
+End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Alrevo
+Partial Class frmDilogs
+    Inherits System.Windows.Forms.Form
+
+End Class
+End Namespace

@@ -1,0 +1,258 @@
+Imports System.Windows.Media.Imaging
+Imports Microsoft.Win32
+
+Namespace Tools
+    ''' <summary>
+    ''' Static helpers for the Windows version, icons and packaged images.
+    ''' </summary>
+    Public Class SystemTools
+        '////////////////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets the actual Windows version. </summary>
+        ''' <remarks> The value of OSVersion will be changed in the application manifest, therefore querying
+        '''           the correct version from environment may return the OS' compatibility version </remarks>
+        ''' <returns>   The real version. </returns>
+        Public Shared Function GetRealVersion() As Version
+            ' Only when 6.2 or higher is reported is the value checked against the registry. The
+            ' version is built as "CurrentVersion.CurrentBuild". For example, "6.3" and "9600"
+            ' give 6.3.9600.
+            If Environment.OSVersion.Version >= New Version(6, 2) Then
+                ' The "6.2" and "0" defaults apply when a value is absent, which gives 6.2.0.
+                Dim ReleaseId As String = CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "CurrentVersion", "6.2"))
+                ReleaseId = ReleaseId & "." & Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "CurrentBuild", "0")
+                Return New Version(ReleaseId)
+            End If
+            ' Below 6.2 the reported version is returned unchanged.
+            Return Environment.OSVersion.Version
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows Vista. </summary>
+        ''' <returns>   true if runs on Windows Vista, false if not. </returns>
+        Public Shared Function RunsOnVista() As Boolean
+            ' This is an "at least" test, so it is also true on every later version.
+            Return (Environment.OSVersion.Version >= New Version(6, 0))
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows 7. </summary>
+        ''' <returns>   true if runs on Windows 7, false if not. </returns>
+        Public Shared Function RunsOnWin7() As Boolean
+            ' This is an "at least" test, so it is also true on every later version.
+            Return (Environment.OSVersion.Version >= New Version(6, 1))
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows 8. </summary>
+        ''' <returns>   true if runs on Windows 8, false if not. </returns>
+        Public Shared Function RunsOnWin8() As Boolean
+            ' This is an "at least" test, so it is also true on every later version.
+            Return (Environment.OSVersion.Version >= New Version(6, 2))
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows 81. </summary>
+        ''' <returns>   true if runs on Windows 81, false if not. </returns>
+        Public Shared Function RunsOnWin81() As Boolean
+            ' A reported 6.2 can hide a newer system, so in that case the registry decides.
+            If Environment.OSVersion.Version >= New Version(6, 3) Then
+                Return True
+            ElseIf Environment.OSVersion.Version >= New Version(6, 2) Then
+                Return (GetRealVersion() >= New Version(6, 3))
+            Else
+                Return False
+            End If
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows 10. </summary>
+        ''' <returns>   true if runs on Windows 10, false if not. </returns>
+        Public Shared Function RunsOnWin10() As Boolean
+            ' This is true whenever 10.0 or higher is reported.
+            If Environment.OSVersion.Version >= New Version(10, 0) Then
+                Return True
+            ElseIf Environment.OSVersion.Version >= New Version(6, 2) Then
+                Return (GetRealVersion() >= New Version(6, 3))
+            Else
+                Return False
+            End If
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows 10. </summary>
+        ''' <returns>   true if runs on Windows 10, false if not. </returns>
+        Public Shared Function RunsOnWin10(ByVal MinBuild As Integer) As Boolean
+            ' Only the build is checked against MinBuild. An equal build counts, because the
+            ' reported revision of 0 is greater than the undefined revision here. For example,
+            ' MinBuild 17763 gives True on 10.0.19045. A negative MinBuild throws
+            ' ArgumentOutOfRangeException.
+            If Environment.OSVersion.Version >= New Version(10, 0, MinBuild) Then
+                Return True
+            Else
+                Return False
+            End If
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Determines whether running on Windows 11. </summary>
+        ''' <returns>   true if runs on Windows 11, false if not. </returns>
+        Public Shared Function RunsOnWin11() As Boolean
+            ' These builds still report major version 10, so only the build number marks the
+            ' threshold.
+            If Environment.OSVersion.Version >= New Version(10, 0, 22000) Then
+                Return True
+            Else
+                Return False
+            End If
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets version of the current Windows. </summary>
+        ''' <returns>   The windows version. </returns>
+        Public Shared Function GetWindowsVersion() As String
+            ' Only the 6.2 case consults the registry. Every other branch uses the reported
+            ' version as it is.
+            Dim y As OperatingSystem = Environment.OSVersion
+            Select Case y.Platform
+                Case PlatformID.Win32Windows
+                    Select Case y.Version.Minor
+                        Case 0
+                            Return "Windows 95"
+                        Case 10
+                            Select Case y.Version.Revision.ToString
+                                Case "2222A"
+                                    Return "Windows 98 Second Edition"
+                                Case Else
+                                    Return "Windows 98"
+                            End Select
+                        Case 90
+                            Return "Windows Me"
+                        Case Else
+                            Return "Unknown"
+                    End Select
+                Case PlatformID.Win32NT
+                    Select Case y.Version.Major
+                        Case 3
+                            Return "Windows NT 3.51"
+                        Case 4
+                            Return "Windows NT 4.0"
+                        Case 5
+                            Select Case y.Version.Minor
+                                Case 0
+                                    Return "Windows 2000"
+                                Case 1
+                                    Return "Windows XP"
+                                Case 2
+                                    Return "Windows Server 2003"
+                                Case Else
+                                    Return "Unknown"
+                            End Select
+                        Case 6
+                            Select Case y.Version.Minor
+                                Case 0
+                                    Return "Windows Vista"
+                                Case 1
+                                    Return "Windows 7"
+                                Case 2
+                                    ' A reported 6.2 may be the compatibility value, so the
+                                    ' registry chooses between 8 and 8.1.
+                                    If GetRealVersion() >= New Version(6, 3) Then
+                                        Return "Windows 8.1"
+                                    Else
+                                        Return "Windows 8"
+                                    End If
+                                Case 3
+                                    Return "Windows 8.1"
+                                Case Else
+                                    Return "Unknown"
+                            End Select
+                        Case 10
+                            Select Case y.Version.Minor
+                                Case 0
+                                    ' For example, build 17763 gives "Windows 10 (1809 | Build
+                                    ' 17763)". Builds missing from the table leave the parentheses
+                                    ' with no name.
+                                    Return $"Windows 10 ({GetWindows10Build(y.Version.Build)} | Build {y.Version.Build})"
+                                Case Else
+                                    Return "Unknown"
+                            End Select
+                        Case Else
+                            Return "Unknown"
+                    End Select
+                Case Else
+                    Return "Unknown"
+            End Select
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets the corresponding Win10 version</summary>
+        ''' <returns>   The Windows 10 code. </returns>
+        Public Shared Function GetWindows10Build(ByVal Build As Integer) As String
+            ' Only the exact builds listed here match. Any other build, including later ones,
+            ' returns an empty string rather than Nothing.
+            Select Case Build
+
+                Case 10240
+                    Return "1507"       'released July 29, 2015
+                Case 10586
+                    Return "1511"       'released Nov 12, 2015
+                Case 14393
+                    Return "1607"       'released August 2, 2016
+                Case 15063
+                    Return "1703"
+                Case 16299
+                    Return "1709"
+                Case 17134
+                    Return "1803"       'released April 30, 2018
+                Case 17763
+                    Return "1809"       'released November 13, 2018
+                Case Else
+                    Return ""
+            End Select
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets the corresponding Win11 version</summary>
+        ''' <returns>   The Windows 11 code. </returns>
+        Public Shared Function GetWindows11Build(ByVal Build As Integer) As String
+            ' Only the exact builds listed here match. Any other build returns an empty string
+            ' rather than Nothing.
+            Select Case Build
+
+                Case 22000
+                    Return "21H2"       'released Oct 4, 2021
+                Case 22621
+                    Return "22H2"       'released Sept, 2022
+                Case Else
+                    Return ""
+            End Select
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets current system icon as Bitmap source for usage in WPF </summary>
+        ''' <param name="Icon">     The icon. </param>
+        ''' <returns>   The system icon. </returns>
+        Public Shared Function GetSystemIcon(ByVal Icon As Drawing.Icon) As BitmapSource
+            ' Int32Rect.Empty takes the whole icon, and the empty size options keep its native
+            ' size. The icon must not be disposed before this call.
+            Return System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(
+                Icon.Handle,
+                System.Windows.Int32Rect.Empty,
+                System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets an image from resource. </summary>
+        ''' <param name="Path">     Full pathname of the file. </param>
+        ''' <returns>   The image from resource. </returns>
+        Public Shared Function GetImageFromResource(ByVal Path As String) As BitmapImage
+            Try
+                Dim Bitmap As New BitmapImage(New Uri("pack://application:,,,/Obtavan;component/" & Path))
+                Return Bitmap
+            Catch ex As Exception
+                ' Any failure while building the URI or loading the image gives Nothing, so
+                ' callers must check the result.
+                Return Nothing
+            End Try
+        End Function
+    End Class
+End Namespace
