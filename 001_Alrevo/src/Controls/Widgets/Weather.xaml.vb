@@ -38,7 +38,7 @@ Public Class Weather
     End Class
 
 
-    Public Event RemoveWidget(UserControl As UserControl) Implements IWidget.RemoveWidget
+    Public Event RemoveWidget(sender As Object) Implements IWidget.RemoveWidget
 
     Private WithEvents WebC As New WebClient()
     Private WithEvents BWorker As New BackgroundWorker
