@@ -433,7 +433,7 @@ Partial Public Class MainWindow
         ' One handler serves both commands. New copies the Logbook.tpl template, and the other
         ' command copies the currently open logbook.
         If CType(sender, MenuItem).Name = "mnuLogbookNew" Then
-            strFileName = AppPath & "Logbook.tpl"
+            strFileName = Common.AppPath & "Logbook.tpl"
             dlgSave.FileName = "NewLogbook.mdb"
             dlgSave.InitialDirectory = AppDocumentsPath
         Else
@@ -608,10 +608,10 @@ Partial Public Class MainWindow
             End If
         ElseIf DisplayMode = "Scubase" Then
             ' Scubase import
-            Dim strFile As String = AppPath & "ImportScubase.exe"
+            Dim strFile As String = Common.AppPath & "ImportScubase.exe"
             Dim objProcess As New Process
             If System.IO.File.Exists(strFile) Then
-                objProcess.StartInfo.FileName = AppPath & "ImportScubase.exe"
+                objProcess.StartInfo.FileName = Common.AppPath & "ImportScubase.exe"
                 ' The logbook path is wrapped in quotes so that a path containing spaces arrives
                 ' as a single argument.
                 objProcess.StartInfo.Arguments = """" & LogFile & """ " & "<SCUBASE_IMPORT_KEY>"

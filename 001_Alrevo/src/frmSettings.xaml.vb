@@ -1346,7 +1346,7 @@ Public Class frmSettings
         Dim MyExecute As New Process
         Dim MyName As String
 
-        MyName = AppPath & "FileAssociation.exe"
+        MyName = Common.AppPath & "FileAssociation.exe"
 
         If File.Exists(MyName) = True Then
             Try
@@ -1837,7 +1837,7 @@ Public Class frmSettings
 
         ' The trailing backslash matters because paths here are compared with and built on
         ' AppDocumentsPath ending in "\".
-        SetFolders(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Diving Log\"))
+        SetFolders(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), ProgramTitle & "\"))
         CreateFolders()
         Dim MyUpdate As New Tools.Update
         MyUpdate.DownloadDocuments()

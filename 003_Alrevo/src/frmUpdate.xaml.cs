@@ -25,7 +25,7 @@ namespace Alrevo
                 base()
         {
             this.Loaded += this.frmUpdate_Loaded;
-            AppDataPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\Diving Log\";
+            AppDataPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\Alrevo\";
             AppUpdatePath = AppDataPath + @"Update\";
             AppPath = My.MyWpfExtension.Application.Info.DirectoryPath + @"\";
             Timer1 = new System.Timers.Timer();

@@ -14,7 +14,7 @@ Public Class UserdefinedPanel
     Private UserDefExe As String
 
     Public Sub LoadGrid()
-        UserDefExe = AppPath & "Userdef.exe"
+        UserDefExe = Common.AppPath & "Userdef.exe"
 
         grdFields.Children.Clear()
         grdFields.RowDefinitions.Clear()

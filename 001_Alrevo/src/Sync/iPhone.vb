@@ -240,7 +240,7 @@ Public Class iPhone
             Analytics &= "Ws2_32.dll: Not Found!" & vbCrLf
         End If
 
-        dllFile = AppPath & "ZeroconfService.dll"
+        dllFile = Common.AppPath & "ZeroconfService.dll"
         If System.IO.File.Exists(dllFile) = True Then
             Dim fileInfo As System.Diagnostics.FileVersionInfo = FileVersionInfo.GetVersionInfo(dllFile)
             Analytics &= "ZeroconfService.dll: " & fileInfo.FileVersion & vbCrLf
@@ -248,7 +248,7 @@ Public Class iPhone
             Analytics &= "ZeroconfService.dll: Not Found!" & vbCrLf
         End If
 
-        dllFile = AppPath & "System.Data.SQLite.dll"
+        dllFile = Common.AppPath & "System.Data.SQLite.dll"
         If System.IO.File.Exists(dllFile) = True Then
             Dim fileInfo As System.Diagnostics.FileVersionInfo = FileVersionInfo.GetVersionInfo(dllFile)
             Analytics &= "System.Data.SQLite.dll: " & fileInfo.FileVersion & vbCrLf & vbCrLf
