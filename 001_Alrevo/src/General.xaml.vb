@@ -110,6 +110,17 @@ Partial Public Class w
         If lstDives.SelectedItem IsNot Nothing Then CType(lstDives.SelectedItem, Controls.CheckedListViewItem).Focus()
     End Sub
 
+    Private Sub w_Closing(sender As Object, e As CancelEventArgs)
+        If MeIsOpen Then
+            MeIsOpen = False
+            ' Pending edits are saved or dropped first, then the layout and size are kept for the
+            ' next opening.
+            PromptToSave()
+            Settings.SaveString("Logbook", "LayoutFile", CurrentLayout)
+            Tools.SystemTools.SetWindowSize(Me)
+        End If
+    End Sub
+
     Private Sub frmLogbook_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
         ' The modifier check is an exact comparison, so Ctrl+Shift+S or Ctrl+Alt+N do not trigger.
         If e.Key = Key.S AndAlso Keyboard.Modifiers = ModifierKeys.Control Then
@@ -497,21 +508,24 @@ Partial Public Class w
     ''' </summary>
     Private ListColumns As String = "Divedate,Place", ListDesc As Boolean = False
 
+    Private ReadOnly Property DefaultLayoutFile As String
+        Get
+            Return AppLayoutPath & "Default.lay"
+        End Get
+    End Property
+
     Private PushPinDict As New Dictionary(Of Integer, GMap.NET.WindowsPresentation.GMapMarker)
+    Private CloseForm As Boolean
+    Private SelectedLayoutItem As FrameworkElement
+    Private CurPushPin As GMap.NET.WindowsPresentation.GMapMarker
+    Private CurMapPos As GMap.NET.PointLatLng
+    Private StartDate As Date
+    Private EndDate As Date
 
 #End Region
 
 #Region "Controls"
 
-    Friend WithEvents liMapControl As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbDivedate As DevExpress.Xpf.Editors.DateEdit
-    Friend WithEvents txtEntrytime As System.Windows.Controls.TextBox
-    Friend WithEvents cmbCountry As Controls.ComboBoxPanel
-    Friend WithEvents cmbCity As Controls.ComboBoxPanel
-    Friend WithEvents cmbPlace As Controls.ComboBoxPanel
-    Friend WithEvents lstPhotoThumbs As System.Windows.Controls.ListBox
-    Friend WithEvents mnuLinkedConvertAll As Controls.RoundButton
-    Friend WithEvents brdSignature3 As System.Windows.Controls.Border
 
 #End Region
 End Class

@@ -13,7 +13,7 @@ Imports System.Windows.Media.Imaging
 Imports System.Windows.Threading
 
 Namespace Alrevo
-Partial Public Class MainWindow
+Partial Public Class w
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region "Photo"

@@ -8,84 +8,30 @@ Namespace Alrevo
 Partial Public Class w
     Inherits DXRibbonWindow
 
-    Friend WithEvents frmLogbook As w
 
-    Friend WithEvents tbbDiveFirst As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents tbbDivePrevious As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents tbbDiveNext As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents tbbDiveLast As DevExpress.Xpf.Bars.BarButtonItem
-    Friend WithEvents LayoutCtrl As DevExpress.Xpf.LayoutControl.LayoutControl
 
-    Friend WithEvents liExittime As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtExittime As System.Windows.Controls.TextBox
 
-    Friend WithEvents liCumDivetime As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtCumDivetime As System.Windows.Controls.TextBox
 
-    Friend WithEvents liConsumption As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtConsumption As System.Windows.Controls.TextBox
 
-    Friend WithEvents liSAC As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtSAC As System.Windows.Controls.TextBox
 
-    Friend WithEvents liPresW As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbPresW As Alrevo.Controls.EditableComboBox
 
-    Friend WithEvents liO2 As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbO2 As Alrevo.Controls.EditableComboBox
 
-    Friend WithEvents liHe As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbHe As Alrevo.Controls.EditableComboBox
 
-    Friend WithEvents liMinPPO2 As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbMinPPO2 As Alrevo.Controls.EditableComboBox
 
-    Friend WithEvents liMaxPPO2 As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbMaxPPO2 As Alrevo.Controls.EditableComboBox
 
-    Friend WithEvents liPGStart As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbPGStart As System.Windows.Controls.ComboBox
 
-    Friend WithEvents liPGEnd As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents cmbPGEnd As System.Windows.Controls.ComboBox
 
-    Friend WithEvents liCNS As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtCNS As System.Windows.Controls.TextBox
 
-    Friend WithEvents liDesaturationTime As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtDesaturationTime As System.Windows.Controls.TextBox
 
-    Friend WithEvents liNoFlyTime As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtNoFlyTime As System.Windows.Controls.TextBox
 
-    Friend WithEvents liScrubberTime As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtScrubberTime As System.Windows.Controls.TextBox
 
-    Friend WithEvents liGasDetails As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtGasDetails As System.Windows.Controls.TextBox
 
-    Friend WithEvents liDecoDetails As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtDecoDetails As System.Windows.Controls.TextBox
 
-    Friend WithEvents liRepNumber As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtRepNumber As System.Windows.Controls.TextBox
 
-    Friend WithEvents liDepthAvg As DevExpress.Xpf.LayoutControl.LayoutItem
-    Friend WithEvents txtDepthAvg As System.Windows.Controls.TextBox
 
-    Friend WithEvents tabSignature As DevExpress.Xpf.LayoutControl.LayoutGroup
-    Friend WithEvents Signature1 As Alrevo.Controls.Signature
 
-    Friend WithEvents CompassGauge As Alrevo.Controls.i
 
-    Friend WithEvents imgStamp As Alrevo.Controls.ImagePanel1
 
-    Friend WithEvents DiveComputerBox As System.Windows.Controls.Viewbox
-    Friend WithEvents cMenuDiveComputer As System.Windows.Controls.ContextMenu
-    Friend WithEvents cmnuComputerOpen As System.Windows.Controls.MenuItem
-    Friend WithEvents cmnuComputerRestore As System.Windows.Controls.MenuItem
-    Friend WithEvents cmnuComputerDownload As System.Windows.Controls.MenuItem
-    Friend WithEvents DiveComputer As Alrevo.Controls.DiveComputer
 
 #Region "Dive computer"
     Private Sub cmnuComputerOpen_Click(sender As Object, e As RoutedEventArgs) Handles cmnuComputerOpen.Click

@@ -17,10 +17,7 @@ Partial Public Class w
 #Region "Fields"
 
     Private NewDiveAdded As Boolean
-    Private ListDesc As Boolean
 
-    Friend WithEvents lstDives As System.Windows.Controls.ListView
-    Friend WithEvents grdDives As System.Windows.Controls.GridView
 
 #End Region 'Fields
 

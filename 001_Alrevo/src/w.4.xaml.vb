@@ -329,6 +329,18 @@ Partial Public Class w
         End If
     End Sub
 
+    ''' <summary>
+    ''' Fills the application menu and the lists of the ribbon's edit items.
+    ''' </summary>
+    Private Sub LoadRibbon()
+        LoadAppMenu()
+        CType(cmbSearchField.EditSettings, ComboBoxEditSettings).ItemsSource = clsSearch.GetFieldList
+        cmbSearchField.EditValue = clsSearch.Field
+        CType(cmbTemplates.EditSettings, ComboBoxEditSettings).ItemsSource = clsTemplates.GetTemplateNames(True)
+        CType(cmbFontfamily.EditSettings, ComboBoxEditSettings).ItemsSource = Fonts.SystemFontFamilies
+        CType(cmbFontsize.EditSettings, ComboBoxEditSettings).ItemsSource = New Double() {8, 9, 10, 11, 12, 14, 16, 18, 20, 24, 28, 36, 48, 72}
+    End Sub
+
     Private Sub LoadLayouts()
         Dim strFile As String
         Dim objGalleryItem As GalleryItem
@@ -574,11 +586,39 @@ Partial Public Class w
         ApplyDiveTemplate()
     End Sub
 
+    ''' <summary>
+    ''' Saves fields of the current dive as a template and lists it in the template box.
+    ''' </summary>
+    Private Sub tbbTemplateSave_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles tbbTemplateSave.ItemClick
+        Dim objTemplateManager As New frmTemplateManager
+
+        objTemplateManager.Owner = Me
+        objTemplateManager.SaveDialog = True
+        objTemplateManager.DiveID = CInt(LogID)
+        objTemplateManager.Filename = Converter.Format.ToNormalString(cmbTemplates.EditValue)
+        If objTemplateManager.ShowDialog() = True Then
+            CType(cmbTemplates.EditSettings, ComboBoxEditSettings).ItemsSource = clsTemplates.GetTemplateNames(True)
+            cmbTemplates.EditValue = objTemplateManager.Filename
+        End If
+    End Sub
+
     Private Sub RibbonHomeGroup3_CaptionButtonClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Ribbon.RibbonCaptionButtonClickEventArgs) Handles RibbonHomeGroup3.CaptionButtonClick
         Dim objTemplateManager As New frmTemplateManager
 
         objTemplateManager.Owner = Me
         objTemplateManager.ShowDialog()
+    End Sub
+
+    ''' <summary>
+    ''' A new search field offers its own parameters; the first is taken, which runs the search
+    ''' again through cmbSearchParameter_EditValueChanged.
+    ''' </summary>
+    Private Sub cmbSearchField_EditValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmbSearchField.EditValueChanged
+        If cmbSearchField.EditValue Is Nothing Then Exit Sub
+        clsSearch.Field = cmbSearchField.EditValue
+        Dim Parameters As List(Of Logbook.Search.SearchParameter) = clsSearch.GetParameterList(clsSearch.Field)
+        CType(cmbSearchParameter.EditSettings, ComboBoxEditSettings).ItemsSource = Parameters
+        If Parameters.Count > 0 Then cmbSearchParameter.EditValue = Parameters(0)
     End Sub
 
     Private Sub cmbSearchParameter_EditValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles cmbSearchParameter.EditValueChanged

@@ -19,14 +19,6 @@ Partial Public Class w
     Private TouchDownPoint As Point
     Private TouchMoved As Boolean
 
-    Friend WithEvents Profile4 As Alrevo.Controls.Profile
-    Friend WithEvents Profile5 As Alrevo.Controls.Profile
-    Friend WithEvents txtDivetime As System.Windows.Controls.TextBox
-    Friend WithEvents txtDepth As System.Windows.Controls.TextBox
-    Friend WithEvents tbbProfileCursor As DevExpress.Xpf.Bars.BarCheckItem
-    Friend WithEvents tbbProfileCursorAuto As DevExpress.Xpf.Bars.BarCheckItem
-    Friend WithEvents popProfile2 As DevExpress.Xpf.Bars.PopupMenu
-    Friend WithEvents popProfile3 As DevExpress.Xpf.Bars.PopupMenu
 
 #Region "Sub- and Funktions"
 

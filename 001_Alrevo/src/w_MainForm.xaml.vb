@@ -154,6 +154,23 @@ Partial Public Class w
         txtCommentsRTF.Selection.ApplyPropertyValue(Documents.TextElement.FontSizeProperty, cmbFontsize.EditValue)
     End Sub
 
+    Private Sub tbbFontIncrease_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbFontIncrease.ItemClick
+        ChangeFontSize(2)
+    End Sub
+
+    Private Sub tbbFontDecrease_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbFontDecrease.ItemClick
+        ChangeFontSize(-2)
+    End Sub
+
+    ''' <summary>
+    ''' Steps the font size of the selected comments through cmbFontsize; a selection of mixed
+    ''' sizes is left as it is.
+    ''' </summary>
+    Private Sub ChangeFontSize(Delta As Double)
+        Dim Size As Object = txtCommentsRTF.Selection.GetPropertyValue(Documents.TextElement.FontSizeProperty)
+        If TypeOf Size Is Double Then cmbFontsize.EditValue = Math.Max(1, CDbl(Size) + Delta)
+    End Sub
+
     Private Sub cmbFontfamily_EditValueChanged(sender As Object, e As RoutedEventArgs) Handles cmbFontfamily.EditValueChanged
         If cmbFontfamily.EditValue Is Nothing OrElse cmbFontfamily.Tag IsNot Nothing Then Exit Sub
         txtCommentsRTF.Selection.ApplyPropertyValue(Documents.TextElement.FontFamilyProperty, cmbFontfamily.EditValue)
