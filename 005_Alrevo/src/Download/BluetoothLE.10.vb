@@ -28,9 +28,9 @@ Partial Public Class BluetoothLE
         End Try
 
         If I = GattCommunicationStatus.Success Then
-            ShearwaterSendData = DeviceStatusEnum.DC_STATUS_SUCCESS
+            Return DeviceStatusEnum.DC_STATUS_SUCCESS
         Else
-            ShearwaterSendData = DeviceStatusEnum.DC_STATUS_IO
+            Return DeviceStatusEnum.DC_STATUS_IO
         End If
 
     End Function
@@ -141,9 +141,9 @@ Partial Public Class BluetoothLE
         End Try
 
         If I = GattCommunicationStatus.Success Then
-            ScubaproSendData = DeviceStatusEnum.DC_STATUS_SUCCESS
+            Return DeviceStatusEnum.DC_STATUS_SUCCESS
         Else
-            ScubaproSendData = DeviceStatusEnum.DC_STATUS_IO
+            Return DeviceStatusEnum.DC_STATUS_IO
         End If
 
     End Function

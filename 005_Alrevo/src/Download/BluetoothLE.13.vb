@@ -18,7 +18,7 @@ Partial Public Class BluetoothLE
             DataCounter = 0
 
             ' Connect with Pairing
-            Dim Result As DeviceStatusEnum = Await ConnectAndPair(DeviceID, AddressOf PairBLE, AddressOf UnpairBLE, DevicePairingKinds.ConfirmOnly)
+            Dim Result As DeviceStatusEnum = Await ConnectAndPair(DeviceID, PairBLE, UnpairBLE, DevicePairingKinds.ConfirmOnly)
             ' Any result other than success from pairing is passed back to the caller unchanged.
             Select Case Result
                 Case DeviceStatusEnum.DC_STATUS_SUCCESS

@@ -23,7 +23,7 @@ Partial Public Class BluetoothLE
             DataCounter = 0
 
             ' Connect and pair device
-            Dim state = Await Me.ConnectAndPair(DeviceID, AddressOf PairBLE, AddressOf UnpairBLE, DevicePairingKinds.ProvidePin)
+            Dim state = Await Me.ConnectAndPair(DeviceID, PairBLE, UnpairBLE, DevicePairingKinds.ProvidePin)
             If (state <> DeviceStatusEnum.DC_STATUS_SUCCESS) Then
                 ' Return error state
                 Return state

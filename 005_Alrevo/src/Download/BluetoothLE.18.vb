@@ -23,7 +23,7 @@ Partial Public Class BluetoothLE
 			'####################################################################
 			'     Connect To The Dive Computer
 			'####################################################################
-			Dim Status = Await ConnectAndPair(DeviceID, AddressOf PairBLE, AddressOf UnpairBLE, DevicePairingKinds.ConfirmOnly)
+			Dim Status = Await ConnectAndPair(DeviceID, PairBLE, UnpairBLE, DevicePairingKinds.ConfirmOnly)
 			If Status <> DeviceStatusEnum.DC_STATUS_SUCCESS Then
 				Return Status
 			End If

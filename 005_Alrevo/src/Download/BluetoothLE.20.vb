@@ -24,6 +24,13 @@ Partial Public Class BluetoothLE
     DC_STATUS_PROTOCOL = -8
     DC_STATUS_DATAFORMAT = -9
     DC_STATUS_CANCELLED = -10
+    ' Names that the connect code and Downloader use for the same states.
+    Success = DC_STATUS_SUCCESS
+    Connected = DC_STATUS_SUCCESS
+    Timeout = DC_STATUS_TIMEOUT
+    CouldNotConnect = DC_STATUS_IO
+    NoConnection = DC_STATUS_NODEVICE
+    OutOfRange = DC_STATUS_NODEVICE
   End Enum
 
   Public Delegate Sub WriteCompleteEventHandler(ByVal Result As DeviceStatusEnum)
@@ -51,7 +58,7 @@ Partial Public Class BluetoothLE
       DataCounter = 0
 
       ' Pairing asks only for confirmation, with no PIN.
-      Dim Result As DeviceStatusEnum = Await ConnectAndPair(DeviceID, AddressOf PairBLE, AddressOf UnpairBLE, DevicePairingKinds.ConfirmOnly)
+      Dim Result As DeviceStatusEnum = Await ConnectAndPair(DeviceID, PairBLE, UnpairBLE, DevicePairingKinds.ConfirmOnly)
       If Result <> DeviceStatusEnum.DC_STATUS_SUCCESS Then Return Result
 
       Await ListServices(Nothing)

@@ -75,7 +75,7 @@ Partial Public Class BluetoothLE
         Return m_EventResult
     End Function
 
-    Private Async Sub BLEWatcher_Received(sender As BluetoothLEAdvertisementWatcher, args As BluetoothLEAdvertisementReceivedEventArgs)
+    Private Async Sub BLEWatcher_Received(sender As BluetoothLEAdvertisementWatcher, args As BluetoothLEAdvertisementReceivedEventArgs) Handles BLEWatcher.Received
         ' This yields Nothing when no device opens for this address, so that advertisement is
         ' skipped.
         Dim BluetoothLEDevice As Windows.Devices.Bluetooth.BluetoothLEDevice = Await Windows.Devices.Bluetooth.BluetoothLEDevice.FromBluetoothAddressAsync(args.BluetoothAddress)

@@ -17,7 +17,7 @@ Namespace Download
 
 
         ' Call-backs from asynchronous looped BLE notify characteristic read
-        Private Async Sub OSTC_DATA_TX_Character_ValueChanged(sender As GattCharacteristic, args As GattValueChangedEventArgs)
+        Private Async Sub OSTC_DATA_TX_Character_ValueChanged(sender As GattCharacteristic, args As GattValueChangedEventArgs) Handles OSTC_DATA_TX_Character.ValueChanged
             ' Each notification is one packet from the device and uses up one of the credits
             ' granted to it.
             Dim RxData As Byte() = args.CharacteristicValue.ToArray

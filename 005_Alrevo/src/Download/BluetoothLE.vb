@@ -59,10 +59,6 @@ Partial Public Class BluetoothLE
     Private MaxCredits, MinCredits As Integer
     Private IsStollmann As Boolean
 
-    Friend WithEvents Scubapro_Read_Character As GattCharacteristic
-    Friend WithEvents Suunto_Read_Character As GattCharacteristic
-    Friend WithEvents Mares_Read_Character As GattCharacteristic
-
     Private disposedValue As Boolean
 
 #End Region

@@ -48,6 +48,10 @@ Partial Public Class BluetoothLE
         Dim TimeStamp1 As Date = Date.Now
         Dim CustomPairing As DeviceInformationCustomPairing = Nothing
 
+        BluetoothDevice = Await BluetoothLEDevice.FromIdAsync(DeviceID)
+        If BluetoothDevice Is Nothing Then Return DeviceStatusEnum.NoConnection
+        AddHandler BluetoothDevice.ConnectionStatusChanged, AddressOf BluetoothDevice_ConnectionStatusChanged
+
         ' Unpair takes priority over Pair and returns without connecting.
         If Unpair Then
             Return Await Unpairing(DeviceID)
@@ -135,6 +139,19 @@ Partial Public Class BluetoothLE
 
         RaiseEvent StatusChanged(String.Format("CONNECTED to {0:d2}:{1:d2}", MillisecondsLeft() \ 60000, (MillisecondsLeft() \ 1000) Mod 60))
         Return DeviceStatusEnum.Connected
+    End Function
+
+    Private Async Function Unpairing(DeviceID As String) As Task(Of DeviceStatusEnum)
+        Dim Result As DeviceUnpairingResult = Await BluetoothDevice.DeviceInformation.Pairing.UnpairAsync()
+        RaiseEvent StatusChanged("INFO: Unpairing " & DeviceID & ": " & Result.Status.ToString)
+        If Result.Status = DeviceUnpairingResultStatus.Failed Then Return DeviceStatusEnum.CouldNotConnect
+        Return DeviceStatusEnum.Success
+    End Function
+
+    ''' <summary>Milliseconds left of the one-minute search for an unpaired device.</summary>
+    Private Function MillisecondsLeft() As Long
+        If BLETimer Is Nothing Then Return 0
+        Return Math.Max(0, 60000 - BLETimer.ElapsedMilliseconds)
     End Function
 
     Private Async Function ListServices(Optional CheckForUUID As Guid = Nothing) As Task(Of Boolean)
