@@ -197,7 +197,7 @@ Public Class frmStatistics
       Case 6
         ' Temperature
         clsChart.GenChartTemperature()
-        step1 = clsChart.Series(1)
+        step1 = clsChart.AllValuesCount(1)
         clsChartDraw.LabelX = Common.lngDLL.LoadText(1207)
         clsChartDraw.LabelY = Common.lngDLL.LoadText(11080)
         clsChartDraw.RoundDigits = 0
@@ -311,7 +311,7 @@ Public Class frmStatistics
       Case 19
         ' Dives / Temperatur
         clsChart.GenChartDivesTemperature()
-        step1 = clsChart.Series(1)
+        step1 = clsChart.AllValuesCount(1)
         clsChartDraw.LabelX = Common.lngDLL.LoadText(2114)
         clsChartDraw.LabelY = Common.lngDLL.LoadText(1207)
         clsChartDraw.RoundDigits = 1
