@@ -254,5 +254,79 @@ Namespace Tools
                 Return Nothing
             End Try
         End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets the names of the serial (COM) ports of this system. </summary>
+        Public Shared Function GetPortNames() As String()
+            Return IO.Ports.SerialPort.GetPortNames()
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets the COM ports of Bluetooth serial links (devices enumerated by BTHENUM). </summary>
+        Public Shared Function GetBluetoothPortNames() As String()
+            Dim Ports As New List(Of String)
+            For Each Device In GetSerialDevices()
+                If CStr(Device("PNPDeviceID")).StartsWith("BTHENUM", StringComparison.OrdinalIgnoreCase) Then
+                    Dim Name As String = CStr(Device("Name"))
+                    Ports.Add(Name.Substring(Name.LastIndexOf("(COM") + 1).TrimEnd(")"c))
+                End If
+            Next
+            Return Ports.ToArray
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Gets the device name of a serial port, e.g. "USB Serial Port (COM3)"; "" if none is found. </summary>
+        Public Shared Function GetSerialDeviceName(ByVal PortName As String) As String
+            For Each Device In GetSerialDevices()
+                If CStr(Device("Name")).EndsWith("(" & PortName & ")", StringComparison.OrdinalIgnoreCase) Then Return CStr(Device("Name"))
+            Next
+            Return ""
+        End Function
+
+        ''' <summary>   The devices whose name ends with a COM port; none where WMI cannot be asked. </summary>
+        Private Shared Function GetSerialDevices() As List(Of Management.ManagementBaseObject)
+            Dim Devices As New List(Of Management.ManagementBaseObject)
+            Try
+                Using Searcher As New Management.ManagementObjectSearcher("SELECT Name, PNPDeviceID FROM Win32_PnPEntity WHERE Name LIKE '%(COM%)'")
+                    For Each Device As Management.ManagementBaseObject In Searcher.Get()
+                        Devices.Add(Device)
+                    Next
+                End Using
+            Catch ex As Exception
+            End Try
+            Return Devices
+        End Function
+
+        '//////////////////////////////////////////////////////////////////////////////////////////
+        '/// <summary>   Shows a progress in percent (0-100) on the main window's taskbar button. </summary>
+        Public Shared Sub TaskbarSetProgress(ByVal Progress As Integer, Optional ByVal IsIndeterminate As Boolean = False)
+            SetTaskbar(If(IsIndeterminate, Shell.TaskbarItemProgressState.Indeterminate, Shell.TaskbarItemProgressState.Normal), Progress / 100)
+        End Sub
+
+        '/// <summary>   Shows Value of Maximum on the main window's taskbar button. </summary>
+        Public Shared Sub TaskbarSetProgress(ByVal Value As Integer, ByVal Maximum As Integer)
+            SetTaskbar(Shell.TaskbarItemProgressState.Normal, If(Maximum > 0, Value / Maximum, 0))
+        End Sub
+
+        Public Shared Sub TaskbarIndeterminate()
+            SetTaskbar(Shell.TaskbarItemProgressState.Indeterminate, 0)
+        End Sub
+
+        Public Shared Sub TaskbarHideProgress()
+            SetTaskbar(Shell.TaskbarItemProgressState.None, 0)
+        End Sub
+
+        ''' <summary>   Callers may run on a worker thread, so the change goes through the dispatcher. </summary>
+        Private Shared Sub SetTaskbar(ByVal State As Shell.TaskbarItemProgressState, ByVal Value As Double)
+            Dim App As Application = Application.Current
+            If App Is Nothing Then Return
+            App.Dispatcher.BeginInvoke(
+                Sub()
+                    If App.MainWindow Is Nothing Then Return
+                    If App.MainWindow.TaskbarItemInfo Is Nothing Then App.MainWindow.TaskbarItemInfo = New Shell.TaskbarItemInfo
+                    App.MainWindow.TaskbarItemInfo.ProgressState = State
+                    App.MainWindow.TaskbarItemInfo.ProgressValue = Value
+                End Sub)
+        End Sub
     End Class
 End Namespace
