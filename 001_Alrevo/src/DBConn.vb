@@ -641,6 +641,52 @@ Public Class DBConn
     End Function
 
     ''' <summary>
+    ''' Runs SQLstr with each ? filled, in order, by one of Values as a parameter. Returns the
+    ''' number of rows changed, or -1 on an error or a closed connection.
+    ''' </summary>
+    Public Function SQLQuery(SQLstr As String, ParamArray Values() As Object) As Integer
+        Try
+            Return ParamCommand(SQLstr, Values).ExecuteNonQuery()
+        Catch ex As Exception
+            Return -1
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' SQLScalar with each ? of SQLstr filled, in order, by one of Values as a parameter.
+    ''' </summary>
+    Public Function SQLScalar(SQLstr As String, ErrorValue As Object, ParamArray Values() As Object) As Object
+        Try
+            Return ParamCommand(SQLstr, Values).ExecuteScalar()
+        Catch ex As Exception
+            Return ErrorValue
+        End Try
+    End Function
+
+    Private Function ParamCommand(SQLstr As String, Values() As Object) As IDbCommand
+        Dim Command As IDbCommand
+        Select Case m_DBType
+            Case DBTypes.AccessDB, DBTypes.SqlServerCE
+                Command = New OleDbCommand(SQLstr, m_ConnOle)
+            Case DBTypes.MySqlDB
+                Command = New OdbcCommand(SQLstr, m_ConnMySql)
+            Case DBTypes.SQLiteDB
+                Command = New SQLiteCommand(SQLstr, m_ConnSqlite)
+            Case Else
+                ' SqlClient takes named parameters only: each ? becomes @p0, @p1, ...
+                Dim n As Integer = -1
+                Command = New SqlCommand(Text.RegularExpressions.Regex.Replace(SQLstr, "\?", Function(m) "@p" & Threading.Interlocked.Increment(n)), m_ConnSql)
+        End Select
+        For i As Integer = 0 To Values.Length - 1
+            Dim Param As IDbDataParameter = Command.CreateParameter()
+            Param.ParameterName = "@p" & i
+            Param.Value = If(Values(i), DBNull.Value)
+            Command.Parameters.Add(Param)
+        Next
+        Return Command
+    End Function
+
+    ''' <summary>
     ''' Liest die eingestellten Microsoft SQL Server aus.
     ''' </summary>
     ''' <returns>DataTable mit Serverinformationen</returns>
