@@ -18,66 +18,6 @@ Namespace Alrevo
 Partial Public Class frmImport
     Inherits System.Windows.Window
 
-    Friend WithEvents lblInfo As System.Windows.Controls.TextBlock
-
-    Friend WithEvents picImport As System.Windows.Controls.Image
-
-    Friend WithEvents panStart As System.Windows.Controls.StackPanel
-
-    Friend WithEvents txtImportFile As System.Windows.Controls.TextBox
-
-    Friend WithEvents btnBrowse As System.Windows.Controls.Button
-
-    Friend WithEvents lblDiveCount As System.Windows.Controls.TextBlock
-
-    Friend WithEvents lblHint As System.Windows.Controls.TextBlock
-
-    Friend WithEvents panDives As System.Windows.Controls.Grid
-
-    Friend WithEvents cmbLogbook As System.Windows.Controls.ComboBox
-
-    Friend WithEvents lstDives As System.Windows.Controls.ListBox
-
-    Friend WithEvents lblSelect1 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents lblSelect2 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents lblSelect3 As System.Windows.Controls.TextBlock
-
-    Friend WithEvents btnSelAll As System.Windows.Controls.Button
-
-    Friend WithEvents btnSelNone As System.Windows.Controls.Button
-
-    Friend WithEvents chkAllDives As System.Windows.Controls.CheckBox
-
-    Friend WithEvents panOptions As System.Windows.Controls.Grid
-
-    Friend WithEvents grpUnits As System.Windows.Controls.GroupBox
-
-    Friend WithEvents optMetric As System.Windows.Controls.RadioButton
-
-    Friend WithEvents optImperial As System.Windows.Controls.RadioButton
-
-    Friend WithEvents grpSplit As System.Windows.Controls.GroupBox
-
-    Friend WithEvents chkSplit As System.Windows.Controls.CheckBox
-
-    Friend WithEvents lblSep As System.Windows.Controls.TextBlock
-
-    Friend WithEvents txtSep As System.Windows.Controls.TextBox
-
-    Friend WithEvents optLocToCountry As System.Windows.Controls.RadioButton
-
-    Friend WithEvents optLocToCity As System.Windows.Controls.RadioButton
-
-    Friend WithEvents optLocToPlace As System.Windows.Controls.RadioButton
-
-    Friend WithEvents LocationSelector1 As Alrevo.Controls.LocationSelector
-
-    Friend WithEvents grpAPD As System.Windows.Controls.GroupBox
-
-    Friend WithEvents lblAPD1 As System.Windows.Controls.TextBlock
-
 #Region "Init"
     ''' <summary>
     ''' The indices come in the order of SelectedItems, not necessarily list order. IndexOf returns

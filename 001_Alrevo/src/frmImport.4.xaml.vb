@@ -11,8 +11,6 @@ Namespace Alrevo
 Partial Public Class frmImport
     Inherits System.Windows.Window
 
-    Private _contentLoaded As Boolean
-
     ''' <summary>
     ''' The handler receives the window that raised the change, so one listener can serve several
     ''' windows and tell them apart.

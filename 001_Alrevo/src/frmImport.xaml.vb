@@ -7,7 +7,6 @@ Imports Microsoft.Win32
 Imports ThoughtWorks.QRCode.Codec
 
 Namespace Alrevo
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class frmImport
     Inherits System.Windows.Window
 
@@ -156,6 +155,232 @@ Partial Public Class frmImport
 
     End Sub
 
+    ''' <summary>
+    ''' Creates the importer of m_ImportType, joins its progress and error events to the window
+    ''' and shows the option groups that StartImport reads for it; a type without options skips
+    ''' the options step.
+    ''' </summary>
+    Private Sub SetupImport()
+        Select Case m_ImportType
+            Case eImportType.BFT
+                clsBFT = New BFT : CurrentImport = clsBFT
+                AddHandler clsBFT.ImportProgress, AddressOf GetProgress : AddHandler clsBFT.ImportError, AddressOf ImportError
+            Case eImportType.HSExplorer
+                clsHSExplorer = New HSExplorer : CurrentImport = clsHSExplorer
+                AddHandler clsHSExplorer.ImportProgress, AddressOf GetProgress : AddHandler clsHSExplorer.ImportError, AddressOf ImportError
+            Case eImportType.VPlannerX1, eImportType.VPlannerSW
+                clsVPlanner = New VPlanner : CurrentImport = clsVPlanner
+                AddHandler clsVPlanner.ImportProgress, AddressOf GetProgress : AddHandler clsVPlanner.ImportError, AddressOf ImportError
+            Case eImportType.DAN
+                clsDAN = New DAN : CurrentImport = clsDAN
+                AddHandler clsDAN.ImportProgress, AddressOf GetProgress : AddHandler clsDAN.ImportError, AddressOf ImportError
+            Case eImportType.APD
+                clsAPD = New APD : CurrentImport = clsAPD
+                AddHandler clsAPD.ImportProgress, AddressOf GetProgress : AddHandler clsAPD.ImportError, AddressOf ImportError
+            Case eImportType.SeikoPCLogBook
+                clsSeikoPLB = New SeikoPCLogBook : CurrentImport = clsSeikoPLB
+                AddHandler clsSeikoPLB.ImportProgress, AddressOf GetProgress : AddHandler clsSeikoPLB.ImportError, AddressOf ImportError
+            Case eImportType.UDCF
+                clsUDCF = New UDCF : CurrentImport = clsUDCF
+                AddHandler clsUDCF.ImportProgress, AddressOf GetProgress : AddHandler clsUDCF.ImportError, AddressOf ImportError
+            Case eImportType.UDDF
+                clsUDDF = New UDDF : CurrentImport = clsUDDF
+                AddHandler clsUDDF.ImportProgress, AddressOf GetProgress : AddHandler clsUDDF.ImportError, AddressOf ImportError
+            Case eImportType.SQLite
+                clsSQLite = New Import.SQLite : CurrentImport = clsSQLite
+                AddHandler clsSQLite.ImportProgress2, AddressOf GetProgress : AddHandler clsSQLite.ImportError, AddressOf ImportError
+            Case eImportType.DiveRite
+                clsDiveRite = New DiveRite : CurrentImport = clsDiveRite
+                AddHandler clsDiveRite.ImportProgress, AddressOf GetProgress : AddHandler clsDiveRite.ImportError, AddressOf ImportError
+            Case eImportType.MacDive
+                clsMacDive = New MacDive : CurrentImport = clsMacDive
+                AddHandler clsMacDive.ImportProgress, AddressOf GetProgress : AddHandler clsMacDive.ImportError, AddressOf ImportError
+            Case eImportType.ReefLog
+                clsReefLog = New ReefLog : CurrentImport = clsReefLog
+                AddHandler clsReefLog.ImportProgress, AddressOf GetProgress : AddHandler clsReefLog.ImportError, AddressOf ImportError
+            Case eImportType.SeikoObtaVanBook
+                clsSeikoDLB = New SeikoObtaVanBook : CurrentImport = clsSeikoDLB
+                AddHandler clsSeikoDLB.ImportProgress, AddressOf GetProgress : AddHandler clsSeikoDLB.ImportError, AddressOf ImportError
+            Case eImportType.SmartTrak
+                clsSmartTrak = New SmartTrak : CurrentImport = clsSmartTrak
+                AddHandler clsSmartTrak.ImportProgress, AddressOf GetProgress : AddHandler clsSmartTrak.ImportError, AddressOf ImportError
+            Case eImportType.DataTrak
+                clsDataTrak = New DataTrak : CurrentImport = clsDataTrak
+                AddHandler clsDataTrak.ImportProgress, AddressOf GetProgress : AddHandler clsDataTrak.ImportError, AddressOf ImportError
+            Case eImportType.Suunto1
+                clsSuunto1 = New Suunto1 : CurrentImport = clsSuunto1
+                AddHandler clsSuunto1.ImportProgress, AddressOf GetProgress : AddHandler clsSuunto1.ImportError, AddressOf ImportError
+            Case eImportType.Suunto2
+                clsSuunto2 = New Suunto2 : CurrentImport = clsSuunto2
+                AddHandler clsSuunto2.ImportProgress, AddressOf GetProgress : AddHandler clsSuunto2.ImportError, AddressOf ImportError
+            Case eImportType.Suunto4
+                clsSuunto4 = New Suunto4 : CurrentImport = clsSuunto4
+                AddHandler clsSuunto4.ImportProgress, AddressOf GetProgress : AddHandler clsSuunto4.ImportError, AddressOf ImportError
+            Case eImportType.Oceanlog2
+                clsOceanlog2 = New Oceanlog2 : CurrentImport = clsOceanlog2
+                AddHandler clsOceanlog2.ImportProgress, AddressOf GetProgress : AddHandler clsOceanlog2.ImportError, AddressOf ImportError
+            Case eImportType.Oceanlog1
+                clsOceanlog1 = New Oceanlog1 : CurrentImport = clsOceanlog1
+                AddHandler clsOceanlog1.ImportProgress, AddressOf GetProgress : AddHandler clsOceanlog1.ImportError, AddressOf ImportError
+            Case eImportType.DiveOrganizer
+                clsDiveOrganizer = New DiveOrganizer : CurrentImport = clsDiveOrganizer
+                AddHandler clsDiveOrganizer.ImportProgress, AddressOf GetProgress : AddHandler clsDiveOrganizer.ImportError, AddressOf ImportError
+            Case eImportType.IrisDrak
+                clsIrisDrak = New IrisDrak : CurrentImport = clsIrisDrak
+                AddHandler clsIrisDrak.ImportProgress, AddressOf GetProgress : AddHandler clsIrisDrak.ImportError, AddressOf ImportError
+            Case eImportType.DCDS2000
+                clsDCDS2000 = New DCDS2000 : CurrentImport = clsDCDS2000
+                AddHandler clsDCDS2000.ImportProgress, AddressOf GetProgress : AddHandler clsDCDS2000.ImportError, AddressOf ImportError
+            Case eImportType.DCDS21
+                clsDCDS21 = New DCDS21 : CurrentImport = clsDCDS21
+                AddHandler clsDCDS21.ImportProgress, AddressOf GetProgress : AddHandler clsDCDS21.ImportError, AddressOf ImportError
+            Case eImportType.ProDive
+                clsProDive = New ProDive : CurrentImport = clsProDive
+                AddHandler clsProDive.ImportProgress, AddressOf GetProgress : AddHandler clsProDive.ImportError, AddressOf ImportError
+            Case eImportType.SensusManager
+                clsSensusManager = New SensusManager : CurrentImport = clsSensusManager
+                AddHandler clsSensusManager.ImportProgress, AddressOf GetProgress : AddHandler clsSensusManager.ImportError, AddressOf ImportError
+            Case eImportType.Citizen
+                clsCitizen = New Citizen : CurrentImport = clsCitizen
+                AddHandler clsCitizen.ImportProgress, AddressOf GetProgress : AddHandler clsCitizen.ImportError, AddressOf ImportError
+            Case eImportType.Shearwater
+                clsShearwater = New Shearwater : CurrentImport = clsShearwater
+                AddHandler clsShearwater.ImportProgress, AddressOf GetProgress : AddHandler clsShearwater.ImportError, AddressOf ImportError
+            Case eImportType.SharkPoint
+                clsSharkPoint = New SharkPoint : CurrentImport = clsSharkPoint
+                AddHandler clsSharkPoint.ImportProgress, AddressOf GetProgress : AddHandler clsSharkPoint.ImportError, AddressOf ImportError
+            Case eImportType.Poseidon
+                clsPoseidon = New Poseidon : CurrentImport = clsPoseidon
+                AddHandler clsPoseidon.ImportProgress, AddressOf GetProgress : AddHandler clsPoseidon.ImportError, AddressOf ImportError
+            Case eImportType.JObtaVan
+                clsJObtaVan = New JObtaVan : CurrentImport = clsJObtaVan
+                AddHandler clsJObtaVan.ImportProgress, AddressOf GetProgress : AddHandler clsJObtaVan.ImportError, AddressOf ImportError
+            Case eImportType.SeaWolff
+                clsSeaWolff = New SeaWolff : CurrentImport = clsSeaWolff
+                AddHandler clsSeaWolff.ImportProgress, AddressOf GetProgress : AddHandler clsSeaWolff.ImportError, AddressOf ImportError
+            Case eImportType.Android
+                clsAndroid = New Android : CurrentImport = clsAndroid
+                AddHandler clsAndroid.ImportProgress, AddressOf GetProgress : AddHandler clsAndroid.ImportError, AddressOf ImportError
+            Case eImportType.DiveAssistant
+                clsDiveAssistant = New DiveAssistant : CurrentImport = clsDiveAssistant
+                AddHandler clsDiveAssistant.ImportProgress, AddressOf GetProgress : AddHandler clsDiveAssistant.ImportError, AddressOf ImportError
+            Case eImportType.Atomic
+                clsAtomic = New Atomic : CurrentImport = clsAtomic
+                AddHandler clsAtomic.ImportProgress, AddressOf GetProgress : AddHandler clsAtomic.ImportError, AddressOf ImportError
+            Case eImportType.AquaObtaVan
+                clsAquaObtaVan = New AquaObtaVan : CurrentImport = clsAquaObtaVan
+                AddHandler clsAquaObtaVan.ImportProgress, AddressOf GetProgress : AddHandler clsAquaObtaVan.ImportError, AddressOf ImportError
+            Case eImportType.Uemis
+                clsUemis = New Uemis : CurrentImport = clsUemis
+                AddHandler clsUemis.ImportProgress, AddressOf GetProgress : AddHandler clsUemis.ImportError, AddressOf ImportError
+            Case eImportType.DiveSystem
+                clsDiveSystem = New DiveSystem : CurrentImport = clsDiveSystem
+                AddHandler clsDiveSystem.ImportProgress, AddressOf GetProgress : AddHandler clsDiveSystem.ImportError, AddressOf ImportError
+            Case eImportType.Liquivision
+                clsLiquivision = New Liquivision : CurrentImport = clsLiquivision
+                AddHandler clsLiquivision.ImportProgress, AddressOf GetProgress : AddHandler clsLiquivision.ImportError, AddressOf ImportError
+            Case eImportType.CressiLeonardo
+                clsCressiLeonardo = New CressiLeonardo : CurrentImport = clsCressiLeonardo
+                AddHandler clsCressiLeonardo.ImportProgress, AddressOf GetProgress : AddHandler clsCressiLeonardo.ImportError, AddressOf ImportError
+            Case eImportType.Subsurface
+                clsSubsurface = New Subsurface : CurrentImport = clsSubsurface
+                AddHandler clsSubsurface.ImportProgress, AddressOf GetProgress : AddHandler clsSubsurface.ImportError, AddressOf ImportError
+            Case eImportType.LogTrak
+                clsLogTrak = New LogTrak : CurrentImport = clsLogTrak
+                AddHandler clsLogTrak.ImportProgress, AddressOf GetProgress : AddHandler clsLogTrak.ImportError, AddressOf ImportError
+            Case eImportType.DivePal
+                clsDivePal = New DivePal : CurrentImport = clsDivePal
+                AddHandler clsDivePal.ImportProgress, AddressOf GetProgress : AddHandler clsDivePal.ImportError, AddressOf ImportError
+            Case eImportType.Movescount
+                clsMovescount = New Movescount : CurrentImport = clsMovescount
+                AddHandler clsMovescount.ImportProgress, AddressOf GetProgress : AddHandler clsMovescount.ImportError, AddressOf ImportError
+            Case eImportType.Workbench
+                clsWorkbench = New Workbench : CurrentImport = clsWorkbench
+                AddHandler clsWorkbench.ImportProgress, AddressOf GetProgress : AddHandler clsWorkbench.ImportError, AddressOf ImportError
+            Case eImportType.Seabear
+                clsSeabear = New Seabear : CurrentImport = clsSeabear
+                AddHandler clsSeabear.ImportProgress, AddressOf GetProgress : AddHandler clsSeabear.ImportError, AddressOf ImportError
+            Case eImportType.Divesoft
+                clsDivesoft = New Divesoft : CurrentImport = clsDivesoft
+                AddHandler clsDivesoft.ImportProgress, AddressOf GetProgress : AddHandler clsDivesoft.ImportError, AddressOf ImportError
+            Case eImportType.DiversBook
+                clsDiversBook = New DiversBook : CurrentImport = clsDiversBook
+                AddHandler clsDiversBook.ImportProgress, AddressOf GetProgress : AddHandler clsDiversBook.ImportError, AddressOf ImportError
+            Case eImportType.DiversDiary
+                clsDiversDiary = New DiversDiary : CurrentImport = clsDiversDiary
+                AddHandler clsDiversDiary.ImportProgress, AddressOf GetProgress : AddHandler clsDiversDiary.ImportError, AddressOf ImportError
+            Case eImportType.Cochran
+                clsCochran = New Cochran : CurrentImport = clsCochran
+                AddHandler clsCochran.ImportProgress, AddressOf GetProgress : AddHandler clsCochran.ImportError, AddressOf ImportError
+            Case eImportType.AVManager
+                clsAVManager = New AVManager : CurrentImport = clsAVManager
+                AddHandler clsAVManager.ImportProgress, AddressOf GetProgress : AddHandler clsAVManager.ImportError, AddressOf ImportError
+            Case eImportType.Hollis
+                clsHollis = New Hollis : CurrentImport = clsHollis
+                AddHandler clsHollis.ImportProgress, AddressOf GetProgress : AddHandler clsHollis.ImportError, AddressOf ImportError
+            Case eImportType.Apecs
+                clsApecs = New Apecs : CurrentImport = clsApecs
+                AddHandler clsApecs.ImportProgress, AddressOf GetProgress : AddHandler clsApecs.ImportError, AddressOf ImportError
+            Case eImportType.DiverLog
+                clsDiverLog = New DiverLog : CurrentImport = clsDiverLog
+                AddHandler clsDiverLog.ImportProgress, AddressOf GetProgress : AddHandler clsDiverLog.ImportError, AddressOf ImportError
+            Case eImportType.Garmin
+                clsGarmin = New Garmin : CurrentImport = clsGarmin
+                AddHandler clsGarmin.ImportProgress, AddressOf GetProgress : AddHandler clsGarmin.ImportError, AddressOf ImportError
+            Case eImportType.ZObtaVan
+                clsZObtaVan = New ZObtaVan : CurrentImport = clsZObtaVan
+                AddHandler clsZObtaVan.ImportProgress, AddressOf GetProgress : AddHandler clsZObtaVan.ImportError, AddressOf ImportError
+            Case eImportType.VMS
+                clsVMS = New VMS : CurrentImport = clsVMS
+                AddHandler clsVMS.ImportProgress, AddressOf GetProgress : AddHandler clsVMS.ImportError, AddressOf ImportError
+            Case eImportType.Diviac
+                clsDiviac = New Diviac : CurrentImport = clsDiviac
+                AddHandler clsDiviac.ImportProgress, AddressOf GetProgress : AddHandler clsDiviac.ImportError, AddressOf ImportError
+            Case eImportType.Paralenz
+                clsParalenz = New Paralenz : CurrentImport = clsParalenz
+                AddHandler clsParalenz.ImportProgress, AddressOf GetProgress : AddHandler clsParalenz.ImportError, AddressOf ImportError
+            Case eImportType.SeacSync
+                clsSeacSync = New SeacSync : CurrentImport = clsSeacSync
+                AddHandler clsSeacSync.ImportProgress, AddressOf GetProgress : AddHandler clsSeacSync.ImportError, AddressOf ImportError
+            Case eImportType.CressiUCI
+                clsCressiUCI = New CressiUCI : CurrentImport = clsCressiUCI
+                AddHandler clsCressiUCI.ImportProgress, AddressOf GetProgress : AddHandler clsCressiUCI.ImportError, AddressOf ImportError
+            Case eImportType.DiveMate
+                clsDiveMate = New DiveMate : CurrentImport = clsDiveMate
+                AddHandler clsDiveMate.ImportProgress2, AddressOf GetProgress : AddHandler clsDiveMate.ImportError, AddressOf ImportError
+        End Select
+
+        Dim Groups As New List(Of UIElement)
+        Select Case m_ImportType
+            Case eImportType.Suunto1, eImportType.Suunto2
+                Groups.Add(LocationSelector1)
+            Case eImportType.Suunto4
+                Groups.Add(grpSuunto)
+            Case eImportType.Oceanlog1, eImportType.Oceanlog2
+                Groups.AddRange({grpSplit, grpOceanlog})
+            Case eImportType.DataTrak, eImportType.SmartTrak, eImportType.IrisDrak, eImportType.DCDS2000, eImportType.DCDS21, eImportType.ReefLog,
+                 eImportType.DiveAssistant, eImportType.Atomic, eImportType.AquaObtaVan, eImportType.Liquivision, eImportType.CressiLeonardo,
+                 eImportType.LogTrak, eImportType.DiverLog, eImportType.ZObtaVan
+                Groups.Add(grpSplit)
+            Case eImportType.SeikoPCLogBook, eImportType.UDDF, eImportType.VPlannerX1, eImportType.VPlannerSW, eImportType.SensusManager, eImportType.SharkPoint
+                Groups.Add(grpUnits)
+            Case eImportType.ProDive, eImportType.Citizen, eImportType.Shearwater, eImportType.Diviac
+                Groups.AddRange({grpUnits, grpSplit})
+            Case eImportType.MacDive
+                Groups.Add(grpDivenumber)
+            Case eImportType.Subsurface
+                Groups.AddRange({grpSplit, grpDivenumber})
+            Case eImportType.Divesoft, eImportType.Garmin
+                Groups.Add(grpPlace)
+            Case eImportType.APD
+                Groups.Add(grpAPD)
+        End Select
+        For Each Group As UIElement In Groups
+            Group.Visibility = Visibility.Visible
+        Next
+        SkipOptions = (Groups.Count = 0)
+    End Sub
+
     Private Sub frmImport_KeyUp(sender As System.Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyUp
         ' The Modifiers check is an exact comparison, so Ctrl+Shift+V or Ctrl+Alt+V does not
         ' paste. The shortcut works only for APD imports.
@@ -187,40 +412,6 @@ Partial Public Class frmImport
     End Sub
 
 #Region "Designer code"
-
-    Friend WithEvents lstAPDProfiles As System.Windows.Controls.ListView
-    Friend WithEvents grdColumns As System.Windows.Controls.GridView
-    Friend WithEvents colDive As System.Windows.Controls.GridViewColumn
-    Friend WithEvents colProfile As System.Windows.Controls.GridViewColumn
-    Friend WithEvents colFormat As System.Windows.Controls.GridViewColumn
-    Friend WithEvents btnAPDPaste As System.Windows.Controls.Button
-    Friend WithEvents btnAPDClear As System.Windows.Controls.Button
-    Friend WithEvents grpOceanlog As System.Windows.Controls.GroupBox
-    Friend WithEvents chkOceanlog1 As System.Windows.Controls.CheckBox
-    Friend WithEvents chkOceanlog2 As System.Windows.Controls.CheckBox
-    Friend WithEvents grpSuunto As System.Windows.Controls.GroupBox
-    Friend WithEvents chkSuunto1 As System.Windows.Controls.CheckBox
-    Friend WithEvents chkSuunto2 As System.Windows.Controls.CheckBox
-    Friend WithEvents grpPlace As System.Windows.Controls.GroupBox
-    Friend WithEvents chkPlace1 As System.Windows.Controls.CheckBox
-    Friend WithEvents chkPlace2 As System.Windows.Controls.CheckBox
-    Friend WithEvents grpDivenumber As System.Windows.Controls.GroupBox
-    Friend WithEvents chkKeepDiveNumbers As System.Windows.Controls.CheckBox
-    Friend WithEvents panMethod As System.Windows.Controls.Grid
-    Friend WithEvents optAdd As System.Windows.Controls.RadioButton
-    Friend WithEvents optUpdate As System.Windows.Controls.RadioButton
-    Friend WithEvents lblUpdateStart As System.Windows.Controls.TextBlock
-    Friend WithEvents cmbUpdate As System.Windows.Controls.ComboBox
-    Friend WithEvents lblUpdateDesc As System.Windows.Controls.TextBlock
-    Friend WithEvents panImport As System.Windows.Controls.Grid
-    Friend WithEvents lblProtocol As System.Windows.Controls.TextBlock
-    Friend WithEvents txtProtocol As System.Windows.Controls.TextBox
-    Friend WithEvents lblProgress As System.Windows.Controls.TextBlock
-    Friend WithEvents lblComplete As System.Windows.Controls.TextBlock
-    Friend WithEvents lnkInfo As Alrevo.Controls.LinkLabel
-    Friend WithEvents btnBack As System.Windows.Controls.Button
-    Friend WithEvents btnNext As System.Windows.Controls.Button
-    Friend WithEvents btnClose As System.Windows.Controls.Button
 
 #End Region
 

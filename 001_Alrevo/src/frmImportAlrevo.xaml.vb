@@ -33,7 +33,7 @@ Public Class frmImportAlrevo
     ''' </summary>
     Public ObtavanManager As Boolean = False
 
-    Private WithEvents clsAlrevo As New Alrevo.Import.Alrevo
+    Private WithEvents clsAlrevo As New Alrevo.Import.AlrevoLogbook
     Private WithEvents clsSQLite As New Alrevo.Import.SQLite
     Private WithEvents BWorker As New BackgroundWorker
 

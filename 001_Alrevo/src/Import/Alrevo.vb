@@ -8,7 +8,7 @@ Namespace Alrevo.Import
     ''' Holds the import of records from another logbook file: CreatePreview lists the rows and
     ''' Import copies the selected ones in the background.
     ''' </summary>
-    Public Class Alrevo
+    Public Class AlrevoLogbook
 
 #Region "Constant Defintion"
         ''' <summary>

@@ -2,7 +2,7 @@ Imports TpsParse
 
 Namespace Alrevo.Import
 Public Class Suunto1
-	Inherits Alrevo.Import.ImportBase
+	Inherits ImportBase
 	Public Event ImportProgress(ImportNr As Integer, AsNr As Integer, CurCount As Integer, Count As Integer)
 	Public Event ImportError(ErrorMessage As String)
 

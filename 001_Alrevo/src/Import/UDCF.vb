@@ -6,7 +6,7 @@ Namespace Alrevo.Import
     ''' after another.
     ''' </summary>
     Public Class UDCF
-        Inherits Alrevo.Import.ImportBase
+        Inherits ImportBase
 
         Public Enum UnitTypes
             Unknown

@@ -6,7 +6,7 @@ Namespace Alrevo.Import
     ''' Each file in m_ImportFiles is one XML document holding one dive.
     ''' </summary>
     Public Class Workbench
-        Inherits Alrevo.Import.ImportBase
+        Inherits ImportBase
 
 
         Sub New()

@@ -2,7 +2,7 @@ Imports Alrevo.Logbook
 
 Namespace Alrevo.Import
     Public Class ZObtaVan
-        Inherits Alrevo.Import.ImportBase
+        Inherits ImportBase
 
         Public Event ImportProgress(ImportNr As Integer, AsNr As Integer, CurCount As Integer, Count As Integer)
         Public Event ImportError(ErrorMessage As String)
