@@ -51,7 +51,7 @@ Partial Public Class frmImport
     Private Sub ImportError(ByVal ErrorMessage As String)
         ' The worker thread cannot touch the window. Invoke marshals the message to the UI thread
         ' and blocks the import until it is closed.
-        Dispatcher.Invoke(Sub() Message.Show(Me, Common.lngDLL.LoadString(1001), ErrorMessage))
+        Dispatcher.Invoke(Sub() Message.Show(Me, Common.lngDLL.LoadText(1001), ErrorMessage))
     End Sub
 
     ''' <summary>

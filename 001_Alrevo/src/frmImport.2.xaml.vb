@@ -193,16 +193,16 @@ Partial Public Class frmImport
       Next
 
       ' Fixed texts per language, with English for every other language.
-      If Common.lngDLL.SelectedLanguage = Language.eLanguages.German Then
+      If Common.lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
         LocationSelector1.chkLoc1.Content = "Tauchgebiet"
         LocationSelector1.chkLoc2.Content = "Ort"
-      ElseIf Common.lngDLL.SelectedLanguage = Language.eLanguages.Spanish Then
+      ElseIf Common.lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.Spanish Then
         LocationSelector1.chkLoc1.Content = "Ubicación"
         LocationSelector1.chkLoc2.Content = "Sitio"
-      ElseIf Common.lngDLL.SelectedLanguage = Language.eLanguages.French Then
+      ElseIf Common.lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.French Then
         LocationSelector1.chkLoc1.Content = "Lieu"
         LocationSelector1.chkLoc2.Content = "Site"
-      ElseIf Common.lngDLL.SelectedLanguage = Language.eLanguages.Italian Then
+      ElseIf Common.lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.Italian Then
         LocationSelector1.chkLoc1.Content = "Località"
         LocationSelector1.chkLoc2.Content = "Sito"
       Else

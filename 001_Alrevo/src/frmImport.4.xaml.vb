@@ -18,6 +18,14 @@ Partial Public Class frmImport
     Public Delegate Sub DataHasChangedEventHandler(SourceForm As Window)
 
     ''' <summary>
+    ''' The help pages that lnkInfo opens through the redirect service.
+    ''' </summary>
+    Public Enum eWebsiteName
+        UcddWiki
+        APDWiki
+    End Enum
+
+    ''' <summary>
     ''' Members take implicit values from 0 in declaration order. Inserting or reordering a member
     ''' shifts the number of every member after it, so new import sources belong at the end wherever
     ''' these numbers are stored or compared.

@@ -412,7 +412,7 @@ Partial Public Class frmImport
                     ' ProDive and ProLink share one importer. FileFormat, read after the preview,
                     ' decides the header. It also decides whether the location-to-place option is
                     ' offered; PDL files never get it.
-                    If clsProDive.FileFormat = ProDive.eFileFormat.PDL Then
+                    If clsProDive.FileFormat = ProDive.eFileFormat.ProDive Then
                         picImport.Source = Tools.SystemTools.GetImageFromResource("Import/Images/Header/ProDive.jpg")
                         optLocToPlace.Visibility = Visibility.Collapsed
                     Else
@@ -444,7 +444,7 @@ Partial Public Class frmImport
 
                     ' The header follows the format found after the preview: CSV gets one picture,
                     ' anything else gets the other.
-                    If clsCitizen.FileFormat = Citizen.eFileFormat.CSV Then
+                    If clsCitizen.FileFormat = Citizen.eFileFormat.AqualandGraph2 Then
                         picImport.Source = Tools.SystemTools.GetImageFromResource("Import/Images/Header/CitizenGraph2.jpg")
                     Else
                         picImport.Source = Tools.SystemTools.GetImageFromResource("Import/Images/Header/CitizenGraphNx.jpg")

@@ -164,31 +164,31 @@ Partial Public Class frmImport
         Select Case m_ImportType
             Case eImportType.BFT
                 clsBFT = New BFT : CurrentImport = clsBFT
-                AddHandler clsBFT.ImportProgress, AddressOf GetProgress : AddHandler clsBFT.ImportError, AddressOf ImportError
+                AddHandler clsBFT.ImportProgress, AddressOf GetProgress
             Case eImportType.HSExplorer
                 clsHSExplorer = New HSExplorer : CurrentImport = clsHSExplorer
-                AddHandler clsHSExplorer.ImportProgress, AddressOf GetProgress : AddHandler clsHSExplorer.ImportError, AddressOf ImportError
+                AddHandler clsHSExplorer.ImportProgress, AddressOf GetProgress
             Case eImportType.VPlannerX1, eImportType.VPlannerSW
                 clsVPlanner = New VPlanner : CurrentImport = clsVPlanner
-                AddHandler clsVPlanner.ImportProgress, AddressOf GetProgress : AddHandler clsVPlanner.ImportError, AddressOf ImportError
+                AddHandler clsVPlanner.ImportProgress, AddressOf GetProgress
             Case eImportType.DAN
                 clsDAN = New DAN : CurrentImport = clsDAN
-                AddHandler clsDAN.ImportProgress, AddressOf GetProgress : AddHandler clsDAN.ImportError, AddressOf ImportError
+                AddHandler clsDAN.ImportProgress, AddressOf GetProgress
             Case eImportType.APD
                 clsAPD = New APD : CurrentImport = clsAPD
                 AddHandler clsAPD.ImportProgress, AddressOf GetProgress : AddHandler clsAPD.ImportError, AddressOf ImportError
             Case eImportType.SeikoPCLogBook
                 clsSeikoPLB = New SeikoPCLogBook : CurrentImport = clsSeikoPLB
-                AddHandler clsSeikoPLB.ImportProgress, AddressOf GetProgress : AddHandler clsSeikoPLB.ImportError, AddressOf ImportError
+                AddHandler clsSeikoPLB.ImportProgress, AddressOf GetProgress
             Case eImportType.UDCF
                 clsUDCF = New UDCF : CurrentImport = clsUDCF
-                AddHandler clsUDCF.ImportProgress, AddressOf GetProgress : AddHandler clsUDCF.ImportError, AddressOf ImportError
+                AddHandler clsUDCF.ImportProgress, AddressOf GetProgress
             Case eImportType.UDDF
                 clsUDDF = New UDDF : CurrentImport = clsUDDF
-                AddHandler clsUDDF.ImportProgress, AddressOf GetProgress : AddHandler clsUDDF.ImportError, AddressOf ImportError
+                AddHandler clsUDDF.ImportProgress, AddressOf GetProgress
             Case eImportType.SQLite
                 clsSQLite = New Import.SQLite : CurrentImport = clsSQLite
-                AddHandler clsSQLite.ImportProgress2, AddressOf GetProgress : AddHandler clsSQLite.ImportError, AddressOf ImportError
+                AddHandler clsSQLite.ImportProgress2, AddressOf GetProgress
             Case eImportType.DiveRite
                 clsDiveRite = New DiveRite : CurrentImport = clsDiveRite
                 AddHandler clsDiveRite.ImportProgress, AddressOf GetProgress : AddHandler clsDiveRite.ImportError, AddressOf ImportError
@@ -200,7 +200,7 @@ Partial Public Class frmImport
                 AddHandler clsReefLog.ImportProgress, AddressOf GetProgress : AddHandler clsReefLog.ImportError, AddressOf ImportError
             Case eImportType.SeikoObtaVanBook
                 clsSeikoDLB = New SeikoObtaVanBook : CurrentImport = clsSeikoDLB
-                AddHandler clsSeikoDLB.ImportProgress, AddressOf GetProgress : AddHandler clsSeikoDLB.ImportError, AddressOf ImportError
+                AddHandler clsSeikoDLB.ImportProgress, AddressOf GetProgress
             Case eImportType.SmartTrak
                 clsSmartTrak = New SmartTrak : CurrentImport = clsSmartTrak
                 AddHandler clsSmartTrak.ImportProgress, AddressOf GetProgress : AddHandler clsSmartTrak.ImportError, AddressOf ImportError
@@ -251,10 +251,10 @@ Partial Public Class frmImport
                 AddHandler clsSharkPoint.ImportProgress, AddressOf GetProgress : AddHandler clsSharkPoint.ImportError, AddressOf ImportError
             Case eImportType.Poseidon
                 clsPoseidon = New Poseidon : CurrentImport = clsPoseidon
-                AddHandler clsPoseidon.ImportProgress, AddressOf GetProgress : AddHandler clsPoseidon.ImportError, AddressOf ImportError
+                AddHandler clsPoseidon.ImportProgress, AddressOf GetProgress
             Case eImportType.JObtaVan
                 clsJObtaVan = New JObtaVan : CurrentImport = clsJObtaVan
-                AddHandler clsJObtaVan.ImportProgress, AddressOf GetProgress : AddHandler clsJObtaVan.ImportError, AddressOf ImportError
+                AddHandler clsJObtaVan.ImportProgress, AddressOf GetProgress
             Case eImportType.SeaWolff
                 clsSeaWolff = New SeaWolff : CurrentImport = clsSeaWolff
                 AddHandler clsSeaWolff.ImportProgress, AddressOf GetProgress : AddHandler clsSeaWolff.ImportError, AddressOf ImportError
@@ -275,16 +275,16 @@ Partial Public Class frmImport
                 AddHandler clsUemis.ImportProgress, AddressOf GetProgress : AddHandler clsUemis.ImportError, AddressOf ImportError
             Case eImportType.DiveSystem
                 clsDiveSystem = New DiveSystem : CurrentImport = clsDiveSystem
-                AddHandler clsDiveSystem.ImportProgress, AddressOf GetProgress : AddHandler clsDiveSystem.ImportError, AddressOf ImportError
+                AddHandler clsDiveSystem.ImportProgress, AddressOf GetProgress
             Case eImportType.Liquivision
                 clsLiquivision = New Liquivision : CurrentImport = clsLiquivision
                 AddHandler clsLiquivision.ImportProgress, AddressOf GetProgress : AddHandler clsLiquivision.ImportError, AddressOf ImportError
             Case eImportType.CressiLeonardo
                 clsCressiLeonardo = New CressiLeonardo : CurrentImport = clsCressiLeonardo
-                AddHandler clsCressiLeonardo.ImportProgress, AddressOf GetProgress : AddHandler clsCressiLeonardo.ImportError, AddressOf ImportError
+                AddHandler clsCressiLeonardo.ImportProgress, AddressOf GetProgress
             Case eImportType.Subsurface
                 clsSubsurface = New Subsurface : CurrentImport = clsSubsurface
-                AddHandler clsSubsurface.ImportProgress, AddressOf GetProgress : AddHandler clsSubsurface.ImportError, AddressOf ImportError
+                AddHandler clsSubsurface.ImportProgress, AddressOf GetProgress
             Case eImportType.LogTrak
                 clsLogTrak = New LogTrak : CurrentImport = clsLogTrak
                 AddHandler clsLogTrak.ImportProgress, AddressOf GetProgress : AddHandler clsLogTrak.ImportError, AddressOf ImportError
@@ -299,7 +299,7 @@ Partial Public Class frmImport
                 AddHandler clsWorkbench.ImportProgress, AddressOf GetProgress : AddHandler clsWorkbench.ImportError, AddressOf ImportError
             Case eImportType.Seabear
                 clsSeabear = New Seabear : CurrentImport = clsSeabear
-                AddHandler clsSeabear.ImportProgress, AddressOf GetProgress : AddHandler clsSeabear.ImportError, AddressOf ImportError
+                AddHandler clsSeabear.ImportProgress, AddressOf GetProgress
             Case eImportType.Divesoft
                 clsDivesoft = New Divesoft : CurrentImport = clsDivesoft
                 AddHandler clsDivesoft.ImportProgress, AddressOf GetProgress : AddHandler clsDivesoft.ImportError, AddressOf ImportError
@@ -347,7 +347,7 @@ Partial Public Class frmImport
                 AddHandler clsCressiUCI.ImportProgress, AddressOf GetProgress : AddHandler clsCressiUCI.ImportError, AddressOf ImportError
             Case eImportType.DiveMate
                 clsDiveMate = New DiveMate : CurrentImport = clsDiveMate
-                AddHandler clsDiveMate.ImportProgress2, AddressOf GetProgress : AddHandler clsDiveMate.ImportError, AddressOf ImportError
+                AddHandler clsDiveMate.ImportProgress2, AddressOf GetProgress
         End Select
 
         Dim Groups As New List(Of UIElement)

@@ -15,6 +15,10 @@ Namespace Alrevo.Import
             RaiseEvent ImportError("This build cannot read the Dive Assistant logbook (data.mdb).")
         End Sub
 
+        Public Overloads Sub CreatePreview(ByVal LogbookID As Integer)
+            CreatePreview()
+        End Sub
+
         Public Overrides Sub Import()
             ClearDives()
         End Sub

@@ -279,6 +279,14 @@ Namespace Alrevo.Import
             m_PreviewDateList.Clear()
         End Sub
 
+        ''' <summary>
+        ''' ClearPreview that also empties the list of logbooks in the source when ClearLogbooks.
+        ''' </summary>
+        Public Sub ClearPreview(ByVal ClearLogbooks As Boolean)
+            ClearPreview()
+            If ClearLogbooks Then m_LogbookList.Clear()
+        End Sub
+
         Public Sub ClearDives() Implements IImport.ClearDives
             m_DiveList.Clear()
         End Sub
@@ -336,6 +344,21 @@ Namespace Alrevo.Import
                 Case Else
                     Dive.Place = Parts(0)
             End Select
+        End Sub
+
+        ''' <summary>
+        ''' Links the dive to the logbook's shop named ShopName, which is added when it is not there.
+        ''' </summary>
+        Public Sub AddShop(ByVal Dive As Dive, ByVal ShopName As String)
+            If String.IsNullOrEmpty(ShopName) Then Return
+            Dim Found As Object = LogDB.SQLScalar("SELECT ID FROM Shop WHERE ShopName=?", -1, ShopName)
+            If Found IsNot Nothing AndAlso Not IsDBNull(Found) AndAlso CLng(Found) >= 0 Then
+                Dive.ShopID = CInt(Found)
+                Return
+            End If
+            Dive.ShopID = CInt(LogDB.GetNextID("Shop"))
+            LogDB.SQLQuery("INSERT INTO Shop (ID, ShopName, UUID, Updated) VALUES (?, ?, ?, ?)",
+                           Dive.ShopID, ShopName, Guid.NewGuid.ToString, Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"))
         End Sub
 
         ''' <summary>
