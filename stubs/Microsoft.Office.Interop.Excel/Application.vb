@@ -18,7 +18,7 @@ Public Class Application
     Public Property Visible As Boolean
     Public Property ScreenUpdating As Boolean = True
     Public ReadOnly Property Workbooks As New Workbooks(Me)
-    Friend Property ActiveWorkbook As Workbook
+    Public Property ActiveWorkbook As Workbook
 
     Public ReadOnly Property Application As Application
         Get
@@ -110,7 +110,7 @@ End Class
 
 Public Class Worksheet
     Public Property Name As String
-    Friend ReadOnly Cells As New Range(Me, 0, 0)
+    Public ReadOnly Property Cells As New Range(Me, 0, 0)
     Friend AutoFitColumns As Boolean
 
     Friend Sub New(ByVal pName As String)

@@ -319,7 +319,7 @@ Namespace Alrevo.Export
                             RaiseEvent ExportError(msg)
                         End Try
 
-                        For Each Command In SQLCommands
+                        For Each Command As String In SQLCommands
                             DB.SQLQuery(Command)
                             i += 1
                             BWorker.ReportProgress(CInt(i / SQLCommands.Count * 100), Common.lngDLL.LoadText(12033) + " " + i.ToString + "/" + SQLCommands.Count.ToString)
@@ -329,7 +329,7 @@ Namespace Alrevo.Export
                     Case eUploadType.PostString
                         Dim Data As StringWriter = New StringWriter
                         Dim SendString As WebClient = New WebClient
-                        For Each Command In SQLCommands
+                        For Each Command As String In SQLCommands
                             Data.WriteLine(Command)
                         Next
                         Try
@@ -352,7 +352,7 @@ Namespace Alrevo.Export
                 Dim Writer As StreamWriter
                 If Encoding = eEncoding.UTF8 Then Writer = New StreamWriter(ExportFile, False, System.Text.Encoding.UTF8) Else Writer = New StreamWriter(ExportFile, False, System.Text.Encoding.Default)
 
-                For Each Command In SQLCommands
+                For Each Command As String In SQLCommands
                     Writer.WriteLine(Command)
                 Next
                 Writer.Close()
@@ -402,7 +402,7 @@ Namespace Alrevo.Export
                 Dim zf As ZipFile
                 zf = New ZipFile(DumpFile)
                 Import = Tools.File.PathOnly(DumpFile) + zf.Entries.First.FileName
-                zf.Extract(zf.Entries.First.FileName)
+                zf.Entries.First.Extract(Tools.File.PathOnly(DumpFile), ExtractExistingFileAction.OverwriteSilently)
             Else
                 Import = DumpFile
             End If

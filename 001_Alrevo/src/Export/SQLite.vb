@@ -271,7 +271,7 @@ Namespace Alrevo.Export
             Public Stylename As String = "Default"
             Public Fontname As String = "Arial"
             Public Fontsize As Integer = 12
-            Public PrimaryColour As System.Drawing.Color = Drawing.Color.White
+            Public PrimaryColour As System.Drawing.Color = System.Drawing.Color.White
             Public SecondaryColour As System.Drawing.Color = System.Drawing.Color.White
             Public OutlineColour As System.Drawing.Color = System.Drawing.Color.Black
             Public BackColour As System.Drawing.Color = System.Drawing.Color.Black

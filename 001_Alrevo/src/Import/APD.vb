@@ -828,8 +828,8 @@ Public Class APD
         dialog.Title = "Paste profile data"
         dialog.lblHeader.Text = "Paste profile data into the text box"
         dialog.lblMessage.Text = "Another application is blocking Diving Log from reading the clipboard data or the clipboard does not contain profile data from APD."
-        dialog.txtInput.VerticalScrollBarVisibility = Controls.ScrollBarVisibility.Visible
-        dialog.txtInput.HorizontalScrollBarVisibility = Controls.ScrollBarVisibility.Visible
+        dialog.txtInput.VerticalScrollBarVisibility = ScrollBarVisibility.Visible
+        dialog.txtInput.HorizontalScrollBarVisibility = ScrollBarVisibility.Visible
         dialog.txtInput.TextWrapping = TextWrapping.NoWrap
         dialog.txtInput.Margin = New Thickness(0, 10, 10, 10)
         dialog.grdContent.RowDefinitions(2).Height = New GridLength(1, GridUnitType.Star)

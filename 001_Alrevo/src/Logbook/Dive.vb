@@ -6,6 +6,15 @@ Namespace Alrevo.Logbook
     ''' missing from the record.
     ''' </summary>
     Public Class Dive
+        ''' <summary>
+        ''' The profile channels of ProfileBuilder that Profile, Profile2 ... Profile5 hold.
+        ''' </summary>
+        Public Enum eProfile
+            PROFILE_DEPTH = 1
+            PROFILE_TEMP = 2
+            PROFILE_PRESSURE1 = 4
+        End Enum
+
         Public Property ID As Long
         Public Property Number As Long
         Public Property Divedate As Date
