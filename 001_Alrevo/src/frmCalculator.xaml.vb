@@ -155,7 +155,7 @@ Public Class frmCalculator
     ''' </summary>
     Private Sub LoadUnitCalculator()
 
-        If File.Exists(Common.AppPath & "Units.mdb") = True Then
+        If IO.File.Exists(Common.AppPath & "Units.mdb") = True Then
 
             clsUnits = New Calculations.UnitCalculator(Common.AppPath & "Units.mdb", Common.lngDLL.SelectedLanguage)
 
@@ -196,7 +196,7 @@ Public Class frmCalculator
     Private Sub cmbUnits1_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbUnits1.SelectionChanged
 
         If Me.cmbUnits1.SelectedItem Is Nothing = False Then
-            Me.lblUnits1.Text = CType(Me.cmbUnits1.SelectedItem, Calculations.UnitCalculator.Unit).jh
+            Me.lblUnits1.Text = CType(Me.cmbUnits1.SelectedItem, Calculations.UnitCalculator.Unit).Unit
             CalculateUnit()
         End If
 
@@ -208,7 +208,7 @@ Public Class frmCalculator
     Private Sub cmbUnits2_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbUnits2.SelectionChanged
 
         If Me.cmbUnits2.SelectedItem Is Nothing = False Then
-            Me.lblUnits2.Text = CType(Me.cmbUnits2.SelectedItem, Calculations.UnitCalculator.Unit).jh
+            Me.lblUnits2.Text = CType(Me.cmbUnits2.SelectedItem, Calculations.UnitCalculator.Unit).Unit
             CalculateUnit()
         End If
 

@@ -591,7 +591,7 @@ Public Class frmUser
 
         Dim DBRow As DataRow
         Dim SQL As String
-        Dim Img As Drawing.Image
+        Dim Img As System.Drawing.Image
         Dim Photo As Photo
         Dim ThumbDate As Date
 
@@ -655,7 +655,7 @@ Public Class frmUser
             ' The medical certificate is kept larger than the other images, at 1200x1800, and
             ' always as JPEG.
             Img = Graphic.GenerateThumbnail(Photo.GetImage("TempPhoto", 1800), 1200, 1800, True)
-            DBRow("MediCheck") = Database.ImageToBlob(Img, Drawing.Imaging.ImageFormat.Jpeg)
+            DBRow("MediCheck") = Database.ImageToBlob(Img, System.Drawing.Imaging.ImageFormat.Jpeg)
         ElseIf picMediCheck.Source Is Nothing Then
             DBRow("MediCheck") = DBNull.Value
         End If
@@ -686,7 +686,7 @@ Public Class frmUser
 
         Dim DBRow As DataRow
         Dim SQL As String
-        Dim Img As Drawing.Image
+        Dim Img As System.Drawing.Image
         Dim Photo As Photo
         Dim ThumbDate As Date
 
@@ -1072,7 +1072,7 @@ Public Class frmUser
                     ' Selects the new brevet by comparing names, and the first match wins. With no
                     ' match, the selection made by LoadBrevets stays.
                     For Each Brevet As Brevet In lstBrevets.Items
-                        If Brevet.Name = .txtInput.Text Then
+                        If Brevet.BrevetName = .txtInput.Text Then
                             lstBrevets.SelectedItem = Brevet
                             Exit Sub
                         End If

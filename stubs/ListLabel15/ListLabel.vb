@@ -109,7 +109,7 @@ Namespace combit.ListLabel15
         Public Property Name As String
         Public Property Parameters As String
         Public Property Graphics As Graphics
-        Public Property ClipRectangle As RectangleF
+        Public Property ClipRectangle As Rectangle
     End Class
 
     Public Class EditUserObjectEventArgs

@@ -112,7 +112,7 @@ Namespace Alrevo.Printing
 				ProfileTitleColor = Color.Gray
 				GasSwitchColor = Color.DarkGray
 
-				If ReportType = eReportType.Simple Then
+				If ReportType = eReportType.List Then
 					Monochrome = True
 					ShowScaleX = False
 					ShowScaleY = False

@@ -202,7 +202,7 @@ Namespace Alrevo.Printing
         ''' Called once per table row. Brevet columns become fields only in Overview reports.
         ''' </summary>
         Private Sub LL_DefineFields(ByVal sender As Object, ByVal e As DefineElementsEventArgs) Handles LL.DefineFields
-            If m_ReportType = eReportType.Overview Then
+            If m_ReportType = eReportType.List Then
                 Dim i As Integer
                 For i = 0 To PrintTable.Columns.Count - 1
 

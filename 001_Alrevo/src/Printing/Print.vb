@@ -12,8 +12,8 @@ Namespace Alrevo.Printing
     Public Class Print
 
         Public Shared Sub ListView(ListViewControl As System.Windows.Controls.ListView, Title As String)
-            Dim PD As New PrintDialog
-            If PD.ShowDialog = DialogResult.OK Then
+            Dim PD As New System.Windows.Forms.PrintDialog
+            If PD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 ' PrintListView takes a Windows Forms ListView, so the WPF list is copied into
                 ' one. The ActualWidth values keep the on-screen column widths.
                 Dim LV As New System.Windows.Forms.ListView
@@ -41,8 +41,8 @@ Namespace Alrevo.Printing
             ' Null arguments return before any dialog is shown.
             If ListViewItems Is Nothing OrElse Columns Is Nothing Then Return
 
-            Dim PD As New PrintDialog
-            If PD.ShowDialog = DialogResult.OK Then
+            Dim PD As New System.Windows.Forms.PrintDialog
+            If PD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 Dim LV As New System.Windows.Forms.ListView
 
                 Dim col As System.Windows.Controls.GridViewColumn
@@ -134,8 +134,8 @@ Namespace Alrevo.Printing
 
 
         Public Shared Sub Profile(ProfileDraw As Controls.Profile, Title As String)
-            Dim PD As New PrintDialog
-            If PD.ShowDialog = DialogResult.OK Then
+            Dim PD As New System.Windows.Forms.PrintDialog
+            If PD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 
                 ' The copy gets white backgrounds and no cursor line for paper, while the
                 ' on-screen control keeps its own settings.
@@ -163,8 +163,8 @@ Namespace Alrevo.Printing
         End Sub
 
         Public Shared Sub Image(Img As System.Drawing.Image, Title As String)
-            Dim PD As New PrintDialog
-            If PD.ShowDialog = DialogResult.OK Then
+            Dim PD As New System.Windows.Forms.PrintDialog
+            If PD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 ' PrintImage disposes the image it was given. After a confirmed dialog the
                 ' caller's image is unusable, while on cancel it stays intact.
                 Dim PrntImg As New PrintImage(Img)
@@ -176,8 +176,8 @@ Namespace Alrevo.Printing
         End Sub
 
         Public Shared Sub Text(Txt As String, Title As String)
-            Dim PD As New PrintDialog
-            If PD.ShowDialog = DialogResult.OK Then
+            Dim PD As New System.Windows.Forms.PrintDialog
+            If PD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 Dim prn As New PrintText(Txt)
                 prn.Printer = PD.PrinterSettings
                 prn.DocumentName = Title
@@ -187,8 +187,8 @@ Namespace Alrevo.Printing
 
         Public Shared Sub PropertyGrid(GridControl As System.Windows.Forms.PropertyGrid, Title As String)
 
-            Dim PD As New PrintDialog
-            If PD.ShowDialog = DialogResult.OK Then
+            Dim PD As New System.Windows.Forms.PrintDialog
+            If PD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 Dim prn As New PrintPropertyGrid(GridControl)
                 prn.Printer = PD.PrinterSettings
                 prn.DocumentName = Title

@@ -9,12 +9,12 @@ Namespace Alrevo.Printing
         Inherits PrintObjectBase
         Implements IDisposable
 
-        Dim Img As Image
+        Dim Img As System.Drawing.Image
 
         ''' <summary>
         ''' The image is not copied. Disposing this object disposes the caller's image.
         ''' </summary>
-        Public Sub New(ImageToPrint As Image)
+        Public Sub New(ImageToPrint As System.Drawing.Image)
             Img = ImageToPrint
         End Sub
 

@@ -192,7 +192,7 @@ Public Class PrintPropertyGrid
         Dim Fsb As SolidBrush = New SolidBrush(m_HeaderColor)
 
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-        e.Graphics.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAlias
+        e.Graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
 
         ' Only the left margin affects the layout. Vertically the table starts at 60 and stops
         ' past page height minus 60, e.g. a height of 1100 stops past 1040.

@@ -379,7 +379,7 @@ Public Class General
         Dim Command As String = "SELECT ID, Number, PresS, PresE, SupplyType FROM Logbook" & Alrevo.Converter.SQL.CombineWhere(m_WhereSQL) & " ORDER BY Number"
         LogDB.LoadData(Command, "Stats")
 
-        Dim DiveRow As Data.DataRow
+        Dim DiveRow As DataRow
         Dim AirUsage As Single
         Dim Count As Integer = 0
         For Each DiveRow In LogDB.DBTable.Rows
@@ -457,7 +457,7 @@ Public Class General
         Dim Command As String = "SELECT ID, Number, PresS, PresE, PresW, Tanksize, DblTank, SupplyType, ProfileInt, Profile, Divetime, DepthAvg FROM Logbook" & Alrevo.Converter.SQL.CombineWhere(m_WhereSQL) & " ORDER BY Number"
         LogDB.LoadData(Command, "Stats")
 
-        Dim DiveRow As Data.DataRow
+        Dim DiveRow As DataRow
         Dim SAC As Single
         Dim Count As Integer = 0
         Dim DiveID As Integer

@@ -20,9 +20,9 @@ Namespace Alrevo.Statistics
             sqlstr = "SELECT Country, Count(Country) AS NumberOfDives FROM Logbook GROUP BY Country ORDER BY Country"
             ' The loop below reads DBTable as filled by this LoadData call, so each query must be
             ' loaded right before its loop.
-            LoadData(sqlstr, "Locations")
+            LogDB.LoadData(sqlstr, "Locations")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 Dim ct As New Logbook.Country(Format.ToNormalString(r("Country")))
                 ' Two rows can yield equal keys. The first count is kept and later ones are
                 ' skipped, because Add would throw on a duplicate key.
@@ -42,9 +42,9 @@ Namespace Alrevo.Statistics
             ' A blank Country matches both '' and NULL, so dives with no country can still be
             ' browsed.
             sqlstr = $"SELECT City, Count(City) AS NumberOfDives FROM Logbook WHERE {GetWhereString("Country", Country)} GROUP BY City ORDER BY City"
-            LoadData(sqlstr, "Locations")
+            LogDB.LoadData(sqlstr, "Locations")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 Dim ct As New Logbook.City(Format.ToNormalString(r("City")))
                 ' The first row wins for equal keys, as in GetCountries.
                 If Not CityList.ContainsKey(ct) Then CityList.Add(ct, CType(r("NumberOfDives"), Integer))
@@ -63,9 +63,9 @@ Namespace Alrevo.Statistics
             ' Country and City must both match, so the same place name in another city is counted
             ' separately.
             sqlstr = $"SELECT Place, Count(Place) AS NumberOfDives FROM Logbook WHERE {GetWhereString("Country", Country)} AND {GetWhereString("City", City)} GROUP BY Place ORDER BY Place"
-            LoadData(sqlstr, "Locations")
+            LogDB.LoadData(sqlstr, "Locations")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 Dim pl As New Logbook.Place(Format.ToNormalString(r("Place")))
                 If Not PlaceList.ContainsKey(pl) Then PlaceList.Add(pl, CType(r("NumberOfDives"), Integer))
             Next r
@@ -101,9 +101,9 @@ Namespace Alrevo.Statistics
             ' Empty arguments select dives whose field is blank or NULL, matching the keys the
             ' Get* lookups return for them.
             sqlstr = $"SELECT ID, Number, Divedate, Divetime, Depth, Place FROM Logbook WHERE {GetWhereString("Country", Country)} AND {GetWhereString("City", City)} AND {GetWhereString("Place", Place)} ORDER BY Number"
-            LoadData(sqlstr, "Locations")
+            LogDB.LoadData(sqlstr, "Locations")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 aDive = New Logbook.Dive
 
                 aDive.ID = CType(r("ID"), Long)
@@ -143,9 +143,9 @@ Namespace Alrevo.Statistics
             Dim aDive As Logbook.Dive
 
             sqlstr = $"SELECT ID, Number, Divedate, Divetime, Depth, Place FROM Logbook WHERE {fieldName}={fieldID} ORDER BY Number"
-            LoadData(sqlstr, "Locations")
+            LogDB.LoadData(sqlstr, "Locations")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 aDive = New Logbook.Dive
 
                 aDive.ID = CType(r("ID"), Long)
@@ -190,9 +190,9 @@ Namespace Alrevo.Statistics
             ' Dives without a shop are left out by the NULL filter. Counts for IDs not in the shop
             ' list are dropped below.
             sqlstr = "SELECT ShopID, Count(ShopID) AS NumberOfDives FROM Logbook WHERE ShopID Is Not Null GROUP BY ShopID"
-            LoadData(sqlstr, "Shop")
+            LogDB.LoadData(sqlstr, "Shop")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 ShopID = Format.ToNumericInt(r("ShopID"))
                 ' Only overwrites the 0 seeded above, so the number of entries stays the shop
                 ' list's size.
@@ -211,9 +211,9 @@ Namespace Alrevo.Statistics
             Dim aDive As Logbook.Dive
 
             sqlstr = $"SELECT ID, Number, Divedate, Divetime, Depth, Place FROM Logbook WHERE ShopID={ShopID} ORDER BY Number"
-            LoadData(sqlstr, "Shop")
+            LogDB.LoadData(sqlstr, "Shop")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 aDive = New Logbook.Dive
 
                 aDive.ID = CType(r("ID"), Long)
@@ -255,9 +255,9 @@ Namespace Alrevo.Statistics
 
             ' Dives without a trip are excluded. IDs not in the trip list are ignored in the loop.
             sqlstr = "SELECT TripID, Count(TripID) AS NumberOfDives FROM Logbook WHERE TripID Is Not Null GROUP BY TripID"
-            LoadData(sqlstr, "Trip")
+            LogDB.LoadData(sqlstr, "Trip")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 TripID = Format.ToNumericInt(r("TripID"))
                 If _trip.ContainsKey(TripID) Then TripList(_trip(TripID)) = Format.ToNumericInt(r("NumberOfDives"))
             Next r
@@ -274,9 +274,9 @@ Namespace Alrevo.Statistics
             Dim aDive As Logbook.Dive
 
             sqlstr = $"SELECT ID, Number, Divedate, Divetime, Depth, Place FROM Logbook WHERE TripID={TripID} ORDER BY Number"
-            LoadData(sqlstr, "Trip")
+            LogDB.LoadData(sqlstr, "Trip")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 aDive = New Logbook.Dive
 
                 aDive.ID = CType(r("ID"), Long)

@@ -16,9 +16,9 @@ Namespace Alrevo.Statistics
             Dim sqlstr As String
 
             sqlstr = "SELECT ID, CommonName FROM Fish ORDER BY CommonName"
-            LoadData(sqlstr, "Fish")
+            LogDB.LoadData(sqlstr, "Fish")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 ' ID is cast directly, so a NULL ID in Fish throws here.
                 Dim Fsh As New Logbook.Fish(CType(r("ID"), Integer), Format.ToNormalString(r("CommonName")))
                 ' Every species starts at 0, so species never linked to a dive still appear.
@@ -28,9 +28,9 @@ Namespace Alrevo.Statistics
 
             ' Counts FishRel rows per species. A dive linked twice to one species counts twice.
             sqlstr = "SELECT FishID, Count(FishID) AS NumberOfDives FROM FishRel GROUP BY FishID"
-            LoadData(sqlstr, "Fish")
+            LogDB.LoadData(sqlstr, "Fish")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 ' Rows for FishIDs not in the Fish table are ignored, so only species loaded above
                 ' get a count.
                 If _fish.ContainsKey(CType(r("FishID"), Integer)) Then FishList(_fish(CType(r("FishID"), Integer))) = Format.ToNumericInt(r("NumberOfDives"))
@@ -50,9 +50,9 @@ Namespace Alrevo.Statistics
             ' ID is qualified to name the Logbook row. The result column is still read as "ID"
             ' below. Each matching FishRel row gives one result row.
             sqlstr = "SELECT Logbook.ID, Number, Divedate, Divetime, Depth, Place FROM Logbook INNER JOIN FishRel ON Logbook.ID = FishRel.LogID WHERE FishRel.FishID = " & FishID & " ORDER BY Number"
-            LoadData(sqlstr, "Fish")
+            LogDB.LoadData(sqlstr, "Fish")
 
-            For Each r As DataRow In DBTable.Rows
+            For Each r As DataRow In LogDB.DBTable.Rows
                 aDive = New Logbook.Dive
 
                 aDive.ID = CType(r("ID"), Long)
