@@ -43,7 +43,7 @@ Public Class DivePhoto
     ''' Each read decodes the file into a new Bitmap that the caller owns and disposes. Returns
     ''' Nothing when the file is missing.
     ''' </summary>
-    Public ReadOnly Property Photo() As Bitmap
+    Public ReadOnly Property Photo() As System.Drawing.Bitmap
         Get
             Photo = Nothing
             If File.Exists(m_Path) Then Photo = New Bitmap(m_Path)

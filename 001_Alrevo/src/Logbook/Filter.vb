@@ -712,7 +712,7 @@ Public Class Filter
         Return intID
     End Function
 
-    Public Shared Function GetLinkIndex(Field As Search.SearchField, Items As Controls.ItemCollection, ID As Integer) As Integer
+    Public Shared Function GetLinkIndex(Field As Search.SearchField, Items As System.Windows.Controls.ItemCollection, ID As Integer) As Integer
         Dim intID As Integer
 
         Select Case Field.ItemField

@@ -289,7 +289,7 @@ Namespace Alrevo.Logbook
         ''' With the default TempFileName every call shares one cache file, so DownloadOnlinePhoto
         ''' returns whatever was cached first under that name.
         ''' </summary>
-        Public Function GetImage(Optional TempFileName As String = "TempPhoto", Optional MaxSize As Integer = 1000) As Drawing.Image
+        Public Function GetImage(Optional TempFileName As String = "TempPhoto", Optional MaxSize As Integer = 1000) As System.Drawing.Image
             Try
                 Dim strPath As String = AbsolutePath
 
@@ -332,7 +332,7 @@ Namespace Alrevo.Logbook
             End Try
         End Function
 
-        Public Function GetBitmap(Optional TempFileName As String = "TempPhoto", Optional MaxSize As Integer = 1000) As Drawing.Bitmap
+        Public Function GetBitmap(Optional TempFileName As String = "TempPhoto", Optional MaxSize As Integer = 1000) As System.Drawing.Bitmap
             Try
                 Dim strPath As String = AbsolutePath
 

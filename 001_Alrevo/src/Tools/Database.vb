@@ -422,7 +422,7 @@ Public Class Database
     ''' <summary>
     ''' Returns Nothing for no image. With no format given, the image is stored as PNG.
     ''' </summary>
-    Public Shared Function ImageToBlob(DBImage As Drawing.Image, Optional ImgFormat As Drawing.Imaging.ImageFormat = Nothing) As Byte()
+    Public Shared Function ImageToBlob(DBImage As System.Drawing.Image, Optional ImgFormat As System.Drawing.Imaging.ImageFormat = Nothing) As Byte()
         Dim _Bin As Byte()
 
         If DBImage Is Nothing Then
@@ -497,7 +497,7 @@ Public Class Database
     ''' </summary>
     ''' <param name="DBItem">The blob value from the database.</param>
     ''' <returns>Return the image object or Nothing on fail.</returns>
-    Public Shared Function DrawingImageFromBlob(ByVal DBItem As Object) As Drawing.Image
+    Public Shared Function DrawingImageFromBlob(ByVal DBItem As Object) As System.Drawing.Image
         Dim IMG() As Byte
         Dim MS As MemoryStream
 
