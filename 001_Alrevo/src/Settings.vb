@@ -69,7 +69,7 @@ Public Class Settings
 	''' <param name="ValueName">The name of the value</param>
 	''' <param name="Value">The value itself</param>
 	Public Shared Sub SaveString(Category As String, ValueName As String, Value As String)
-		Registry.SetValue(RegistryRoot + Category, ValueName, Value.ToNormalString)
+		Registry.SetValue(RegistryRoot + Category, ValueName, ToNormalString(Value))
 	End Sub
 
 	''' <summary>
@@ -180,7 +180,7 @@ Public Class Settings
 
 		' The flag is saved only after the copy, so a copy that throws is retried on the next
 		' start.
-		CopiedSetting = Settings.GetString("Start", "Settings50Copied", "0").ToBoolean
+		CopiedSetting = ToBoolean(Settings.GetString("Start", "Settings50Copied", "0"))
 		Source = Registry.CurrentUser.OpenSubKey("Software\Alrevo\Alrevo50")
 		Dest = Registry.CurrentUser.OpenSubKey("Software\Alrevo\Alrevo60", True)
 		If Not Source Is Nothing AndAlso Not CopiedSetting Then

@@ -1,5 +1,5 @@
 Imports Alrevo.Converter
-Imports Language
+Imports Alrevo.Language
 Imports Alrevo.Handler
 
 Namespace Alrevo.Calculations
@@ -88,19 +88,19 @@ Namespace Alrevo.Calculations
         ''' </summary>
         Private Sub SelectLanguage()
             Select Case m_Language
-                Case eLanguages.Deutsch
+                Case eLanguages.German
                     UnitLng = "German"
-                Case eLanguages.Italiano
+                Case eLanguages.Italian
                     UnitLng = "Italian"
-                Case eLanguages.Dansk
+                Case eLanguages.Danish
                     UnitLng = "Danish"
-                Case eLanguages.TschechischCZ
+                Case eLanguages.Czech
                     UnitLng = "Czech"
                 Case eLanguages.Russian
                     UnitLng = "Russian"
                 Case eLanguages.Norwegian
                     UnitLng = "Norwegian"
-                Case eLanguages.Svenskt
+                Case eLanguages.Swedish
                     UnitLng = "Swedish"
                 Case eLanguages.Turkish
                     UnitLng = "Turkish"

@@ -299,7 +299,7 @@ Public Class UDCF : Inherits ExportBase
                                 ' One ProfileBuilder is reused for every dive, so Interval and
                                 ' ProfileString must be set again before CalcValues each time.
                                 .Interval = Format.ToNumericInt(Dive("ProfileInt"))
-                                .ProfileString(1) = Format.ToNormalString(Dive("Profile"))
+                                .Profile(1) = Format.ToNormalString(Dive("Profile"))
                                 .CalcValues()
 
                                 'Get dive samples and alarms

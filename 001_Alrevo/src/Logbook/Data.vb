@@ -236,7 +236,7 @@ Public Class Data
                                           ts.Minutes.ToString("00") & ":" &
                                           ts.Seconds.ToString("00")
             End If
-            strDataLine(1) = NewProfile.BookmarkList(i).jf
+            strDataLine(1) = NewProfile.BookmarkList(i).BookmarkText
             strDataLine(2) = NewProfile.BookmarkList(i).Comments
             m_ProfileBookmarks.Add(strDataLine)
         Next
@@ -268,7 +268,7 @@ Public Class Data
             NewDataRow.Item("ID") = NewID
 
             'Create new Divenumber
-            NewDataRow.Item("Number") = LastDive + 1
+            NewDataRow.Item("Number") = Info.LastDive + 1
 
             'Create new UUID
             NewDataRow.Item("UUID") = Guid.NewGuid

@@ -46,7 +46,7 @@ Public Class DivePhoto
     Public ReadOnly Property Photo() As System.Drawing.Bitmap
         Get
             Photo = Nothing
-            If File.Exists(m_Path) Then Photo = New Bitmap(m_Path)
+            If File.Exists(m_Path) Then Photo = New System.Drawing.Bitmap(m_Path)
         End Get
     End Property
 

@@ -746,7 +746,7 @@ Public Class Filter
 
     Public Shared Function GetWindowPosition(ParentForm As Window, ChildForm As Window) As Point
         Dim formPosition As Point
-        Dim screenArea As Drawing.Rectangle
+        Dim screenArea As System.Drawing.Rectangle
         Dim dpiFactor As Size
 
         ' The child sits against the parent's right edge, centred vertically. For a parent at Left

@@ -163,7 +163,7 @@ Namespace Alrevo.Logbook
                 Try
                     Dim WPFImage As New BitmapImage()
                     ' Create GDI+ image
-                    Dim GDIImage As Drawing.Image = Drawing.Image.FromFile(strPath)
+                    Dim GDIImage As System.Drawing.Image = System.Drawing.Image.FromFile(strPath)
 
                     ' Only one decode dimension is set, so WPF keeps the aspect ratio. The longer
                     ' side is scaled by the file's DPI over 96, never below 1. For example,
@@ -306,7 +306,7 @@ Namespace Alrevo.Logbook
                 If IO.File.Exists(strPath) Then
                     ' Check for a normal image
                     If IsPhoto(strPath, False) Then
-                        Dim img As Drawing.Image = Drawing.Image.FromFile(strPath)
+                        Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(strPath)
                         Graphic.ExifRotate(img)
                         Return img
                     End If
@@ -349,7 +349,7 @@ Namespace Alrevo.Logbook
                 If IO.File.Exists(strPath) Then
                     ' Check for a normal image
                     If IsPhoto(strPath, False) Then
-                        Dim bmp As Drawing.Bitmap = New Drawing.Bitmap(strPath)
+                        Dim bmp As System.Drawing.Bitmap = New System.Drawing.Bitmap(strPath)
                         Graphic.ExifRotate(bmp)
                         Return bmp
                     End If
@@ -611,12 +611,12 @@ Namespace Alrevo.Logbook
                         ' HEIC is excluded from this check, so it gets the shell thumbnail below.
                         ' A copy is written to the cache only when EXIF rotation changed the
                         ' bitmap; otherwise the original path is returned.
-                        Using bmp As System.Drawing.Bitmap = New Drawing.Bitmap(strPath)
+                        Using bmp As System.Drawing.Bitmap = New System.Drawing.Bitmap(strPath)
                             ' Exif rotation, only save if rotation was done to save resources and render time
                             If Graphic.ExifRotate(bmp) Then
                                 ' Save to cache as jpeg
                                 TempFileName = AppCachePath & TempFileName & ".jpg"
-                                bmp.Save(TempFileName, Drawing.Imaging.ImageFormat.Jpeg)
+                                bmp.Save(TempFileName, System.Drawing.Imaging.ImageFormat.Jpeg)
                                 Return TempFileName
                             Else
                                 Return strPath
@@ -630,7 +630,7 @@ Namespace Alrevo.Logbook
                             p.LoadDocument(strPath)
                             strPath = AppCachePath & TempFileName & ".jpg"
                             With p.CreateBitmap(1, MaxSize)
-                                .Save(strPath, Drawing.Imaging.ImageFormat.Jpeg)
+                                .Save(strPath, System.Drawing.Imaging.ImageFormat.Jpeg)
                                 .Dispose()
                             End With
                             Return strPath
@@ -640,7 +640,7 @@ Namespace Alrevo.Logbook
                     Using shellFile = Microsoft.WindowsAPICodePack.Shell.ShellFile.FromFilePath(strPath)
                         strPath = AppCachePath & TempFileName & ".jpg"
                         With shellFile.Thumbnail.ExtraLargeBitmap
-                            .Save(strPath, Drawing.Imaging.ImageFormat.Jpeg)
+                            .Save(strPath, System.Drawing.Imaging.ImageFormat.Jpeg)
                             .Dispose()
                         End With
                         Return strPath

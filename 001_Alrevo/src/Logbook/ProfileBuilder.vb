@@ -191,7 +191,7 @@ Public Class ProfileBuilder
     ''' <summary>
     ''' IDs outside 1-5 read as an empty string but write into profile 1, as AppendProfile does.
     ''' </summary>
-    Default Public Property ProfileString(ProfileID As Integer) As String
+    Default Public Property Profile(ProfileID As Integer) As String
         Get
             Select Case ProfileID
                 Case 1 : Return m_ProfileString1

@@ -589,11 +589,11 @@ Public Class Tank
     End Function
 
     ''' <summary>
-    ''' Relies on enum order: every value declared from ClosedSCR through SemiClosed counts, so
+    ''' Relies on enum order: every value declared from SCR through PSCR counts, so
     ''' reordering or inserting members changes the result.
     ''' </summary>
     Public Shared Function IsRebreather(ByVal SupplyType As eSupplyType) As Boolean
-        If SupplyType >= eSupplyType.ClosedSCR AndAlso SupplyType <= eSupplyType.SemiClosed Then
+        If SupplyType >= eSupplyType.SCR AndAlso SupplyType <= eSupplyType.PSCR Then
             Return True
         Else
             Return False

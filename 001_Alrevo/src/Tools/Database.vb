@@ -434,7 +434,7 @@ Public Class Database
             If Not ImgFormat Is Nothing Then
                 DBImage.Save(_Stream, ImgFormat)
             Else
-                DBImage.Save(_Stream, Drawing.Imaging.ImageFormat.Png)
+                DBImage.Save(_Stream, System.Drawing.Imaging.ImageFormat.Png)
             End If
 
             ' The upper bound is length - 1, e.g. a 1000-byte stream gives indices 0 to 999.
@@ -510,7 +510,7 @@ Public Class Database
             MS = New MemoryStream(IMG)
             ' The stream is left open because a System.Drawing.Image read from a stream needs it
             ' for as long as the image is used.
-            Return Drawing.Image.FromStream(MS)
+            Return System.Drawing.Image.FromStream(MS)
         Catch ex As Exception
             Return Nothing
         End Try

@@ -494,7 +494,7 @@ Public Class Graphic
         Dim DefaultIcon = SystemTools.GetImageFromResource("/Tools/Images/File16x16.png")
 
         ' If file does not exist, abort
-        If File.Exists(filePath) = False Then Return DefaultIcon
+        If IO.File.Exists(filePath) = False Then Return DefaultIcon
 
         Try
             If Large Then

@@ -188,7 +188,7 @@ Public Class Reg
       Dim xNode As XmlNode, xNodes As XmlNodeList
       Dim Lang As String
 
-      If Common.lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.DE Then
+      If Common.lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
         Lang = "DE"
       Else
         Lang = "EN"

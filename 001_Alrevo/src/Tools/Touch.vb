@@ -27,8 +27,8 @@ Public Class Touch
             Case Touch.WM_SYSCOLORCHANGE, Touch.WM_THEMECHANGED, Touch.WM_WININICHANGE, Touch.WM_DISPLAYCHANGE, Touch.WM_DEVICECHANGE
                 ' Declared first so the callback can dispose its own timer. A 2 ms due time with a
                 ' -1 period fires it once, on a thread-pool thread.
-                Dim t As Threading.Timer = Nothing
-                t = New Threading.Timer(
+                Dim t As System.Threading.Timer = Nothing
+                t = New System.Threading.Timer(
                                 Sub(x)
                                     EnsureStandardPopupAlignment()
                                     t.Dispose()

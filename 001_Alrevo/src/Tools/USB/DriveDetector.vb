@@ -119,7 +119,7 @@ Namespace Alrevo.Tools.USB
 
             ' A bare root has an empty file name, so it falls back to the directory handle, as a
             ' missing file does.
-            If Path.GetFileName(fileOnDrive).Length = 0 OrElse Not File.Exists(fileOnDrive) Then
+            If Path.GetFileName(fileOnDrive).Length = 0 OrElse Not IO.File.Exists(fileOnDrive) Then
                 mFileToOpen = Nothing
             Else
                 mFileToOpen = fileOnDrive
