@@ -254,5 +254,231 @@ Namespace Tools
                 Return Nothing
             End Try
         End Function
+        Private Const WindowSizesKey As String = "Software\Alrevo\Alrevo60\WindowSizes"
+
+        ''' <summary>
+        ''' Gives the open window of the given type, or Nothing.
+        ''' </summary>
+        Public Shared Function FormIsOpen(ByVal FormType As Type) As Window
+            For Each Win As Window In Application.Current.Windows
+                If Win.GetType Is FormType Then Return Win
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' True if another window of the same type as Form is open; that window is brought to the
+        ''' front.
+        ''' </summary>
+        Public Shared Function FormIsOpen(ByVal Form As Window) As Boolean
+            Return FormIsOpen(Form, Nothing, Nothing)
+        End Function
+
+        ''' <summary>
+        ''' As FormIsOpen(Form), counting only windows whose property PropertyName equals Value.
+        ''' </summary>
+        Public Shared Function FormIsOpen(ByVal Form As Window, ByVal PropertyName As String, ByVal Value As Object) As Boolean
+            For Each Win As Window In Application.Current.Windows
+                If Win IsNot Form AndAlso Win.GetType Is Form.GetType AndAlso
+                    (PropertyName Is Nothing OrElse Equals(CallByName(Win, PropertyName, CallType.Get), Value)) Then
+                    If Win.WindowState = WindowState.Minimized Then Win.WindowState = WindowState.Normal
+                    Win.Activate()
+                    Return True
+                End If
+            Next
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' True if visual styles are switched on.
+        ''' </summary>
+        Public Shared Function AppIsThemed() As Boolean
+            Return System.Windows.Forms.VisualStyles.VisualStyleInformation.IsEnabledByUser
+        End Function
+
+        ''' <summary>
+        ''' Gives the top left corner that centres Child over Parent.
+        ''' </summary>
+        Public Shared Function GetCenterParent(ByVal Parent As Window, ByVal Child As Window) As Point
+            If Parent Is Nothing Then Return New Point(Double.NaN, Double.NaN)
+            Dim Bounds As Rect = If(Parent.WindowState = WindowState.Normal, New Rect(Parent.Left, Parent.Top, Parent.ActualWidth, Parent.ActualHeight), Parent.RestoreBounds)
+            If Parent.WindowState = WindowState.Maximized Then Bounds = SystemParameters.WorkArea
+            Return New Point(Bounds.Left + (Bounds.Width - Child.Width) / 2, Bounds.Top + (Bounds.Height - Child.Height) / 2)
+        End Function
+
+        ''' <summary>
+        ''' Restores the size, place and state saved by SetWindowSize under the window's name. A
+        ''' window saved nowhere gets the default state, size and place.
+        ''' </summary>
+        Public Shared Sub GetWindowSize(ByVal Win As Window, ByVal DefaultState As WindowState, Optional ByVal DefaultSize As Size = Nothing, Optional ByVal DefaultLocation As Point = Nothing)
+            Using Key As RegistryKey = Registry.CurrentUser.OpenSubKey(WindowSizesKey & "\" & Win.Name)
+                If Key Is Nothing Then
+                    If DefaultSize.Width > 0 Then
+                        Win.Width = DefaultSize.Width
+                        Win.Height = DefaultSize.Height
+                    End If
+                    If Not Double.IsNaN(DefaultLocation.X) AndAlso (DefaultLocation.X <> 0 OrElse DefaultLocation.Y <> 0) Then
+                        Win.WindowStartupLocation = WindowStartupLocation.Manual
+                        Win.Left = DefaultLocation.X
+                        Win.Top = DefaultLocation.Y
+                    End If
+                    Win.WindowState = DefaultState
+                Else
+                    Win.WindowStartupLocation = WindowStartupLocation.Manual
+                    Win.Left = CDbl(Key.GetValue("Left", Win.Left))
+                    Win.Top = CDbl(Key.GetValue("Top", Win.Top))
+                    Win.Width = CDbl(Key.GetValue("Width", Win.Width))
+                    Win.Height = CDbl(Key.GetValue("Height", Win.Height))
+                    Win.WindowState = CType(CInt(Key.GetValue("State", DefaultState)), WindowState)
+                End If
+            End Using
+        End Sub
+
+        ''' <summary>
+        ''' Saves the window's normal size and place and its state (minimized counts as normal).
+        ''' </summary>
+        Public Shared Sub SetWindowSize(ByVal Win As Window)
+            Dim Bounds As Rect = If(Win.WindowState = WindowState.Normal, New Rect(Win.Left, Win.Top, Win.ActualWidth, Win.ActualHeight), Win.RestoreBounds)
+            If Bounds.IsEmpty Then Return
+            Using Key As RegistryKey = Registry.CurrentUser.CreateSubKey(WindowSizesKey & "\" & Win.Name)
+                Key.SetValue("Left", Bounds.Left.ToString)
+                Key.SetValue("Top", Bounds.Top.ToString)
+                Key.SetValue("Width", Bounds.Width.ToString)
+                Key.SetValue("Height", Bounds.Height.ToString)
+                Key.SetValue("State", CInt(If(Win.WindowState = WindowState.Maximized, WindowState.Maximized, WindowState.Normal)).ToString)
+            End Using
+        End Sub
+
+        ''' <summary>
+        ''' Gives a window the background brush of the current style.
+        ''' </summary>
+        Public Shared Sub SetWindowBackground(ByVal Win As Window)
+            Dim Brush As Object = Application.Current.TryFindResource("WindowBackground1")
+            If Brush IsNot Nothing Then Win.Background = Brush
+        End Sub
+
+        Private Shared Function GetTaskbarItemInfo() As Shell.TaskbarItemInfo
+            Dim Win As Window = Application.Current.MainWindow
+            If Win Is Nothing Then Return New Shell.TaskbarItemInfo
+            If Win.TaskbarItemInfo Is Nothing Then Win.TaskbarItemInfo = New Shell.TaskbarItemInfo
+            Return Win.TaskbarItemInfo
+        End Function
+
+        ''' <summary>
+        ''' Shows progress in percent on the program's taskbar button.
+        ''' </summary>
+        Public Shared Sub TaskbarSetProgress(ByVal Percentage As Integer, Optional ByVal IsIndeterminate As Boolean = False)
+            If IsIndeterminate Then
+                TaskbarIndeterminate()
+            Else
+                TaskbarSetProgress(Percentage, 100)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Shows Value of Maximum as progress on the program's taskbar button.
+        ''' </summary>
+        Public Shared Sub TaskbarSetProgress(ByVal Value As Integer, ByVal Maximum As Integer)
+            Dim Info As Shell.TaskbarItemInfo = GetTaskbarItemInfo()
+            Info.ProgressState = Shell.TaskbarItemProgressState.Normal
+            Info.ProgressValue = If(Maximum > 0, Math.Min(1, Value / Maximum), 0)
+        End Sub
+
+        Public Shared Sub TaskbarIndeterminate()
+            GetTaskbarItemInfo().ProgressState = Shell.TaskbarItemProgressState.Indeterminate
+        End Sub
+
+        Public Shared Sub TaskbarHideProgress()
+            GetTaskbarItemInfo().ProgressState = Shell.TaskbarItemProgressState.None
+        End Sub
+
+        ''' <summary>
+        ''' Gives the program's taskbar button a jump list with the logbooks opened last.
+        ''' </summary>
+        Public Shared Sub TaskbarAddTasks()
+            Dim Tasks As New Shell.JumpList With {.ShowRecentCategory = True}
+            Shell.JumpList.SetJumpList(Application.Current, Tasks)
+            Tasks.Apply()
+        End Sub
+
+        ''' <summary>
+        ''' Gives a text followed by its shortcut, such as "Refresh (F5)".
+        ''' </summary>
+        Public Shared Function GetShortcutString(ByVal Text As String, ByVal Shortcut As System.Windows.Forms.Shortcut) As String
+            Return Text & " (" & New System.Windows.Forms.KeysConverter().ConvertToString(CType(Shortcut, System.Windows.Forms.Keys)) & ")"
+        End Function
+
+        ''' <summary>
+        ''' Gives a cursor from a cursor or icon file packaged with the program.
+        ''' </summary>
+        Public Shared Function GetCursor(ByVal Path As String) As Input.Cursor
+            Return New Input.Cursor(Application.GetResourceStream(New Uri("pack://application:,,,/Obtavan;component/" & Path)).Stream)
+        End Function
+
+        ''' <summary>
+        ''' Gives a resource embedded in the program (Obtavan) under the name Alrevo.Name, or Nothing.
+        ''' </summary>
+        Public Shared Function GetResourceStream(ByVal Name As String) As IO.Stream
+            Return Reflection.Assembly.Load("Obtavan").GetManifestResourceStream("Alrevo." & Name)
+        End Function
+
+        ''' <summary>
+        ''' Loads an image file without keeping it locked; Nothing if it cannot be read.
+        ''' </summary>
+        Public Shared Function GetImageFromFile(ByVal Path As String) As BitmapImage
+            Try
+                Dim Bitmap As New BitmapImage
+                Bitmap.BeginInit()
+                Bitmap.CacheOption = BitmapCacheOption.OnLoad
+                Bitmap.UriSource = New Uri(Path)
+                Bitmap.EndInit()
+                Return Bitmap
+            Catch ex As Exception
+                Return Nothing
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Calls a number or contact with the program Windows has for tel: links.
+        ''' </summary>
+        Public Shared Sub CallPhone(ByVal Number As String)
+            Process.Start("tel:" & Number)
+        End Sub
+
+        ''' <summary>
+        ''' The display name of the framework the program is built for, such as ".NET Framework 4.8".
+        ''' </summary>
+        Public Shared Function GetTargetFramework() As String
+            Return ".NET Framework " & GetTargetFrameworkVersion().ToString
+        End Function
+
+        ''' <summary>
+        ''' The .NET Framework version the program is built for.
+        ''' </summary>
+        Public Shared Function GetTargetFrameworkVersion() As Version
+            Dim Attr = CType(Attribute.GetCustomAttribute(Reflection.Assembly.Load("Obtavan"), GetType(Runtime.Versioning.TargetFrameworkAttribute)), Runtime.Versioning.TargetFrameworkAttribute)
+            Return New Runtime.Versioning.FrameworkName(Attr.FrameworkName).Version
+        End Function
+
+        ''' <summary>
+        ''' True if the installed .NET Framework 4 is at least the given version, read from the
+        ''' release number Windows keeps in the registry.
+        ''' </summary>
+        Public Shared Function FrameworkInstalled(ByVal MinVersion As Version) As Boolean
+            Using Key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full")
+                If Key Is Nothing Then Return False
+                Dim Release As Integer = CInt(Key.GetValue("Release", 0))
+                Dim Releases As New SortedList(Of Integer, Version) From {
+                    {378389, New Version(4, 5)}, {378675, New Version(4, 5, 1)}, {379893, New Version(4, 5, 2)},
+                    {393295, New Version(4, 6)}, {394254, New Version(4, 6, 1)}, {394802, New Version(4, 6, 2)},
+                    {460798, New Version(4, 7)}, {461308, New Version(4, 7, 1)}, {461808, New Version(4, 7, 2)},
+                    {528040, New Version(4, 8)}}
+                Dim Installed As New Version(4, 0)
+                For Each Entry In Releases
+                    If Release >= Entry.Key Then Installed = Entry.Value
+                Next
+                Return Installed >= MinVersion
+            End Using
+        End Function
     End Class
 End Namespace
