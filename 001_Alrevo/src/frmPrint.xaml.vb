@@ -6,7 +6,7 @@ Class frmPrint
 
 #Region "Variables"
 
-    Private WithEvents FilterDlg As Filter
+    Private WithEvents FilterDlg As frmFilter
 
     Private MeIsOpen As Boolean
     Private clsPrintLogbook As New Printing.ListLabelLogbook
@@ -452,7 +452,7 @@ Class frmPrint
         ' Only one filter window exists at a time; an open one is retargeted in
         ' lstNav_SelectionChanged when the area changes.
         If Not Tools.SystemTools.FormIsOpen(FilterDlg) Then
-            FilterDlg = New Filter(TableName)
+            FilterDlg = New frmFilter(TableName)
             FilterDlg.Owner = Me
             Logbook.Filter.SetWindowPosition(Me, FilterDlg)
             FilterDlg.Show()

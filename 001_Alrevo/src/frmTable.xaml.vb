@@ -53,7 +53,7 @@ Public Class frmTable
    Private SupplyList As List(Of String)
    Private EntryList As List(Of String)
    Private WaterTypeList As List(Of String)
-   Private WithEvents FilterDlg As frmFilterDialog
+   Private WithEvents FilterDlg As frmFilter
    Private WithEvents frmSearch As New frmTableSearch
    Private WithEvents BWorker As New BackgroundWorker
    ''' <summary>
@@ -548,7 +548,7 @@ Public Class frmTable
       ' Only one filter dialog at a time; its FilterChanged event reloads the data.
       If FormIsOpen(FilterDlg) Then Exit Sub
 
-      FilterDlg = New frmFilterDialog(TableName)
+      FilterDlg = New frmFilter(TableName)
       FilterDlg.ShowResults = True
       FilterDlg.Results = Grid1.VisibleRowCount
       Logbook.Filter.SetWindowPosition(Me, FilterDlg)
