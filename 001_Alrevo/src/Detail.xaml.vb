@@ -29,7 +29,6 @@ Partial Public Class ap
     End Enum
 
     Private WithEvents clsGoogleEarth As Export.GoogleEarth
-    Private WithEvents FilterDlg As aj
     Private WithEvents GMap1 As GMap.NET.WindowsPresentation.GMapControl
 
     Private m_DataType As eDataType = eDataType.Trip

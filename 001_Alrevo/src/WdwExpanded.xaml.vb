@@ -11,21 +11,6 @@ Namespace Alrevo
         Inherits System.Windows.Window
 
         ''' <summary>
-        ''' Values count up from zero in declaration order, so inserting a member renumbers every
-        ''' member after it.
-        ''' </summary>
-        Public Enum eDataType
-            Country
-            City
-            Place
-            Buddy
-            Equipment
-            Shop
-            Trip
-            Fish
-        End Enum
-
-        ''' <summary>
         ''' SourceForm passes the window that raised the change.
         ''' </summary>
         Public Delegate Sub DataHasChangedEventHandler(SourceForm As System.Windows.Window)

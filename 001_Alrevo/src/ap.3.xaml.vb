@@ -10,8 +10,6 @@ Namespace Alrevo
 Partial Public Class ap
     Inherits System.Windows.Window
 
-    Private Property clsGoogleEarth As Export.GoogleEarth
-    Private Property GMap1 As GMap.NET.WindowsPresentation.GMapControl
 
     Private Sub mnuImpGPX_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim objClass As New Import.GPS

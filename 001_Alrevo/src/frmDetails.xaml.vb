@@ -9,43 +9,11 @@ Imports Alrevo.Printing
 Imports Alrevo.Tools
 
 Namespace Alrevo
-Partial Public Class frmDetails
+Partial Public Class ap
     Inherits System.Windows.Window
 
-    Private TableName As String
-    Private CurrentID As Integer
     Private WithEvents FilterDlg As frmFilter
 
-    Private DataChanged As Boolean
-    Private IsRelativePath As Boolean
-
-    Private m_DataType As eDataType
-    Private m_ShowCheckboxes As Boolean
-    Private WithEvents GMap1 As GMap.NET.WindowsPresentation.GMapControl
-
-    Friend WithEvents lstData As System.Windows.Controls.ListView
-    Friend WithEvents tbbSort As Alrevo.Controls.ToolbarButton
-    Friend WithEvents txtSearch As Alrevo.Controls.SearchTextBox
-    Friend WithEvents txtCtryName As System.Windows.Controls.TextBox
-    Friend WithEvents picCtryFlag As System.Windows.Controls.Image
-    Friend WithEvents tabCity As System.Windows.Controls.TabControl
-    Friend WithEvents txtCityName As System.Windows.Controls.TextBox
-    Friend WithEvents tabPlace As System.Windows.Controls.TabControl
-    Friend WithEvents txtPlaceName As System.Windows.Controls.TextBox
-    Friend WithEvents LocPanel As Alrevo.Controls.LocationPanel
-    Friend WithEvents cmbPlaceAltitude As Alrevo.Controls.EditableComboBox
-    Friend WithEvents tabBuddy As System.Windows.Controls.TabControl
-    Friend WithEvents txtBuddyFirstname As System.Windows.Controls.TextBox
-    Friend WithEvents picBuddyPhoto As System.Windows.Controls.Image
-    Friend WithEvents tabEquipment As System.Windows.Controls.TabControl
-    Friend WithEvents txtEquipObject As System.Windows.Controls.TextBox
-    Friend WithEvents tabTrip As System.Windows.Controls.TabControl
-    Friend WithEvents txtTripName As System.Windows.Controls.TextBox
-    Friend WithEvents cmbTripDateS As System.Windows.Controls.DatePicker
-    Friend WithEvents cmbTripDateE As System.Windows.Controls.DatePicker
-    Friend WithEvents tabFish As System.Windows.Controls.TabControl
-    Friend WithEvents txtFishCommonName As System.Windows.Controls.TextBox
-    Friend WithEvents popImage As System.Windows.Controls.Primitives.Popup
 
     Private Sub AddItem()
         Dim SQLString As String

@@ -900,9 +900,9 @@ Public Class frmMap
     End Sub
 
     Private Sub cmnuEdit_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs) Handles cmnuEdit.Click
-        Dim NewPlace As New frmSelectData With {
+        Dim NewPlace As New ap With {
             .Owner = Me,
-            .DataType = frmSelectData.eDataType.Place,
+            .DataType = ap.eDataType.Place,
             .CloseOnly = False}
         ' In Set mode the site picked in the dialog gets the coordinates of the clicked point.
         If cmnuEdit.Tag = "Edit" Then

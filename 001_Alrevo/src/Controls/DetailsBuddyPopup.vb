@@ -50,12 +50,12 @@ Public Class DetailsBuddyPopup
   ''' </summary>
   Public Shared Function OpenDetailsWindow(Owner As Window, Optional CheckedIDs() As String = Nothing, Optional SelectedID As Integer = -1) As BuddyGroup
 
-    Dim DataWindow As New DataTreeMultiChoice
+    Dim DataWindow As New ap
     Dim bg As New BuddyGroup
 
     With DataWindow
       .Owner = Owner
-      .DataType = DataTreeMultiChoice.eDataType.Buddy
+      .DataType = ap.eDataType.Buddy
       .CloseOnly = False
       .ShowCheckboxes = True
       .StartupID = SelectedID

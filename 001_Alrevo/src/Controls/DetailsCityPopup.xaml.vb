@@ -45,10 +45,10 @@ Public Class DetailsCityPopup
     End Function
 
     Public Shared Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-        Dim dlgDetails As New frmDetails
+        Dim dlgDetails As New ap
 
         dlgDetails.Owner = Owner
-        dlgDetails.DataType = frmDetails.eDataType.City
+        dlgDetails.DataType = ap.eDataType.City
         dlgDetails.CloseOnly = False
         dlgDetails.StartupID = ID
 

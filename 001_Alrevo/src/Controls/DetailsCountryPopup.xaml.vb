@@ -46,10 +46,10 @@ Public Class DetailsCountryPopup
     ''' the dialog is cancelled.
     ''' </summary>
     Public Shared Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-        Dim dlgDetails As New frmDetails
+        Dim dlgDetails As New ap
 
         dlgDetails.Owner = Owner
-        dlgDetails.DataType = frmDetails.eDataType.Country
+        dlgDetails.DataType = ap.eDataType.Country
         dlgDetails.CloseOnly = False
         dlgDetails.StartupID = ID
 

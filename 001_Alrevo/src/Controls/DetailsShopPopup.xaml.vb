@@ -61,9 +61,9 @@ Namespace Alrevo.Controls
         ''' Returns the ID chosen in the dialog, or -1 when it is cancelled or closed.
         ''' </summary>
         Public Shared Shadows Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-            Dim frmDetails As New frmDataDetails With {
+            Dim frmDetails As New ap With {
                 .Owner = Owner,
-                .DataType = frmDataDetails.eDataType.Shop,
+                .DataType = ap.eDataType.Shop,
                 .CloseOnly = False,
                 .StartupID = ID
             }
