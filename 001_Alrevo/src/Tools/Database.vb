@@ -422,7 +422,7 @@ Public Class Database
     ''' <summary>
     ''' Returns Nothing for no image. With no format given, the image is stored as PNG.
     ''' </summary>
-    Public Shared Function ImageToBlob(DBImage As Drawing.Image, Optional ImgFormat As Drawing.Imaging.ImageFormat = Nothing) As Byte()
+    Public Shared Function ImageToBlob(DBImage As System.Drawing.Image, Optional ImgFormat As System.Drawing.Imaging.ImageFormat = Nothing) As Byte()
         Dim _Bin As Byte()
 
         If DBImage Is Nothing Then
@@ -434,7 +434,7 @@ Public Class Database
             If Not ImgFormat Is Nothing Then
                 DBImage.Save(_Stream, ImgFormat)
             Else
-                DBImage.Save(_Stream, Drawing.Imaging.ImageFormat.Png)
+                DBImage.Save(_Stream, System.Drawing.Imaging.ImageFormat.Png)
             End If
 
             ' The upper bound is length - 1, e.g. a 1000-byte stream gives indices 0 to 999.
@@ -497,7 +497,7 @@ Public Class Database
     ''' </summary>
     ''' <param name="DBItem">The blob value from the database.</param>
     ''' <returns>Return the image object or Nothing on fail.</returns>
-    Public Shared Function DrawingImageFromBlob(ByVal DBItem As Object) As Drawing.Image
+    Public Shared Function DrawingImageFromBlob(ByVal DBItem As Object) As System.Drawing.Image
         Dim IMG() As Byte
         Dim MS As MemoryStream
 
@@ -510,7 +510,7 @@ Public Class Database
             MS = New MemoryStream(IMG)
             ' The stream is left open because a System.Drawing.Image read from a stream needs it
             ' for as long as the image is used.
-            Return Drawing.Image.FromStream(MS)
+            Return System.Drawing.Image.FromStream(MS)
         Catch ex As Exception
             Return Nothing
         End Try
