@@ -13,8 +13,8 @@ Namespace Alrevo.Sync
         ReadOnly Property Website As String
 
         Property DiveTable As DataTable
-        Property DiveResult As Dive
-        Property DiveList As List(Of Dive)
+        Property DiveResult As Logbook.Dive
+        Property DiveList As List(Of Logbook.Dive)
 
         Property ProxySetting As WebAPI.eProxySetting
         Property ProxyHost As String
@@ -24,7 +24,7 @@ Namespace Alrevo.Sync
 
         ReadOnly Property DivesDownloaded As Integer
 
-        ReadOnly Property SelectedDive As Dive
+        ReadOnly Property SelectedDive As Logbook.Dive
         ReadOnly Property ProfileImage As System.Drawing.Image
         ''' <summary>
         ''' This is a WPF Size, while ProfileImage is a System.Drawing image, so callers use both

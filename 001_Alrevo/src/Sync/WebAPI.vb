@@ -184,8 +184,8 @@ Public MustInherit Class WebAPI
             Return m_SelectedDive
         End Get
     End Property
-    Protected m_ProfileImage As Drawing.Image
-    Public ReadOnly Property ProfileImage As Drawing.Image Implements IWebApi.ProfileImage
+    Protected m_ProfileImage As System.Drawing.Image
+    Public ReadOnly Property ProfileImage As System.Drawing.Image Implements IWebApi.ProfileImage
         Get
             Return m_ProfileImage
         End Get
