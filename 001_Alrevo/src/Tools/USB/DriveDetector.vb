@@ -23,6 +23,8 @@ Namespace Alrevo.Tools.USB
         End Enum
     End Class
 
+    Public Delegate Sub DriveDetectorEventHandler(sender As Object, e As DriveDetectorEventArgs)
+
     ''' <summary>
     ''' Raises DeviceArrived, DeviceRemoved and QueryRemove from WM_DEVICECHANGE messages sent to
     ''' the WPF window passed to New. At most one drive is hooked for query-remove at a time.
@@ -117,7 +119,7 @@ Namespace Alrevo.Tools.USB
 
             ' A bare root has an empty file name, so it falls back to the directory handle, as a
             ' missing file does.
-            If Path.GetFileName(fileOnDrive).Length = 0 OrElse Not File.Exists(fileOnDrive) Then
+            If Path.GetFileName(fileOnDrive).Length = 0 OrElse Not IO.File.Exists(fileOnDrive) Then
                 mFileToOpen = Nothing
             Else
                 mFileToOpen = fileOnDrive
