@@ -104,7 +104,39 @@ Namespace DevExpress.Xpf.Bars
     Public Class BarSplitButtonItem
         Inherits BarItem
 
+        Private Shared ReadOnly ArrowTemplate As DataTemplate = MakeArrowTemplate()
+
         Public Property PopupControl As IPopupControl
+
+        Public Sub New()
+            ContentTemplate = ArrowTemplate
+        End Sub
+
+        ''' <summary>The content, then an arrow that opens the popup.</summary>
+        Private Shared Function MakeArrowTemplate() As DataTemplate
+            Dim root As New FrameworkElementFactory(GetType(StackPanel))
+            root.SetValue(StackPanel.OrientationProperty, Orientation.Horizontal)
+            Dim content As New FrameworkElementFactory(GetType(ContentPresenter))
+            content.SetBinding(ContentPresenter.ContentProperty, New Binding())
+            root.AppendChild(content)
+            Dim arrow As New FrameworkElementFactory(GetType(TextBlock))
+            arrow.SetValue(TextBlock.TextProperty, " ▾")
+            arrow.AddHandler(UIElement.PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf Arrow_MouseDown))
+            root.AppendChild(arrow)
+            Return New DataTemplate With {.VisualTree = root}
+        End Function
+
+        Private Shared Sub Arrow_MouseDown(sender As Object, e As MouseButtonEventArgs)
+            Dim parent = TryCast(sender, DependencyObject)
+            While parent IsNot Nothing AndAlso Not TypeOf parent Is BarSplitButtonItem
+                parent = VisualTreeHelper.GetParent(parent)
+            End While
+            Dim item = TryCast(parent, BarSplitButtonItem)
+            If item IsNot Nothing AndAlso item.PopupControl IsNot Nothing Then
+                item.PopupControl.ShowPopup(item)
+                e.Handled = True
+            End If
+        End Sub
 
         Protected Overrides Sub OnClick()
             Dim own As Boolean = HasItemClickHandlers()

@@ -106,7 +106,18 @@ Namespace DevExpress.Xpf.Editors.Settings
     Public Class ComboBoxEditSettings
         Inherits BaseEditSettings
 
+        Public Shared ReadOnly ItemsSourceProperty As DependencyProperty = DependencyProperty.Register("ItemsSource", GetType(IEnumerable), GetType(ComboBoxEditSettings))
+
+        ''' <summary>The items of the combo box; a later change shows in the editors made before it.</summary>
         Public Property ItemsSource As IEnumerable
+            Get
+                Return CType(GetValue(ItemsSourceProperty), IEnumerable)
+            End Get
+            Set(value As IEnumerable)
+                SetValue(ItemsSourceProperty, value)
+            End Set
+        End Property
+
         Public Property DisplayMember As String
 
         Public Overrides ReadOnly Property ValueProperty As DependencyProperty
@@ -116,7 +127,9 @@ Namespace DevExpress.Xpf.Editors.Settings
         End Property
 
         Public Overrides Function CreateEditor() As FrameworkElement
-            Return New ComboBox With {.ItemsSource = ItemsSource, .DisplayMemberPath = DisplayMember, .MinWidth = 80}
+            Dim box As New ComboBox With {.DisplayMemberPath = DisplayMember, .MinWidth = 80}
+            box.SetBinding(ItemsControl.ItemsSourceProperty, New Binding("ItemsSource") With {.Source = Me})
+            Return box
         End Function
     End Class
 

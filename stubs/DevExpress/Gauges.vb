@@ -62,19 +62,25 @@ Namespace DevExpress.Xpf.Gauges
         End Function
     End Class
 
-    ''' <summary>A round scale: its needles, ranges, layers and labels.</summary>
+    ''' <summary>A round scale: its needles, ranges, layers and labels, which are its logical children so their bindings find the gauge's names.</summary>
     Public Class ArcScale
         Inherits FrameworkElement
+
+        Public Sub New()
+            For Each list As Specialized.INotifyCollectionChanged In {Needles, Ranges, Layers, CustomElements}
+                AddHandler list.CollectionChanged, Sub(sender, e) If e.NewItems IsNot Nothing Then e.NewItems.OfType(Of Object).ToList().ForEach(AddressOf AddLogicalChild)
+            Next
+        End Sub
 
         Public Property StartValue As Double
         Public Property EndValue As Double = 100
         Public Property StartAngle As Double
         Public Property EndAngle As Double
         Public Property MajorIntervalCount As Integer
-        Public ReadOnly Property Needles As New List(Of ArcScaleNeedle)
-        Public ReadOnly Property Ranges As New List(Of ArcScaleRange)
-        Public ReadOnly Property Layers As New List(Of ArcScaleLayer)
-        Public ReadOnly Property CustomElements As New List(Of FrameworkElement)
+        Public ReadOnly Property Needles As New ObjectModel.ObservableCollection(Of ArcScaleNeedle)
+        Public ReadOnly Property Ranges As New ObjectModel.ObservableCollection(Of ArcScaleRange)
+        Public ReadOnly Property Layers As New ObjectModel.ObservableCollection(Of ArcScaleLayer)
+        Public ReadOnly Property CustomElements As New ObjectModel.ObservableCollection(Of FrameworkElement)
     End Class
 
     ''' <summary>Shows the values of its needles as text.</summary>
@@ -88,7 +94,8 @@ Namespace DevExpress.Xpf.Gauges
             Dim text As New TextBlock With {.HorizontalAlignment = HorizontalAlignment.Center, .VerticalAlignment = VerticalAlignment.Center}
             Content = text
             AddHandler Scales.CollectionChanged,
-                Sub()
+                Sub(sender, e)
+                    If e.NewItems IsNot Nothing Then e.NewItems.OfType(Of Object).ToList().ForEach(AddressOf AddLogicalChild)
                     Dim needles = Scales.SelectMany(Function(s) s.Needles).ToList()
                     Dim bind As New MultiBinding With {.Converter = New JoinConverter}
                     For Each needle In needles

@@ -170,8 +170,9 @@ Namespace DevExpress.Xpf.LayoutControl
         End Function
     End Class
 
+    ''' <summary>Several elements side by side in one place of a layout.</summary>
     Public Class LayoutItemPanel
-        Inherits LayoutItem
+        Inherits WrapPanel
     End Class
 
     Public Class LayoutControlSelectionChangedEventArgs
