@@ -11,7 +11,7 @@ Public Class FacebookForm
     ''' WithEvents lets BrowserNavigated be handled. The field is replaced each time the browser is
     ''' shown.
     ''' </summary>
-    Private WithEvents WebBrowser As BrowserWindow
+    Private WithEvents WebBrowser As frmBrowser
 
     Private WithEvents clsFacebook As Sync.Facebook
 
@@ -56,7 +56,7 @@ Public Class FacebookForm
     End Sub
 
     Private Sub ShowBrowser()
-        WebBrowser = New BrowserWindow
+        WebBrowser = New frmBrowser
         With WebBrowser
             .Title = "Facebook"
             .Icon = Me.Icon

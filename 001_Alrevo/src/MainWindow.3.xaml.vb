@@ -33,13 +33,13 @@ Partial Public Class MainWindow
     Private Sub mnuSync_Click(sender As Object, e As RoutedEventArgs)
         If Common.CancelNoOpenLogbook() Then Exit Sub
 
-        Dim frmSync As New frmSyncDevice
+        Dim frmSync As New frmSync
         frmSync.Owner = Me
         AddHandler frmSync.DataHasChanged, AddressOf RefreshData
         Select Case DirectCast(sender, MenuItem).Name
-            Case "mnuSyncTouch" : frmSync.SyncType = frmSyncDevice.eSyncType.Touch
-            Case "mnuSynciPhone" : frmSync.SyncType = frmSyncDevice.eSyncType.iPhone
-            Case "mnuSyncAndroid" : frmSync.SyncType = frmSyncDevice.eSyncType.Android
+            Case "mnuSyncTouch" : frmSync.SyncType = frmSync.eSyncType.Touch
+            Case "mnuSynciPhone" : frmSync.SyncType = frmSync.eSyncType.iPhone
+            Case "mnuSyncAndroid" : frmSync.SyncType = frmSync.eSyncType.Android
         End Select
         If SystemTools.FormIsOpen(frmSync) = False Then
             frmSync.ShowDialog()
@@ -49,20 +49,20 @@ Partial Public Class MainWindow
     Private Sub mnuWeb_Click(sender As Object, e As RoutedEventArgs)
         If Common.CancelNoOpenLogbook() Then Exit Sub
 
-        Dim frmSync As New frmSyncWeb
+        Dim frmSync As New frmWeb
         frmSync.Owner = Me
         AddHandler frmSync.DataHasChanged, AddressOf RefreshData
         Select Case DirectCast(sender, MenuItem).Name
-            Case "mnuWebOneDrive" : frmSync.SyncType = frmSyncWeb.eSyncType.OneDrive
-            Case "mnuWebDropbox" : frmSync.SyncType = frmSyncWeb.eSyncType.Dropbox
-            Case "mnuWebGDrive" : frmSync.SyncType = frmSyncWeb.eSyncType.GDrive
-            Case "mnuWebiCloud" : frmSync.SyncType = frmSyncWeb.eSyncType.iCloud
-            Case "mnuWebOwnCloud" : frmSync.SyncType = frmSyncWeb.eSyncType.OwnCloud
-            Case "mnuWebObtavans" : frmSync.SyncType = frmSyncWeb.eSyncType.Obtavans
-            Case "mnuWebDiveboard" : frmSync.SyncType = frmSyncWeb.eSyncType.Diveboard
-            Case "mnuWebUemis" : frmSync.SyncType = frmSyncWeb.eSyncType.Uemis
-            Case "mnuWebDAN" : frmSync.SyncType = frmSyncWeb.eSyncType.DAN
-            Case "mnuWebDeepblu" : frmSync.SyncType = frmSyncWeb.eSyncType.Deepblu
+            Case "mnuWebOneDrive" : frmSync.SyncType = frmWeb.eSyncType.OneDrive
+            Case "mnuWebDropbox" : frmSync.SyncType = frmWeb.eSyncType.Dropbox
+            Case "mnuWebGDrive" : frmSync.SyncType = frmWeb.eSyncType.GDrive
+            Case "mnuWebiCloud" : frmSync.SyncType = frmWeb.eSyncType.iCloud
+            Case "mnuWebOwnCloud" : frmSync.SyncType = frmWeb.eSyncType.OwnCloud
+            Case "mnuWebObtavans" : frmSync.SyncType = frmWeb.eSyncType.Obtavans
+            Case "mnuWebDiveboard" : frmSync.SyncType = frmWeb.eSyncType.Diveboard
+            Case "mnuWebUemis" : frmSync.SyncType = frmWeb.eSyncType.Uemis
+            Case "mnuWebDAN" : frmSync.SyncType = frmWeb.eSyncType.DAN
+            Case "mnuWebDeepblu" : frmSync.SyncType = frmWeb.eSyncType.Deepblu
         End Select
         If SystemTools.FormIsOpen(frmSync) = False Then
             frmSync.ShowDialog()

@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Namespace Alrevo
-Partial Public Class af
+Partial Public Class frmBrowser
 
     ''' <summary>
     ''' Raised after each completed navigation in the hosted browser; handlers receive the original

@@ -427,7 +427,7 @@ Partial Public Class w
 
     Private Sub tbbShareDive_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbShareDive.ItemClick
         If Tools.Share.IsSupported() = True Then
-            Dim s As New ShareDialog With {
+            Dim s As New frmShareDive With {
                 .Owner = Me,
                 .Photos = cmbPhotoDropdown.ItemsSource,
                 .Profiles = {Profile1, Profile2, Profile3}.ToList
