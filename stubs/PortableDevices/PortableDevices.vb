@@ -1,47 +1,74 @@
-' Stand-in for the PortableDevices library (MTP access to devices such as a Garmin watch; Windows
-' only, not served): the members the Garmin import calls. It finds no device, so the import falls
-' back to picking .fit files by hand.
+' Stand-in for the PortableDevices wrapper of Windows Portable Devices (MTP phones and media
+' devices; a Windows host service, not served). Only the members that Android sync, the Garmin/
+' Divesoft mass-storage download and the Windows Mobile import call. No device manager is reached
+' here, so Refresh finds no device and the callers go on with drives and file pickers.
+Imports System.Collections.ObjectModel
 
-Public Class PortableDeviceObject
-    Public Property Name As String = ""
-End Class
+Namespace PortableDevices
 
-Public Class PortableDeviceFolder
-    Inherits PortableDeviceObject
+    Public Class PortableDeviceCollection
+        Inherits Collection(Of PortableDevice)
 
-    Public ReadOnly Property Files As New List(Of PortableDeviceObject)
-End Class
+        Public Sub Refresh()
+            Clear()
+        End Sub
+    End Class
 
-Public Class PortableDevice
-    Public Property FriendlyName As String = ""
+    Public Class PortableDeviceObject
+        Public Property Id As String
+        Public Property Name As String
+    End Class
 
-    Public Sub Connect()
-    End Sub
+    Public Class PortableDeviceFile
+        Inherits PortableDeviceObject
+    End Class
 
-    Public Sub Disconnect()
-    End Sub
+    Public Class PortableDeviceFolder
+        Inherits PortableDeviceObject
+        Public ReadOnly Property Files As New List(Of PortableDeviceObject)
+    End Class
 
-    Public Function GetContents() As PortableDeviceFolder
-        Return New PortableDeviceFolder
-    End Function
+    ''' <summary>A device that Refresh listed; none is listed here, so no call reaches one.</summary>
+    Public Class PortableDevice
+        Public Property FriendlyName As String = ""
+        Public Property DeviceType As String = ""
+        Public ReadOnly Property IsConnected As Boolean
 
-    Public Function GetFolder(ByVal Path As String) As PortableDeviceFolder
-        Return Nothing
-    End Function
+        Public Sub Connect()
+            _IsConnected = True
+        End Sub
 
-    Public Function GetFile(ByVal Folder As PortableDeviceFolder, ByVal Name As String) As PortableDeviceObject
-        Return Folder.Files.Find(Function(f) f.Name = Name)
-    End Function
+        Public Sub Disconnect()
+            _IsConnected = False
+        End Sub
 
-    Public Sub CopyFromDevice(ByVal Source As PortableDeviceObject, ByVal Target As String)
-    End Sub
-End Class
+        Public Function GetContents() As PortableDeviceFolder
+            Return New PortableDeviceFolder With {.Id = "DEVICE", .Name = FriendlyName}
+        End Function
 
-Public Class PortableDeviceCollection
-    Inherits List(Of PortableDevice)
+        Public Function GetFolder(Path As String) As PortableDeviceFolder
+            Return Nothing
+        End Function
 
-    ''' <summary>Lists the connected devices; the stand-in sees none.</summary>
-    Public Sub Refresh()
-        Clear()
-    End Sub
-End Class
+        Public Function GetFile(Folder As PortableDeviceFolder, Name As String) As PortableDeviceFile
+            Return Nothing
+        End Function
+
+        Public Function FileExists(Folder As PortableDeviceFolder, Name As String) As Boolean
+            Return False
+        End Function
+
+        Public Sub CopyFromDevice(File As PortableDeviceFile, Target As String)
+            Throw New IO.FileNotFoundException("Not on the device", File.Name)
+        End Sub
+
+        Public Sub CopyToDevice(Source As String, ParentId As String)
+            Throw New IO.DirectoryNotFoundException("No folder " & ParentId & " on the device")
+        End Sub
+
+        Public Sub DeleteFile(File As PortableDeviceFile)
+            Throw New IO.FileNotFoundException("Not on the device", File.Name)
+        End Sub
+    End Class
+
+End Namespace
