@@ -15,7 +15,7 @@ Namespace Alrevo.Download
         Public Event StatusUpdate(ByVal Progress As Integer, ByVal Message As String)
         Public Event DownloadError(ByVal Message As String)
 
-        Private WithEvents BWorker As New ComponentModel.BackgroundWorker
+        Private WithEvents BWorker As New System.ComponentModel.BackgroundWorker
         Private m_DiveComputerName As String
         Private m_DiveList As New List(Of Dive)
         Private LastDiveDate As Date
@@ -197,7 +197,7 @@ Namespace Alrevo.Download
             End If
         End Sub
 
-        Private Sub BWorker_DoWork(ByVal sender As Object, ByVal e As ComponentModel.DoWorkEventArgs) Handles BWorker.DoWork
+        Private Sub BWorker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BWorker.DoWork
             Try
                 CType(e.Argument, Import.IImport).Import()
                 ' The result is set only on success. After an exception it stays Nothing, and the
@@ -208,11 +208,11 @@ Namespace Alrevo.Download
             End Try
         End Sub
 
-        Private Sub BWorker_ProgressChanged(sender As Object, e As ComponentModel.ProgressChangedEventArgs) Handles BWorker.ProgressChanged
+        Private Sub BWorker_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles BWorker.ProgressChanged
             RaiseEvent StatusUpdate(e.ProgressPercentage, e.UserState.ToString)
         End Sub
 
-        Private Sub BWorker_RunWorkerCompleted(sender As Object, e As ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        Private Sub BWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
             If Not e.Result Is Nothing Then
                 ' Replaces the list with the importer's own list. The numbers 1..n count within
                 ' this download, not the logbook.

@@ -23,6 +23,8 @@ Namespace Alrevo.Tools.USB
         End Enum
     End Class
 
+    Public Delegate Sub DriveDetectorEventHandler(ByVal sender As Object, ByVal e As DriveDetectorEventArgs)
+
     ''' <summary>
     ''' Raises DeviceArrived, DeviceRemoved and QueryRemove from WM_DEVICECHANGE messages sent to
     ''' the WPF window passed to New. At most one drive is hooked for query-remove at a time.
