@@ -712,7 +712,7 @@ Public Class Filter
         Return intID
     End Function
 
-    Public Shared Function GetLinkIndex(Field As Search.SearchField, Items As Controls.ItemCollection, ID As Integer) As Integer
+    Public Shared Function GetLinkIndex(Field As Search.SearchField, Items As System.Windows.Controls.ItemCollection, ID As Integer) As Integer
         Dim intID As Integer
 
         Select Case Field.ItemField
@@ -746,7 +746,7 @@ Public Class Filter
 
     Public Shared Function GetWindowPosition(ParentForm As Window, ChildForm As Window) As Point
         Dim formPosition As Point
-        Dim screenArea As Drawing.Rectangle
+        Dim screenArea As System.Drawing.Rectangle
         Dim dpiFactor As Size
 
         ' The child sits against the parent's right edge, centred vertically. For a parent at Left
