@@ -1,5 +1,5 @@
 Namespace Alrevo.Converter
-Public Class DateTime
+Public Class DateTimeCalc
 
     Public Shared Function Combine(Divedate As System.DateTime, Entrytime As System.DateTime) As System.DateTime
         ' Takes the calendar day from Divedate and the time of day, in whole seconds, from

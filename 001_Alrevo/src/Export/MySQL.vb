@@ -222,7 +222,7 @@ Namespace Alrevo.Export
                                         If Table = "Logbook" AndAlso Common.LogDB.DBTable.Columns(i).ColumnName = "Comments" AndAlso RTF2Plaintext Then
                                             Value = Format.ToNormalString(NewRow(i))
                                             Value = RTF.ToText(Value)
-                                            Value = HTML.TextToHTML(Value)
+                                            Value = Converter.HTML.TextToHTML(Value)
                                             Command.Append("'" & Value & "'")
                                         ElseIf Common.LogDB.DBTable.Columns(i).ColumnName = "Lat" OrElse Common.LogDB.DBTable.Columns(i).ColumnName = "Lon" Then
                                             If IsNull(NewRow(i)) Then
@@ -235,7 +235,7 @@ Namespace Alrevo.Export
                                                 Dim path As String = PathReplace(ToNormalString(NewRow(i)))
                                                 Command.Append("'" & path.Replace("'", "''") & "'")
                                             Else
-                                                Command.Append("'" & HTML.TextToHTML(NewRow(i)) & "'")
+                                                Command.Append("'" & Converter.HTML.TextToHTML(NewRow(i)) & "'")
                                             End If
                                         End If
                                     Case Else
@@ -244,7 +244,7 @@ Namespace Alrevo.Export
                                             Command.Append("'" & guid.ToString("D").ToUpper & "'")
 
                                         Else
-                                            Command.Append("'" & HTML.TextToHTML(NewRow(i)) & "'")
+                                            Command.Append("'" & Converter.HTML.TextToHTML(NewRow(i)) & "'")
                                         End If
                                 End Select
                                 If i < Common.LogDB.DBTable.Columns.Count - 1 Then Command.Append(", ")

@@ -126,8 +126,8 @@ Namespace Alrevo.Import
                 For Each RowLocal In DBLocal.DBTable.Rows
                     ' This call also changes BlockLength, which is set again for each dive during
                     ' Import.
-                    LogbookName = Converter.ToNormalString(RowLocal("FILENAME")) & " (" & GetComputerName(Converter.ToNumericInt(RowLocal("DIVE_MODEL"))) & ")"
-                    m_LogbookList.Add(New ImportLogbook(LogbookName, Converter.ToNumericInt(RowLocal("FILE_ID"))))
+                    LogbookName = ToNormalString(RowLocal("FILENAME")) & " (" & GetComputerName(ToNumericInt(RowLocal("DIVE_MODEL"))) & ")"
+                    m_LogbookList.Add(New ImportLogbook(LogbookName, ToNumericInt(RowLocal("FILE_ID"))))
                 Next
                 ' An ID of -1 loads dives from every logbook. Any other ID limits the dives to
                 ' that FILE_ID.
@@ -191,37 +191,37 @@ Namespace Alrevo.Import
                     DiveID = GetLastDiveNumber() + 1
                     Dive.Number = DiveID
                     DiveNrLoc = AsNrLoc + 1
-                    Dive.Divedate = CDate(Converter.ToDateString(RowLocal("DATETIME")))
-                    Dive.Entrytime = Converter.ToEntrytime(RowLocal("DATETIME"))
+                    Dive.Divedate = CDate(ToDateString(RowLocal("DATETIME")))
+                    Dive.Entrytime = ToEntrytime(RowLocal("DATETIME"))
                     Dive.Divetime = CDbl(RowLocal("DIVE_TIME"))
                     Dive.Depth = Math.Round(RowLocal("MAX_DEPTH"), 1)
-                    Dive.Watertemp = Converter.ToNothingOrDouble(RowLocal("MIN_TEMP"))
-                    Dive.Buddy = Converter.ToNormalString(RowLocal("FRIEND"))
+                    Dive.Watertemp = ToNothingOrDouble(RowLocal("MIN_TEMP"))
+                    Dive.Buddy = ToNormalString(RowLocal("FRIEND"))
                     ' GetComputerName also sets BlockLength for this dive's model, so it must run
                     ' before the profile is split below. For an unknown model it leaves
                     ' BlockLength at the value from the previous call.
                     Dive.Computer = GetComputerName(RowLocal("DIVE_MODEL"))
 
                     ' Get the stuff for the gear infos
-                    If Converter.ToNumericDbl(RowLocal("TANK_VOLUME")) <> 0 Then
+                    If ToNumericDbl(RowLocal("TANK_VOLUME")) <> 0 Then
                         ' The volume is divided by 10 and rounded half to even. For example, 120
                         ' becomes 12 and 125 becomes 12.
                         Dive.Tanksize = Math.Round(RowLocal("TANK_VOLUME") / 10)
                     End If
                     ' A pressure of 0 is treated as not recorded, and the property is left unset.
-                    If Converter.ToNumericDbl(RowLocal("START_TANK_PRESSURE")) <> 0 Then
+                    If ToNumericDbl(RowLocal("START_TANK_PRESSURE")) <> 0 Then
                         Dive.PresS = CDbl(RowLocal("START_TANK_PRESSURE"))
                     End If
-                    If Converter.ToNumericDbl(RowLocal("STOP_TANK_PRESSURE")) <> 0 Then
+                    If ToNumericDbl(RowLocal("STOP_TANK_PRESSURE")) <> 0 Then
                         Dive.PresE = CDbl(RowLocal("STOP_TANK_PRESSURE"))
                     End If
-                    If Not Converter.IsNull(RowLocal("AIR_TEMPERATURE")) Then
+                    If Not IsNull(RowLocal("AIR_TEMPERATURE")) Then
                         Dive.Airtemp = Val(RowLocal("AIR_TEMPERATURE"))
                     End If
-                    If Not Converter.IsNull(RowLocal("WEIGHT")) Then
+                    If Not IsNull(RowLocal("WEIGHT")) Then
                         Dive.Weight = Val(RowLocal("WEIGHT"))
                     End If
-                    AssignLocation(Dive, Converter.ToNormalString(RowLocal("LOCATION")))
+                    AssignLocation(Dive, ToNormalString(RowLocal("LOCATION")))
                     ' Both -1 and unknown codes give an empty suit.
                     Select Case RowLocal("WETSUIT")
                         Case -1
@@ -238,16 +238,16 @@ Namespace Alrevo.Import
 
                     ' Get the stuff for the comments
                     Comments = ""
-                    If m_DiverToComments = True And Converter.IsNull(RowLocal("DIVER")) = False Then
+                    If m_DiverToComments = True And IsNull(RowLocal("DIVER")) = False Then
                         Comments = Comments & lngDLL.LoadText(16419) & ": " & RowLocal("DIVER") & vbNewLine
                     End If
-                    If m_InstructorToComments = True And Converter.IsNull(RowLocal("INSTRUCTOR")) = False Then
+                    If m_InstructorToComments = True And IsNull(RowLocal("INSTRUCTOR")) = False Then
                         Comments = Comments & lngDLL.LoadText(16420) & ": " & RowLocal("INSTRUCTOR") & vbNewLine
                     End If
-                    If m_DivemasterToComments = True And Converter.IsNull(RowLocal("DIVEMASTER")) = False Then
+                    If m_DivemasterToComments = True And IsNull(RowLocal("DIVEMASTER")) = False Then
                         Comments = Comments & lngDLL.LoadText(16421) & ": " & RowLocal("DIVEMASTER") & vbNewLine
                     End If
-                    If Not Converter.IsNull(RowLocal("MEMO")) Then
+                    If Not IsNull(RowLocal("MEMO")) Then
                         Comments = Comments & RowLocal("MEMO") & vbNewLine
                     End If
                     ' Codes outside 0 to 12 still add a line, using the fallback text.
@@ -302,7 +302,7 @@ Namespace Alrevo.Import
                     End Select
 
                     ' Create Profile
-                    ProfileString = Converter.ToNormalString(RowLocal("SAMPLE"))
+                    ProfileString = ToNormalString(RowLocal("SAMPLE"))
                     If ProfileString <> "" Then
                         Testp.Clear()
                         Testp.Interval = 20

@@ -101,11 +101,11 @@ Public Class Apecs
                 ThisDive.Depth = ProfileBuilder.MaxDepth(True)
                 ThisDive.Divetime = ProfileBuilder.DiveTime
                 ThisDive.ProfileInt = ProfileBuilder.Interval
-                ThisDive.Profile = ProfileBuilder.Depths(1)
+                ThisDive.Profile = ProfileBuilder.Profile(1)
                 ' The optional profiles are only set when they hold data.
-                If Not ProfileBuilder.IsEmptyProfile(2) Then ThisDive.Profile2 = ProfileBuilder.Depths(2)
-                If Not ProfileBuilder.IsEmptyProfile(4) Then ThisDive.Profile4 = ProfileBuilder.Depths(4)
-                If Not ProfileBuilder.IsEmptyProfile(5) Then ThisDive.Profile5 = ProfileBuilder.Depths(5)
+                If Not ProfileBuilder.IsEmptyProfile(2) Then ThisDive.Profile2 = ProfileBuilder.Profile(2)
+                If Not ProfileBuilder.IsEmptyProfile(4) Then ThisDive.Profile4 = ProfileBuilder.Profile(4)
+                If Not ProfileBuilder.IsEmptyProfile(5) Then ThisDive.Profile5 = ProfileBuilder.Profile(5)
                 '########################################################################################
                 '################################# Daten eintragen ######################################
                 '########################################################################################

@@ -192,7 +192,7 @@ Public Class AquaObtaVan
                             ProfileBuilder.Append1(CSng(Format.ToComma(ArrImportLogabook(1, j))))
                         Next
                         NewDive.ProfileInt = ProfileBuilder.Interval
-                        NewDive.Profile = ProfileBuilder.Depths(1)
+                        NewDive.Profile = ProfileBuilder.Profile(1)
                     End If
                 End If
 

@@ -262,9 +262,9 @@ Public Class BFT
                 Loop
                 m_DiveProfile.Append1()
                 CurDive.ProfileInt = ProfileInt
-                CurDive.Profile = m_DiveProfile.Item(1)
-                CurDive.Profile2 = m_DiveProfile.Item(2)
-                CurDive.Profile5 = m_DiveProfile.Item(5)
+                CurDive.Profile = m_DiveProfile.Profile(1)
+                CurDive.Profile2 = m_DiveProfile.Profile(2)
+                CurDive.Profile5 = m_DiveProfile.Profile(5)
 
                 FileLine = ImportReader.ReadLine
                 Field = Split(FileLine, ":" & vbTab)

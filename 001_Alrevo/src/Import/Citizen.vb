@@ -266,8 +266,8 @@ Public Class Citizen
                 End If
                 ' With one depth point or none, the dive keeps no profile.
                 If m_DiveProfile.ProfilePoints(1) > 1 Then
-                    CurDive.Profile = m_DiveProfile.Item(1)
-                    CurDive.Profile2 = m_DiveProfile.Item(2)
+                    CurDive.Profile = m_DiveProfile.Profile(1)
+                    CurDive.Profile2 = m_DiveProfile.Profile(2)
                 End If
 
                 If m_AddToList Then

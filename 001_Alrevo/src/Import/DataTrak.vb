@@ -382,7 +382,7 @@ Public Class DataTrak
                         ' Only the first parsed profile is used. Without profile data, Deco keeps
                         ' the value from the misc byte.
                         TempProfile = AladinShared.ParseProfile(21, Aladin, BinaryIn.ReadBytes(TempInteger))(0)
-                        TempDive.Profile = TempProfile.Item(1)
+                        TempDive.Profile = TempProfile.Profile(1)
                         TempDive.ProfileInt = TempProfile.Interval
                         TempDive.Deco = TempProfile.DecoDive
                     End If

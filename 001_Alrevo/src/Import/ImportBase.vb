@@ -347,6 +347,33 @@ Namespace Alrevo.Import
         End Sub
 
         ''' <summary>
+        ''' The ID of the dive's tank that holds the gas O2/He (percent): 0 for the dive's own gas,
+        ''' which the first gas becomes, else a tank of TankList, which is added when none holds it.
+        ''' Diluent marks an added tank as a rebreather's.
+        ''' </summary>
+        Public Function GetTankID(ByVal Dive As Dive, ByVal O2 As Single, ByVal He As Single, Optional ByVal Diluent As Boolean = False) As Integer
+            If Dive.O2 Is Nothing OrElse (Dive.O2 = O2 AndAlso Format.ToNumericSng(Dive.He) = He) Then
+                Dive.O2 = O2
+                Dive.He = He
+                Return 0
+            End If
+            For Each Tank As Tank In Dive.TankList
+                If Tank.O2 = O2 AndAlso Tank.He = He Then Return Tank.ID
+            Next
+            Dim NewTank As New Tank(Dive.TankList.Count + 1, "", O2, He) With {.Rebreather = Diluent}
+            Dive.TankList.Add(NewTank)
+            Return NewTank.ID
+        End Function
+
+        ''' <summary>
+        ''' The number in the name of File, as "dive_12.txt" gives 12; 0 when it holds none.
+        ''' </summary>
+        Protected Shared Function GetNumFromFilename(ByVal File As String) As Integer
+            Dim Digits As String = New String(IO.Path.GetFileNameWithoutExtension(File).Where(Function(c) Char.IsDigit(c)).ToArray)
+            Return Format.ToNumericInt(Digits)
+        End Function
+
+        ''' <summary>
         ''' Links the dive to the logbook's shop named ShopName, which is added when it is not there.
         ''' </summary>
         Public Sub AddShop(ByVal Dive As Dive, ByVal ShopName As String)

@@ -303,8 +303,8 @@ Namespace Alrevo.Import
                     ' This runs even when there were no samples, and the interval then stays 0.
                     pb.Append1()
                     r.ProfileInt = profileint
-                    r.Profile = pb.GetProfile(1)
-                    r.Profile2 = pb.GetProfile(2)
+                    r.Profile = pb.Profile(1)
+                    r.Profile2 = pb.Profile(2)
 
                     If m_AddToList Then m_DiveList.Add(r)
                     If m_AddToTable Then

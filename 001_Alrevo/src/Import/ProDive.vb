@@ -156,7 +156,7 @@ Public Class ProDive
 
                         CurDive.Gas = gases
                         CurDive.ProfileInt = tmpInt
-                        CurDive.Profile = PBuilder.Item(1)
+                        CurDive.Profile = PBuilder.Profile(1)
                     End If
                     If m_AddToList = True Then m_DiveList.Add(CurDive)
                     If m_AddToTable = True Then
@@ -295,10 +295,10 @@ Public Class ProDive
                         CurDive.Depth = PBuilder.MaxDepth(True)
                         'End Workaround
 
-                        CurDive.Profile = PBuilder.Item(1)
-                        CurDive.Profile2 = PBuilder.Item(2)
-                        CurDive.Profile4 = PBuilder.Item(4)
-                        CurDive.Profile5 = PBuilder.Item(5)
+                        CurDive.Profile = PBuilder.Profile(1)
+                        CurDive.Profile2 = PBuilder.Profile(2)
+                        CurDive.Profile4 = PBuilder.Profile(4)
+                        CurDive.Profile5 = PBuilder.Profile(5)
                     ElseIf DBDMC.ColumnExists("dbtxtname", "main") = True Then
                         C2 = Tools.File.PathOnly(m_ImportFile) & "\dbtxt\" & Format.ToNormalString(DR("dbtxtname"))
                         If IO.File.Exists(C2) Then
@@ -333,9 +333,9 @@ Public Class ProDive
                             Loop
                             PBuilder.Append1()
                             PBuilder.CalcValues()
-                            CurDive.Profile = PBuilder.Item(1)
-                            CurDive.Profile2 = PBuilder.Item(2)
-                            CurDive.Profile4 = PBuilder.Item(4)
+                            CurDive.Profile = PBuilder.Profile(1)
+                            CurDive.Profile2 = PBuilder.Profile(2)
+                            CurDive.Profile4 = PBuilder.Profile(4)
                             ' The profile's minimum temperature is used only when the main table
                             ' gave no water temperature.
                             If CurDive.Watertemp Is Nothing Then CurDive.Watertemp = PBuilder.MinTemp

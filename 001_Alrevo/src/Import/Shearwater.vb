@@ -277,7 +277,7 @@ Namespace Alrevo.Import
                         Imperial = ToBoolean(LastDive("imperialUnits"))
                     End If
                     If Imperial Then
-                        Dive.Depth = Calculations.ToMeter(ToComma(DataRow("maxDepth")))
+                        Dive.Depth = Calculations.Units.ToMeter(ToComma(DataRow("maxDepth")))
                     Else
                         Dive.Depth = ToComma(DataRow("maxDepth"))
                     End If
@@ -289,14 +289,14 @@ Namespace Alrevo.Import
                         ' are kept as bar; zero or negative readings leave the pressure as
                         ' Nothing, so it can be filled from the sensor later.
                         If tmpDouble > 300 Then
-                            Dive.PresS = Calculations.ToBar(tmpDouble)
+                            Dive.PresS = Calculations.Units.ToBar(tmpDouble)
                         Else
                             Dive.PresS = IIf(tmpDouble > 0, tmpDouble, Nothing)
                         End If
 
                         tmpDouble = ToComma(DataRow("Tank1PressureEnd"))
                         If tmpDouble > 300 Then
-                            Dive.PresE = Calculations.ToBar(tmpDouble)
+                            Dive.PresE = Calculations.Units.ToBar(tmpDouble)
                         Else
                             Dive.PresE = IIf(tmpDouble > 0, tmpDouble, Nothing)
                         End If
@@ -304,9 +304,9 @@ Namespace Alrevo.Import
                         ' Either the dive's own flag or ImperialUnits switches tank size, air
                         ' temperature and weight to conversion.
                         If Imperial OrElse ImperialUnits Then
-                            Dive.Tanksize = Calculations.ToLiter(ToNothingOrDouble(DataRow("TankSize")))
-                            Dive.Airtemp = Calculations.ToCelsius(ToNothingOrDouble(DataRow("AirTemperature")))
-                            Dive.Weight = Calculations.ToKg(ToNothingOrDouble(DataRow("Weight")))
+                            Dive.Tanksize = Calculations.Units.ToLiter(ToNothingOrDouble(DataRow("TankSize")))
+                            Dive.Airtemp = Calculations.Units.ToCelsius(ToNothingOrDouble(DataRow("AirTemperature")))
+                            Dive.Weight = Calculations.Units.ToKg(ToNothingOrDouble(DataRow("Weight")))
                         Else
                             Dive.Tanksize = ToNothingOrDouble(DataRow("TankSize"))
                             Dive.Airtemp = ToNothingOrDouble(DataRow("AirTemperature"))
@@ -437,9 +437,9 @@ Namespace Alrevo.Import
 
                     For Each RecordDataRow In ImportDB.DBTable.Rows
                         If Imperial Then
-                            Depth = Calculations.ToMeter(ToNumericSng(RecordDataRow.Item("currentDepth")))
-                            Temp = Calculations.ToCelsius(ToNumericSng(RecordDataRow.Item("waterTemp")))
-                            FirstStop = Calculations.ToMeter(ToNumericInt(RecordDataRow.Item("firstStopDepth")))
+                            Depth = Calculations.Units.ToMeter(ToNumericSng(RecordDataRow.Item("currentDepth")))
+                            Temp = Calculations.Units.ToCelsius(ToNumericSng(RecordDataRow.Item("waterTemp")))
+                            FirstStop = Calculations.Units.ToMeter(ToNumericInt(RecordDataRow.Item("firstStopDepth")))
                         Else
                             Depth = ToNumericSng(RecordDataRow.Item("currentDepth"))
                             Temp = ToNumericSng(RecordDataRow.Item("waterTemp"))
@@ -463,22 +463,22 @@ Namespace Alrevo.Import
                                 ' the sensor values are not reset per record, such a sample
                                 ' repeats the last valid reading.
                                 If tmpInt < 4092 Then
-                                    AISensor1 = Calculations.ToBar(tmpInt)
+                                    AISensor1 = Calculations.Units.ToBar(tmpInt)
                                 End If
                                 tmpInt = ToNumericInt(RecordDataRow.Item("aiSensor1_PressurePSI"))
                                 If tmpInt < 4092 Then
-                                    AISensor2 = Calculations.ToBar(tmpInt)
+                                    AISensor2 = Calculations.Units.ToBar(tmpInt)
                                 End If
                             Else
                                 tmpInt = ToNumericInt(RecordDataRow.Item("aiSensor0_PressurePSI"))
                                 If tmpInt < 4092 Then
                                     ' The older format stores half the value, so raw 1500 is
                                     ' doubled to 3000 before conversion.
-                                    AISensor1 = Calculations.ToBar(tmpInt * 2)
+                                    AISensor1 = Calculations.Units.ToBar(tmpInt * 2)
                                 End If
                                 tmpInt = ToNumericInt(RecordDataRow.Item("aiSensor1_PressurePSI"))
                                 If tmpInt < 4092 Then
-                                    AISensor2 = Calculations.ToBar(tmpInt * 2)
+                                    AISensor2 = Calculations.Units.ToBar(tmpInt * 2)
                                 End If
                             End If
                         End If

@@ -431,7 +431,7 @@ Public Class SmartTrak
                     TempDive.Computer = "Smart PRO"
                     TempTuple = SmartShared.ProfileSmartPro(CType(DBRow("Profile"), Byte()))
                     TempDive.Profile = TempTuple.Profile(1)
-                    TempDive.Profile2 = TempTuple.Profile2
+                    TempDive.Profile2 = TempTuple.Profile(2)
                     TempDive.ProfileInt = 4
                 Case 17, 32785, 32793, 49177 ' Galileo...
                     TempDive.Computer = "Galileo SOL"
@@ -475,14 +475,14 @@ Public Class SmartTrak
                     End If
                     TempTuple = SmartShared.ProfileAladinNew(CType(DBRow("Profile"), Byte()))
                     TempDive.Profile = TempTuple.Profile(1)
-                    TempDive.Profile2 = TempTuple.Profile2
+                    TempDive.Profile2 = TempTuple.Profile(2)
                     TempDive.ProfileInt = 4
 
                 Case 1044498, 1044499 ' Aladin Prime
                     TempDive.Computer = "Aladin PRIME"
                     TempTuple = SmartShared.ProfileAladinNew(CType(DBRow("Profile"), Byte()))
                     TempDive.Profile = TempTuple.Profile(1)
-                    TempDive.Profile2 = TempTuple.Profile2
+                    TempDive.Profile2 = TempTuple.Profile(2)
                     TempDive.ProfileInt = 4
 
                 Case 19, 32787 ' XP10/Aladin TEC 2G
@@ -495,14 +495,14 @@ Public Class SmartTrak
                     End If
                     TempTuple = SmartShared.ProfileAladinNew(CType(DBRow("Profile"), Byte()))
                     TempDive.Profile = TempTuple.Profile(1)
-                    TempDive.Profile2 = TempTuple.Profile2
+                    TempDive.Profile2 = TempTuple.Profile(2)
                     TempDive.ProfileInt = 4
 
                 Case 20
                     TempDive.Computer = "Smart COM"
                     TempTuple = SmartShared.ProfileSmartCom(CType(DBRow("Profile"), Byte()))
                     TempDive.Profile = TempTuple.Profile(1)
-                    TempDive.Profile2 = TempTuple.Profile2
+                    TempDive.Profile2 = TempTuple.Profile(2)
                     TempDive.ProfileInt = 4
 
                 Case 21
@@ -517,8 +517,8 @@ Public Class SmartTrak
                     TempDive.Computer = "Smart TEC"
                     TempTuple = SmartShared.ProfileSmartTecZ(CType(DBRow("Profile"), Byte()))
                     TempDive.Profile = TempTuple.Profile(1)
-                    TempDive.Profile2 = TempTuple.Profile2
-                    TempDive.Profile3 = TempTuple.Profile3
+                    TempDive.Profile2 = TempTuple.Profile(2)
+                    TempDive.Profile3 = TempTuple.Profile(3)
                     TempDive.ProfileInt = 4
 
                 Case 28, &HF01C ' Aladin old (Uems), SmartZ, either new or old uses .Profile
@@ -543,7 +543,7 @@ Public Class SmartTrak
                         End If
                         TempTuple = SmartShared.ProfileSmartTecZ(CType(DBRow("Profile"), Byte()))
                         TempDive.Profile = TempTuple.Profile(1)
-                        TempDive.Profile2 = TempTuple.Profile2
+                        TempDive.Profile2 = TempTuple.Profile(2)
                         TempDive.ProfileInt = 4
                     End If
 

@@ -1574,7 +1574,7 @@ Public Class ProfileBuilder
         If Not m_TankIDs.Contains(0) Then m_TankIDs.Add(0)
     End Sub
 
-    Public Sub Append2(ByVal Temp As Single, ByVal Pres As Single, ByVal Tank As Integer, ByVal RBT As Integer)
+    Public Sub Append2(ByVal Temp As Single, ByVal Pres As Single, Optional ByVal Tank As Integer = 0, Optional ByVal RBT As Integer = 0)
 
         If Temp < 0 Then Temp = 0
         If Pres < 0 Then Pres = 0
