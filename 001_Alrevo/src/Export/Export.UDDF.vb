@@ -716,7 +716,7 @@ Public Class UDDF
                         If ProfileB.BookmarkList.Count > 0 Then
                             Dim bm As Logbook.Bookmark = ProfileB.BookmarkList.FirstOrDefault(Function(b) ProfileB.Interval * p >= b.Divetime)
                             If Not bm Is Nothing Then
-                                currentSample.setmarker = bm.Name
+                                currentSample.setmarker = bm.BookmarkText
                                 ProfileB.BookmarkList.Remove(bm)
                             End If
                         End If

@@ -319,7 +319,7 @@ Namespace Alrevo.Export
                             RaiseEvent ExportError(msg)
                         End Try
 
-                        For Each Command As String In SQLCommands
+                        For Each Command In SQLCommands
                             DB.SQLQuery(Command)
                             i += 1
                             BWorker.ReportProgress(CInt(i / SQLCommands.Count * 100), Common.lngDLL.LoadText(12033) + " " + i.ToString + "/" + SQLCommands.Count.ToString)

@@ -135,11 +135,11 @@ Public Class Divesoft
 						supplyType = GetValueFromBits(fld, 27, 30)
 						Select Case supplyType
 							Case 2, 3
-								Dive.SupplyType = eSupplyType.AirO2
+								Dive.SupplyType = eSupplyType.OC
 							Case 6, 7
 								Dive.SupplyType = eSupplyType.CCR
 							Case Else
-								Dive.SupplyType = eSupplyType.BO
+								Dive.SupplyType = eSupplyType.Bailout
 						End Select
 
 						fld = New BitArray(sr.ReadBytes(4))
@@ -153,7 +153,7 @@ Public Class Divesoft
 						sr.ReadInt16() 'Altitude?
 						' Both branches consume 5 bytes, so the CNS byte that follows is at the
 						' same offset.
-						If Dive.SupplyType = eSupplyType.BO Then
+						If Dive.SupplyType = eSupplyType.Bailout Then
 							sr.ReadBytes(5) 'BO:5x Byte
 
 

@@ -229,7 +229,7 @@ Namespace Alrevo.Import
                         For Each rowEvent In db.DBTable.Rows
                             strBookmark = GetBookmarkText(ToNumericInt(rowEvent("Type")))
                             If (strBookmark <> "") Then
-                                tempDive.BookmarkList.Add(New Bookmark(strBookmark, Bookmark.eBookmarkType.Points, ToNumericInt(rowEvent("MarkTime")) + tempDive.ProfileInt))
+                                tempDive.BookmarkList.Add(New Bookmark(strBookmark, Bookmark.eBookmarkType.Bookmark, ToNumericInt(rowEvent("MarkTime")) + tempDive.ProfileInt))
                             End If
                         Next
                     End If

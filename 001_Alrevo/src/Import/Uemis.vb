@@ -116,9 +116,9 @@ Public Class Uemis
                 ' Only the exact text "Seawater" means salt water; anything else, including a
                 ' missing value, is stored as fresh.
                 If sWater = "Seawater" Then
-                    newDive.Water = eWater.Salt
+                    newDive.Water = eWaterType.Salt
                 Else
-                    newDive.Water = eWater.Fresh
+                    newDive.Water = eWaterType.Fresh
                 End If
                 xmlNode = xmlSettings.SelectSingleNode("divespot")
                 newDive.Place = XML.GetXMLValue(xmlNode.SelectSingleNode("name"), XML.NodeType.TypeString)
