@@ -1,9 +1,291 @@
 ' Stand-in for DevExpress WPF, namespace DevExpress.Xpf.Charts: drawing charts is a renderer's work,
-' so the chart control holds the diagram, titles and legend it is given.
+' so the chart control holds the diagram, series, points, titles and legend it is given, and exports
+' an image of what WPF shows of it; no point is drawn or hit.
+Imports System.IO
+Imports System.Windows.Media.Imaging
+
 Namespace DevExpress.Xpf.Charts
+
+    Public Enum ChartAnimationMode
+        Disabled
+        OnLoad
+    End Enum
+
+    Public Enum AnimationAutoStartMode
+        PlayOnce
+        SetStartState
+    End Enum
+
+    Public Enum ScaleType
+        Qualitative
+        Numerical
+        DateTime
+        Auto
+    End Enum
+
+    Public Enum HorizontalPosition
+        LeftOutside
+        Left
+        Center
+        Right
+        RightOutside
+    End Enum
+
+    Public Enum Bar2DLabelPosition
+        Outside
+        Center
+    End Enum
+
+    Public Enum PrintSizeMode
+        None
+        Zoom
+        ProportionalZoom
+    End Enum
 
     Public Class ChartControl
         Inherits ContentControl
+        Implements DevExpress.Xpf.Printing.IPrintableControl
+
+        Public Property Diagram As Diagram
+        Public Property Legend As Legend
+        Public ReadOnly Property Titles As New List(Of Title)
+        Public Property AnimationMode As ChartAnimationMode
+        Public Property PrintOptions As ChartPrintOptions
+
+        ''' <summary>The series point under a position; nothing is drawn here, so none is found.</summary>
+        Public Function CalcHitInfo(p As Point) As ChartHitInfo
+            Return New ChartHitInfo
+        End Function
+
+        Public Sub ExportToImage(stream As Stream)
+            Dim encoder As New PngBitmapEncoder
+            Dim bmp As New RenderTargetBitmap(Math.Max(1, CInt(ActualWidth)), Math.Max(1, CInt(ActualHeight)), 96, 96, PixelFormats.Pbgra32)
+            bmp.Render(Me)
+            encoder.Frames.Add(BitmapFrame.Create(bmp))
+            encoder.Save(stream)
+        End Sub
+
+        Public Sub ExportToImage(fileName As String)
+            Using fs As New FileStream(fileName, FileMode.Create)
+                ExportToImage(fs)
+            End Using
+        End Sub
+    End Class
+
+    Public Class ChartHitInfo
+        Public Property SeriesPoint As SeriesPoint
+    End Class
+
+    Public Class ChartPrintOptions
+        Public Property SizeMode As PrintSizeMode
+    End Class
+
+    Public Class Legend
+        Public Property Visible As Boolean = True
+        Public Property HorizontalPosition As HorizontalPosition = HorizontalPosition.RightOutside
+    End Class
+
+    Public Class Title
+        Inherits ContentControl
+        Public Property Dock As Dock
+    End Class
+
+    Public MustInherit Class Diagram
+        Public ReadOnly Property Series As New List(Of Series)
+    End Class
+
+    Public Class SimpleDiagram2D
+        Inherits Diagram
+    End Class
+
+    Public Class Pane
+        Public Property MirrorHeight As Double
+        Public Property AxisXScrollBarOptions As New ScrollBarOptions
+    End Class
+
+    Public Class ScrollBarOptions
+        Public Property Visible As Boolean = True
+    End Class
+
+    Public Class NavigationOptions
+        Public Property UseKeyboard As Boolean
+        Public Property UseMouse As Boolean
+        Public Property UseScrollBars As Boolean
+        Public Property UseTouchDevice As Boolean
+        Public Property AxisXMaxZoomPercent As Double = 100
+    End Class
+
+    Public Class XYDiagram2D
+        Inherits Diagram
+        Public Property AxisX As AxisX2D
+        Public Property AxisY As AxisY2D
+        Public Property NavigationOptions As NavigationOptions
+        Public Property EnableAxisXNavigation As Boolean
+        Public ReadOnly Property ActualDefaultPane As New Pane
+        ''' <summary>The share of the X axis hidden by zooming, from 0 (all shown) to 1.</summary>
+        Public ReadOnly Property AxisXZoomRatio As Double
+        ''' <summary>Where the visible part of the X axis stands, in percent of the scroll range.</summary>
+        Public ReadOnly Property AxisXScrollPercent As Double
+
+        Public Sub SetAxisXZoomRatio(ratio As Double)
+            If EnableAxisXNavigation Then _AxisXZoomRatio = Math.Max(0, Math.Min(1, ratio))
+        End Sub
+
+        Public Sub ScrollAxisXTo(percent As Double)
+            If EnableAxisXNavigation Then _AxisXScrollPercent = Math.Max(0, Math.Min(100, percent))
+        End Sub
+    End Class
+
+    Public Class AxisTitle
+        Inherits ContentControl
+    End Class
+
+    Public Class Range
+        Public Property SideMarginsValue As Double
+    End Class
+
+    Public Class NumericScaleOptionsBase
+    End Class
+
+    Public Class ContinuousNumericScaleOptions
+        Inherits NumericScaleOptionsBase
+    End Class
+
+    Public MustInherit Class Axis2D
+        Public Property GridLinesVisible As Boolean
+        Public Property TickmarksMinorVisible As Boolean = True
+        Public Property Title As AxisTitle
+        Public Property NumericScaleOptions As NumericScaleOptionsBase
+        Public Property WholeRange As Range
+    End Class
+
+    Public Class AxisX2D
+        Inherits Axis2D
+    End Class
+
+    Public Class AxisY2D
+        Inherits Axis2D
+    End Class
+
+    Public Class SeriesLabel
+        Public Property TextPattern As String = "{V}"
+        Public Property Foreground As Brush
+        Friend Property Position As Bar2DLabelPosition
+    End Class
+
+    Public Class SeriesPoint
+        Public Property Argument As String
+        Public Property Value As Double
+        Public Property Series As Series
+
+        Public Sub New(argument As String, value As Double)
+            Me.Argument = argument
+            Me.Value = value
+        End Sub
+    End Class
+
+    ''' <summary>The points of a series; each point added knows its series.</summary>
+    Public Class SeriesPointCollection
+        Inherits Collections.ObjectModel.Collection(Of SeriesPoint)
+        Private ReadOnly Owner As Series
+
+        Friend Sub New(owner As Series)
+            Me.Owner = owner
+        End Sub
+
+        Protected Overrides Sub InsertItem(index As Integer, item As SeriesPoint)
+            item.Series = Owner
+            MyBase.InsertItem(index, item)
+        End Sub
+    End Class
+
+    Public MustInherit Class Series
+        Public Property Label As SeriesLabel
+        Public Property LegendTextPattern As String
+        Public Property ArgumentScaleType As ScaleType = ScaleType.Auto
+        Public Property AnimationAutoStartMode As AnimationAutoStartMode
+        Public Property DisplayName As String = ""
+        Public Property LabelsVisibility As Boolean
+        Public ReadOnly Property Points As SeriesPointCollection
+
+        Protected Sub New()
+            Points = New SeriesPointCollection(Me)
+        End Sub
+    End Class
+
+    Public Class LineSeries2D
+        Inherits Series
+        Public Property MarkerVisible As Boolean
+    End Class
+
+    Public Class AreaSeries2D
+        Inherits Series
+        Public Property MarkerVisible As Boolean
+        Public Property Transparency As Double
+    End Class
+
+    Public Class PieSeries2D
+        Inherits Series
+        Public Property HoleRadiusPercent As Double
+    End Class
+
+    Public Class BarSideBySideSeries2D
+        Inherits Series
+        Public Property Model As Bar2DModel
+
+        Public Shared Sub SetLabelPosition(label As SeriesLabel, position As Bar2DLabelPosition)
+            label.Position = position
+        End Sub
+    End Class
+
+    Public MustInherit Class Bar2DModel
+    End Class
+    Public Class BorderlessSimpleBar2DModel : Inherits Bar2DModel : End Class
+    Public Class SimpleBar2DModel : Inherits Bar2DModel : End Class
+    Public Class BorderlessGradientBar2DModel : Inherits Bar2DModel : End Class
+    Public Class GradientBar2DModel : Inherits Bar2DModel : End Class
+    Public Class TransparentBar2DModel : Inherits Bar2DModel : End Class
+    Public Class FlatBar2DModel : Inherits Bar2DModel : End Class
+    Public Class FlatGlassBar2DModel : Inherits Bar2DModel : End Class
+    Public Class OutsetBar2DModel : Inherits Bar2DModel : End Class
+    Public Class SteelColumnBar2DModel : Inherits Bar2DModel : End Class
+    Public Class GlassCylinderBar2DModel : Inherits Bar2DModel : End Class
+    Public Class Quasi3DBar2DModel : Inherits Bar2DModel : End Class
+
+End Namespace
+
+Namespace DevExpress.Xpf.Printing
+
+    ''' <summary>A control that can be printed through a PrintableControlLink.</summary>
+    Public Interface IPrintableControl
+    End Interface
+
+    Public Class PrintableControlLink
+        Public ReadOnly Property Control As IPrintableControl
+        Public ReadOnly Property Title As String
+
+        Public Sub New(control As IPrintableControl, title As String)
+            Me.Control = control
+            Me.Title = title
+        End Sub
+
+        Public Sub CreateDocument(buildPagesInBackground As Boolean)
+        End Sub
+    End Class
+
+    Public Class DocumentPreviewControl
+        Inherits ContentControl
+        Public Property DocumentSource As Object
+    End Class
+
+    ''' <summary>Shows the control a link prints.</summary>
+    Public Class DocumentPreviewWindow
+        Inherits Window
+        Public ReadOnly Property PreviewControl As New DocumentPreviewControl
+
+        Public Sub New()
+            Content = PreviewControl
+        End Sub
     End Class
 
 End Namespace
