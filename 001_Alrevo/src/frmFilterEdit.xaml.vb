@@ -246,7 +246,7 @@ Public Class frmFilterEdit
 
             cmbParameter.ItemsSource = Nothing
             ' The comparisons depend on the field, so the list is rebuilt for every field change.
-            cmbParameter.ItemsSource = GetParameterList(SearchField)
+            cmbParameter.ItemsSource = Logbook.Filter.GetParameterList(SearchField)
             ' Selecting the first comparison fires cmbParameter_SelectionChanged, which handles
             ' the second-value editors.
             cmbParameter.SelectedIndex = 0

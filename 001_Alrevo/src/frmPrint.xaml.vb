@@ -237,7 +237,7 @@ Class frmPrint
         lnkReport.ToolTip = Common.lngDLL.LoadText(15011) & ControlChars.CrLf & ReportFile
 
         ' Only logbook has the Duplex option
-        chkDuplex.IsEnabled = clsPrintLogbook(ReportFile)
+        chkDuplex.IsEnabled = clsPrintLogbook.DuplexAvailble(ReportFile)
         ' Unchecked whenever disabled, so PrintOptions never passes a stale duplex setting for a
         ' non-logbook report.
         If Not chkDuplex.IsEnabled Then chkDuplex.IsChecked = False
@@ -462,7 +462,7 @@ Class frmPrint
     Private Sub tbbTools_MenuItemClick(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles tbbTools.MenuItemClick
         Select Case DirectCast(sender, Windows.Controls.MenuItem).Tag.ToString
             Case "mnuDownload"
-                If Common.lngDLL.SelectedLanguage = Language.eLanguages.German Then
+                If Common.lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
                     Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(100))
                 Else
                     Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(101))

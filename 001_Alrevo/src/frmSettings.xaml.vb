@@ -313,7 +313,7 @@ Public Class frmSettings
         If Tools.SystemTools.RunsOnVista AndAlso Tools.SystemTools.AppIsThemed Then
             ' This only runs when themed. Otherwise the list is replaced by a single disabled
             ' "Classic" entry, and cmbTheme1_SelectionChanged does nothing on such systems.
-            cmbTheme1.SelectedIndex = GetString("Mainwindow", "Theme1", "0").ToNumericInt
+            cmbTheme1.SelectedIndex = ToNumericInt(GetString("Mainwindow", "Theme1", "0"))
         Else
             cmbTheme1.Items.Clear()
             cmbTheme1.Items.Add("Classic")
@@ -455,9 +455,9 @@ Public Class frmSettings
         txtProxyPassword.Text = GetString("Sync", "ProxyPassword", "")
 
         ' Logbook
-        chkLogShowUnlinked.IsChecked = CBool(GetString("Logbook", "ShowUnlinked", "1").ToBoolean)
-        chkLogShowDefault.IsChecked = CBool(GetString("Logbook", "ShowDefault", "1").ToBoolean)
-        chkLogHideEquipment.IsChecked = CBool(GetString("Logbook", "HideInactiveEquip", "0").ToBoolean)
+        chkLogShowUnlinked.IsChecked = CBool(ToBoolean(GetString("Logbook", "ShowUnlinked", "1")))
+        chkLogShowDefault.IsChecked = CBool(ToBoolean(GetString("Logbook", "ShowDefault", "1")))
+        chkLogHideEquipment.IsChecked = CBool(ToBoolean(GetString("Logbook", "HideInactiveEquip", "0")))
         ' A positive interval in days means the reminder is on.
         chkLogRevision.IsChecked = CType(IIf(EquipmentNotification > 0, True, False), Boolean?)
         If chkLogRevision.IsChecked = True Then lnkLogRevision.Visibility = Visibility.Visible
@@ -493,7 +493,7 @@ Public Class frmSettings
 
         ' A stored SortDesc of "1" selects item 0, and SaveDiveList writes "1" exactly when item 0
         ' is selected. Both places must change together.
-        If GetString("Logbook\DiveList", "SortDesc", "0").ToBoolean Then
+        If ToBoolean(GetString("Logbook\DiveList", "SortDesc", "0")) Then
             cmbSortOrder.SelectedIndex = 0
         Else
             cmbSortOrder.SelectedIndex = 1
@@ -588,7 +588,7 @@ Public Class frmSettings
         SaveString("Logbook\DiveList", "Columns", c)
 
         ' Item 0 is saved as "1". See LoadDiveList for the reverse mapping.
-        SaveString("Logbook\DiveList", "SortDesc", (cmbSortOrder.SelectedIndex = 0).ToBooleanString("1", "0"))
+        SaveString("Logbook\DiveList", "SortDesc", ToBooleanString(cmbSortOrder.SelectedIndex = 0, "1", "0"))
 
     End Sub
 
@@ -603,11 +603,11 @@ Public Class frmSettings
         ' Units
         SaveString("Start", "UnitSpeed", cmbUnitSpeed.SelectedIndex.ToString)
         ' LangItem.ToString returns the language name, so that name is what gets stored.
-        SaveString("Start", "UnitFeet", optUnitFeet2.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Start", "UnitPsi", optUnitPsi2.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Start", "UnitLbs", optUnitLbs2.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Start", "UnitFahrenh", optUnitFahrenh2.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Start", "UnitCuft", optUnitCuft2.IsChecked.ToBooleanString("1", "0"))
+        SaveString("Start", "UnitFeet", ToBooleanString(optUnitFeet2.IsChecked, "1", "0"))
+        SaveString("Start", "UnitPsi", ToBooleanString(optUnitPsi2.IsChecked, "1", "0"))
+        SaveString("Start", "UnitLbs", ToBooleanString(optUnitLbs2.IsChecked, "1", "0"))
+        SaveString("Start", "UnitFahrenh", ToBooleanString(optUnitFahrenh2.IsChecked, "1", "0"))
+        SaveString("Start", "UnitCuft", ToBooleanString(optUnitCuft2.IsChecked, "1", "0"))
 
         ' Darstellung
         SaveString("Mainwindow", "Theme1", cmbTheme1.SelectedIndex.ToString)
@@ -671,12 +671,12 @@ Public Class frmSettings
         SaveString("Sync", "ProxyPassword", txtProxyPassword.Text)
 
         ' Logbook
-        SaveString("Logbook", "ShowUnlinked", chkLogShowUnlinked.IsChecked.ToBooleanString("1", "0"))
+        SaveString("Logbook", "ShowUnlinked", ToBooleanString(chkLogShowUnlinked.IsChecked, "1", "0"))
         ' Booleans are stored as "1" and "0".
-        SaveString("Logbook", "ShowDefault", chkLogShowDefault.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Logbook", "HideInactiveEquip", chkLogHideEquipment.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Logbook", "UseRelativePath", chkLogRelativePath.IsChecked.ToBooleanString("1", "0"))
-        SaveString("Logbook", "DiveTimeSeconds", chkDiveTimeSeconds.IsChecked.ToBooleanString("1", "0"))
+        SaveString("Logbook", "ShowDefault", ToBooleanString(chkLogShowDefault.IsChecked, "1", "0"))
+        SaveString("Logbook", "HideInactiveEquip", ToBooleanString(chkLogHideEquipment.IsChecked, "1", "0"))
+        SaveString("Logbook", "UseRelativePath", ToBooleanString(chkLogRelativePath.IsChecked, "1", "0"))
+        SaveString("Logbook", "DiveTimeSeconds", ToBooleanString(chkDiveTimeSeconds.IsChecked, "1", "0"))
 
         ' Dive list
         SaveDiveList()
@@ -1187,7 +1187,7 @@ Public Class frmSettings
             If rDlg.ShowDialog = True Then
                 s = rDlg.txtInput.Text
                 ' Only a positive whole number of days is accepted.
-                If IsNumeric(s) AndAlso s.ToNumericInt > 0 Then
+                If IsNumeric(s) AndAlso ToNumericInt(s) > 0 Then
                     v = CType(s, Integer)
                     If v < 0 Then v = -v
                     SaveString("Start", "EquipWarn", v.ToString)

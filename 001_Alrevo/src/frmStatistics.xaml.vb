@@ -46,7 +46,7 @@ Public Class frmStatistics
 
   Private Sub frmStatistics_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
     ' Set window background
-    Tools.SetWindowBackground(Me)
+    Tools.SystemTools.SetWindowBackground(Me)
 
     ' Children 0 to 5 are the general buttons and 6 is the separator, so from 7 on are the
     ' chart-only controls. They stay hidden until a chart page is selected.
@@ -76,7 +76,7 @@ Public Class frmStatistics
   ''' </summary>
   Private Sub frmStatistics_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     ' Get Windows Size and Position
-    Tools.GetWindowSize(Me, WindowState.Normal, New Size(866, 591), Tools.GetCenterParent(Common.MainForm, Me))
+    Tools.SystemTools.GetWindowSize(Me, WindowState.Normal, New Size(866, 591), Tools.SystemTools.GetCenterParent(Common.MainForm, Me))
 
     MeIsOpen = True
 
@@ -124,7 +124,7 @@ Public Class frmStatistics
 
       Settings.SaveConfigFile(clsChartSettings, GetType(ChartSettingsCollection), "StatisticSettings60.xml")
 
-      Tools.SetWindowSize(Me)
+      Tools.SystemTools.SetWindowSize(Me)
 
       Common.MainForm.Focus()
     End If
@@ -447,27 +447,27 @@ Public Class frmStatistics
   Private Sub LoadMenu()
 
     lstNav.Items.Clear()
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/General.png"), Common.lngDLL.LoadText(11008)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Years.png"), Common.lngDLL.LoadText(11001)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Month.png"), Common.lngDLL.LoadText(11002)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Depth.png"), Common.lngDLL.LoadText(11003)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Divetime.png"), Common.lngDLL.LoadText(11004)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Entrytime.png"), Common.lngDLL.LoadText(11005)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Temperature.png"), Common.lngDLL.LoadText(11007)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Divetype.png"), Common.lngDLL.LoadText(11006)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Visibility.png"), Common.lngDLL.LoadText(11087)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Watertype.png"), Common.lngDLL.LoadText(11088)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Entrytype.png"), Common.lngDLL.LoadText(11089)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Deco.png"), Common.lngDLL.LoadText(11090)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Repetive.png"), Common.lngDLL.LoadText(11091)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/SupplyType.png"), Common.lngDLL.LoadText(11113)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Gas.png"), Common.lngDLL.LoadText(11117)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Depth.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(18511)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Divetime.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(18510)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Airusage.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(11075)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Dives-SAC.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(18160)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Temp.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(1207)))
-    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.GetImageFromResource("Statistics/Images/Sidebar/Month-Overall.png"), Common.lngDLL.LoadText(11082)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/General.png"), Common.lngDLL.LoadText(11008)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Years.png"), Common.lngDLL.LoadText(11001)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Month.png"), Common.lngDLL.LoadText(11002)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Depth.png"), Common.lngDLL.LoadText(11003)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Divetime.png"), Common.lngDLL.LoadText(11004)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Entrytime.png"), Common.lngDLL.LoadText(11005)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Temperature.png"), Common.lngDLL.LoadText(11007)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Divetype.png"), Common.lngDLL.LoadText(11006)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Visibility.png"), Common.lngDLL.LoadText(11087)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Watertype.png"), Common.lngDLL.LoadText(11088)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Entrytype.png"), Common.lngDLL.LoadText(11089)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Deco.png"), Common.lngDLL.LoadText(11090)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Repetive.png"), Common.lngDLL.LoadText(11091)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/SupplyType.png"), Common.lngDLL.LoadText(11113)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Gas.png"), Common.lngDLL.LoadText(11117)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Depth.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(18511)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Divetime.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(18510)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Airusage.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(11075)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Dives-SAC.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(18160)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Dives-Temp.png"), Common.lngDLL.LoadText(2114) & " / " & Common.lngDLL.LoadText(1207)))
+    lstNav.Items.Add(New Controls.NavListBoxItem(Tools.SystemTools.GetImageFromResource("Statistics/Images/Sidebar/Month-Overall.png"), Common.lngDLL.LoadText(11082)))
 
   End Sub
   Private Sub Translate()
@@ -484,7 +484,7 @@ Public Class frmStatistics
     tbbCopy.ToolTip = lngDLL.LoadText(18096)
     tbbOffset.ToolTip = lngDLL.LoadText(11106)
     ' The tooltip names F5, which frmStatistics_KeyUp handles.
-    tbbRefresh.ToolTip = Tools.GetShortcutString(lngDLL.LoadText(5203), System.Windows.Forms.Shortcut.F5)
+    tbbRefresh.ToolTip = Tools.SystemTools.GetShortcutString(lngDLL.LoadText(5203), System.Windows.Forms.Shortcut.F5)
     tbbFilter.ToolTip = lngDLL.LoadText(21121, True)
     ' Chart Toolbar
     tbbChartTypeBar.ToolTip = lngDLL.LoadText(11062)
@@ -852,7 +852,7 @@ Public Class frmStatistics
 
     Dim dlgOffset As New frmTaskDialog
     dlgOffset.Title = Common.lngDLL.LoadText(11106)
-    dlgOffset.picIcon.Source = Tools.GetImageFromResource("Logbook/Images/Ribbon/Time32x32.png")
+    dlgOffset.picIcon.Source = Tools.SystemTools.GetImageFromResource("Logbook/Images/Ribbon/Time32x32.png")
     dlgOffset.lblHeader.Text = Common.lngDLL.LoadText(11106)
     dlgOffset.lblMessage.Text = Common.lngDLL.LoadText(11107)
     dlgOffset.txtInput.Text = Converter.Format.ToNumericString(Common.LogDB.SQLScalar("SELECT First(DivetimeOffset) AS Offset FROM DBInfo", -1))
@@ -878,7 +878,7 @@ Public Class frmStatistics
 
     ' Only one filter dialog is open at a time. It is modeless and owned by this window, and it
     ' reports changes through FilterChanged.
-    If Not Tools.FormIsOpen(FilterDlg) Then
+    If Not Tools.SystemTools.FormIsOpen(FilterDlg) Then
       FilterDlg = New frmFilter("Logbook")
       FilterDlg.ShowResults = True
       FilterDlg.Results = clsStats.GetDiveCount()
