@@ -28,6 +28,8 @@ Namespace Alrevo
         Public StartupCommand As String = ""
         Public NotificationCommand As String = ""
         Public NotificationID As Integer
+        ' The tag of the toast that lists the equipment due for service (Logbook.Equipment).
+        Public Const EquipmentNotificationTag As String = "EquipmentNotification"
 
         ' Program folder and per-user data folder, each with a trailing separator.
         Public ReadOnly AppPath As String = AppDomain.CurrentDomain.BaseDirectory

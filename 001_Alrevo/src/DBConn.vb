@@ -675,7 +675,7 @@ Public Class DBConn
             Case Else
                 ' SqlClient takes named parameters only: each ? becomes @p0, @p1, ...
                 Dim n As Integer = -1
-                Command = New SqlCommand(Text.RegularExpressions.Regex.Replace(SQLstr, "\?", Function(m) "@p" & Threading.Interlocked.Increment(n)), m_ConnSql)
+                Command = New SqlCommand(Text.RegularExpressions.Regex.Replace(SQLstr, "\?", Function(m) "@p" & System.Threading.Interlocked.Increment(n)), m_ConnSql)
         End Select
         For i As Integer = 0 To Values.Length - 1
             Dim Param As IDbDataParameter = Command.CreateParameter()
