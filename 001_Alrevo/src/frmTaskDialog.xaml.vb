@@ -23,7 +23,7 @@ Public Class frmTaskDialog
         Dim lng As Language
 
         ' Falls back to the Information icon only when the caller has not set one.
-        If picIcon.Source Is Nothing Then picIcon.Source = Tools.SystemTools.GetSystemIcon(Drawing.SystemIcons.Information)
+        If picIcon.Source Is Nothing Then picIcon.Source = Tools.SystemTools.GetSystemIcon(System.Drawing.SystemIcons.Information)
 
         lng = lngDLL
         Select Case m_Buttons
