@@ -27,7 +27,7 @@ Public Class ConverterTests
 
     <Fact>
     Public Sub ExitTimeCrossesMidnight()
-        Assert.Equal(New Date(2020, 1, 2, 0, 15, 30), Converter.DateTime.GetExitTime(New Date(2020, 1, 1), New Date(1, 1, 1, 23, 30, 0), 45.5))
+        Assert.Equal(New Date(2020, 1, 2, 0, 15, 30), Converter.DateTimeCalc.GetExitTime(New Date(2020, 1, 1), New Date(1, 1, 1, 23, 30, 0), 45.5))
     End Sub
 
     <Fact>
