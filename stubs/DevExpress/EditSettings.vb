@@ -55,22 +55,39 @@ Namespace DevExpress.Xpf.Editors.Settings
         Inherits TextEditSettings
 
         Public Property MemoTextWrapping As TextWrapping = TextWrapping.NoWrap
+        Public Property MemoAcceptsReturn As Boolean = True
+        Public Property MemoAcceptsTab As Boolean
+        Public Property MemoHorizontalScrollBarVisibility As ScrollBarVisibility = ScrollBarVisibility.Auto
+        Public Property MemoVerticalScrollBarVisibility As ScrollBarVisibility = ScrollBarVisibility.Auto
+        Public Property ShowIcon As Boolean = True
+        Public Property PopupWidth As Double = 250
+        Public Property PopupHeight As Double = 150
 
+        ''' <summary>A text box of several lines, up to PopupHeight high.</summary>
         Public Overrides Function CreateEditor() As FrameworkElement
-            Return New TextEdit With {.AcceptsReturn = True, .TextWrapping = MemoTextWrapping, .MinWidth = 80}
+            Return New TextEdit With {.AcceptsReturn = MemoAcceptsReturn, .AcceptsTab = MemoAcceptsTab, .TextWrapping = MemoTextWrapping, .MinWidth = 80, .MaxHeight = PopupHeight,
+                .HorizontalScrollBarVisibility = MemoHorizontalScrollBarVisibility, .VerticalScrollBarVisibility = MemoVerticalScrollBarVisibility}
         End Function
     End Class
 
     Public Class DateEditSettings
         Inherits TextEditSettings
 
+        ''' <summary>A time mask ("t", "T") edits the time as text, any other the date in a date picker.</summary>
+        Private ReadOnly Property IsTime As Boolean
+            Get
+                Return Mask = "t" OrElse Mask = "T"
+            End Get
+        End Property
+
         Public Overrides ReadOnly Property ValueProperty As DependencyProperty
             Get
-                Return DateEdit.EditValueProperty
+                Return If(IsTime, TextEdit.EditValueProperty, DateEdit.EditValueProperty)
             End Get
         End Property
 
         Public Overrides Function CreateEditor() As FrameworkElement
+            If IsTime Then Return New TextEdit With {.MaskType = MaskType.DateTime, .Mask = Mask, .MaskUseAsDisplayFormat = MaskUseAsDisplayFormat, .MinWidth = 60}
             Return New DateEdit With {.Mask = Mask, .MaskUseAsDisplayFormat = MaskUseAsDisplayFormat}
         End Function
     End Class
