@@ -222,7 +222,7 @@ Namespace Alrevo.Export
                                         If Table = "Logbook" AndAlso Common.LogDB.DBTable.Columns(i).ColumnName = "Comments" AndAlso RTF2Plaintext Then
                                             Value = Format.ToNormalString(NewRow(i))
                                             Value = RTF.ToText(Value)
-                                            Value = HTML.TextToHTML(Value)
+                                            Value = Converter.HTML.TextToHTML(Value)
                                             Command.Append("'" & Value & "'")
                                         ElseIf Common.LogDB.DBTable.Columns(i).ColumnName = "Lat" OrElse Common.LogDB.DBTable.Columns(i).ColumnName = "Lon" Then
                                             If IsNull(NewRow(i)) Then
@@ -235,7 +235,7 @@ Namespace Alrevo.Export
                                                 Dim path As String = PathReplace(ToNormalString(NewRow(i)))
                                                 Command.Append("'" & path.Replace("'", "''") & "'")
                                             Else
-                                                Command.Append("'" & HTML.TextToHTML(NewRow(i)) & "'")
+                                                Command.Append("'" & Converter.HTML.TextToHTML(NewRow(i)) & "'")
                                             End If
                                         End If
                                     Case Else
@@ -244,7 +244,7 @@ Namespace Alrevo.Export
                                             Command.Append("'" & guid.ToString("D").ToUpper & "'")
 
                                         Else
-                                            Command.Append("'" & HTML.TextToHTML(NewRow(i)) & "'")
+                                            Command.Append("'" & Converter.HTML.TextToHTML(NewRow(i)) & "'")
                                         End If
                                 End Select
                                 If i < Common.LogDB.DBTable.Columns.Count - 1 Then Command.Append(", ")
@@ -329,7 +329,7 @@ Namespace Alrevo.Export
                     Case eUploadType.PostString
                         Dim Data As StringWriter = New StringWriter
                         Dim SendString As WebClient = New WebClient
-                        For Each Command In SQLCommands
+                        For Each Command As String In SQLCommands
                             Data.WriteLine(Command)
                         Next
                         Try
@@ -352,7 +352,7 @@ Namespace Alrevo.Export
                 Dim Writer As StreamWriter
                 If Encoding = eEncoding.UTF8 Then Writer = New StreamWriter(ExportFile, False, System.Text.Encoding.UTF8) Else Writer = New StreamWriter(ExportFile, False, System.Text.Encoding.Default)
 
-                For Each Command In SQLCommands
+                For Each Command As String In SQLCommands
                     Writer.WriteLine(Command)
                 Next
                 Writer.Close()
@@ -402,7 +402,7 @@ Namespace Alrevo.Export
                 Dim zf As ZipFile
                 zf = New ZipFile(DumpFile)
                 Import = Tools.File.PathOnly(DumpFile) + zf.Entries.First.FileName
-                zf.Extract(zf.Entries.First.FileName)
+                zf.Entries.First.Extract(Tools.File.PathOnly(DumpFile), ExtractExistingFileAction.OverwriteSilently)
             Else
                 Import = DumpFile
             End If
