@@ -1,19 +1,12 @@
 ' Stand-in for DevExpress WPF, namespace DevExpress.Xpf.Charts: drawing charts is a renderer's work.
 ' The chart control holds the diagram, series, titles and legend it is given and lists the points of
 ' its series as text; a point of that list is what CalcHitInfo finds, and ExportToImage saves what it shows.
-' Stand-in for DevExpress WPF, namespace DevExpress.Xpf.Charts: drawing charts is a renderer's work,
-' so the chart control holds the diagram, series, points, titles and legend it is given, and exports
-' an image of what WPF shows of it; no point is drawn or hit.
 Imports System.IO
 Imports System.Windows.Media.Imaging
 
 Namespace DevExpress.Xpf.Charts
 
     Public Enum ChartAnimationMode
-        None
-        OnLoad
-    End Enum
-
         Disabled
         OnLoad
     End Enum
@@ -43,243 +36,23 @@ Namespace DevExpress.Xpf.Charts
         Center
     End Enum
 
-    Public Enum ScaleType
-        Qualitative
-        Numerical
-        DateTime
-        Auto
-    End Enum
-
-    Public Enum AnimationAutoStartMode
-        PlayOnce
-        SetStartState
-        PlayOnLoad
-    End Enum
-
     Public Enum PrintSizeMode
         None
         Zoom
         ProportionalZoom
     End Enum
 
-    Public Class Title
-        Public Property Content As Object
-        Public Property Dock As Dock
-    End Class
-
-    Public Class Legend
-        Public Property Visible As Boolean = True
-        Public Property HorizontalPosition As HorizontalPosition
-    End Class
-
-    Public Class AxisTitle
-        Public Property Content As Object
-    End Class
-
-    Public Class Range
-        Public Property SideMarginsValue As Double
-    End Class
-
-    Public Class ContinuousNumericScaleOptions
-    End Class
-
-    Public Class ScrollBarOptions
-        Public Property Visible As Boolean = True
-    End Class
-
-    Public Class ChartPrintOptions
-        Public Property SizeMode As PrintSizeMode
-    End Class
-
-    Public Class NavigationOptions
-        Public Property UseKeyboard As Boolean
-        Public Property UseMouse As Boolean
-        Public Property UseScrollBars As Boolean
-        Public Property UseTouchDevice As Boolean
-        Public Property AxisXMaxZoomPercent As Double
-    End Class
-
-    Public Class Axis2D
-        Public Property GridLinesVisible As Boolean
-        Public Property TickmarksMinorVisible As Boolean
-        Public Property Title As AxisTitle
-        Public Property NumericScaleOptions As ContinuousNumericScaleOptions
-        Public Property WholeRange As Range
-    End Class
-
-    Public Class AxisX2D
-        Inherits Axis2D
-    End Class
-
-    Public Class AxisY2D
-        Inherits Axis2D
-    End Class
-
-    Public Class Pane
-        Public Property MirrorHeight As Double
-        Public Property AxisXScrollBarOptions As New ScrollBarOptions
-    End Class
-
-    Public Class SeriesLabel
-        Public Property TextPattern As String
-        Public Property Foreground As Brush
-    End Class
-
-    Public Class SeriesPoint
-        Public ReadOnly Property Argument As String
-        Public ReadOnly Property Value As Double
-        Public Property Series As Series
-
-        Public Sub New(argument As String, value As Double)
-            Me.Argument = argument
-            Me.Value = value
-        End Sub
-
-        Public Overrides Function ToString() As String
-            Return String.Format("{0}: {1}: {2}", Series?.DisplayName, Argument, Value)
-        End Function
-    End Class
-
-    Public Class Series
-        Public Property DisplayName As String
-        Public Property Label As SeriesLabel
-        Public Property LabelsVisibility As Boolean
-        Public Property LegendTextPattern As String
-        Public Property ArgumentScaleType As ScaleType
-        Public Property AnimationAutoStartMode As AnimationAutoStartMode
-        Public ReadOnly Property Points As New ObjectModel.ObservableCollection(Of SeriesPoint)
-
-        Public Sub New()
-            AddHandler Points.CollectionChanged, Sub(sender, e) If e.NewItems IsNot Nothing Then e.NewItems.OfType(Of SeriesPoint).ToList().ForEach(Sub(p) p.Series = Me)
-        End Sub
-    End Class
-
-    Public Class AreaSeries2D
-        Inherits Series
-
-        Public Property Transparency As Double
-        Public Property MarkerVisible As Boolean
-    End Class
-
-    Public Class LineSeries2D
-        Inherits Series
-
-        Public Property MarkerVisible As Boolean
-    End Class
-
-    Public Class PieSeries2D
-        Inherits Series
-
-        Public Property HoleRadiusPercent As Double
-    End Class
-
-    Public Class BarSideBySideSeries2D
-        Inherits Series
-
-        Private Shared ReadOnly LabelPositions As New Runtime.CompilerServices.ConditionalWeakTable(Of SeriesLabel, Object)
-
-        Public Property Model As Bar2DModel
-
-        Public Shared Sub SetLabelPosition(label As SeriesLabel, position As Bar2DLabelPosition)
-            LabelPositions.Remove(label)
-            LabelPositions.Add(label, position)
-        End Sub
-    End Class
-
-    Public MustInherit Class Bar2DModel
-    End Class
-
-    Public Class BorderlessSimpleBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class SimpleBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class BorderlessGradientBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class GradientBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class TransparentBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class FlatBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class FlatGlassBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class OutsetBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class SteelColumnBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class GlassCylinderBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public Class Quasi3DBar2DModel
-        Inherits Bar2DModel
-    End Class
-
-    Public MustInherit Class Diagram
-        Public ReadOnly Property Series As New ObjectModel.ObservableCollection(Of Series)
-    End Class
-
-    Public Class SimpleDiagram2D
-        Inherits Diagram
-    End Class
-
-    Public Class XYDiagram2D
-        Inherits Diagram
-
-        Public Property AxisX As AxisX2D
-        Public Property AxisY As AxisY2D
-        Public Property NavigationOptions As NavigationOptions
-        Public Property EnableAxisXNavigation As Boolean
-        Public ReadOnly Property ActualDefaultPane As New Pane
-        Public ReadOnly Property AxisXZoomRatio As Double
-        Public ReadOnly Property AxisXScrollPercent As Double
-
-        Public Sub SetAxisXZoomRatio(ratio As Double)
-            _AxisXZoomRatio = ratio
-        End Sub
-
-        Public Sub ScrollAxisXTo(percent As Double)
-            _AxisXScrollPercent = percent
-        End Sub
-    End Class
-
-    Public Class ChartHitInfo
-        Public ReadOnly Property SeriesPoint As SeriesPoint
-
-        Public Sub New(point As SeriesPoint)
-            SeriesPoint = point
-        End Sub
-    End Class
-
     ''' <summary>Holds a diagram and shows its title and the points of its series as a list.</summary>
     Public Class ChartControl
         Inherits ContentControl
-        Implements Printing.IPrintableControl
+        Implements DevExpress.Xpf.Printing.IPrintableControl
 
         Private ReadOnly TitleText As New TextBlock With {.FontWeight = FontWeights.Bold, .Margin = New Thickness(4)}
         Private ReadOnly PointList As New ItemsControl
         Private DiagramValue As Diagram
 
+        Public Property Legend As Legend
         Public ReadOnly Property Titles As New List(Of Title)
-        Public Property Legend As New Legend
         Public Property AnimationMode As ChartAnimationMode
         Public Property PrintOptions As ChartPrintOptions
 
@@ -311,40 +84,10 @@ Namespace DevExpress.Xpf.Charts
             PointList.ItemsSource = If(DiagramValue Is Nothing, Nothing, DiagramValue.Series.SelectMany(Function(s) s.Points).ToList())
         End Sub
 
-        ''' <summary>The series point shown at that place, if any.</summary>
-        Public Function CalcHitInfo(point As Point) As ChartHitInfo
-            Dim element = TryCast(InputHitTest(point), FrameworkElement)
-            Return New ChartHitInfo(If(element Is Nothing, Nothing, TryCast(element.DataContext, SeriesPoint)))
-        End Function
-
-        ''' <summary>Saves what the control shows as a PNG picture.</summary>
-        Public Sub ExportToImage(stream As Stream)
-            Dim bitmap As New RenderTargetBitmap(Math.Max(1, CInt(ActualWidth)), Math.Max(1, CInt(ActualHeight)), 96, 96, PixelFormats.Pbgra32)
-            bitmap.Render(Me)
-            Dim encoder As New PngBitmapEncoder
-            encoder.Frames.Add(BitmapFrame.Create(bitmap))
-            encoder.Save(stream)
-            stream.Position = 0
-        End Sub
-
-        Public Sub ExportToImage(fileName As String)
-            Using file = IO.File.Create(fileName)
-                ExportToImage(file)
-            End Using
-        End Sub
-    Public Class ChartControl
-        Inherits ContentControl
-        Implements DevExpress.Xpf.Printing.IPrintableControl
-
-        Public Property Diagram As Diagram
-        Public Property Legend As Legend
-        Public ReadOnly Property Titles As New List(Of Title)
-        Public Property AnimationMode As ChartAnimationMode
-        Public Property PrintOptions As ChartPrintOptions
-
-        ''' <summary>The series point under a position; nothing is drawn here, so none is found.</summary>
+        ''' <summary>The series point shown at that place in the list, if any.</summary>
         Public Function CalcHitInfo(p As Point) As ChartHitInfo
-            Return New ChartHitInfo
+            Dim element = TryCast(InputHitTest(p), FrameworkElement)
+            Return New ChartHitInfo With {.SeriesPoint = If(element Is Nothing, Nothing, TryCast(element.DataContext, SeriesPoint))}
         End Function
 
         Public Sub ExportToImage(stream As Stream)
@@ -353,6 +96,7 @@ Namespace DevExpress.Xpf.Charts
             bmp.Render(Me)
             encoder.Frames.Add(BitmapFrame.Create(bmp))
             encoder.Save(stream)
+            stream.Position = 0
         End Sub
 
         Public Sub ExportToImage(fileName As String)
@@ -472,6 +216,10 @@ Namespace DevExpress.Xpf.Charts
             Me.Argument = argument
             Me.Value = value
         End Sub
+
+        Public Overrides Function ToString() As String
+            Return String.Format("{0}: {1}: {2}", Series?.DisplayName, Argument, Value)
+        End Function
     End Class
 
     ''' <summary>The points of a series; each point added knows its series.</summary>
@@ -541,41 +289,5 @@ Namespace DevExpress.Xpf.Charts
     Public Class SteelColumnBar2DModel : Inherits Bar2DModel : End Class
     Public Class GlassCylinderBar2DModel : Inherits Bar2DModel : End Class
     Public Class Quasi3DBar2DModel : Inherits Bar2DModel : End Class
-
-End Namespace
-
-Namespace DevExpress.Xpf.Printing
-
-    ''' <summary>A control that can be printed through a PrintableControlLink.</summary>
-    Public Interface IPrintableControl
-    End Interface
-
-    Public Class PrintableControlLink
-        Public ReadOnly Property Control As IPrintableControl
-        Public ReadOnly Property Title As String
-
-        Public Sub New(control As IPrintableControl, title As String)
-            Me.Control = control
-            Me.Title = title
-        End Sub
-
-        Public Sub CreateDocument(buildPagesInBackground As Boolean)
-        End Sub
-    End Class
-
-    Public Class DocumentPreviewControl
-        Inherits ContentControl
-        Public Property DocumentSource As Object
-    End Class
-
-    ''' <summary>Shows the control a link prints.</summary>
-    Public Class DocumentPreviewWindow
-        Inherits Window
-        Public ReadOnly Property PreviewControl As New DocumentPreviewControl
-
-        Public Sub New()
-            Content = PreviewControl
-        End Sub
-    End Class
 
 End Namespace

@@ -1,7 +1,6 @@
-' Stand-in for DevExpress WPF printing (namespace DevExpress.Xpf.Printing) and the PDF processor
-' (namespace DevExpress.Pdf): laying out documents and drawing PDF pages is a renderer's work. The
-' preview window shows the control as it is on screen and prints it through the WPF print dialog; a
-' PDF's page is given as a blank page.
+' Stand-in for DevExpress WPF printing (namespace DevExpress.Xpf.Printing): laying out documents is a
+' renderer's work. The preview window shows the control as it is on screen and prints it through the
+' WPF print dialog.
 Imports System.Windows.Media.Imaging
 
 Namespace DevExpress.Xpf.Printing
@@ -75,35 +74,6 @@ Namespace DevExpress.Xpf.Printing
                                    PreviewControl.Refresh()
                                    Title = PreviewControl.DocumentSource?.Title
                                End Sub
-        End Sub
-    End Class
-
-End Namespace
-
-Namespace DevExpress.Pdf
-
-    ''' <summary>Opens a PDF file; its pages are given as blank pages of the A4 aspect.</summary>
-    Public Class PdfDocumentProcessor
-        Implements IDisposable
-
-        Public Sub LoadDocument(path As String)
-            Dim head(4) As Byte
-            Using file = IO.File.OpenRead(path)
-                file.Read(head, 0, head.Length)
-            End Using
-            If Text.Encoding.ASCII.GetString(head) <> "%PDF-" Then Throw New IO.InvalidDataException(path & " is not a PDF file")
-        End Sub
-
-        ''' <summary>A blank page whose longer edge is largestEdgeLength pixels.</summary>
-        Public Function CreateBitmap(pageNumber As Integer, largestEdgeLength As Integer) As System.Drawing.Bitmap
-            Dim page As New System.Drawing.Bitmap(Math.Max(1, CInt(largestEdgeLength / Math.Sqrt(2))), Math.Max(1, largestEdgeLength))
-            Using g = System.Drawing.Graphics.FromImage(page)
-                g.Clear(System.Drawing.Color.White)
-            End Using
-            Return page
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
