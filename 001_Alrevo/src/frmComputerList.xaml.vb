@@ -115,7 +115,7 @@ Public Class frmComputerList
     End Sub
 
     Private Sub Device_MouseLeftButtonUp(sender As Object, e As Input.MouseButtonEventArgs)
-        Dim ClickedDevice As Device = CType(CType(sender, Controls.Border).DataContext, Device)
+        Dim ClickedDevice As Device = CType(CType(sender, System.Windows.Controls.Border).DataContext, Device)
         Dim NewDevice As New frmTaskDialog
         Dim Result As Boolean?
 

@@ -306,7 +306,7 @@ Partial Public Class frmDownload
         Dim DeviceInfo As Downloader.Device = cmbDevice.SelectedItem
         If DeviceInfo.Transports IsNot Nothing Then
             For Each Transport As Downloader.Transport In DeviceInfo.Transports
-                Select Case Transport.ji
+                Select Case Transport.Transport
                     Case Downloader.dc_transport_t.DC_TRANSPORT_SERIAL
                         If chkBluetooth.IsChecked Then
                             For Each itm As String In SystemTools.GetBluetoothPortNames
@@ -403,7 +403,7 @@ Partial Public Class frmDownload
     ''' by opening the device list.
     ''' </summary>
     Private Sub cmbPort_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles cmbPort.SelectionChanged
-        If Downloader.Transport.Parse(cmbPort.SelectedItem).ji = Downloader.dc_transport_t.DC_TRANSPORT_BLE Then
+        If Downloader.Transport.Parse(cmbPort.SelectedItem).Transport = Downloader.dc_transport_t.DC_TRANSPORT_BLE Then
             btnBack.Content = lngDLL.LoadText(2142)
             btnBack.IsEnabled = True
             btnBack.Visibility = Visibility.Visible
@@ -457,7 +457,7 @@ Partial Public Class frmDownload
                 btnNext.IsEnabled = True
             Else
                 If fd.Bluetooth Then
-                    If Downloader.Transport.Parse(cmbPort.SelectedItem).ji = Downloader.dc_transport_t.DC_TRANSPORT_BLE Then
+                    If Downloader.Transport.Parse(cmbPort.SelectedItem).Transport = Downloader.dc_transport_t.DC_TRANSPORT_BLE Then
                         chkBLE.Visibility = Visibility.Visible
                     Else
                         chkBluetooth.Visibility = Visibility.Visible
@@ -492,7 +492,7 @@ Partial Public Class frmDownload
     Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
         ' In step 1 with a BLE port, this button searches for devices. On OK the chosen ID is used
         ' and the download starts as if Next had been clicked. Discovery is stopped in both cases.
-        If ImportStep = 1 AndAlso Downloader.Transport.Parse(cmbPort.SelectedItem).ji = Downloader.dc_transport_t.DC_TRANSPORT_BLE Then
+        If ImportStep = 1 AndAlso Downloader.Transport.Parse(cmbPort.SelectedItem).Transport = Downloader.dc_transport_t.DC_TRANSPORT_BLE Then
             dlgComputerList = New frmComputerList
             dlgComputerList.Owner = Me
             AddHandler dlgComputerList.PairedChanged, AddressOf dlgComputerList_PairedChanged
@@ -551,7 +551,7 @@ Partial Public Class frmDownload
                 Me.Cursor = Cursors.Wait
                 ' Devices without DeviceDesc and the USB OTG transport read from storage. All
                 ' others go through the libdivecomputer downloader.
-                If dev.DeviceDesc Is Nothing OrElse Downloader.Transport.Parse(cmbPort.SelectedItem).ji = Downloader.dc_transport_t.DC_TRANSPORT_USBOTG Then
+                If dev.DeviceDesc Is Nothing OrElse Downloader.Transport.Parse(cmbPort.SelectedItem).Transport = Downloader.dc_transport_t.DC_TRANSPORT_USBOTG Then
                     CurrentDownload = clsMassStorage
                     clsMassStorage.OnlyNewDives = chkNewDives.IsChecked
                     clsMassStorage.Download(dev)

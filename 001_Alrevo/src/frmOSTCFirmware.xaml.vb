@@ -22,7 +22,7 @@ Public Class frmOstcFirmware
 
 
     Private Sub lblLink_Click(sender As Object, e As RoutedEventArgs) Handles lblLink.Click
-        If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+        If lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
             Tools.Web.OpenWebsite("http://www.heinrichsweikamp.com/?id=57")
         Else
             Tools.Web.OpenWebsite("http://www.heinrichsweikamp.com/?id=57&version=en")

@@ -449,13 +449,13 @@ Public Class frmOstcSettings
 
             For GasNr = 0 To 5
                 ' Child GasNr + 1 skips the First Gas row at index 0.
-                Box = CType(GetRow(Stack.Children(GasNr + 1), 0).Children(1), TextBox)
+                Box = CType(GetRow(CType(Stack.Children(GasNr + 1), Expander), 0).Children(1), TextBox)
                 If IsNumeric(Box.Text) Then clsOstc(GasNr, OSTC.eGas.O2SetValue) = CInt(Box.Text)
-                Box = CType(GetRow(Stack.Children(GasNr + 1), 1).Children(1), TextBox)
+                Box = CType(GetRow(CType(Stack.Children(GasNr + 1), Expander), 1).Children(1), TextBox)
                 If IsNumeric(Box.Text) Then clsOstc(GasNr, OSTC.eGas.HESetValue) = CInt(Box.Text)
                 If GasNr < 5 Then
-                    clsOstc(GasNr, OSTC.eGas.Active) = Converter.Format.ToBooleanInt(CType(GetRow(Stack.Children(GasNr + 1), 2).Children(1), CheckBox).IsChecked)
-                    Box = CType(GetRow(Stack.Children(GasNr + 1), 3).Children(1), TextBox)
+                    clsOstc(GasNr, OSTC.eGas.Active) = Converter.Format.ToBooleanInt(CType(GetRow(CType(Stack.Children(GasNr + 1), Expander), 2).Children(1), CheckBox).IsChecked)
+                    Box = CType(GetRow(CType(Stack.Children(GasNr + 1), Expander), 3).Children(1), TextBox)
                     If IsNumeric(Box.Text) Then
                         clsOstc(GasNr, OSTC.eGas.ChangeDepth) = CInt(Box.Text)
                     End If
@@ -1036,7 +1036,7 @@ Public Class frmOstcSettings
             Dim mySave As New System.Windows.Forms.SaveFileDialog
             mySave.Filter = "Text (*.txt)|*.txt"
             mySave.FileName = "OSTC Settings"
-            If mySave.ShowDialog = System.Windows.Forms.DialogResult.OK Then File.WriteAllText(mySave.FileName, Right)
+            If mySave.ShowDialog = System.Windows.Forms.DialogResult.OK Then IO.File.WriteAllText(mySave.FileName, Right)
         End If
     End Sub
 

@@ -265,7 +265,7 @@ Public Class frmOstcSimulator
 
                 ' Profil laden
                 Dim SQL As String = "SELECT * FROM Logbook WHERE ID=" + CStr(CType(cmbProfile.SelectedItem, MyListData).ItemID)
-                LogDB.LoadData(SQL)
+                LogDB.LoadData(SQL, "Logbook")
 
                 ' In Variablen einlesen
                 ProfileB.Clear()
@@ -652,7 +652,7 @@ Public Class frmOstcSimulator
             Else
                 ' Profil laden
                 SQL = "SELECT * FROM Logbook WHERE ID=" + CType(ProfileData.ItemID, String)
-                LogDB.LoadData(SQL)
+                LogDB.LoadData(SQL, "Logbook")
 
                 ' In Variablen einlesen
                 ProfileB.Clear()

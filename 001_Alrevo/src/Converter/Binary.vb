@@ -369,7 +369,7 @@ Public Class Binary
     ''' Clamps DezValue to 0..65535 and returns one byte of it. ByteNumber 1 gives the low byte, 2
     ''' the high byte, anything else 0. Example: 1000 = &amp;H03E8 gives 232 and 3.
     ''' </summary>
-    Public Shared Function GetHexBytes(DezValue As Long, ByteNumber As Integer, Optional SwitchMSB As Boolean = False) As Byte
+    Public Shared Function GetHexBytes(DezValue As Long, Optional ByteNumber As Integer = 1, Optional SwitchMSB As Boolean = False) As Byte
 
         If DezValue > 65535 Then
             DezValue = 65535

@@ -9,6 +9,24 @@ Namespace Alrevo.Download
     Public MustInherit Class DownloadBase
         Implements IDownloader
 
+        ''' <summary>   The msgStatus of a DownloadStatus event, in the order a download goes through them. </summary>
+        Public Enum eDownLoadStatus
+            DataTransmitInit
+            DataReceiveInit
+            DataReceiveStart
+            DataReceive
+            ParsingData
+            SaveFile
+            OK
+        End Enum
+
+        ''' <summary>   The ErrNr of a DownloadError event. </summary>
+        Public Enum eDownloadError
+            ReceiveDataFailed = 1
+            NoMeasureDeviceFound = 2
+            SerialPortError = 3
+        End Enum
+
         Protected m_PortName As String
         Protected m_WriteToLogfile As Boolean
         Protected m_Logfile As String

@@ -456,7 +456,7 @@ Namespace Alrevo.Download
             ' also stores access codes.
             Dim DC As New DBConn()
             Dim DBFile As String = Common.AppDataPath & "Downloader.db"
-            Dim TableOK As Boolean = File.Exists(DBFile)
+            Dim TableOK As Boolean = IO.File.Exists(DBFile)
             Dim SQL As String
             Dim row As DataRow
             Dim id As Integer
@@ -530,7 +530,7 @@ Namespace Alrevo.Download
             Try
                 ' Any failure deletes the whole database file, dropping every stored fingerprint
                 ' and access code.
-                If Err = True Then File.Delete(DBFile)
+                If Err = True Then IO.File.Delete(DBFile)
                 DC.CloseDB()
             Catch ex As Exception
 
@@ -548,7 +548,7 @@ Namespace Alrevo.Download
             Dim SQL As String
             Dim Avail As Boolean = False
 
-            If File.Exists(DBFile) = False Then Return False
+            If IO.File.Exists(DBFile) = False Then Return False
             DC.DBType = DBConn.DBTypes.SQLiteDB
             DC.DBFile = DBFile
             If DC.OpenDB() = False Then Return False
@@ -576,7 +576,7 @@ Namespace Alrevo.Download
             Dim DBFile As String = Common.AppDataPath & "Downloader.db"
             Dim SQL As String
 
-            If File.Exists(DBFile) = False Then Return Nothing
+            If IO.File.Exists(DBFile) = False Then Return Nothing
             If DevDevice Is Nothing Then Return Nothing
 
             DC.DBType = DBConn.DBTypes.SQLiteDB
@@ -656,7 +656,7 @@ Namespace Alrevo.Download
 
         Public Sub DeleteLogFile()
             Try
-                If File.Exists(Me.Logfile) Then File.Delete(Me.Logfile)
+                If IO.File.Exists(Me.Logfile) Then IO.File.Delete(Me.Logfile)
             Catch ex As Exception
             End Try
         End Sub
@@ -667,11 +667,11 @@ Namespace Alrevo.Download
             DialogBox.FileName = "Downloader.zip"
             If DialogBox.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 Try
-                    If File.Exists(DialogBox.FileName) Then File.Delete(DialogBox.FileName)
+                    If IO.File.Exists(DialogBox.FileName) Then IO.File.Delete(DialogBox.FileName)
                     Dim zip As New Ionic.Zip.ZipFile(DialogBox.FileName)
 
-                    If File.Exists(Logfile) Then zip.AddFile(Logfile, "")
-                    If File.Exists(BinaryOutputfile) Then zip.AddFile(BinaryOutputfile, "")
+                    If IO.File.Exists(Logfile) Then zip.AddFile(Logfile, "")
+                    If IO.File.Exists(BinaryOutputfile) Then zip.AddFile(BinaryOutputfile, "")
 
                     zip.Save()
 
@@ -704,7 +704,7 @@ Namespace Alrevo.Download
                 ' same time. StatusTimer exists only when WriteToLogfile was set when Download
                 ' started.
                 SyncLock StatusLock
-                    File.AppendAllText(Me.Logfile, StatusTimer.Elapsed.ToString("mm\:ss\:fff") & "   " & Message & vbCrLf)
+                    IO.File.AppendAllText(Me.Logfile, StatusTimer.Elapsed.ToString("mm\:ss\:fff") & "   " & Message & vbCrLf)
                 End SyncLock
             End If
         End Sub
