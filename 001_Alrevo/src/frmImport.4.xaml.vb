@@ -11,13 +11,19 @@ Namespace Alrevo
 Partial Public Class frmImport
     Inherits System.Windows.Window
 
-    Private _contentLoaded As Boolean
-
     ''' <summary>
     ''' The handler receives the window that raised the change, so one listener can serve several
     ''' windows and tell them apart.
     ''' </summary>
     Public Delegate Sub DataHasChangedEventHandler(SourceForm As Window)
+
+    ''' <summary>
+    ''' The help pages that lnkInfo opens through the redirect service.
+    ''' </summary>
+    Public Enum eWebsiteName
+        UcddWiki
+        APDWiki
+    End Enum
 
     ''' <summary>
     ''' Members take implicit values from 0 in declaration order. Inserting or reordering a member
