@@ -10,7 +10,10 @@ Namespace DevExpress.Xpf.Core
         Public Shared ReadOnly Office2013 As New Theme("Office2013")
         Public Shared ReadOnly Office2013LightGray As New Theme("Office2013LightGray")
         Public Shared ReadOnly Office2013DarkGray As New Theme("Office2013DarkGray")
-        Private Shared ReadOnly All As Theme() = {Office2010Silver, Office2010Blue, Office2010Black, Seven, Office2013, Office2013LightGray, Office2013DarkGray}
+        Public Shared ReadOnly Office2016Colorful As New Theme("Office2016Colorful")
+        Public Shared ReadOnly Office2016White As New Theme("Office2016White")
+        Public Shared ReadOnly Office2016Black As New Theme("Office2016Black")
+        Private Shared ReadOnly All As Theme() = {Office2010Silver, Office2010Blue, Office2010Black, Seven, Office2013, Office2013LightGray, Office2013DarkGray, Office2016Colorful, Office2016White, Office2016Black}
 
         Public ReadOnly Property Name As String
 
