@@ -1329,7 +1329,7 @@ Public Class frmSync
     ''' </summary>
     Private Sub lnkInfo_Click(sender As Object, e As RoutedEventArgs) Handles lnkInfo.Click
 
-        If Common.lngDLL.SelectedLanguage = Language.eLanguages.German Then
+        If Common.lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
             Select Case SyncType
                 Case eSyncType.Touch
                     Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(149))

@@ -461,7 +461,7 @@ Partial Public Class frmWeb
 
 #Region " Obtavans "
 
-    Private Sub clsObtavans_DiveListComplete(ByVal Result As String) Handles clsObtavans.DiveListComplete
+    Private Sub clsObtavans_DiveListComplete(ByVal ResultText As String) Handles clsObtavans.DiveListComplete
         Dim frm As New frmListDialog
         Dim CheckedItem As Controls.CheckedListViewItem
         Dim lstDiveIDs As String
@@ -548,7 +548,7 @@ Partial Public Class frmWeb
 
 #Region " Uemis "
 
-    Private Sub clsUemis_DiveListComplete(ByVal Result As String) Handles clsUemis.DiveListComplete
+    Private Sub clsUemis_DiveListComplete(ByVal ResultText As String) Handles clsUemis.DiveListComplete
         Dim frm As New frmListDialog
         Dim CheckedItem As Controls.CheckedListViewItem
         Dim lstDiveIDs As New List(Of Long)
@@ -602,7 +602,7 @@ Partial Public Class frmWeb
 
 #Region " Diveboard "
 
-    Private Sub clsDiveboard_DiveListComplete(ByVal Result As String) Handles clsDiveboard.DiveListComplete
+    Private Sub clsDiveboard_DiveListComplete(ByVal ResultText As String) Handles clsDiveboard.DiveListComplete
         Dim frm As New frmListDialog
         Dim CheckedItem As Controls.CheckedListViewItem
         Dim lstDiveIDs As New List(Of Integer)

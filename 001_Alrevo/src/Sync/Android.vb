@@ -500,7 +500,7 @@ Namespace Alrevo.Sync
         ''' change.
         ''' </summary>
         Private Sub DeviceWatcher_DeviceArrived(sender As Object, e As Tools.USB.DriveDetectorEventArgs) Handles m_DeviceWatcher.DeviceArrived
-            If e.DeviceType = Tools.USB.DriveType.Logical Then
+            If e.DeviceType = Tools.USB.DriveDetectorEventArgs.eDeviceType.Volume Then
                 GetDevices()
             Else
                 TimerCount = 0
@@ -511,7 +511,7 @@ Namespace Alrevo.Sync
         End Sub
 
         Private Sub DeviceWatcher_DeviceRemoved(sender As Object, e As Tools.USB.DriveDetectorEventArgs) Handles m_DeviceWatcher.DeviceRemoved
-            If e.DeviceType = Tools.USB.DriveType.Logical Then
+            If e.DeviceType = Tools.USB.DriveDetectorEventArgs.eDeviceType.Volume Then
                 GetDevices()
             Else
                 TimerCount = 0

@@ -250,7 +250,7 @@ Namespace Alrevo.Sync
             Dim ProfilePicPath As String = Settings.GetString("Sync", "DiveboardUserPic", "")
             If IO.File.Exists(ProfilePicPath) Then
                 Dim fs As New IO.FileStream(ProfilePicPath, IO.FileMode.Open, IO.FileAccess.Read)
-                m_ProfileImage = Graphic.GenerateThumbnail(Drawing.Image.FromStream(fs), m_ProfileImageSize, True)
+                m_ProfileImage = Graphic.GenerateThumbnail(System.Drawing.Image.FromStream(fs), m_ProfileImageSize, True)
                 fs.Close()
             End If
         End Sub
@@ -484,8 +484,8 @@ Namespace Alrevo.Sync
             If LogDB.DBTable.Rows.Count = 1 Then
                 arow = LogDB.DBTable.Rows(0)
                 DBSpot.name = ToNormalString(arow("Place"))
-                DBSpot.lat = WG84ToDouble(ToNormalString(arow("Lat")))
-                DBSpot.lng = WG84ToDouble(ToNormalString(arow("Lon")))
+                DBSpot.lat = Geo.WG84ToDouble(ToNormalString(arow("Lat")))
+                DBSpot.lng = Geo.WG84ToDouble(ToNormalString(arow("Lon")))
                 ' For example, a logbook dive at 25.5 m could come out as a depth of 25.5 in each
                 ' profile sample rounded to one decimal, with pressure rounded to whole numbers.
                 DBSpot.zoom = 10
@@ -591,7 +591,7 @@ Namespace Alrevo.Sync
                     Dim strArr As Byte()
                     strArr = wc.DownloadData(Profile.picture_small)
                     Dim ms As New MemoryStream(strArr)
-                    m_ProfileImage = Graphic.GenerateThumbnail(Drawing.Image.FromStream(ms), m_ProfileImageSize, True)
+                    m_ProfileImage = Graphic.GenerateThumbnail(System.Drawing.Image.FromStream(ms), m_ProfileImageSize, True)
                     Dim ProfilePath As String = AppDataPath & "Diveboard.png"
                     Dim fs As New FileStream(ProfilePath, FileMode.Create, FileAccess.Write)
                     Dim bw As New BinaryWriter(fs)
@@ -641,7 +641,7 @@ Namespace Alrevo.Sync
                 Dim count As Integer
                 Dim buddies As String
                 Dim pb As New ProfileBuilder
-                Dim tempDate As DateTime
+                Dim tempDate As System.DateTime
                 Dim tnk As Tank
 
                 'Start with incremented number and incremented ID
@@ -729,7 +729,7 @@ Namespace Alrevo.Sync
                             Else
                                 ' Extra tanks are passed as 2, 3, ... because the embedded tank in
                                 ' the Logbook row counts as the first.
-                                ImportBase.AddTankToTable(i + 1, tnk)
+                                Import.ImportBase.AddTankToTable(i + 1, tnk)
                             End If
                         Next
                     End If
@@ -781,8 +781,8 @@ Namespace Alrevo.Sync
             ' to WG84 text.
             For Each data In Result.data
                 Place = New Place(data.name)
-                Place.Lat = DoubleToWG84(data.data.lat, Geo.eCoordinateType.Latitude)
-                Place.Lon = DoubleToWG84(data.data.lng, Geo.eCoordinateType.Longitude)
+                Place.Lat = Geo.DoubleToWG84(data.data.lat, Geo.eCoordinateType.Latitude)
+                Place.Lon = Geo.DoubleToWG84(data.data.lng, Geo.eCoordinateType.Longitude)
                 m_PlaceList.Add(Place)
 
             Next
@@ -804,18 +804,18 @@ Namespace Alrevo.Sync
                         Try
                             strArr = WebC.UploadValues(New Uri(m_APIUrl & "V2/user/me?flavour=user_with_dives"), "POST", col)
                             RawResult = Encoding.Default.GetString(strArr)
-                            If m_SaveJSON Then File.WriteAllText(AppDataPath & "DiveboardList.txt", RawResult)
+                            If m_SaveJSON Then IO.File.WriteAllText(AppDataPath & "DiveboardList.txt", RawResult)
                             User = JsonConvert.DeserializeObject(Of JDBUser)(RawResult)
                             If User.success Then
                                 ParseProfile(User)
                                 ParseDiveList(User)
                             Else
                                 e.Result = User.error
-                                File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
+                                IO.File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
                             End If
                         Catch ex As Exception
                             e.Result = ex.Message
-                            File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
+                            IO.File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
                         End Try
 
                     Case "DownloadDives"
@@ -835,17 +835,17 @@ Namespace Alrevo.Sync
                             col.Add("arg", RawResult)
                             strArr = WebC.UploadValues(New Uri(m_APIUrl & "V2/dive?flavour=private,public,dive_profile"), "POST", col)
                             RawResult = Encoding.Default.GetString(strArr)
-                            If m_SaveJSON Then File.WriteAllText(AppDataPath & "DiveboardDownload.txt", RawResult)
+                            If m_SaveJSON Then IO.File.WriteAllText(AppDataPath & "DiveboardDownload.txt", RawResult)
                             Dives = JsonConvert.DeserializeObject(Of JDBDives)(RawResult)
                             If Dives.success Then
                                 ParseDives(Dives)
                             Else
                                 e.Result = Dives.error
-                                File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
+                                IO.File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
                             End If
                         Catch ex As Exception
                             e.Result = ex.Message
-                            File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
+                            IO.File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
                         End Try
                         BWorker.ReportProgress(100, lngDLL.LoadText(20094))
 
@@ -870,11 +870,11 @@ Namespace Alrevo.Sync
                                 ' next ID. An exception stops the remaining uploads.
                                 If Not Result.success Then
                                     e.Result = Result.error
-                                    File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
+                                    IO.File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
                                 End If
                             Catch ex As Exception
                                 e.Result = ex.Message
-                                File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
+                                IO.File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
                                 Exit For
                             End Try
                             i += 1
@@ -895,11 +895,11 @@ Namespace Alrevo.Sync
                                 ParseSearchResult(Result)
                             Else
                                 e.Result = Result.error
-                                File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
+                                IO.File.WriteAllText(m_ErrorLog, Command & ": " & RawResult)
                             End If
                         Catch ex As Exception
                             e.Result = ex.Message
-                            File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
+                            IO.File.WriteAllText(m_ErrorLog, Command & ": " & ex.Message & vbNewLine & RawResult)
                         End Try
                 End Select
             End If

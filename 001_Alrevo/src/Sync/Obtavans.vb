@@ -158,7 +158,7 @@ Class Obtavans
         WebClientSettings()
         If Not BWorker.IsBusy Then
             ' CommaToPeriod keeps decimal commas out of the query, e.g. 47,5 becomes "lat=47.5".
-            BWorker.RunWorkerAsync(String.Format("lat={0}&lng={1}&radius={2}", Format.CommaToPeriod(Lat), Format.CommaToPeriod(Lon), Format.CommaToPeriod(Radius)))
+            BWorker.RunWorkerAsync(String.Format("lat={0}&lng={1}&radius={2}", Converter.Format.CommaToPeriod(Lat), Converter.Format.CommaToPeriod(Lon), Converter.Format.CommaToPeriod(Radius)))
         End If
     End Sub
 
@@ -345,14 +345,14 @@ Class Obtavans
             End If
             XmlWriter.WriteEndElement()
             ' Zip XML: Create Lat
-            StrTemp = Format.ToNormalString(LogReader.GetValue(22))
+            StrTemp = Converter.Format.ToNormalString(LogReader.GetValue(22))
             ' Coordinates are converted from the stored WG84 text to decimal degrees and written
             ' only when present. The zoom level goes with LNG.
             If StrTemp <> "" Then
                 XmlWriter.WriteElementString("LAT", Nothing, XML.NumberToXMLString(WG84ToDouble(StrTemp)))
             End If
             ' Zip XML: Create Lon 
-            StrTemp = Format.ToNormalString(LogReader.GetValue(23))
+            StrTemp = Converter.Format.ToNormalString(LogReader.GetValue(23))
             If StrTemp <> "" Then
                 XmlWriter.WriteElementString("LNG", Nothing, XML.NumberToXMLString(WG84ToDouble(StrTemp)))
                 XmlWriter.WriteElementString("GOOGLEMAPSZOOMLEVEL", Nothing, m_GoogleZoomLevel.ToString)
@@ -399,7 +399,7 @@ Class Obtavans
             XmlWriter.WriteCData(TankStr)
             XmlWriter.WriteEndElement()
 
-            XmlWriter.WriteElementString("DBLTANK", Nothing, Format.ToBooleanInt(LogReader.GetValue(24)).ToString)
+            XmlWriter.WriteElementString("DBLTANK", Nothing, Converter.Format.ToBooleanInt(LogReader.GetValue(24)).ToString)
             XmlWriter.WriteElementString("CYLINDERSIZE", Nothing, XML.NumberToXMLString((LogReader.GetValue(11)), 1))
             XmlWriter.WriteElementString("CYLINDERSTARTPRESSURE", Nothing, XML.NumberToXMLString((LogReader.GetValue(12)), 1))
             XmlWriter.WriteElementString("CYLINDERENDPRESSURE", Nothing, XML.NumberToXMLString((LogReader.GetValue(13)), 1))
@@ -419,12 +419,12 @@ Class Obtavans
                     XmlWriter.WriteStartElement("TANK")
                     XmlWriter.WriteStartElement("CYLINDERDESCRIPTION")
                     Try
-                        TankStr = ArrTank(Format.ToNumericInt(spR.Item("Tanktype")))
+                        TankStr = ArrTank(Converter.Format.ToNumericInt(spR.Item("Tanktype")))
                     Catch
                     End Try
                     XmlWriter.WriteCData(TankStr)
                     XmlWriter.WriteEndElement()
-                    XmlWriter.WriteElementString("DBLTANK", Nothing, Format.ToBooleanInt(spR.Item("DblTank")))
+                    XmlWriter.WriteElementString("DBLTANK", Nothing, Converter.Format.ToBooleanInt(spR.Item("DblTank")))
                     XmlWriter.WriteElementString("CYLINDERSIZE", Nothing, XML.NumberToXMLString((spR.Item("Tanksize")), 1))
                     XmlWriter.WriteElementString("CYLINDERSTARTPRESSURE", XML.NumberToXMLString((spR.Item("PresS")), 1))
                     XmlWriter.WriteElementString("CYLINDERENDPRESSURE", Nothing, XML.NumberToXMLString((spR.Item("PresE")), 1))
@@ -522,7 +522,7 @@ Class Obtavans
             ' Only entries that resolve to a file inside the extraction folder are processed
             If Not IsInsideFolder(PathOnly(m_TempFile), XmlFile) Then Continue For
             ' Extract the ZIP to AppDataPath and read the XML if file can be extracted
-            ZFile.Extract(XmlFile, PathOnly(m_TempFile), True)
+            ZFile(XmlFile).Extract(PathOnly(m_TempFile), ExtractExistingFileAction.OverwriteSilently)
             XmlFile = PathOnly(m_TempFile) & "\" & XmlFile
             XmlDoc.XmlResolver = Nothing
             XmlDoc.Load(XmlFile)
@@ -532,7 +532,7 @@ Class Obtavans
             If Date.TryParse(XMLRoot.SelectSingleNode("DATE").InnerText, ci_de, DateTimeStyles.None, dtDate) = False Then
                 dtDate = Nothing
             End If
-            dtDate = Format.CombineDateTime(dtDate, XMLRoot.SelectSingleNode("TIME").InnerText)
+            dtDate = Converter.Format.CombineDateTime(dtDate, XMLRoot.SelectSingleNode("TIME").InnerText)
 
             ' Load dive from database or create a new one
             Common.LogDB.LoadData(String.Format("SELECT * FROM Logbook WHERE Divedate = #{0}# AND FORMAT([Logbook].[Entrytime], 'hh:mm:ss') = #{1}#", dtDate.ToString("M\/d\/yyyy"), dtDate.ToString("HH:mm:ss")), "Logbook")
@@ -554,13 +554,13 @@ Class Obtavans
 
                 ' Set Divedate
                 NewRow.Item("Divedate") = CDate(dtDate).ToShortDateString
-                NewRow.Item("Entrytime") = Format.ToShortTimeString(CDate(dtDate))
+                NewRow.Item("Entrytime") = Converter.Format.ToShortTimeString(CDate(dtDate))
                 NewRow.Item("Computer") = XML.GetXMLValue(XMLRoot.SelectSingleNode("COMPUTERMODEL"), XML.NodeType.TypeString)
 
                 ' Set Divetime, Depth and Surface interval
                 NewRow.Item("Divetime") = XML.GetXMLValue(XMLRoot.SelectSingleNode("DIVETIMESEC"), XML.NodeType.TypeDouble) / 60
                 ' SURFACETIME is in seconds, e.g. 5400 becomes a 1:30 interval.
-                NewRow.Item("Surfint") = Format.ToSurfaceInterval(New TimeSpan(0, 0, XML.GetXMLValue(XMLRoot.SelectSingleNode("SURFACETIME"), XML.NodeType.TypeDouble)))
+                NewRow.Item("Surfint") = Converter.Format.ToSurfaceInterval(New TimeSpan(0, 0, XML.GetXMLValue(XMLRoot.SelectSingleNode("SURFACETIME"), XML.NodeType.TypeDouble)))
                 NewRow.Item("Depth") = XML.GetXMLValue(XMLRoot.SelectSingleNode("MAXDEPTH"), XML.NodeType.TypeDouble)
 
                 ' Set Weather Airtemp, Watertemp, Buddy, Boat, Weight, Comments
@@ -570,7 +570,7 @@ Class Obtavans
                 NewRow.Item("Buddy") = XML.GetXMLValue(XMLRoot.SelectSingleNode("PARTNER"), XML.NodeType.TypeString)
                 NewRow.Item("Boat") = XML.GetXMLValue(XMLRoot.SelectSingleNode("BOATNAME"), XML.NodeType.TypeString)
                 NewRow.Item("Tanksize") = XML.GetXMLValue(XMLRoot.SelectSingleNode("CYLINDERSIZE"), XML.NodeType.TypeDouble)
-                NewRow.Item("DblTank") = Format.ToBoolean(XML.GetXMLValue(XMLRoot.SelectSingleNode("DBLTANK"), XML.NodeType.TypeInteger))
+                NewRow.Item("DblTank") = Converter.Format.ToBoolean(XML.GetXMLValue(XMLRoot.SelectSingleNode("DBLTANK"), XML.NodeType.TypeInteger))
                 NewRow.Item("PresS") = XML.GetXMLValue(XMLRoot.SelectSingleNode("CYLINDERSTARTPRESSURE"), XML.NodeType.TypeDouble)
                 NewRow.Item("PresE") = XML.GetXMLValue(XMLRoot.SelectSingleNode("CYLINDERENDPRESSURE"), XML.NodeType.TypeDouble)
                 NewRow.Item("PresW") = XML.GetXMLValue(XMLRoot.SelectSingleNode("WORKINGPRESSURE"), XML.NodeType.TypeDouble)
@@ -635,7 +635,7 @@ Class Obtavans
                     For Each NewTank In NewTanks
                         NewTankObj = New Tank(TankIndex)
                         NewTankObj.Tanksize = XML.GetXMLValue(NewTank.SelectSingleNode("CYLINDERSIZE"), XML.NodeType.TypeDouble)
-                        NewTankObj.DblTank = Format.ToBoolean(XML.GetXMLValue(NewTank.SelectSingleNode("DBLTANK"), XML.NodeType.TypeInteger))
+                        NewTankObj.DblTank = Converter.Format.ToBoolean(XML.GetXMLValue(NewTank.SelectSingleNode("DBLTANK"), XML.NodeType.TypeInteger))
                         NewTankObj.PresS = XML.GetXMLValue(NewTank.SelectSingleNode("CYLINDERSTARTPRESSURE"), XML.NodeType.TypeDouble)
                         NewTankObj.PresE = XML.GetXMLValue(NewTank.SelectSingleNode("CYLINDERENDPRESSURE"), XML.NodeType.TypeDouble)
                         NewTankObj.PresW = XML.GetXMLValue(NewTank.SelectSingleNode("WORKINGPRESSURE"), XML.NodeType.TypeDouble)
@@ -688,7 +688,7 @@ Class Obtavans
                 End If
 
                 ' Set 'updated by obtavans', add to dataset and update the DB
-                NewRow.Item("Updated") = DateTime.UtcNow
+                NewRow.Item("Updated") = System.DateTime.UtcNow
                 If Not Update Then
                     ' New dives are numbered after the current last dive. Updated rows keep their
                     ' number.
@@ -851,7 +851,7 @@ Class Obtavans
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
         ' Command is read at completion to choose the event, so it must still hold the job that
         ' ran.
-        If Format.ToNormalString(e.Result) = "" Then
+        If Converter.Format.ToNormalString(e.Result) = "" Then
             Select Case Command
                 Case "DownloadList"
                     EventDiveListComplete(Command)

@@ -132,7 +132,7 @@ Public Class DAN
                     End If
                     ' ppo2 and pphe are set only for rebreather dives and stay 0 otherwise.
                     If Dive.divetype = 2 Then ' rebreather
-                        p.ppo2 = Math.Round(Builder.GetPPO2(i), 1)
+                        p.ppo2 = Math.Round(Builder.GetPPO2(i, 1), 1)
                         p.pphe = 0
                     End If
                     ProfileList.Add(p)

@@ -443,7 +443,7 @@ Public Class DilogsEvent
     ''' The setter keeps the caller's Bitmap reference without copying it, and this class never
     ''' disposes it, so whoever creates the image decides when to release it.
     ''' </summary>
-    Private m_RankingImg As Bitmap
+    Private m_RankingImg As System.Drawing.Bitmap
     ''' <summary>
     ''' DateStart and DateEnd are independent, so nothing stops DateEnd from falling before
     ''' DateStart.
@@ -499,11 +499,11 @@ Public Class DilogsEvent
         End Set
     End Property
 
-    Public Property RankingImg() As Bitmap
+    Public Property RankingImg() As System.Drawing.Bitmap
         Get
             Return m_RankingImg
         End Get
-        Set(ByVal Value As Bitmap)
+        Set(ByVal Value As System.Drawing.Bitmap)
             m_RankingImg = Value
         End Set
     End Property
