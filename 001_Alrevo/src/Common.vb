@@ -28,6 +28,8 @@ Namespace Alrevo
         Public StartupCommand As String = ""
         Public NotificationCommand As String = ""
         Public NotificationID As Integer
+        ' The tag of the toast that lists the equipment due for service (Logbook.Equipment).
+        Public Const EquipmentNotificationTag As String = "EquipmentNotification"
 
         ' Program folder and per-user data folder, each with a trailing separator.
         Public ReadOnly AppPath As String = AppDomain.CurrentDomain.BaseDirectory
@@ -163,5 +165,17 @@ Namespace Alrevo
             Next
         End Sub
 
+        ''' <summary>
+        ''' Sets the accent colour of the program's styles: the colour, its brush and two see-through
+        ''' brushes of it (alpha 0x20 and 0x40) for fills and outlines.
+        ''' </summary>
+        Public Sub SetAccentColor(AccentColor As Color)
+            With System.Windows.Application.Current.Resources
+                .Item("AccentColor") = AccentColor
+                .Item("AccentBrush") = New SolidColorBrush(AccentColor)
+                .Item("AccentBrushTransparent2") = New SolidColorBrush(Color.FromArgb(&H20, AccentColor.R, AccentColor.G, AccentColor.B))
+                .Item("AccentBrushTransparent4") = New SolidColorBrush(Color.FromArgb(&H40, AccentColor.R, AccentColor.G, AccentColor.B))
+            End With
+        End Sub
     End Module
 End Namespace
