@@ -1,6 +1,6 @@
-' Stand-in for DevExpress WPF, namespace DevExpress.Xpf.Charts: drawing charts is a renderer's work,
-' so the chart control holds the diagram, series, points, titles and legend it is given, and exports
-' an image of what WPF shows of it; no point is drawn or hit.
+' Stand-in for DevExpress WPF, namespace DevExpress.Xpf.Charts: drawing charts is a renderer's work.
+' The chart control holds the diagram, series, titles and legend it is given and lists the points of
+' its series as text; a point of that list is what CalcHitInfo finds, and ExportToImage saves what it shows.
 Imports System.IO
 Imports System.Windows.Media.Imaging
 
@@ -42,19 +42,52 @@ Namespace DevExpress.Xpf.Charts
         ProportionalZoom
     End Enum
 
+    ''' <summary>Holds a diagram and shows its title and the points of its series as a list.</summary>
     Public Class ChartControl
         Inherits ContentControl
         Implements DevExpress.Xpf.Printing.IPrintableControl
 
-        Public Property Diagram As Diagram
+        Private ReadOnly TitleText As New TextBlock With {.FontWeight = FontWeights.Bold, .Margin = New Thickness(4)}
+        Private ReadOnly PointList As New ItemsControl
+        Private DiagramValue As Diagram
+
         Public Property Legend As Legend
         Public ReadOnly Property Titles As New List(Of Title)
         Public Property AnimationMode As ChartAnimationMode
         Public Property PrintOptions As ChartPrintOptions
 
-        ''' <summary>The series point under a position; nothing is drawn here, so none is found.</summary>
+        Public Sub New()
+            Dim panel As New DockPanel
+            DockPanel.SetDock(TitleText, Dock.Top)
+            panel.Children.Add(TitleText)
+            panel.Children.Add(New ScrollViewer With {.Content = PointList})
+            Content = panel
+        End Sub
+
+        Public Property Diagram As Diagram
+            Get
+                Return DiagramValue
+            End Get
+            Set(value As Diagram)
+                DiagramValue = value
+                ShowPoints()
+            End Set
+        End Property
+
+        Public Overrides Sub EndInit()
+            MyBase.EndInit()
+            ShowPoints()
+        End Sub
+
+        Private Sub ShowPoints()
+            TitleText.Text = String.Join(" ", Titles.Select(Function(t) Convert.ToString(t.Content)))
+            PointList.ItemsSource = If(DiagramValue Is Nothing, Nothing, DiagramValue.Series.SelectMany(Function(s) s.Points).ToList())
+        End Sub
+
+        ''' <summary>The series point shown at that place in the list, if any.</summary>
         Public Function CalcHitInfo(p As Point) As ChartHitInfo
-            Return New ChartHitInfo
+            Dim element = TryCast(InputHitTest(p), FrameworkElement)
+            Return New ChartHitInfo With {.SeriesPoint = If(element Is Nothing, Nothing, TryCast(element.DataContext, SeriesPoint))}
         End Function
 
         Public Sub ExportToImage(stream As Stream)
@@ -63,6 +96,7 @@ Namespace DevExpress.Xpf.Charts
             bmp.Render(Me)
             encoder.Frames.Add(BitmapFrame.Create(bmp))
             encoder.Save(stream)
+            stream.Position = 0
         End Sub
 
         Public Sub ExportToImage(fileName As String)
@@ -182,6 +216,10 @@ Namespace DevExpress.Xpf.Charts
             Me.Argument = argument
             Me.Value = value
         End Sub
+
+        Public Overrides Function ToString() As String
+            Return String.Format("{0}: {1}: {2}", Series?.DisplayName, Argument, Value)
+        End Function
     End Class
 
     ''' <summary>The points of a series; each point added knows its series.</summary>
@@ -251,41 +289,5 @@ Namespace DevExpress.Xpf.Charts
     Public Class SteelColumnBar2DModel : Inherits Bar2DModel : End Class
     Public Class GlassCylinderBar2DModel : Inherits Bar2DModel : End Class
     Public Class Quasi3DBar2DModel : Inherits Bar2DModel : End Class
-
-End Namespace
-
-Namespace DevExpress.Xpf.Printing
-
-    ''' <summary>A control that can be printed through a PrintableControlLink.</summary>
-    Public Interface IPrintableControl
-    End Interface
-
-    Public Class PrintableControlLink
-        Public ReadOnly Property Control As IPrintableControl
-        Public ReadOnly Property Title As String
-
-        Public Sub New(control As IPrintableControl, title As String)
-            Me.Control = control
-            Me.Title = title
-        End Sub
-
-        Public Sub CreateDocument(buildPagesInBackground As Boolean)
-        End Sub
-    End Class
-
-    Public Class DocumentPreviewControl
-        Inherits ContentControl
-        Public Property DocumentSource As Object
-    End Class
-
-    ''' <summary>Shows the control a link prints.</summary>
-    Public Class DocumentPreviewWindow
-        Inherits Window
-        Public ReadOnly Property PreviewControl As New DocumentPreviewControl
-
-        Public Sub New()
-            Content = PreviewControl
-        End Sub
-    End Class
 
 End Namespace
