@@ -175,7 +175,7 @@ Namespace DevExpress.Xpf.Editors
 
         Public Property DateTime As Date
             Get
-                Return If(EditValue Is Nothing, Date.MinValue, CDate(EditValue))
+                Return If(TypeOf EditValue Is Date, CDate(EditValue), Date.MinValue)
             End Get
             Set(value As Date)
                 EditValue = value
@@ -190,7 +190,7 @@ Namespace DevExpress.Xpf.Editors
         Protected Overrides Sub OnSelectedDateChanged(e As SelectionChangedEventArgs)
             MyBase.OnSelectedDateChanged(e)
             ' The picker holds the day only: the time of the edit value is kept.
-            Dim old As Date? = If(EditValue Is Nothing, CType(Nothing, Date?), CDate(EditValue))
+            Dim old As Date? = If(TypeOf EditValue Is Date, CDate(EditValue), CType(Nothing, Date?))
             Dim picked = SelectedDate
             If picked.HasValue AndAlso old.HasValue Then picked = picked.Value.Date + old.Value.TimeOfDay
             If Not Nullable.Equals(picked, old) Then EditValue = If(picked.HasValue, CObj(picked.Value), Nothing)
@@ -198,7 +198,7 @@ Namespace DevExpress.Xpf.Editors
 
         Private Shared Sub OnEditValueChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
             Dim edit = CType(d, DateEdit)
-            Dim value As Date? = If(e.NewValue Is Nothing OrElse TypeOf e.NewValue Is DBNull, CType(Nothing, Date?), CDate(e.NewValue))
+            Dim value As Date? = If(TypeOf e.NewValue Is Date, CDate(e.NewValue), CType(Nothing, Date?))
             If Not Nullable.Equals(edit.SelectedDate, If(value.HasValue, value.Value.Date, CType(Nothing, Date?))) Then edit.SelectedDate = If(value.HasValue, value.Value.Date, CType(Nothing, Date?))
             edit.RaiseEditValueChanged(edit, New EditValueChangedEventArgs(e.OldValue, e.NewValue))
         End Sub

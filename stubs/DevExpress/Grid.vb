@@ -742,6 +742,7 @@ Namespace DevExpress.Xpf.Grid
         Private ViewValue As TableView
         Private SelectionModeValue As MultiSelectMode = MultiSelectMode.Row
         Private LastSelectedItem As Object
+        Private ItemsSourceValue As Object
 
         Public Event CustomColumnDisplayText As EventHandler(Of CustomColumnDisplayTextEventArgs)
         Public Event CustomUnboundColumnData As EventHandler(Of GridColumnDataEventArgs)
@@ -805,19 +806,21 @@ Namespace DevExpress.Xpf.Grid
                 Return SelectionModeValue
             End Get
             Set(value As MultiSelectMode)
+                Unselect()
                 SelectionModeValue = value
-                Inner.UnselectAll()
                 Inner.SelectionUnit = If(value = MultiSelectMode.Cell, DataGridSelectionUnit.CellOrRowHeader, DataGridSelectionUnit.FullRow)
                 Inner.SelectionMode = If(value = MultiSelectMode.None, DataGridSelectionMode.Single, DataGridSelectionMode.Extended)
             End Set
         End Property
 
+        ''' <summary>The rows: a list, or a list source such as a DataTable.</summary>
         Public Property ItemsSource As Object
             Get
-                Return Inner.ItemsSource
+                Return ItemsSourceValue
             End Get
             Set(value As Object)
-                Inner.ItemsSource = TryCast(value, IEnumerable)
+                ItemsSourceValue = value
+                Inner.ItemsSource = If(TypeOf value Is IListSource, CType(value, IListSource).GetList(), TryCast(value, IEnumerable))
                 GenerateColumns()
                 ApplySearch()
                 UpdateTotalSummary()
@@ -867,6 +870,10 @@ Namespace DevExpress.Xpf.Grid
                 If row IsNot Nothing Then Inner.CurrentCell = New DataGridCellInfo(row, value.Inner) Else Inner.CurrentColumn = value.Inner
             End Set
         End Property
+
+        Friend Sub Unselect()
+            If Inner.SelectionUnit = DataGridSelectionUnit.FullRow Then Inner.UnselectAll() Else Inner.UnselectAllCells()
+        End Sub
 
         Private Function VisibleColumnOrNothing(index As Integer) As GridColumn
             Dim columns = View.VisibleColumns
@@ -1031,7 +1038,7 @@ Namespace DevExpress.Xpf.Grid
             Dim fields = SourceFields()
             If AutoGenerateColumns = AutoGenerateColumnsMode.None Then Return
             If AutoGenerateColumns = AutoGenerateColumnsMode.RemoveOld Then
-                For Each old In Columns.Where(Function(c) c.UnboundType = UnboundColumnType.Bound).ToList()
+                For Each old In Columns.ToList()
                     Columns.Remove(old)
                 Next
             End If
@@ -1116,7 +1123,7 @@ Namespace DevExpress.Xpf.Grid
             Dim view = CollectionViewSource.GetDefaultView(Inner.ItemsSource)
             If view Is Nothing Then Return
             Dim text = SearchBox.Text.Trim()
-            Dim fields = Columns.Where(Function(c) c.Visible AndAlso c.UnboundType = UnboundColumnType.Bound AndAlso Not String.IsNullOrEmpty(c.FieldName)).ToList()
+            Dim fields = Columns.Where(Function(c) c.Visible AndAlso c.UnboundType = UnboundColumnType.Bound AndAlso Not String.IsNullOrEmpty(c.FieldName) AndAlso c.FieldType IsNot GetType(Byte())).ToList()
             Dim bindingView = TryCast(view, BindingListCollectionView)
             If bindingView IsNot Nothing Then
                 If Not bindingView.CanCustomFilter Then Return
@@ -1191,8 +1198,7 @@ Namespace DevExpress.Xpf.Grid
 
             Protected Overrides Sub ClearItems()
                 MyBase.ClearItems()
-                Grid.Inner.UnselectAll()
-                Grid.Inner.UnselectAllCells()
+                Grid.Unselect()
             End Sub
 
             Protected Overrides Sub InsertItem(index As Integer, item As Object)
