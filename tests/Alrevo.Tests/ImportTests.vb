@@ -7,11 +7,12 @@ Imports Alrevo.Logbook
 ''' </summary>
 Public Class ImportTests
 
-    Private Shared Function Run(Importer As ImportBase, ParamArray Files() As String) As List(Of Dive)
-        Dim Paths = Files.Select(Function(f) IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", f)).ToArray
-        If Paths.Length = 1 Then Importer.ImportFile = Paths(0) Else Importer.ImportFiles = Paths
+    ' A preview that shows a WPF message box on a broken file cannot run here (no WPF): those
+    ' importers are run with Preview False, which their Import does not need.
+    Private Shared Function Run(Importer As ImportBase, File As String, Optional Preview As Boolean = True) As List(Of Dive)
+        Importer.ImportFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", File)
         Importer.AddToTable = False
-        Importer.CreatePreview()
+        If Preview Then Importer.CreatePreview()
         Importer.ImportAll = True
         Importer.Import()
         Return Importer.DiveList
@@ -29,6 +30,24 @@ Public Class ImportTests
         Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
         Assert.Equal(3.5, Dives(0).Depth, 1)
         Assert.Equal(5, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
+    Public Sub DanReadsDl7Dive()
+        Dim Dives = Run(New DAN, "DAN.zxu")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(5.0, Dives(0).Depth, 1)
+        Assert.Equal(3, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
+    Public Sub UddfReadsDiveInSIUnits()
+        Dim Dives = Run(New UDDF, "UDDF.uddf", False)
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(5.0, Dives(0).Depth, 1)
+        Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
 End Class
