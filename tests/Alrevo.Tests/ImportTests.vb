@@ -50,4 +50,25 @@ Public Class ImportTests
         Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub SharkPointReadsDivesWithTheirProfileFile()
+        Dim Dives = Run(New SharkPoint, "Log_Dives.csv")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal("Ann", Dives(0).Buddy)
+        Assert.Equal(3, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
+    Public Sub UdcfReadsDiveWithDeltaSamples()
+        Dim Dives = Run(New UDCF, "UDCF.udcf")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(12.5, Dives(0).Depth, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
