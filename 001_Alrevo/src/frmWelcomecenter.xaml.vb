@@ -291,7 +291,7 @@ Public Class frmWelcomecenter
 
     Private Sub lnkWhyBuy_Click(sender As Object, e As RoutedEventArgs) Handles lnkWhyBuy.Click
 
-        If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+        If lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
             Web.OpenWebsite(Web.GetRedirectURL(120))
         Else
             Web.OpenWebsite(Web.GetRedirectURL(121))
