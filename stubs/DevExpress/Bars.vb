@@ -180,6 +180,10 @@ Namespace DevExpress.Xpf.Bars
             End If
         End Sub
 
+        Protected Overrides Function IsItemItsOwnContainerOverride(item As Object) As Boolean
+            Return TypeOf item Is UIElement
+        End Function
+
         Protected Overrides Sub OnPreviewMouseLeftButtonUp(e As MouseButtonEventArgs)
             MyBase.OnPreviewMouseLeftButtonUp(e)
             ' A clicked item closes the menu, as a menu item does.
