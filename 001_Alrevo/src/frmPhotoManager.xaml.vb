@@ -515,11 +515,11 @@ Public Class frmPhotoManager
         NotLinkedList.Clear()
         NotFoundList.Clear()
         For RowIndex As Integer = 0 To Grid1.VisibleRowCount - 1
-            sPath = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByVisibleIndex(RowIndex), "Number"))
-            Dim sPath1 As String = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByVisibleIndex(RowIndex), PathColName1))
+            sPath = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByVisibleIndex(RowIndex), "Number"))
+            Dim sPath1 As String = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByVisibleIndex(RowIndex), PathColName1))
             ' For Logbook, the second column is the description text, not a file, so it is
             ' excluded from the existence check.
-            If PathColName2 <> "" AndAlso CurData <> eDataType.Logbook Then sPath2 = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByVisibleIndex(RowIndex), PathColName2))
+            If PathColName2 <> "" AndAlso CurData <> eDataType.Logbook Then sPath2 = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByVisibleIndex(RowIndex), PathColName2))
 
             If CurData = eDataType.Logbook AndAlso sPath = "" Then
                 NotLinkedList.Add(RowIndex)
@@ -541,8 +541,8 @@ Public Class frmPhotoManager
                     ' Updated is stamped in UTC as "yyyy-MM-dd HH:mm:ss". Text values go through
                     ' ToSQLString before being embedded in the statement.
                     Dim sSQL As String = String.Format("UPDATE Pictures SET Path='{0}', Description='{1}', Updated='{2}' WHERE ID={3}", _
-                                                       Converter.SQL.ToSQLString(Converter.ToNormalString(R("Path"))), _
-                                                       Converter.SQL.ToSQLString(Converter.ToNormalString(R("Description"))), _
+                                                       Converter.SQL.ToSQLString(Converter.Format.ToNormalString(R("Path"))), _
+                                                       Converter.SQL.ToSQLString(Converter.Format.ToNormalString(R("Description"))), _
                                                        Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"),
                                                        R("ID"))
                     Common.LogDB.SQLQuery(sSQL)
@@ -563,12 +563,12 @@ Public Class frmPhotoManager
                     ' depends on that menu state matching CurData.
                     If txtDescription.IsEnabled Then
                         sSQL = String.Format("UPDATE {0} SET {1}='{2}', {3}='{4}', Updated='{5}' WHERE ID={6}", TableName, PathColName1, _
-                                             Converter.SQL.ToSQLString(Converter.ToNormalString(R(PathColName1))), PathColName2, _
-                                             Converter.SQL.ToSQLString(Converter.ToNormalString(R(PathColName2))), _
+                                             Converter.SQL.ToSQLString(Converter.Format.ToNormalString(R(PathColName1))), PathColName2, _
+                                             Converter.SQL.ToSQLString(Converter.Format.ToNormalString(R(PathColName2))), _
                                              Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), R("ID"))
                     Else
                         sSQL = String.Format("UPDATE {0} SET {1}='{2}', Updated='{3}' WHERE ID={4}", TableName, PathColName1, _
-                                             Converter.SQL.ToSQLString(Converter.ToNormalString(R(PathColName1))), _
+                                             Converter.SQL.ToSQLString(Converter.Format.ToNormalString(R(PathColName1))), _
                                              Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), R("ID"))
                     End If
                     Common.LogDB.SQLQuery(sSQL)
@@ -587,10 +587,10 @@ Public Class frmPhotoManager
     ''' </summary>
     Private Sub Grid1_CustomUnboundColumnData(ByVal sender As Object, ByVal e As GridColumnDataEventArgs) Handles Grid1.CustomUnboundColumnData
         If e.IsGetData Then
-            Dim sPath As String = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(e.ListSourceRowIndex), "Number"))
-            Dim sPath1 As String = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(e.ListSourceRowIndex), PathColName1))
+            Dim sPath As String = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(e.ListSourceRowIndex), "Number"))
+            Dim sPath1 As String = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(e.ListSourceRowIndex), PathColName1))
             Dim sPath2 As String = ""
-            If PathColName2 <> "" AndAlso CurData <> eDataType.Logbook Then sPath2 = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(e.ListSourceRowIndex), PathColName2))
+            If PathColName2 <> "" AndAlso CurData <> eDataType.Logbook Then sPath2 = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(e.ListSourceRowIndex), PathColName2))
 
             ' A Logbook row with no dive number has no linked dive. Other tables have no link, so
             ' they are never flagged here.
@@ -930,7 +930,7 @@ Public Class frmPhotoManager
                     If dlg.txtInput.Text <> "" AndAlso result IsNot Nothing Then
                         Grid1.SelectedItems.Clear()
                         For RowIndex As Integer = 0 To Grid1.VisibleRowCount - 1
-                            Dim myPath As String = Converter.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(RowIndex), PathColName1))
+                            Dim myPath As String = Converter.Format.ToNormalString(Grid1.GetCellValue(Grid1.GetRowHandleByListIndex(RowIndex), PathColName1))
                             If myPath.ToLower.Contains(dlg.txtInput.Text.ToLower) Then
                                 Grid1.SelectedItems.Add(Grid1.GetRow(Grid1.GetRowHandleByListIndex(RowIndex)))
                             End If

@@ -1053,7 +1053,7 @@ Public Class frmTable
 
    Private Sub ApplyChanges()
       ' QuickBackup runs before anything is written to the database.
-      QuickBackup()
+      Backup.QuickBackup()
 
       ' CommitEditing moves the value still held by an open cell editor into its DataRow, so it is
       ' included when UpdateData writes DBSet.

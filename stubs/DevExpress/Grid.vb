@@ -949,6 +949,14 @@ Namespace DevExpress.Xpf.Grid
             SetCellValue(View.FocusedRowHandle, fieldName, value)
         End Sub
 
+        Public Function GetFocusedRowCellValue(column As GridColumn) As Object
+            Return GetFocusedRowCellValue(column.FieldName)
+        End Function
+
+        Public Sub SetFocusedRowCellValue(column As GridColumn, value As Object)
+            SetFocusedRowCellValue(column.FieldName, value)
+        End Sub
+
         ''' <summary>The value of a column in a row: the field's value, or for an unbound column what CustomUnboundColumnData gives.</summary>
         Friend Overloads Function GetValue(column As GridColumn, row As Object) As Object
             If row Is Nothing Then Return Nothing
