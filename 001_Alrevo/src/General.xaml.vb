@@ -487,7 +487,7 @@ Partial Public Class w
     Public Event DataHasChanged As DataHasChangedEventHandler
 
     Private WithEvents DelayTimer As New System.Windows.Forms.Timer
-    Private WithEvents FilterDlg As Controls.Popups.Filter
+    Private WithEvents FilterDlg As frmFilter
     Private WithEvents PhotoWorker As New BackgroundWorker
     Private WithEvents PhotoTimer As New System.Windows.Forms.Timer
 

@@ -29,13 +29,13 @@ Partial Public Class w
             Return
         End If
 
-        Dim ic As New ab
+        Dim ic As New frmProfileCompare
         ' The first instance only supplies the type. Nothing means no compare window is open;
         ' otherwise the existing window is restored and gets this profile added.
         ic = FormIsOpen(ic.GetType)
 
         If ic Is Nothing Then
-            ic = New ab
+            ic = New frmProfileCompare
             ic.Owner = MainForm
             ic.Show()
             ' The profile is added after Show, in both branches.
@@ -75,7 +75,7 @@ Partial Public Class w
 
         PromptToSave()
 
-        Dim ic As New ac
+        Dim ic As New frmProfileEditor
 
         ' The editor is modeless. Each DataHasChanged reloads the dive, so the event's arguments
         ' must match LoadDive's.

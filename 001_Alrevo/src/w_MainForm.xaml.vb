@@ -368,12 +368,12 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbPhotoManager_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoManager.ItemClick
-        Dim frmPM As New PhotoManager
+        Dim frmPM As New frmPhotoManager
         ' The first instance only supplies the type. FormIsOpen yields the open manager or
         ' Nothing, so at most one manager is opened.
         frmPM = SystemTools.FormIsOpen(frmPM.GetType)
         If frmPM Is Nothing Then
-            frmPM = New PhotoManager With {.Owner = Me}
+            frmPM = New frmPhotoManager With {.Owner = Me}
             frmPM.Show()
         Else
             ' A minimized manager is restored before being brought into view.
@@ -555,7 +555,7 @@ Partial Public Class w
             ' Pending edits are offered for saving before the calculator opens on this dive.
             PromptToSave()
 
-            Dim DK As New DecoCalculator With {
+            Dim DK As New frmDeco With {
                 .Owner = Me,
                 .DiveID = LogID
             }
