@@ -279,6 +279,14 @@ Namespace Alrevo.Import
             m_PreviewDateList.Clear()
         End Sub
 
+        ''' <summary>
+        ''' ClearPreview that also empties the list of logbooks in the source when ClearLogbooks.
+        ''' </summary>
+        Public Sub ClearPreview(ByVal ClearLogbooks As Boolean)
+            ClearPreview()
+            If ClearLogbooks Then m_LogbookList.Clear()
+        End Sub
+
         Public Sub ClearDives() Implements IImport.ClearDives
             m_DiveList.Clear()
         End Sub
@@ -336,6 +344,48 @@ Namespace Alrevo.Import
                 Case Else
                     Dive.Place = Parts(0)
             End Select
+        End Sub
+
+        ''' <summary>
+        ''' The ID of the dive's tank that holds the gas O2/He (percent): 0 for the dive's own gas,
+        ''' which the first gas becomes, else a tank of TankList, which is added when none holds it.
+        ''' Diluent marks an added tank as a rebreather's.
+        ''' </summary>
+        Public Function GetTankID(ByVal Dive As Dive, ByVal O2 As Single, ByVal He As Single, Optional ByVal Diluent As Boolean = False) As Integer
+            If Dive.O2 Is Nothing OrElse (Dive.O2 = O2 AndAlso Format.ToNumericSng(Dive.He) = He) Then
+                Dive.O2 = O2
+                Dive.He = He
+                Return 0
+            End If
+            For Each Tank As Tank In Dive.TankList
+                If Tank.O2 = O2 AndAlso Tank.He = He Then Return Tank.ID
+            Next
+            Dim NewTank As New Tank(Dive.TankList.Count + 1, "", O2, He) With {.Rebreather = Diluent}
+            Dive.TankList.Add(NewTank)
+            Return NewTank.ID
+        End Function
+
+        ''' <summary>
+        ''' The number in the name of File, as "dive_12.txt" gives 12; 0 when it holds none.
+        ''' </summary>
+        Protected Shared Function GetNumFromFilename(ByVal File As String) As Integer
+            Dim Digits As String = New String(IO.Path.GetFileNameWithoutExtension(File).Where(Function(c) Char.IsDigit(c)).ToArray)
+            Return Format.ToNumericInt(Digits)
+        End Function
+
+        ''' <summary>
+        ''' Links the dive to the logbook's shop named ShopName, which is added when it is not there.
+        ''' </summary>
+        Public Sub AddShop(ByVal Dive As Dive, ByVal ShopName As String)
+            If String.IsNullOrEmpty(ShopName) Then Return
+            Dim Found As Object = LogDB.SQLScalar("SELECT ID FROM Shop WHERE ShopName=?", -1, ShopName)
+            If Found IsNot Nothing AndAlso Not IsDBNull(Found) AndAlso CLng(Found) >= 0 Then
+                Dive.ShopID = CInt(Found)
+                Return
+            End If
+            Dive.ShopID = CInt(LogDB.GetNextID("Shop"))
+            LogDB.SQLQuery("INSERT INTO Shop (ID, ShopName, UUID, Updated) VALUES (?, ?, ?, ?)",
+                           Dive.ShopID, ShopName, Guid.NewGuid.ToString, Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"))
         End Sub
 
         ''' <summary>
