@@ -191,7 +191,7 @@ Partial Public Class MainWindow
         ' A window that was closed reports IsLoaded False and is replaced, because a closed WPF
         ' window cannot be shown again.
         If frmLog Is Nothing OrElse frmLog.IsLoaded = False Then
-            frmLog = New frmLogbook
+            frmLog = New w
             AddHandler frmLog.DataHasChanged, AddressOf RefreshData
             frmLog.Owner = Me
             frmLog.Show()

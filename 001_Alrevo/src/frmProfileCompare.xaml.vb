@@ -57,7 +57,7 @@ Public Class frmProfileCompare
 #End Region
 
 #Region "Methods"
-  Public Sub AddProfile(DiveProfile As Profile, DiveNumber As String)
+  Public Sub AddProfile(DiveProfile As Controls.Profile, DiveNumber As String)
     Dim Name As String = Converter.Format.ToNormalString(Common.LogDB.SQLScalar("SELECT First(FirstName) AS FirstName FROM Personal", -1))
     If Name = "" Then Name = Common.lngDLL.LoadText(13273)
     Name += " #" + DiveNumber

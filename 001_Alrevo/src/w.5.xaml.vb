@@ -493,7 +493,7 @@ Partial Public Class w
         TextRange.ApplyPropertyValue(Inline.TextDecorationsProperty, tdc)
     End Sub
 
-    Private Sub cmbPhotoDropdown_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles cmbPhotoDropdown.SelectionChanged
+    Private Sub cmbPhotoDropdown_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbPhotoDropdown.SelectionChanged
         If cmbPhotoDropdown.SelectedItem IsNot Nothing Then
             Dim ph As Photo
             ph = CType(cmbPhotoDropdown.SelectedItem, Photo)
@@ -547,7 +547,7 @@ Partial Public Class w
         End If
     End Sub
 
-    Private Sub lstPhotoThumbs_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles lstPhotoThumbs.SelectionChanged
+    Private Sub lstPhotoThumbs_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles lstPhotoThumbs.SelectionChanged
         ' Thumbnails and the dropdown share indexes. An index of -1 or one past the dropdown's
         ' items is ignored.
         If lstPhotoThumbs.SelectedIndex >= 0 And lstPhotoThumbs.SelectedIndex < cmbPhotoDropdown.Items.Count Then
