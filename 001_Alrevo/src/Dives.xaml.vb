@@ -52,10 +52,10 @@ Partial Public Class w
                 SaveString("Logbook", "Profile5", ProfileType.ToString)
 
             ' Unknown target names fall through to Profile1. Only Profile1 loads bookmarks for the
-            ' Custom type, and it does so before the redraw.
+            ' Depth type, and it does so before the redraw.
             Case Else
                 SetProfileType(Profile1, ProfileType)
-                If ProfileType = Controls.Profile.eProfileType.Custom Then LoadBookmarks()
+                If ProfileType = Controls.Profile.eProfileType.Depth Then LoadBookmarks()
                 Profile1.Refresh()
                 SaveString("Logbook", "Profile1", ProfileType.ToString)
         End Select
@@ -234,7 +234,7 @@ Partial Public Class w
 
             'Aufsteigend sortieren
             If ListDesc Then Array.Reverse(Dives)
-            MergeDives(Dives, Me)
+            Logbook.Data.MergeDives(Dives, Me)
 
             ' After the merge Dives(0) is the first dive in ascending order, and that dive is
             ' shown.
@@ -324,7 +324,7 @@ Partial Public Class w
                 Else
                     ' Minutes are floored and seconds padded to two digits, followed by the depth
                     ' at the cursor in the current unit.
-                    dlg.lblHeader.Text = String.Format("@ {0} min / {1} {2}", Math.Floor(tmp.TotalMinutes).ToString & ":" & tmp.Seconds.ToString("00"), Profile1.GetProfileValue(Profile1.CursorLinePosition).ToString("0.0"), Units.GetDepthString(UI.Common.UnitFeet))
+                    dlg.lblHeader.Text = String.Format("@ {0} min / {1} {2}", Math.Floor(tmp.TotalMinutes).ToString & ":" & tmp.Seconds.ToString("00"), Profile1.GetProfileValue(Profile1.CursorLinePosition).ToString("0.0"), Units.GetDepthString(Common.UnitFeet))
                     dlg.lblFromTank.IsEnabled = True
                     dlg.cmbFromTank.IsEnabled = True
                 End If
@@ -370,7 +370,7 @@ Partial Public Class w
         Dim XmlReader As XmlReader = Nothing
         Dim XmlSettings As New XmlReaderSettings
 
-        If File.Exists(LayoutFile) Then
+        If IO.File.Exists(LayoutFile) Then
             'Layout laden
             Cursor = Cursors.Wait
             ' BeginInit and EndInit bracket the read and Translate, so the control applies the

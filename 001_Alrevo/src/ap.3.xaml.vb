@@ -200,18 +200,15 @@ Partial Public Class ap
         Dim strMessage As String
         Dim blnCanceled As Boolean
 
-        ' Canceled is True for every status except connecting and initializing.
+        ' Canceled is True for every status except initializing.
         Select Case Status
-            Case Tools.Location.Status.ConnectingDevice
-                strMessage = Common.lngDLL.LoadText(4589) & "..."
-                blnCanceled = False
-            Case Tools.Location.Status.InitializingDevice
+            Case Tools.Location.Status.Initializing
                 strMessage = "Initializing GPS..."
                 blnCanceled = False
             Case Tools.Location.Status.NoData
                 strMessage = "No GPS Data"
                 blnCanceled = True
-            Case Tools.Location.Status.GPSDisabled
+            Case Tools.Location.Status.Disabled
                 strMessage = "GPS Disabled"
                 blnCanceled = True
             Case Tools.Location.Status.NotInitialized
@@ -390,13 +387,13 @@ Partial Public Class ap
 
             Select Case MapType
                 Case Controls.LocationPanel.eMapType.MapWindow
-                    Dim dlgMapWindowAdd As New z
+                    Dim dlgMapWindowAdd As New frmMap
                     ' The new instance only supplies a type to FormIsOpen. An already open window
                     ' of that type is reused instead of opening a second one.
                     dlgMapWindowAdd = Tools.SystemTools.FormIsOpen(dlgMapWindowAdd.GetType)
 
                     If dlgMapWindowAdd Is Nothing Then
-                        dlgMapWindowAdd = New z
+                        dlgMapWindowAdd = New frmMap
                         dlgMapWindowAdd.Owner = Common.MainForm
                         dlgMapWindowAdd.Show()
                     Else

@@ -257,7 +257,7 @@ Partial Public Class ap
 
         'Load Country
         Dim aryItems As New List(Of Country)
-        aryItems = GetCountryList(True)
+        aryItems = Logbook.Collections.GetCountryList(True)
         ' Index 0 is an empty Country standing for "no country".
         aryItems.Insert(0, New Country)
         ' The selection is cleared before ItemsSource is replaced.
@@ -266,7 +266,7 @@ Partial Public Class ap
 
         'Load Shop
         cmbTripShop.SelectedItem = Nothing
-        cmbTripShop.ItemsSource = GetShopList(True)
+        cmbTripShop.ItemsSource = Logbook.Collections.GetShopList(True)
 
     End Sub
 
@@ -292,7 +292,7 @@ Partial Public Class ap
         Next
 
         'Load buddies
-        For Each bdyBuddy In GetBuddyList()
+        For Each bdyBuddy In Logbook.Collections.GetBuddyList()
             itmItem = New Controls.CheckedListViewItem
             itmItem.SubItems.Add(bdyBuddy.FirstName)
             itmItem.SubItems.Add(bdyBuddy.LastName)
@@ -451,7 +451,7 @@ Partial Public Class ap
             If newID > -1 Then
                 'Load countries
                 Dim aryItems As New List(Of Country)
-                aryItems = GetCountryList(True)
+                aryItems = Logbook.Collections.GetCountryList(True)
                 aryItems.Insert(0, New Country)
                 cmbTripCountry.ItemsSource = aryItems
                 ' IndexOf finds the new entry only if Country equality matches on the ID alone.
@@ -486,7 +486,7 @@ Partial Public Class ap
 
             If newID > -1 Then
                 'Load shops
-                cmbTripShop.ItemsSource = GetShopList(True)
+                cmbTripShop.ItemsSource = Logbook.Collections.GetShopList(True)
                 ' IndexOf finds the new entry only if Shop equality matches on the ID alone.
                 ' Setting SelectedIndex fires SelectionChanged.
                 cmbTripShop.SelectedIndex = cmbTripShop.Items.IndexOf(New Shop(newID, "", "")) 'Fire event
@@ -619,10 +619,20 @@ Partial Public Class ap
 
     End Sub
 
+    ''' <summary>
+    ''' The folder of downloaded pictures of one kind, for example ...\Pictures\Fish\ in the
+    ''' documents folder; Create makes it when it is missing.
+    ''' </summary>
+    Private Function GetPictureFolder(Kind As String, Create As Boolean) As String
+        Dim Folder As String = IO.Path.Combine(Common.AppDocumentsPath, "Pictures", Kind) & IO.Path.DirectorySeparatorChar
+        If Create Then IO.Directory.CreateDirectory(Folder)
+        Return Folder
+    End Function
+
     Private Sub mnuImpEOL_Click(sender As Object, e As RoutedEventArgs)
 
         'Open import dialog
-        Dim dlgImpEOL As New u
+        Dim dlgImpEOL As New frmImportEOL
         Dim lngID As Integer
         dlgImpEOL.Owner = Me
         ' The update option is offered only when a record is selected. The name in parentheses is
@@ -698,7 +708,7 @@ Partial Public Class ap
             'Save photo
             If dlgImpEOL.lstPhotos.SelectedItem IsNot Nothing Then
 
-                Dim item As u.PhotoItem = dlgImpEOL.lstPhotos.SelectedItem
+                Dim item As frmImportEOL.PhotoItem = dlgImpEOL.lstPhotos.SelectedItem
 
                 ' Any failure while building the path or downloading clears strPath, so the photo
                 ' block below is skipped and the record is still saved without a photo.

@@ -62,7 +62,7 @@ Public Class frmProfileCompare
     If Name = "" Then Name = Common.lngDLL.LoadText(13273)
     Name += " #" + DiveNumber
 
-    Dim NewProfile As New Profile
+    Dim NewProfile As New Controls.Profile
     NewProfile.ProfileB = DirectCast(DiveProfile.ProfileB.Clone, ProfileBuilder)
     NewProfile.Background = Brushes.Transparent
     NewProfile.InnerBackground = Brushes.Transparent
@@ -137,13 +137,13 @@ Public Class frmProfileCompare
     ' profiles, the second loop does nothing.
     MinY = Double.MaxValue
 
-    For Each Item As Profile In panProfile.Children
+    For Each Item As Controls.Profile In panProfile.Children
       Item.SetupProfile()
       If Item.ProfileB.DiveTime > MaxX Then MaxX = Item.ProfileB.DiveTime
       If Item.GetMax > MaxY Then MaxY = Item.GetMax
       If Item.GetMin < MinY Then MinY = Item.GetMin
     Next
-    For Each Item As Profile In panProfile.Children
+    For Each Item As Controls.Profile In panProfile.Children
       ' Only the longest dive draws its axis scales, so the overlay shows one set. Example: dives
       ' of 40 and 55 minutes give MaxX 55, and only the 55-minute profile shows scales. Ties all
       ' show scales.
@@ -167,7 +167,7 @@ Public Class frmProfileCompare
 #Region "Grid"
   Private Sub tbbGrid_Click(sender As Object, e As RoutedEventArgs) Handles tbbGrid.Click
     If panProfile.Children.Count > 0 Then
-      For Each Item As Profile In panProfile.Children
+      For Each Item As Controls.Profile In panProfile.Children
         ' The grid is only drawn on profiles that show scales. This avoids repeated grid lines in
         ' the overlay.
         If Item.ShowScaleX Then
@@ -185,7 +185,7 @@ Public Class frmProfileCompare
 #Region "Crosshair"
   Private Sub tbbCrosshair_Click(sender As Object, e As RoutedEventArgs) Handles tbbCrosshair.Click
     If panProfile.Children.Count > 0 Then
-      For Each Item As Profile In panProfile.Children
+      For Each Item As Controls.Profile In panProfile.Children
         Item.ShowCrosshair = tbbCrosshair.IsChecked
       Next
     End If
@@ -194,7 +194,7 @@ Public Class frmProfileCompare
 #Region "Average"
   Private Sub tbbAverage_Click(sender As Object, e As RoutedEventArgs) Handles tbbAverage.Click
     If panProfile.Children.Count > 0 Then
-      For Each Item As Profile In panProfile.Children
+      For Each Item As Controls.Profile In panProfile.Children
         Item.ShowAverage = tbbAverage.IsChecked
         Item.Refresh()
       Next
@@ -204,7 +204,7 @@ Public Class frmProfileCompare
 #Region "Profile Labels"
   Private Sub tbbProfileLabels_Click(sender As Object, e As RoutedEventArgs) Handles tbbProfileLabels.Click
     If panProfile.Children.Count > 0 Then
-      For Each Item As Profile In panProfile.Children
+      For Each Item As Controls.Profile In panProfile.Children
         Item.ShowAllGasLabels = tbbProfileLabels.IsChecked
         Item.Refresh()
       Next
@@ -228,7 +228,7 @@ Public Class frmProfileCompare
       ' The three collections stay index-parallel because AddProfile appends to each in the same
       ' order. The combo item is removed last, since removing it changes SelectedIndex, which the
       ' earlier removals still use.
-      Dim SelectedChart As Profile = DirectCast(panProfile.Children(cmbProfile.SelectedIndex), Profile)
+      Dim SelectedChart As Controls.Profile = DirectCast(panProfile.Children(cmbProfile.SelectedIndex), Controls.Profile)
       ' Frees this colour so the next added profile can reuse it.
       ColorList(SelectedChart.ProfileColor) = False
       panProfile.Children.RemoveAt(cmbProfile.SelectedIndex)

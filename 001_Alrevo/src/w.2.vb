@@ -52,7 +52,7 @@ Partial Public Class w
     End Sub
 
     Private Sub cmnuComputerDownload_Click(sender As Object, e As RoutedEventArgs) Handles cmnuComputerDownload.Click
-        If Common.lngDLL.SelectedLanguage = Language.eLanguages.German Then
+        If Common.lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
             Alrevo.Tools.Web.OpenWebsite(Alrevo.Tools.Web.GetRedirectURL(173))
 
         Else

@@ -172,7 +172,7 @@ Partial Public Class w
             ' The tanks dictionary is filled only for multi-tank dives. Its count later decides
             ' how SAC is given to the profile's tanks.
             If btk Then
-                tanks = SAC.GetMultipleTankSAC(CInt(DiveID), False)
+                tanks = Calculations.SAC.GetMultipleTankSAC(CInt(DiveID), False)
                 sac = Calculations.SAC.GetMultipleTankSAC(tanks)
                 Me.txtSAC.Text = Format.ToNumericString(sac, 2)
             Else

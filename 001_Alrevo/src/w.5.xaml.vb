@@ -96,7 +96,7 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbProfileGasReset_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbProfileGasReset.ItemClick
-        SetGasChange(True)
+        SetGasChange(True, False)
     End Sub
 
     Private Sub tbbProfileGasSwitch_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbProfileGasSwitch.ItemClick
@@ -279,7 +279,7 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbLayoutDownload_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbLayoutDownload.ItemClick
-        If lngDLL.SelectedLanguage = Language.eLanguages.de Then
+        If lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
             Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(145))
         Else
             Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(146))

@@ -271,7 +271,7 @@ Partial Public Class w
         If sfidDialog.ShowDialog = True Then
             ' The image is inserted by way of the clipboard, which overwrites whatever the user
             ' had copied.
-            Clipboard.SetDataObject(New Drawing.Bitmap(sfidDialog.FileName))
+            Clipboard.SetDataObject(New System.Drawing.Bitmap(sfidDialog.FileName))
             txtCommentsRTF.Paste()
         End If
     End Sub
@@ -540,11 +540,11 @@ Partial Public Class w
     Private Sub tbbProfile2_ItemClick(sender As Object, e As ItemClickEventArgs)
         ' The clicked item's Tag must be the exact name of a Profile.eProfileType member, or
         ' Enum.Parse throws.
-        ChangeProfileType("Profile2", [Enum].Parse(GetType(Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
+        ChangeProfileType("Profile2", [Enum].Parse(GetType(Controls.Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
     End Sub
 
     Private Sub tbbProfile3_ItemClick(sender As Object, e As ItemClickEventArgs)
-        ChangeStatusType([Enum].Parse(GetType(Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
+        ChangeStatusType([Enum].Parse(GetType(Controls.Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
     End Sub
 
     Private Sub tbbDecoCalc_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbDecoCalc.ItemClick

@@ -78,9 +78,12 @@ Namespace GMap.NET.MapProviders
         Public Shared Property WebProxy As System.Net.IWebProxy
         Public Shared Property UserAgent As String = ""
         Public ReadOnly Property Name As String
+        ''' <summary>A fixed identifier made from the name, so a stored Id finds the same provider again.</summary>
+        Public ReadOnly Property Id As Guid
 
         Public Sub New(name As String)
             Me.Name = name
+            Id = New Guid(System.Security.Cryptography.MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(name)))
         End Sub
 
         ''' <summary>Finds a place by its address; geocoding needs the provider's server, so nothing is found here.</summary>
@@ -106,6 +109,11 @@ Namespace GMap.NET.MapProviders
         Public Shared ReadOnly GoogleHybridMap As New GMapProvider("GoogleHybridMap")
 
         Public Shared ReadOnly Property List As New List(Of GMapProvider) From {OpenStreetMap, OpenSeaMapHybrid, OpenCycleMap, BingMap, BingSatelliteMap, BingHybridMap, GoogleMap, GoogleSatelliteMap, GoogleHybridMap}
+
+        ''' <summary>The provider of the given Id, or Nothing.</summary>
+        Public Shared Function TryGetProvider(id As Guid) As GMapProvider
+            Return List.FirstOrDefault(Function(p) p.Id = id)
+        End Function
     End Class
 
 End Namespace

@@ -72,6 +72,13 @@ Namespace GMap.NET.WindowsPresentation
         Public Property IgnoreMarkerOnMouseWheel As Boolean
         Public Property ShowCenter As Boolean = True
         Public Property MultiTouchEnabled As Boolean
+        Public Property BorderBrush As Brush
+        Public Property BorderThickness As Thickness
+
+        Protected Overrides Sub OnRender(dc As DrawingContext)
+            MyBase.OnRender(dc)
+            If BorderBrush IsNot Nothing AndAlso BorderThickness.Left > 0 Then dc.DrawRectangle(Nothing, New Pen(BorderBrush, BorderThickness.Left), New Rect(RenderSize))
+        End Sub
 
         Public Sub New()
             ClipToBounds = True

@@ -12,18 +12,118 @@ Namespace GeoFramework
         SquareKilometers
     End Enum
 
+    Public Enum LatitudeHemisphere
+        None
+        North
+        South
+    End Enum
+
     Public Structure Latitude
         Public ReadOnly DecimalDegrees As Double
         Public Sub New(decimalDegrees As Double)
             Me.DecimalDegrees = decimalDegrees
         End Sub
+
+        ''' <summary>North for zero and above, South below.</summary>
+        Public ReadOnly Property Hemisphere As LatitudeHemisphere
+            Get
+                Return If(DecimalDegrees < 0, LatitudeHemisphere.South, LatitudeHemisphere.North)
+            End Get
+        End Property
+
+        ''' <summary>Whole degrees, with the sign of the angle.</summary>
+        Public ReadOnly Property Hours As Integer
+            Get
+                Return CInt(Math.Truncate(DecimalDegrees))
+            End Get
+        End Property
+
+        Public ReadOnly Property DecimalMinutes As Double
+            Get
+                Return (DecimalDegrees - Hours) * 60
+            End Get
+        End Property
+
+        Public ReadOnly Property Minutes As Integer
+            Get
+                Return CInt(Math.Truncate(DecimalMinutes))
+            End Get
+        End Property
+
+        Public ReadOnly Property Seconds As Double
+            Get
+                Return (DecimalMinutes - Minutes) * 60
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return DecimalDegrees = 0
+            End Get
+        End Property
+
+        Public ReadOnly Property IsInvalid As Boolean
+            Get
+                Return Double.IsNaN(DecimalDegrees) OrElse Math.Abs(DecimalDegrees) > 90
+            End Get
+        End Property
     End Structure
+
+    Public Enum LongitudeHemisphere
+        None
+        East
+        West
+    End Enum
 
     Public Structure Longitude
         Public ReadOnly DecimalDegrees As Double
         Public Sub New(decimalDegrees As Double)
             Me.DecimalDegrees = decimalDegrees
         End Sub
+
+        ''' <summary>East for zero and above, West below.</summary>
+        Public ReadOnly Property Hemisphere As LongitudeHemisphere
+            Get
+                Return If(DecimalDegrees < 0, LongitudeHemisphere.West, LongitudeHemisphere.East)
+            End Get
+        End Property
+
+        ''' <summary>Whole degrees, with the sign of the angle.</summary>
+        Public ReadOnly Property Hours As Integer
+            Get
+                Return CInt(Math.Truncate(DecimalDegrees))
+            End Get
+        End Property
+
+        Public ReadOnly Property DecimalMinutes As Double
+            Get
+                Return (DecimalDegrees - Hours) * 60
+            End Get
+        End Property
+
+        Public ReadOnly Property Minutes As Integer
+            Get
+                Return CInt(Math.Truncate(DecimalMinutes))
+            End Get
+        End Property
+
+        Public ReadOnly Property Seconds As Double
+            Get
+                Return (DecimalMinutes - Minutes) * 60
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return DecimalDegrees = 0
+            End Get
+        End Property
+
+        Public ReadOnly Property IsInvalid As Boolean
+            Get
+                Return Double.IsNaN(DecimalDegrees) OrElse Math.Abs(DecimalDegrees) > 180
+            End Get
+        End Property
     End Structure
 
     Public Structure Distance

@@ -77,7 +77,7 @@ Public Class DetailsCityPopup
         With New frmImageViewer
             ' If the file is not on disk, the viewer falls back to the map image already in
             ' memory.
-            If File.Exists(picCity2.Tag.ToString) Then
+            If IO.File.Exists(picCity2.Tag.ToString) Then
                 .SetCurrentImage(New Photo(picCity2.Tag.ToString, SystemTools.GetImageFromFile(picCity2.Tag.ToString)))
             Else
                 .SetCurrentImage(New Photo(picCity2.Tag.ToString, picCity2.Source))

@@ -55,6 +55,14 @@ Namespace Alrevo.Tools
             End Get
         End Property
 
+        ''' <summary>Metres above sea level, negative below it.</summary>
+        Public ReadOnly Property GpsAltitude As Double
+            Get
+                Dim Value As Double = GetRational(&H6, 0)
+                Return If(m_Items.ContainsKey(&H5) AndAlso m_Items(&H5).Value.Length > 0 AndAlso m_Items(&H5).Value(0) = 1, -Value, Value)
+            End Get
+        End Property
+
         ''' <summary>One line a value that the photo holds.</summary>
         Public Overrides Function ToString() As String
             Return String.Join(vbNewLine, GetLines())

@@ -235,6 +235,13 @@ Public Class Graphic
         End If
     End Function
 
+    ''' <summary>
+    ''' A file type as its filter index in the save dialog of SaveImage.
+    ''' </summary>
+    Public Enum ImageFormat
+        Png = 3
+    End Enum
+
     Public Shared Sub SaveImage(Img As BitmapSource)
         SaveImage(Img, "Image", 1)
     End Sub

@@ -444,6 +444,13 @@ Namespace Tools
         ''' <summary>
         ''' Gives a text followed by its shortcut, such as "Refresh (F5)".
         ''' </summary>
+        ''' <summary>
+        ''' The text of a shortcut alone, for example "Ctrl+0".
+        ''' </summary>
+        Public Shared Function GetShortcutString(ByVal Shortcut As System.Windows.Forms.Shortcut) As String
+            Return New System.Windows.Forms.KeysConverter().ConvertToString(CType(Shortcut, System.Windows.Forms.Keys))
+        End Function
+
         Public Shared Function GetShortcutString(ByVal Text As String, ByVal Shortcut As System.Windows.Forms.Shortcut) As String
             Return Text & " (" & New System.Windows.Forms.KeysConverter().ConvertToString(CType(Shortcut, System.Windows.Forms.Keys)) & ")"
         End Function
