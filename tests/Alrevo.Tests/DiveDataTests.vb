@@ -1,0 +1,55 @@
+Imports Alrevo.Logbook
+
+' Job: the rules of the dive data (Logbook.Tank, Logbook.Data, Logbook.Dive, Logbook.Bookmark).
+<Collection("Common")>
+Public Class DiveDataTests
+
+    <Fact>
+    Public Sub GasAndSupplyKinds()
+        Assert.True(Tank.IsAir(21, 0))
+        Assert.True(Tank.IsNitrox(32, 0))
+        Assert.False(Tank.IsNitrox(21, 0))
+        Assert.True(Tank.IsTrimix(18, 45))
+        Assert.True(Tank.IsOxygen(100))
+        Assert.True(Tank.IsInvalid(0, 0))
+        For Each Rebreather In {eSupplyType.SCR, eSupplyType.CCR, eSupplyType.PSCR}
+            Assert.True(Tank.IsRebreather(Rebreather))
+        Next
+        For Each Open In {eSupplyType.OC, eSupplyType.Sidemount, eSupplyType.Surface, eSupplyType.Bailout}
+            Assert.False(Tank.IsRebreather(Open))
+        Next
+        Assert.True(Tank.IsOC(eSupplyType.Bailout))
+        Assert.Equal(24.0F, Tank.GetTanksize(12.0F, True))
+        Assert.True(Dive.IsRebreatherDive(New List(Of Tank) From {New Tank, New Tank With {.Rebreather = True}}))
+        Assert.False(Dive.IsRebreatherDive(New List(Of Tank)))
+    End Sub
+
+    <Fact>
+    Public Sub GasTextGivesTheOxygenShare()
+        Assert.Equal(32.0F, Data.ParseGas("EAN32"))
+        Assert.Equal(36.0F, Data.ParseGas("Nitrox 36"))
+        Assert.Equal(50.0F, Data.ParseGas("O2=50"))
+        Assert.Equal(21.0F, Data.ParseGas("Air"))
+        Assert.Equal(21.0F, Data.ParseGas(""))
+        Assert.Equal(0.0F, Data.ParseGas("Trimix"))
+    End Sub
+
+    <Fact>
+    Public Sub BookmarkIndexFollowsTheInterval()
+        Assert.Equal(3, New Bookmark("Turn", Bookmark.eBookmarkType.Bookmark, 27).GetProfileIndex(10))
+        Assert.Equal(27, New Bookmark("Turn", Bookmark.eBookmarkType.Bookmark, 27).GetProfileIndex(0))
+    End Sub
+
+    <Fact>
+    Public Sub NewTankTakesTheFirstFreeNumberOfTheDive()
+        Using Logbook As New TestLogbook
+            Common.LogDB.SQLQuery("CREATE TABLE Tank (ID INTEGER PRIMARY KEY, LogID INTEGER, TankID INTEGER, SortOrd INTEGER)")
+            For Each Number In {1, 2, 4}
+                Common.LogDB.SQLQuery("INSERT INTO Tank (LogID, TankID, SortOrd) VALUES (7, ?, ?)", Number, Number)
+            Next
+            Common.LogDB.SQLQuery("INSERT INTO Tank (LogID, TankID, SortOrd) VALUES (8, 3, 1)")
+            Assert.Equal(3, Tank.GetNextID(7))
+            Assert.Equal(1, Tank.GetNextID(9))
+        End Using
+    End Sub
+End Class
