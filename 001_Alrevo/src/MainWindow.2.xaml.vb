@@ -8,28 +8,8 @@ Imports Alrevo.Converter
 Imports Alrevo.Tools
 
 Namespace Alrevo
-Partial Public Class MainWindow
+Partial Public Class ao
     Inherits System.Windows.Window
-
-#Region "Declarations"
-
-    Dim dicImport As Dictionary(Of String, String)
-    Dim dicExport As Dictionary(Of String, String)
-    Private WithEvents clsUpdate As Tools.Update
-    Private WithEvents UpdateTimer As System.Windows.Forms.Timer
-    Friend WithEvents panWidgets As System.Windows.Controls.WrapPanel
-    Friend WithEvents mnuLogbookNew As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuImport As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuExport As System.Windows.Controls.MenuItem
-    Friend WithEvents mnuTools As System.Windows.Controls.MenuItem
-    Friend WithEvents tbbSync As Controls.ToolbarButton
-    Friend WithEvents btnDownload As Controls.ToolbarButton
-    Friend WithEvents stkMyImports As System.Windows.Controls.StackPanel
-    Friend WithEvents stkMyExports As System.Windows.Controls.StackPanel
-    Friend WithEvents stkImport As System.Windows.Controls.StackPanel
-    Friend WithEvents stkExport As System.Windows.Controls.StackPanel
-
-#End Region
 
 #Region "Menus"
 
@@ -343,7 +323,7 @@ Partial Public Class MainWindow
                         mnuStatGeneral_Click(Nothing, Nothing)
 
                     Case "Equipment"
-                        OpenDetailsWindow(Me, DetailsWindow.eDataType.Equipment, NotificationID)
+                        OpenDetailsWindow(Me, ap.eDataType.Equipment, NotificationID)
 
                     Case "Settings"
                         OpenSettingsForm(NotificationID)

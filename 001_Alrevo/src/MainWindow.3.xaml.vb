@@ -27,7 +27,7 @@ Imports System.Windows.Controls.Html
 Imports System.Windows.Interop
 
 Namespace Alrevo
-Partial Public Class MainWindow
+Partial Public Class ao
     Inherits System.Windows.Window
 
     Private Sub mnuSync_Click(sender As Object, e As RoutedEventArgs)
@@ -153,7 +153,7 @@ Partial Public Class MainWindow
     Private Sub mnuSort_Click(sender As Object, e As RoutedEventArgs) Handles mnuSort.Click
         If Common.CancelNoOpenLogbook() Then Exit Sub
 
-        Dim frmSort As New frmSortLogfile With {
+        Dim frmSort As New frmSort With {
             .Owner = Me
         }
         AddHandler frmSort.DataHasChanged, AddressOf RefreshData
@@ -191,7 +191,7 @@ Partial Public Class MainWindow
         ' A window that was closed reports IsLoaded False and is replaced, because a closed WPF
         ' window cannot be shown again.
         If frmLog Is Nothing OrElse frmLog.IsLoaded = False Then
-            frmLog = New frmLogbook
+            frmLog = New w
             AddHandler frmLog.DataHasChanged, AddressOf RefreshData
             frmLog.Owner = Me
             frmLog.Show()
@@ -230,10 +230,10 @@ Partial Public Class MainWindow
         Mouse.OverrideCursor = Cursors.Wait
         ' This instance exists only to supply its type. It is replaced by the result of
         ' FormIsOpen, which is Nothing when no window of that type is open.
-        Dim win As New wndLogbookTable
+        Dim win As New frmTable
         win = SystemTools.FormIsOpen(win.GetType)
         If win Is Nothing Then
-            win = New wndLogbookTable
+            win = New frmTable
             AddHandler win.DataHasChanged, AddressOf RefreshData
             win.Owner = Me
             win.Show()
@@ -250,10 +250,10 @@ Partial Public Class MainWindow
         If Common.CancelNoOpenLogbook Then Exit Sub
         If Common.CancelUnregistered() Then Exit Sub
         Mouse.OverrideCursor = Cursors.Wait
-        Dim win As New wndMap
+        Dim win As New frmMap
         win = SystemTools.FormIsOpen(win.GetType)
         If win Is Nothing Then
-            win = New wndMap
+            win = New frmMap
             win.Owner = Me
             win.Show()
         Else
@@ -268,10 +268,10 @@ Partial Public Class MainWindow
     Private Sub mnuPhotoManager_Click(sender As Object, e As RoutedEventArgs) Handles mnuPhotoManager.Click
         If Common.CancelNoOpenLogbook Then Exit Sub
         Mouse.OverrideCursor = Cursors.Wait
-        Dim win As New wndPhotoManager
+        Dim win As New frmPhotoManager
         win = SystemTools.FormIsOpen(win.GetType)
         If win Is Nothing Then
-            win = New wndPhotoManager
+            win = New frmPhotoManager
             win.Owner = Me
             win.Show()
         Else
@@ -319,10 +319,10 @@ Partial Public Class MainWindow
         If Common.CancelUnregistered() Then Exit Sub
 
         Mouse.OverrideCursor = Cursors.Wait
-        Dim win As New wndStatistics
+        Dim win As New frmStatistics
         win = SystemTools.FormIsOpen(win.GetType)
         If win Is Nothing Then
-            win = New wndStatistics
+            win = New frmStatistics
             win.Owner = Me
             win.Show()
         Else
@@ -346,17 +346,17 @@ Partial Public Class MainWindow
         ' throws.
         If DisplayMode = "" Then Exit Sub
 
-        Dim win As New wndStatsTree
+        Dim win As New frmTree
         win = SystemTools.FormIsOpen(win.GetType)
         If win Is Nothing Then
-            win = New wndStatsTree
-            win.ExpandedTree = [Enum].Parse(GetType(wndStatsTree.eTreeType), DisplayMode)
+            win = New frmTree
+            win.ExpandedTree = [Enum].Parse(GetType(frmTree.eTreeType), DisplayMode)
             win.Owner = Me
             win.Show()
         Else
             ' An open statistics tree window is reused and switched to the requested branch
             ' instead of opening a second one.
-            win.ExpandedTree = [Enum].Parse(GetType(wndStatsTree.eTreeType), DisplayMode)
+            win.ExpandedTree = [Enum].Parse(GetType(frmTree.eTreeType), DisplayMode)
             If win.WindowState = WindowState.Minimized Then
                 win.WindowState = WindowState.Normal
             End If

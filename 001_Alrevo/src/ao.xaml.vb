@@ -49,7 +49,7 @@ Partial Public Class ao
     Private Sub mnuWindowReset_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mnuWindowReset.Click
 
         ' This removes every saved entry in the WindowSizes section at once.
-        Data.Settings.DeleteAll("WindowSizes")
+        Settings.DeleteAll("WindowSizes")
 
     End Sub
     Private Sub mnuWelcomeCenter_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles mnuWelcomecenter.Click
@@ -91,7 +91,7 @@ Partial Public Class ao
 
                 Select Case frmTemp.Result
                     ' This leaves the currently open logbook as it is.
-                    Case frmWelcomeCenter.eResult.UseExisting
+                    Case frmWelcomeCenter.eResult.Closed
 
                     Case frmWelcomeCenter.eResult.OpenLogbook
                         mnuLogbookOpen_Click(mnuLogbookOpen, Nothing)
@@ -112,7 +112,7 @@ Partial Public Class ao
                     Case frmWelcomeCenter.eResult.Order
                         mnuWebsite_Click(mnuOrder, Nothing)
                     Case frmWelcomeCenter.eResult.Equipment
-                        OpenDetailsWindow(Me, clsDetails.eDataType.Equipment, frmTemp.ResultID)
+                        OpenDetailsWindow(Me, ap.eDataType.Equipment, frmTemp.ResultID)
                 End Select
 
             End If
@@ -146,7 +146,7 @@ Partial Public Class ao
         ' the case together.
         Select Case DirectCast(sender, MenuItem).Name
             Case "mnuWebsite"
-                If lngDLL.SelectedLanguage = Language.eLanguages.ger Then
+                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(106)
                 Else
                     aURL = Tools.Web.GetRedirectURL(107)
@@ -154,19 +154,19 @@ Partial Public Class ao
             Case "mnuForum"
                 aURL = Tools.Web.GetRedirectURL(114)
             Case "mnuSupport"
-                If lngDLL.SelectedLanguage = Language.eLanguages.ger Then
+                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(118)
                 Else
                     aURL = Tools.Web.GetRedirectURL(119)
                 End If
             Case "mnuOrder"
-                If lngDLL.SelectedLanguage = Language.eLanguages.ger Then
+                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(104)
                 Else
                     aURL = Tools.Web.GetRedirectURL(105)
                 End If
             Case "mnuPrivacy"
-                If lngDLL.SelectedLanguage = Language.eLanguages.ger Then
+                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(147)
                 Else
                     aURL = Tools.Web.GetRedirectURL(148)
@@ -471,7 +471,7 @@ Partial Public Class ao
     End Sub
     Private Sub tbbEquipment_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles tbbEquipment.Click
 
-        OpenDetailsWindow(Me, clsDetails.eDataType.Equipment)
+        OpenDetailsWindow(Me, ap.eDataType.Equipment)
 
     End Sub
     Private Sub tbbLogbook_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles tbbLogbook.Click

@@ -11,13 +11,12 @@ Imports DevExpress.Xpf.Ribbon
 Imports Alrevo.Tools
 Imports Microsoft.Win32
 Namespace Alrevo
-Partial Public Class frmMain
+Partial Public Class ao
     Inherits System.Windows.Window
 
     Private dicImport As New Dictionary(Of String, String)
     Private dicExport As New Dictionary(Of String, String)
     Private SettingsIndex As frmSettings.eListIndex = frmSettings.eListIndex.Units
-    Dim frmLog As New frmLogbook
     Private WithEvents clsUpdate As New Update
     Private WithEvents UpdateTimer As New System.Windows.Forms.Timer
 
@@ -281,8 +280,8 @@ Partial Public Class frmMain
         UpdateHistory()
         RefreshLogInfo()
         RefreshWidgets()
-        frmForm = SystemTools.FormIsOpen(GetType(frmLogbook))
-        If frmForm IsNot Nothing Then DirectCast(frmForm, frmLogbook).RefreshData(False)
+        frmForm = SystemTools.FormIsOpen(GetType(w))
+        If frmForm IsNot Nothing Then DirectCast(frmForm, w).RefreshData(False)
     End Sub
 
     ''' <summary>
@@ -290,13 +289,13 @@ Partial Public Class frmMain
     ''' </summary>
     Public Sub RefreshData(ByVal SourceForm As Window)
         RefreshLogInfo()
-        Dim frmForm As Window = SystemTools.FormIsOpen(GetType(frmLogbook))
+        Dim frmForm As Window = SystemTools.FormIsOpen(GetType(w))
         ' The form that made the change is skipped so it does not reload its own data.
-        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmLogbook).RefreshData(True)
-        frmForm = SystemTools.FormIsOpen(GetType(frmSites))
-        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmSites).RefreshData(True)
-        frmForm = SystemTools.FormIsOpen(GetType(frmEquipment))
-        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmEquipment).RefreshData()
+        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, w).RefreshData(True)
+        frmForm = SystemTools.FormIsOpen(GetType(frmTable))
+        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmTable).RefreshData(True)
+        frmForm = SystemTools.FormIsOpen(GetType(frmStatistics))
+        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmStatistics).RefreshData()
     End Sub
 
     ''' <summary>
