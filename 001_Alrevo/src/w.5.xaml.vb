@@ -29,13 +29,13 @@ Partial Public Class w
             Return
         End If
 
-        Dim ic As New ab
+        Dim ic As New frmProfileCompare
         ' The first instance only supplies the type. Nothing means no compare window is open;
         ' otherwise the existing window is restored and gets this profile added.
         ic = FormIsOpen(ic.GetType)
 
         If ic Is Nothing Then
-            ic = New ab
+            ic = New frmProfileCompare
             ic.Owner = MainForm
             ic.Show()
             ' The profile is added after Show, in both branches.
@@ -75,7 +75,7 @@ Partial Public Class w
 
         PromptToSave()
 
-        Dim ic As New ac
+        Dim ic As New frmProfileEditor
 
         ' The editor is modeless. Each DataHasChanged reloads the dive, so the event's arguments
         ' must match LoadDive's.
@@ -96,7 +96,7 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbProfileGasReset_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbProfileGasReset.ItemClick
-        SetGasChange(True)
+        SetGasChange(True, False)
     End Sub
 
     Private Sub tbbProfileGasSwitch_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbProfileGasSwitch.ItemClick
@@ -279,7 +279,7 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbLayoutDownload_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbLayoutDownload.ItemClick
-        If lngDLL.SelectedLanguage = Language.eLanguages.de Then
+        If lngDLL.SelectedLanguage = Alrevo.Language.eLanguages.German Then
             Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(145))
         Else
             Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(146))
@@ -493,7 +493,7 @@ Partial Public Class w
         TextRange.ApplyPropertyValue(Inline.TextDecorationsProperty, tdc)
     End Sub
 
-    Private Sub cmbPhotoDropdown_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles cmbPhotoDropdown.SelectionChanged
+    Private Sub cmbPhotoDropdown_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbPhotoDropdown.SelectionChanged
         If cmbPhotoDropdown.SelectedItem IsNot Nothing Then
             Dim ph As Photo
             ph = CType(cmbPhotoDropdown.SelectedItem, Photo)
@@ -547,7 +547,7 @@ Partial Public Class w
         End If
     End Sub
 
-    Private Sub lstPhotoThumbs_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles lstPhotoThumbs.SelectionChanged
+    Private Sub lstPhotoThumbs_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles lstPhotoThumbs.SelectionChanged
         ' Thumbnails and the dropdown share indexes. An index of -1 or one past the dropdown's
         ' items is ignored.
         If lstPhotoThumbs.SelectedIndex >= 0 And lstPhotoThumbs.SelectedIndex < cmbPhotoDropdown.Items.Count Then

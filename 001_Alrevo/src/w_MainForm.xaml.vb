@@ -271,7 +271,7 @@ Partial Public Class w
         If sfidDialog.ShowDialog = True Then
             ' The image is inserted by way of the clipboard, which overwrites whatever the user
             ' had copied.
-            Clipboard.SetDataObject(New Drawing.Bitmap(sfidDialog.FileName))
+            Clipboard.SetDataObject(New System.Drawing.Bitmap(sfidDialog.FileName))
             txtCommentsRTF.Paste()
         End If
     End Sub
@@ -368,12 +368,12 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbPhotoManager_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoManager.ItemClick
-        Dim frmPM As New PhotoManager
+        Dim frmPM As New frmPhotoManager
         ' The first instance only supplies the type. FormIsOpen yields the open manager or
         ' Nothing, so at most one manager is opened.
         frmPM = SystemTools.FormIsOpen(frmPM.GetType)
         If frmPM Is Nothing Then
-            frmPM = New PhotoManager With {.Owner = Me}
+            frmPM = New frmPhotoManager With {.Owner = Me}
             frmPM.Show()
         Else
             ' A minimized manager is restored before being brought into view.
@@ -540,11 +540,11 @@ Partial Public Class w
     Private Sub tbbProfile2_ItemClick(sender As Object, e As ItemClickEventArgs)
         ' The clicked item's Tag must be the exact name of a Profile.eProfileType member, or
         ' Enum.Parse throws.
-        ChangeProfileType("Profile2", [Enum].Parse(GetType(Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
+        ChangeProfileType("Profile2", [Enum].Parse(GetType(Controls.Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
     End Sub
 
     Private Sub tbbProfile3_ItemClick(sender As Object, e As ItemClickEventArgs)
-        ChangeStatusType([Enum].Parse(GetType(Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
+        ChangeStatusType([Enum].Parse(GetType(Controls.Profile.eProfileType), CType(sender, BarCheckItem).Tag.ToString))
     End Sub
 
     Private Sub tbbDecoCalc_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbDecoCalc.ItemClick
@@ -555,7 +555,7 @@ Partial Public Class w
             ' Pending edits are offered for saving before the calculator opens on this dive.
             PromptToSave()
 
-            Dim DK As New DecoCalculator With {
+            Dim DK As New frmDeco With {
                 .Owner = Me,
                 .DiveID = LogID
             }
