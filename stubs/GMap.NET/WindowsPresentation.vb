@@ -54,8 +54,10 @@ Namespace GMap.NET.WindowsPresentation
     End Class
 
     Public Class GMapControl
-        Inherits Canvas
+        Inherits ContentControl
         Implements IDisposable
+
+        Private ReadOnly Layer As New Canvas With {.ClipToBounds = True, .Background = Brushes.Transparent}
 
         Private m_Zoom As Double = 1
         Private m_Position As PointLatLng
@@ -81,8 +83,7 @@ Namespace GMap.NET.WindowsPresentation
         End Sub
 
         Public Sub New()
-            ClipToBounds = True
-            Background = Brushes.Transparent
+            Content = Layer
             AddHandler Markers.CollectionChanged, AddressOf Markers_CollectionChanged
         End Sub
 
@@ -111,10 +112,10 @@ Namespace GMap.NET.WindowsPresentation
         End Property
 
         Private Sub Markers_CollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
-            Children.Clear()
+            Layer.Children.Clear()
             For Each m As GMapMarker In Markers
                 m.Map = Me
-                If m.Shape IsNot Nothing AndAlso Not Children.Contains(m.Shape) Then Children.Add(m.Shape)
+                If m.Shape IsNot Nothing AndAlso Not Layer.Children.Contains(m.Shape) Then Layer.Children.Add(m.Shape)
             Next
             InvalidateArrange()
         End Sub
@@ -183,9 +184,9 @@ Namespace GMap.NET.WindowsPresentation
             For Each m As GMapMarker In Markers
                 If m.Shape IsNot Nothing Then
                     Dim l As Point = FromLatLngToLocal(m.Position)
-                    SetLeft(m.Shape, l.X + m.Offset.X)
-                    SetTop(m.Shape, l.Y + m.Offset.Y)
-                    SetZIndex(m.Shape, m.ZIndex)
+                    Canvas.SetLeft(m.Shape, l.X + m.Offset.X)
+                    Canvas.SetTop(m.Shape, l.Y + m.Offset.Y)
+                    Panel.SetZIndex(m.Shape, m.ZIndex)
                 End If
             Next
             Return MyBase.ArrangeOverride(arrangeSize)
