@@ -11,13 +11,12 @@ Imports DevExpress.Xpf.Ribbon
 Imports Alrevo.Tools
 Imports Microsoft.Win32
 Namespace Alrevo
-Partial Public Class frmMain
+Partial Public Class ao
     Inherits System.Windows.Window
 
     Private dicImport As New Dictionary(Of String, String)
     Private dicExport As New Dictionary(Of String, String)
     Private SettingsIndex As frmSettings.eListIndex = frmSettings.eListIndex.Units
-    Dim frmLog As New w
     Private WithEvents clsUpdate As New Update
     Private WithEvents UpdateTimer As New System.Windows.Forms.Timer
 
@@ -293,10 +292,10 @@ Partial Public Class frmMain
         Dim frmForm As Window = SystemTools.FormIsOpen(GetType(w))
         ' The form that made the change is skipped so it does not reload its own data.
         If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, w).RefreshData(True)
-        frmForm = SystemTools.FormIsOpen(GetType(frmSites))
-        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmSites).RefreshData(True)
-        frmForm = SystemTools.FormIsOpen(GetType(frmEquipment))
-        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmEquipment).RefreshData()
+        frmForm = SystemTools.FormIsOpen(GetType(frmTable))
+        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmTable).RefreshData(True)
+        frmForm = SystemTools.FormIsOpen(GetType(frmStatistics))
+        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmStatistics).RefreshData()
     End Sub
 
     ''' <summary>
