@@ -159,7 +159,7 @@ Public Class frmMap
             ' The saved index refers to the current provider set. SetupMap checks it against the
             ' list length when restoring.
             SaveString("Map", "MapProvider", cmbProvider.SelectedIndex)
-            SaveString("Map", "MapIcon", Format.ToBooleanString(AlphaFlag))
+            SaveString("Map", "MapIcon", Format.ToBooleanString(AlphaFlag, "1", "0"))
             SaveString("Map", "NoDivesFlag", NoDivesFlag)
             SaveString("Map", "TripOverlay", TripOverlay)
             ' Background tile caching is stopped before the control is disposed.
@@ -1229,7 +1229,7 @@ Public Class frmMap
         Dim Message As String
         Dim Cancel As Boolean
         Select Case Status
-            Case Location.Status.GettingData
+            Case Location.Status.Ready
                 Message = lngDLL.LoadText(4589) & "..."
                 Cancel = False
             Case Location.Status.Initializing
@@ -1244,7 +1244,7 @@ Public Class frmMap
             Case Location.Status.NotInitialized
                 Message = "GPS not initialized"
                 Cancel = True
-            Case Location.Status.Ready
+            Case Location.Status.NotAvailable
                 Message = lngDLL.LoadText(4590)
                 Cancel = True
             Case Else

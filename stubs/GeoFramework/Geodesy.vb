@@ -210,9 +210,26 @@ Namespace GeoFramework
             Return New Distance(b * AA * (sigma - deltaSigma), DistanceUnit.Meters)
         End Function
 
+        ''' <summary>The initial great-circle bearing towards another position, clockwise from north.</summary>
+        Public Function BearingTo(other As Position) As Azimuth
+            Dim phi1 As Double = ToRad(Latitude.DecimalDegrees), phi2 As Double = ToRad(other.Latitude.DecimalDegrees)
+            Dim dLambda As Double = ToRad(other.Longitude.DecimalDegrees - Longitude.DecimalDegrees)
+            Dim theta As Double = Math.Atan2(Math.Sin(dLambda) * Math.Cos(phi2), Math.Cos(phi1) * Math.Sin(phi2) - Math.Sin(phi1) * Math.Cos(phi2) * Math.Cos(dLambda))
+            Return New Azimuth((theta * 180 / Math.PI + 360) Mod 360)
+        End Function
+
         Private Shared Function ToRad(degrees As Double) As Double
             Return degrees * Math.PI / 180
         End Function
+    End Structure
+
+    ''' <summary>A direction in degrees clockwise from north.</summary>
+    Public Structure Azimuth
+        Public ReadOnly DecimalDegrees As Double
+
+        Public Sub New(decimalDegrees As Double)
+            Me.DecimalDegrees = decimalDegrees
+        End Sub
     End Structure
 
     ''' <summary>The smallest latitude/longitude rectangle around a set of positions.</summary>
