@@ -110,7 +110,7 @@ Public Class frmUpdate
 
     Private Sub lnkWebsite_Click(sender As Object, e As RoutedEventArgs) Handles lnkWebsite.Click
         ' German selects redirect 170, and every other language falls back to redirect 171.
-        If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+        If lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
             Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(170))
         Else
             Tools.Web.OpenWebsite(Tools.Web.GetRedirectURL(171))
