@@ -1,6 +1,12 @@
 Imports Alrevo
 
 ' Job: the program's start (Common.ReadSettings, Common.OpenLogbook) and the registration check.
+' ReadSettings sets program-wide values (units, folders) that other tests read: these run alone.
+<CollectionDefinition("Start", DisableParallelization:=True)>
+Public Class StartCollection
+End Class
+
+<Collection("Start")>
 Public Class StartTests
 
     Private Shared ReadOnly Keys As String()() = {
@@ -12,6 +18,7 @@ Public Class StartTests
     Public Sub ReadSettingsTakesTheStoredValuesAndTheLastLogbook()
         Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "AlrevoStart" & Guid.NewGuid.ToString("N"))
         Dim Saved = Keys.Select(Function(k) Settings.GetString(k(0), k(1), "")).ToArray
+        Dim SavedLogFile As String = Common.LogFile, SavedDocuments As String = Common.AppDocumentsPath
         Try
             Settings.SaveString("Start", "UnitFeet", "1")
             Settings.SaveString("Start", "UnitPsi", "0")
@@ -41,6 +48,11 @@ Public Class StartTests
             For i = 0 To Keys.Length - 1
                 Settings.SaveString(Keys(i)(0), Keys(i)(1), Saved(i))
             Next
+            Common.UnitFeet = False
+            Common.DiveTimeSeconds = False
+            Common.EquipmentNotification = 0
+            Common.LogFile = SavedLogFile
+            If SavedDocuments IsNot Nothing Then Common.SetFolders(SavedDocuments)
             If IO.Directory.Exists(Folder) Then IO.Directory.Delete(Folder, True)
         End Try
     End Sub
