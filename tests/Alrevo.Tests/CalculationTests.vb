@@ -53,4 +53,14 @@ Public Class CalculationTests
         Dim d = GeoCalc.CalculateDistance(New GMap.NET.PointLatLng(0, 0), New GMap.NET.PointLatLng(1, 0))
         Assert.Equal(110574, d.ToMeters.Value, 0)
     End Sub
+
+    <Fact>
+    Public Sub GeoTrackLengthAndAreaOfFourPoints()
+        Dim Square As New List(Of GMap.NET.PointLatLng) From {
+            New GMap.NET.PointLatLng(0, 0), New GMap.NET.PointLatLng(0, 0.01), New GMap.NET.PointLatLng(0.01, 0.01), New GMap.NET.PointLatLng(0.01, 0)}
+        Assert.InRange(GeoCalc.CalculateDistance(Square).ToMeters.Value, 3320, 3350)
+        Assert.InRange(GeoCalc.CalculateArea(Square).Value, 1225000, 1240000)
+        Assert.Equal(0.0, GeoCalc.CalculateArea(Square.Take(3).ToList).Value)
+        Assert.Equal(0.0, GeoCalc.CalculateDistance(Square.Take(1).ToList).Value)
+    End Sub
 End Class

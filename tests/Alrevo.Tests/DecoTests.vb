@@ -17,8 +17,9 @@ Public Class DecoTests
         Return PB
     End Function
 
-    Private Shared Function Calculate(PB As ProfileBuilder) As DecoPlan
+    Private Shared Function Calculate(PB As ProfileBuilder, Optional GFHigh As Double = DivePlan.DefaultGFHigh) As DecoPlan
         Dim Calc As New DecoCalc With {.CalcMode = DecoCalc.eCalcMode.Profile, .DivePlan = DivePlan.FromProfileBuilder(PB)}
+        Calc.DivePlan.GFHigh = GFHigh
         Dim Done As New ManualResetEventSlim
         Dim Failure As String = Nothing
         AddHandler Calc.CalculationComplete, Sub() Done.Set()
@@ -50,6 +51,13 @@ Public Class DecoTests
         Dim Larger As DecoPlan = Calculate(TwoLevelDive(45, 30, 20, 10))
         Assert.True(Larger.DecoSegments.Max(Function(S) S.TTS) > Smaller.DecoSegments.Max(Function(S) S.TTS))
         Assert.True(Larger.PlanSegments.Sum(Function(S) S.StopTime) > Smaller.PlanSegments.Sum(Function(S) S.StopTime))
+    End Sub
+
+    <Fact>
+    Public Sub AHigherGradientFactorShortensTheStops()
+        Dim Strict As DecoPlan = Calculate(TwoLevelDive(40, 25, 20, 10), 0.7)
+        Dim Loose As DecoPlan = Calculate(TwoLevelDive(40, 25, 20, 10), 0.95)
+        Assert.True(Loose.PlanSegments.Sum(Function(S) S.StopTime) < Strict.PlanSegments.Sum(Function(S) S.StopTime))
     End Sub
 
     <Fact>
