@@ -239,22 +239,22 @@ Public Class frmProfileEditor
         ProfileMain.ShowAllGasLabels = tbbProfileLabels.IsChecked
         ProfileMain.ShowSelection = True
         ProfileMain.AutoClearSelection = False
-        ProfileMain.MarkerType = Profile.eMarkerType.Dot
+        ProfileMain.MarkerType = Controls.Profile.eMarkerType.Dot
         ProfileMain.MarkerColor = Colors.Goldenrod
         ProfileMain.Refresh(True)
 
-        ProfileWarn.ProfileType = Profile.eProfileType.Warning
+        ProfileWarn.ProfileType = Controls.Profile.eProfileType.Warning
         ProfileWarn.ShowScaleX = False
         ProfileWarn.InnerMargin = New Thickness(25, 2, 15, 1)
         ProfileWarn.Refresh(True)
 
-        ProfileGas.ProfileType = Profile.eProfileType.Gas
+        ProfileGas.ProfileType = Controls.Profile.eProfileType.Gas
         ProfileGas.ShowScaleX = False
         ProfileGas.ShowScaleY = False
         ProfileGas.InnerMargin = New Thickness(25, 1, 15, 2)
         ProfileGas.Refresh(True)
 
-        Profile1.ProfileType = Profile.eProfileType.Depth
+        Profile1.ProfileType = Controls.Profile.eProfileType.Depth
         Profile1.NoProfileText = ""
         Profile1.ProfileTitleText = lngDLL.LoadText(18052)
         Profile1.ShowScaleX = False
@@ -265,7 +265,7 @@ Public Class frmProfileEditor
         Profile1.DefaultCursor = Cursors.Hand
         Profile1.Refresh(True)
 
-        Profile2.ProfileType = Profile.eProfileType.Temperature
+        Profile2.ProfileType = Controls.Profile.eProfileType.Temperature
         Profile2.NoProfileText = ""
         Profile2.ProfileTitleText = lngDLL.LoadText(18215)
         Profile2.ShowScaleX = False
@@ -276,7 +276,7 @@ Public Class frmProfileEditor
         Profile2.DefaultCursor = Cursors.Hand
         Profile2.Refresh(True)
 
-        Profile3.ProfileType = Profile.eProfileType.Pressure1
+        Profile3.ProfileType = Controls.Profile.eProfileType.Pressure1
         Profile3.NoProfileText = ""
         Profile3.ProfileTitleText = lngDLL.LoadText(18216) & " 1"
         Profile3.ShowScaleX = False
@@ -287,7 +287,7 @@ Public Class frmProfileEditor
         Profile3.DefaultCursor = Cursors.Hand
         Profile3.Refresh(True)
 
-        Profile4.ProfileType = Profile.eProfileType.Pressure2
+        Profile4.ProfileType = Controls.Profile.eProfileType.Pressure2
         Profile4.NoProfileText = ""
         Profile4.ProfileTitleText = lngDLL.LoadText(18216) & " 2"
         Profile4.ShowScaleX = False
@@ -298,7 +298,7 @@ Public Class frmProfileEditor
         Profile4.DefaultCursor = Cursors.Hand
         Profile4.Refresh(True)
 
-        Profile5.ProfileType = Profile.eProfileType.Pressure3
+        Profile5.ProfileType = Controls.Profile.eProfileType.Pressure3
         Profile5.NoProfileText = ""
         Profile5.ProfileTitleText = lngDLL.LoadText(18216) & " 3"
         Profile5.ShowScaleX = False
@@ -309,7 +309,7 @@ Public Class frmProfileEditor
         Profile5.DefaultCursor = Cursors.Hand
         Profile5.Refresh(True)
 
-        Profile6.ProfileType = Profile.eProfileType.RBT
+        Profile6.ProfileType = Controls.Profile.eProfileType.RBT
         Profile6.NoProfileText = ""
         Profile6.ProfileTitleText = lngDLL.LoadText(18217)
         Profile6.ShowScaleX = False
@@ -320,7 +320,7 @@ Public Class frmProfileEditor
         Profile6.DefaultCursor = Cursors.Hand
         Profile6.Refresh(True)
 
-        Profile7.ProfileType = Profile.eProfileType.HeartRate
+        Profile7.ProfileType = Controls.Profile.eProfileType.HeartRate
         Profile7.NoProfileText = ""
         Profile7.ProfileTitleText = lngDLL.LoadText(18218)
         Profile7.ShowScaleX = False
@@ -331,7 +331,7 @@ Public Class frmProfileEditor
         Profile7.DefaultCursor = Cursors.Hand
         Profile7.Refresh(True)
 
-        Profile8.ProfileType = Profile.eProfileType.ppO2
+        Profile8.ProfileType = Controls.Profile.eProfileType.ppO2
         Profile8.NoProfileText = ""
         Profile8.ProfileTitleText = "ppO2 (Calculated)"
         Profile8.ShowScaleX = False
@@ -342,7 +342,7 @@ Public Class frmProfileEditor
         Profile8.DefaultCursor = Cursors.Hand
         Profile8.Refresh(True)
 
-        Profile9.ProfileType = Profile.eProfileType.DecoTime
+        Profile9.ProfileType = Controls.Profile.eProfileType.DecoTime
         Profile9.NoProfileText = ""
         Profile9.ProfileTitleText = lngDLL.LoadText(18264)
         Profile9.ShowScaleX = False
@@ -353,7 +353,7 @@ Public Class frmProfileEditor
         Profile9.DefaultCursor = Cursors.Hand
         Profile9.Refresh(True)
 
-        Profile10.ProfileType = Profile.eProfileType.OTU
+        Profile10.ProfileType = Controls.Profile.eProfileType.OTU
         Profile10.NoProfileText = ""
         Profile10.ProfileTitleText = "OTU"
         Profile10.ShowScaleX = False
@@ -364,7 +364,7 @@ Public Class frmProfileEditor
         Profile10.DefaultCursor = Cursors.Hand
         Profile10.Refresh(True)
 
-        Profile11.ProfileType = Profile.eProfileType.CNS
+        Profile11.ProfileType = Controls.Profile.eProfileType.CNS
         Profile11.NoProfileText = ""
         Profile11.ProfileTitleText = "CNS"
         Profile11.ShowScaleX = False
@@ -954,7 +954,7 @@ Public Class frmProfileEditor
 
         Select Case ProfileMain.ProfileType
 
-            Case Profile.eProfileType.Depth
+            Case Controls.Profile.eProfileType.Depth
                 If Not ProfileB.ProfileAvailable(1) Then
                     ProfileB.CreateEmptyProfile(1)
                     ProfileMain.SetupProfile()
@@ -963,7 +963,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(IIf(UnitFeet, 130, 40), 0)
                 End If
 
-            Case Profile.eProfileType.Temperature
+            Case Controls.Profile.eProfileType.Temperature
                 If Not ProfileB.ProfileAvailable(2) Then
                     ProfileB.CreateEmptyProfile(2)
                     ProfileMain.SetupProfile()
@@ -972,7 +972,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(IIf(UnitFahrenh, 95, 35), IIf(UnitFahrenh, 32, 0))
                 End If
 
-            Case Profile.eProfileType.Pressure1
+            Case Controls.Profile.eProfileType.Pressure1
                 If Not ProfileB.ProfileAvailable(2) Then
                     ProfileB.CreateEmptyProfile(2)
                     ProfileMain.SetupProfile()
@@ -981,7 +981,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(IIf(UnitPsi, 3600, 250), 0)
                 End If
 
-            Case Profile.eProfileType.Pressure2
+            Case Controls.Profile.eProfileType.Pressure2
                 If Not ProfileB.ProfileAvailable(3) Then
                     ProfileB.CreateEmptyProfile(3)
                     ProfileMain.SetupProfile()
@@ -990,7 +990,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(IIf(UnitPsi, 3600, 250), 0)
                 End If
 
-            Case Profile.eProfileType.Pressure3
+            Case Controls.Profile.eProfileType.Pressure3
                 If Not ProfileB.ProfileAvailable(3) Then
                     ProfileB.CreateEmptyProfile(3)
                     ProfileMain.SetupProfile()
@@ -999,7 +999,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(IIf(UnitPsi, 3600, 250), 0)
                 End If
 
-            Case Profile.eProfileType.RBT
+            Case Controls.Profile.eProfileType.RBT
                 If Not ProfileB.ProfileAvailable(2) Then
                     ProfileB.CreateEmptyProfile(2)
                     ProfileMain.SetupProfile()
@@ -1008,7 +1008,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(99, 0)
                 End If
 
-            Case Profile.eProfileType.HeartRate
+            Case Controls.Profile.eProfileType.HeartRate
                 If Not ProfileB.ProfileAvailable(3) Then
                     ProfileB.CreateEmptyProfile(3)
                     ProfileMain.SetupProfile()
@@ -1017,7 +1017,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(100, 50)
                 End If
 
-            Case Profile.eProfileType.ppO2
+            Case Controls.Profile.eProfileType.ppO2
                 If Not ProfileB.ProfileAvailable(5) Then
                     ProfileB.CreateEmptyProfile(5)
                     ProfileMain.SetupProfile()
@@ -1026,7 +1026,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(2, 0)
                 End If
 
-            Case Profile.eProfileType.DecoTime
+            Case Controls.Profile.eProfileType.DecoTime
                 If Not ProfileB.ProfileAvailable(4) Then
                     ProfileB.CreateEmptyProfile(4)
                     ProfileMain.SetupProfile()
@@ -1035,7 +1035,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(99, 0)
                 End If
 
-            Case Profile.eProfileType.OTU
+            Case Controls.Profile.eProfileType.OTU
                 If Not ProfileB.ProfileAvailable(5) Then
                     ProfileB.CreateEmptyProfile(5)
                     ProfileMain.SetupProfile()
@@ -1044,7 +1044,7 @@ Public Class frmProfileEditor
                     ProfileMain.OverwriteMaxMin(100, 0)
                 End If
 
-            Case Profile.eProfileType.CNS
+            Case Controls.Profile.eProfileType.CNS
                 If Not ProfileB.ProfileAvailable(5) Then
                     ProfileB.CreateEmptyProfile(5)
                     ProfileMain.SetupProfile()
@@ -1165,57 +1165,57 @@ Public Class frmProfileEditor
 
             ' Each case loops over the slot its series lives in, using the same slot mapping as
             ' SetDrawMaxMin.
-            Case Profile.eProfileType.Depth
+            Case Controls.Profile.eProfileType.Depth
                 For tIdx = 0 To ProfileB.ProfilePoints(1) - 2
                     ProfileB.SetDepth(tIdx, ProfileB.GetDepth(tIdx, True) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.Temperature
+            Case Controls.Profile.eProfileType.Temperature
                 For tIdx = 0 To ProfileB.ProfilePoints(2) - 1
                     ProfileB.SetTemperature(tIdx, ProfileB.GetTemperature(tIdx, True) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.Pressure1
+            Case Controls.Profile.eProfileType.Pressure1
                 For tIdx = 0 To ProfileB.ProfilePoints(2) - 1
                     ProfileB.SetPress1(tIdx, ProfileB.GetPress1(tIdx, True) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.RBT
+            Case Controls.Profile.eProfileType.RBT
                 For tIdx = 0 To ProfileB.ProfilePoints(2) - 1
                     ProfileB.SetRBT(tIdx, Math.Round(ProfileB.GetRBT(tIdx) * Factor + Offset))
                 Next
 
-            Case Profile.eProfileType.Pressure2
+            Case Controls.Profile.eProfileType.Pressure2
                 For tIdx = 0 To ProfileB.ProfilePoints(3) - 1
                     ProfileB.SetPress2(tIdx, ProfileB.GetPress2(tIdx, True) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.Pressure3
+            Case Controls.Profile.eProfileType.Pressure3
                 For tIdx = 0 To ProfileB.ProfilePoints(3) - 1
                     ProfileB.SetPress3(tIdx, ProfileB.GetPress3(tIdx, True) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.HeartRate
+            Case Controls.Profile.eProfileType.HeartRate
                 For tIdx = 0 To ProfileB.ProfilePoints(3) - 1
                     ProfileB.SetHeartrate(tIdx, Math.Round(ProfileB.GetHeartrate(tIdx) * Factor + Offset))
                 Next
 
-            Case Profile.eProfileType.DecoTime
+            Case Controls.Profile.eProfileType.DecoTime
                 For tIdx = 0 To ProfileB.ProfilePoints(4) - 1
                     ProfileB.SetDecoTime(tIdx, Math.Round(ProfileB.GetDecoTime(tIdx) * Factor + Offset))
                 Next
 
-            Case Profile.eProfileType.ppO2
+            Case Controls.Profile.eProfileType.ppO2
                 For tIdx = 0 To ProfileB.ProfilePoints(5) - 1
                     ProfileB.SetSetpoint(tIdx, ProfileB.GetSetpoint(tIdx) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.OTU
+            Case Controls.Profile.eProfileType.OTU
                 For tIdx = 0 To ProfileB.ProfilePoints(5) - 1
                     ProfileB.SetOTU(tIdx, ProfileB.GetOTU(tIdx) * Factor + Offset)
                 Next
 
-            Case Profile.eProfileType.CNS
+            Case Controls.Profile.eProfileType.CNS
                 For tIdx = 0 To ProfileB.ProfilePoints(5) - 1
                     ProfileB.SetCNS(tIdx, ProfileB.GetCNS(tIdx) * Factor + Offset)
                 Next
@@ -1230,27 +1230,27 @@ Public Class frmProfileEditor
 
     Private Function GetColumnIndex()
 
-        If ProfileMain.ProfileType = Profile.eProfileType.Depth Then
+        If ProfileMain.ProfileType = Controls.Profile.eProfileType.Depth Then
             Return 1 'Depth
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.Temperature Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.Temperature Then
             Return 7 'Temperature
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.Pressure1 Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.Pressure1 Then
             Return 8 'Pressure 1
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.Pressure2 Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.Pressure2 Then
             Return 9 'Pressure 2
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.Pressure3 Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.Pressure3 Then
             Return 10 'Pressure 3
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.RBT Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.RBT Then
             Return 12 'RBT
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.HeartRate Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.HeartRate Then
             Return 13 'Heartrate
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.DecoTime Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.DecoTime Then
             Return 15 'Decotime
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.ppO2 Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.ppO2 Then
             Return 18 'Setpoint
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.OTU Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.OTU Then
             Return 21 'OTU
-        ElseIf ProfileMain.ProfileType = Profile.eProfileType.CNS Then
+        ElseIf ProfileMain.ProfileType = Controls.Profile.eProfileType.CNS Then
             Return 22 'CNS
         Else
             If GridView1.GetSelectedCells.Count > 0 Then
@@ -1374,7 +1374,7 @@ Public Class frmProfileEditor
         End If
 
         cmnuAddGasSwitch.Visibility = Format.BooleanToVisibility(CurBookmark Is Nothing AndAlso
-                                                                 ProfileMain.ProfileType = Profile.eProfileType.Depth)
+                                                                 ProfileMain.ProfileType = Controls.Profile.eProfileType.Depth)
         ' Edit and delete gas switch appear only when the marker is a gas switch.
         cmnuEditGasSwitch.Visibility = Format.BooleanToVisibility(Not CurBookmark Is Nothing AndAlso
                                                                   CurBookmark.BookmarkType = Bookmark.eBookmarkType.GasSwitch)
@@ -1382,7 +1382,7 @@ Public Class frmProfileEditor
                                                                     CurBookmark.BookmarkType = Bookmark.eBookmarkType.GasSwitch)
 
         cmnuAddBookmark.Visibility = Format.BooleanToVisibility(CurBookmark Is Nothing AndAlso
-                                                                ProfileMain.ProfileType = Profile.eProfileType.Depth)
+                                                                ProfileMain.ProfileType = Controls.Profile.eProfileType.Depth)
         cmnuEditBookmark.Visibility = Format.BooleanToVisibility(Not CurBookmark Is Nothing AndAlso
                                                                  CurBookmark.BookmarkType = Bookmark.eBookmarkType.Bookmark)
         cmnuDeleteBookmark.Visibility = Format.BooleanToVisibility(Not CurBookmark Is Nothing AndAlso
@@ -1404,7 +1404,7 @@ Public Class frmProfileEditor
     ''' </summary>
     Private Sub Profile_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
 
-        Dim pProfile As Profile = sender
+        Dim pProfile As Controls.Profile = sender
 
         Select Case pProfile.Name
             Case "Profile1"
@@ -1457,12 +1457,12 @@ Public Class frmProfileEditor
             SetDrawMaxMin()
         End If
 
-        If ProfileMain.ProfileType = Profile.eProfileType.Depth Then
+        If ProfileMain.ProfileType = Controls.Profile.eProfileType.Depth Then
             LoadBookmarks()
         End If
 
         ProfileMain.Refresh()
-        tbbAddGasSwitch.IsEnabled = ProfileMain.ProfileType = Profile.eProfileType.Depth
+        tbbAddGasSwitch.IsEnabled = ProfileMain.ProfileType = Controls.Profile.eProfileType.Depth
 
         If GetRowCount() > 0 Then
             Dim tClmn As GridColumn = Grid1.Columns(GetColumnIndex())
@@ -1996,11 +1996,11 @@ Public Class frmProfileEditor
         Dim tProfileMax As Single = CSng(ProfileMain.GetMax - tOverwriteValue)
         Dim tProfileMin As Single = ProfileMain.GetMin
 
-        If ProfileMain.ProfileType <> Profile.eProfileType.Depth Then
+        If ProfileMain.ProfileType <> Controls.Profile.eProfileType.Depth Then
             tProfileMin = tProfileMin + tOverwriteValue
         End If
 
-        If tProfileMax < tProfileMin AndAlso ProfileMain.ProfileType <> Profile.eProfileType.Depth Then
+        If tProfileMax < tProfileMin AndAlso ProfileMain.ProfileType <> Controls.Profile.eProfileType.Depth Then
             Dim tDiff As Single = CSng(tProfileMin - tProfileMax) / 2 + 0.5
             tProfileMax += tDiff
             tProfileMin -= tDiff
@@ -2023,7 +2023,7 @@ Public Class frmProfileEditor
         Dim tProfileMax As Single = CSng(ProfileMain.GetMax + tOverwriteValue)
         Dim tProfileMin As Single = ProfileMain.GetMin - tOverwriteValue
 
-        If ProfileMain.ProfileType = Profile.eProfileType.Depth Then
+        If ProfileMain.ProfileType = Controls.Profile.eProfileType.Depth Then
             tProfileMin = 0
         End If
 
