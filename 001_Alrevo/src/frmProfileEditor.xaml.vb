@@ -665,7 +665,7 @@ Public Class frmProfileEditor
             If Not CurBookmark Is Nothing Then
                 tFrm.btnDelete.Visibility = Visibility.Visible
                 tID = CurBookmark.ID
-                tFrm.cmbBookmark.Text = CurBookmark.Bookmark
+                tFrm.cmbBookmark.Text = CurBookmark.BookmarkText
                 tFrm.txtComments.Text = CurBookmark.Comments
             End If
 

@@ -217,8 +217,12 @@ Namespace DevExpress.Xpf.Grid
         End Sub
     End Class
 
-    Public Class GridColumn
+    Public Class ColumnBase
         Inherits BaseColumn
+    End Class
+
+    Public Class GridColumn
+        Inherits ColumnBase
 
         Private EditSettingsValue As BaseEditSettings
         Private AllowEditingValue As DefaultBoolean = DefaultBoolean.Default
@@ -947,6 +951,10 @@ Namespace DevExpress.Xpf.Grid
         Public Function GetFocusedRowCellValue(fieldName As String) As Object
             Return GetCellValue(View.FocusedRowHandle, fieldName)
         End Function
+
+        Public Sub SetCellValue(rowHandle As Integer, column As GridColumn, value As Object)
+            SetCellValue(rowHandle, column.FieldName, value)
+        End Sub
 
         Public Sub SetCellValue(rowHandle As Integer, fieldName As String, value As Object)
             SetFieldValue(GetRow(rowHandle), fieldName, value)
