@@ -405,6 +405,7 @@ Namespace Alrevo.Download
             GC.KeepAlive(m_Context)
             GC.KeepAlive(m_Stream)
             GC.KeepAlive(m_Device)
+            Return Status
         End Function
 
         'Dump memory
@@ -1413,18 +1414,18 @@ Namespace Alrevo.Download
                 End If
 
                 'Set profiles
-                Dive.Profile = Profile.Item(1)
+                Dive.Profile = Profile(1)
                 If Profile.IsEmptyProfile(2) = False Then
-                    Dive.Profile2 = Profile.Item(2)
+                    Dive.Profile2 = Profile(2)
                 End If
                 If Profile.IsEmptyProfile(3) = False Then
-                    Dive.Profile3 = Profile.Item(3)
+                    Dive.Profile3 = Profile(3)
                 End If
                 If Profile.IsEmptyProfile(4) = False Then
-                    Dive.Profile4 = Profile.Item(4)
+                    Dive.Profile4 = Profile(4)
                 End If
                 If Profile.IsEmptyProfile(5) = False Then
-                    Dive.Profile5 = Profile.Item(5)
+                    Dive.Profile5 = Profile(5)
                 End If
 
                 'Add to list
