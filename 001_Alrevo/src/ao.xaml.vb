@@ -146,7 +146,7 @@ Partial Public Class ao
         ' the case together.
         Select Case DirectCast(sender, MenuItem).Name
             Case "mnuWebsite"
-                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+                If lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(106)
                 Else
                     aURL = Tools.Web.GetRedirectURL(107)
@@ -154,19 +154,19 @@ Partial Public Class ao
             Case "mnuForum"
                 aURL = Tools.Web.GetRedirectURL(114)
             Case "mnuSupport"
-                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+                If lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(118)
                 Else
                     aURL = Tools.Web.GetRedirectURL(119)
                 End If
             Case "mnuOrder"
-                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+                If lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(104)
                 Else
                     aURL = Tools.Web.GetRedirectURL(105)
                 End If
             Case "mnuPrivacy"
-                If lngDLL.SelectedLanguage = Language.eLanguages.German Then
+                If lngDLL.SelectedLanguage = Global.Alrevo.Language.eLanguages.German Then
                     aURL = Tools.Web.GetRedirectURL(147)
                 Else
                     aURL = Tools.Web.GetRedirectURL(148)

@@ -92,7 +92,7 @@ Partial Public Class ao
             If Files IsNot Nothing AndAlso Files.Length = 1 Then
                 Dim FileSelected As String = Files(0)
                 If FileSelected.ToLower.EndsWith(".mdb") Then
-                    If File.Exists(FileSelected) Then Return
+                    If IO.File.Exists(FileSelected) Then Return
                 End If
             End If
         End If
@@ -111,7 +111,7 @@ Partial Public Class ao
             If Files IsNot Nothing AndAlso Files.Length = 1 Then
                 Dim FileSelected As String = Files(0)
                 If FileSelected.ToLower.EndsWith(".mdb") Then
-                    If File.Exists(FileSelected) Then
+                    If IO.File.Exists(FileSelected) Then
                         Common.LogFile = FileSelected
                         OpenLogFile()
                     End If
@@ -194,7 +194,7 @@ Partial Public Class ao
                 DefaultImage.Stretch = Stretch.UniformToFill
                 brdBackground.Background = DefaultImage
             Case 4
-                If File.Exists(BackgroundFile) Then
+                If IO.File.Exists(BackgroundFile) Then
                     Dim SelectedImage As New ImageBrush(New BitmapImage(New Uri(BackgroundFile)))
                     SelectedImage.Stretch = Stretch.UniformToFill
                     brdBackground.Background = SelectedImage
@@ -351,7 +351,7 @@ Partial Public Class ao
         ' History02 and so on.
         For Each itmHistory As MenuItem In mnuHistory.Items
             Dim Logfile As String = Settings.GetString("Start", "History" & Index.ToString("00"), "")
-            If File.Exists(Logfile) Then
+            If IO.File.Exists(Logfile) Then
                 itmHistory.Header = Path.GetFileName(Logfile)
                 ' Path and icon are set only for files that still exist. Missing entries are
                 ' hidden, not removed.
@@ -382,7 +382,7 @@ Partial Public Class ao
         Dim NewHistory As Integer = 1
         For ListIndex As Integer = 1 To 5
             Dim FileSelected As String = Settings.GetString("Start", "History" & ListIndex.ToString("00"), "")
-            If File.Exists(FileSelected) Then
+            If IO.File.Exists(FileSelected) Then
                 Dim ExistsInHistory As Boolean = False
                 For ItemIndex As Integer = 0 To 4
                     ' The comparison is exact string equality, so paths that differ only in letter
