@@ -153,8 +153,14 @@ Namespace DevExpress.Xpf.Editors
     End Class
 
     ''' <summary>A date picker whose EditValue is the picked date, or Nothing.</summary>
+    ''' <summary>An editor whose value is EditValue.</summary>
+    Public Interface IBaseEdit
+        Property EditValue As Object
+    End Interface
+
     Public Class DateEdit
         Inherits DatePicker
+        Implements IBaseEdit
 
         Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Object), GetType(DateEdit), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnEditValueChanged))
 
@@ -164,7 +170,7 @@ Namespace DevExpress.Xpf.Editors
             RaiseEvent EditValueChanged(sender, e)
         End Sub
 
-        Public Property EditValue As Object
+        Public Property EditValue As Object Implements IBaseEdit.EditValue
             Get
                 Return GetValue(EditValueProperty)
             End Get
@@ -229,6 +235,7 @@ Namespace DevExpress.Xpf.Editors
     ''' <summary>A colour picker: a drop-down of the palettes' colours whose EditValue is the picked Color.</summary>
     Public Class ColorEdit
         Inherits ComboBox
+        Implements IBaseEdit
 
         Public Shared ReadOnly EditValueProperty As DependencyProperty = DependencyProperty.Register("EditValue", GetType(Object), GetType(ColorEdit), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnEditValueChanged))
 
@@ -251,7 +258,7 @@ Namespace DevExpress.Xpf.Editors
             ItemsSource = GetType(Colors).GetProperties().Select(Function(p) CType(p.GetValue(Nothing), Color)).ToList()
         End Sub
 
-        Public Property EditValue As Object
+        Public Property EditValue As Object Implements IBaseEdit.EditValue
             Get
                 Return GetValue(EditValueProperty)
             End Get
