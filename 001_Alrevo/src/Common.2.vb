@@ -16,13 +16,20 @@ Namespace Alrevo
             End Set
         End Property
 
+        Private m_DevExpressTheme As Object
+
         ''' <summary>
-        ''' The DevExpress theme chosen in the settings (Mainwindow\Theme2).
+        ''' The DevExpress theme chosen in the settings (Mainwindow\Theme2), until the settings window
+        ''' sets another.
         ''' </summary>
-        Public ReadOnly Property DevExpressTheme As DevExpress.Xpf.Core.Theme
+        Public Property DevExpressTheme As DevExpress.Xpf.Core.Theme
             Get
-                Return DevExpress.Xpf.Core.Theme.FindTheme(Settings.GetString("Mainwindow", "Theme2", "Office2010Silver"))
+                If m_DevExpressTheme Is Nothing Then m_DevExpressTheme = DevExpress.Xpf.Core.Theme.FindTheme(Settings.GetString("Mainwindow", "Theme2", "Office2010Silver"))
+                Return m_DevExpressTheme
             End Get
+            Set(value As DevExpress.Xpf.Core.Theme)
+                m_DevExpressTheme = value
+            End Set
         End Property
 
     End Module
