@@ -1,6 +1,6 @@
 Imports Alrevo.Converter
 
-' Job: the converters the data jobs rest on (Format, SQL, Binary, DateTime, Geo).
+' Job: the converters the data jobs rest on (Format, SQL, Binary, DateTime, Geo, XML, HTML, RTF).
 Public Class ConverterTests
 
     <Fact>
@@ -28,6 +28,27 @@ Public Class ConverterTests
     <Fact>
     Public Sub ExitTimeCrossesMidnight()
         Assert.Equal(New Date(2020, 1, 2, 0, 15, 30), Converter.DateTimeCalc.GetExitTime(New Date(2020, 1, 1), New Date(1, 1, 1, 23, 30, 0), 45.5))
+    End Sub
+
+    <Fact>
+    Public Sub XmlValuesAndNumbers()
+        Dim Doc As New System.Xml.XmlDocument
+        Doc.LoadXml("<Dive><Depth>12,5</Depth><Number>7</Number></Dive>")
+        Assert.Equal(7, Converter.XML.GetXMLValue(Doc.SelectSingleNode("/Dive/Number"), Converter.XML.NodeType.TypeInteger))
+        Assert.Equal(0, Converter.XML.GetXMLValue(Doc.SelectSingleNode("/Dive/Missing"), Converter.XML.NodeType.TypeInteger))
+        Assert.Equal("", Converter.XML.GetXMLValue(Doc.SelectSingleNode("/Dive/Missing"), Converter.XML.NodeType.TypeString))
+        Assert.Equal("3.14", Converter.XML.NumberToXMLString(3.14159, 2))
+        Assert.Equal("", Converter.XML.NumberToXMLString("deep"))
+    End Sub
+
+    <Fact>
+    Public Sub HtmlAndRtfText()
+        Assert.Equal("T&auml;tigkeit &lt;b&gt;", HTML.TextToHTML("Tätigkeit <b>"))
+        Assert.Equal("a<br>b", HTML.TextToHTML2("a" & vbCrLf & "b"))
+        Assert.Equal("&nbsp;", HTML.TextToHTML2(DBNull.Value))
+        Assert.Equal("a" & vbCrLf & "b <c>", HTML.GetPlainText("<p>a<br>b &lt;c&gt;</p>"))
+        Assert.True(RTF.IsRTF("{\rtf1 x}"))
+        Assert.Equal("a b", RTF.ReplaceLineFeed("a" & vbCrLf & "b"))
     End Sub
 
     <Fact>
