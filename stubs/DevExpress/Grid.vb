@@ -1079,7 +1079,10 @@ Namespace DevExpress.Xpf.Grid
             End If
             If e.NewItems IsNot Nothing Then
                 For Each column As GridColumn In e.NewItems
-                    column.Inner.ClipboardContentBinding = If(String.IsNullOrEmpty(column.FieldName) OrElse column.UnboundType <> UnboundColumnType.Bound, Nothing, New Binding(column.FieldName))
+                    Dim bound = Not String.IsNullOrEmpty(column.FieldName) AndAlso column.UnboundType = UnboundColumnType.Bound
+                    column.Inner.ClipboardContentBinding = If(bound, New Binding(column.FieldName), Nothing)
+                    ' A header click sorts by the field and raises ColumnHeaderClick.
+                    column.Inner.SortMemberPath = If(bound, column.FieldName, Nothing)
                     Inner.Columns.Add(column.Inner)
                     column.Attach(Me)
                 Next
