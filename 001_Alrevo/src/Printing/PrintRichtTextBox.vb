@@ -55,22 +55,22 @@ Namespace Alrevo.Printing
             If initPrint = True Then iPages += 1
             iPage += 1
 
-            Dim ttFontHeader As Font
-            Dim PenHeaderLine As System.Drawing.Pen = New System.Drawing.Pen(Color.Black, 1.2F)
-            ttFontHeader = New Font(SystemFonts.MessageBoxFont.FontFamily, 10, FontStyle.Bold)
+            Dim ttFontHeader As System.Drawing.Font
+            Dim PenHeaderLine As System.Drawing.Pen = New System.Drawing.Pen(System.Drawing.Color.Black, 1.2F)
+            ttFontHeader = New System.Drawing.Font(System.Drawing.SystemFonts.MessageBoxFont.FontFamily, 10, System.Drawing.FontStyle.Bold)
 
             If m_HeaderLine = True Then
                 'Printing Lines on Header and create Page String
-                Dim newRect As Rectangle = e.MarginBounds
+                Dim newRect As System.Drawing.Rectangle = e.MarginBounds
                 ' With a top margin of 50, the rule lands at y = 35 and the page text at y = 15.
                 e.Graphics.DrawLine(PenHeaderLine, newRect.X, newRect.Y - HeaderLineDist, e.PageBounds.Width - newRect.X - (e.PageBounds.Right - newRect.Right), newRect.Y - HeaderLineDist)
 
                 ' While pages are being counted the total is not yet known, so "?" is printed
                 ' instead.
                 If initPrint = True Then
-                    e.Graphics.DrawString("Page: " & iPage & "/?", ttFontHeader, Brushes.Black, newRect.X, newRect.Y - (HeaderLineDist * 2 + 5))
+                    e.Graphics.DrawString("Page: " & iPage & "/?", ttFontHeader, System.Drawing.Brushes.Black, newRect.X, newRect.Y - (HeaderLineDist * 2 + 5))
                 Else
-                    e.Graphics.DrawString("Page: " & iPage & "/" & iPages, ttFontHeader, Brushes.Black, newRect.X, newRect.Y - (HeaderLineDist * 2 + 5))
+                    e.Graphics.DrawString("Page: " & iPage & "/" & iPages, ttFontHeader, System.Drawing.Brushes.Black, newRect.X, newRect.Y - (HeaderLineDist * 2 + 5))
                 End If
             End If
 
