@@ -3,6 +3,7 @@ Imports Alrevo.Sync
 ' Job: sync the logbook through a cloud folder (Sync.Dropbox and its kin). The export and import
 ' themselves (Export.SQLite, Import.SQLite) need WPF and an Access logbook, which Mono lacks: what
 ' runs here is finding the sync client's folder and setting up the program's folder in it.
+<Collection("Common")>
 Public Class SyncCloudFolderTests
 
     <Fact>
