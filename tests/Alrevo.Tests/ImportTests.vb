@@ -71,4 +71,15 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub SubsurfaceReadsDiveWithItsSite()
+        Dim Dives = Run(New Subsurface With {.LocationAssignment = ImportBase.eLocationAssignment.LocationToPlace}, "Subsurface.ssrf")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(3, Points(Dives(0).Profile))
+    End Sub
+
 End Class
