@@ -52,4 +52,19 @@ Public Class DiveDataTests
             Assert.Equal(1, Tank.GetNextID(9))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub NewDiveNumbersFollowTheLastDive()
+        Using Logbook As New TestLogbook
+            Common.LogDB.SQLQuery("CREATE TABLE Logbook (ID INTEGER PRIMARY KEY, Number INTEGER)")
+            ' An empty logbook has no last dive, so the first copy or new dive gets number 1.
+            Assert.Equal(0, Info.LastDive)
+            For Each Number In {3, 9, 5}
+                Common.LogDB.SQLQuery("INSERT INTO Logbook (Number) VALUES (?)", Number)
+            Next
+            Assert.Equal(9, Info.LastDive)
+            Assert.Equal(3, Info.FirstDive)
+            Assert.Equal(3, Info.DiveCount)
+        End Using
+    End Sub
 End Class
