@@ -4,6 +4,7 @@ Imports T = Alrevo.Download.Downloader.dc_transport_t
 ' Job: download dives from a dive computer (frmDownload -> Downloader, OSTC). The native
 ' libdivecomputer and the computers themselves are devices that are not here; OSTC replays a
 ' stored dump instead of its serial port.
+<Collection("Common")>
 Public Class DownloadTests
 
     ''' <summary>A dump as OSTC stores it: 266 header bytes, the logbook, then EEPROM 2 and 3.</summary>
