@@ -104,4 +104,63 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub ApecsReadsSamplesAndItsGases()
+        Dim Dives = Run(New Apecs, "Apecs.csv")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(12.0, Dives(0).Depth, 1)
+        Assert.Equal(4, Points(Dives(0).Profile))
+        ' The first gas is the dive's own, a second one becomes a further tank.
+        Assert.Equal(21.0, Dives(0).O2.Value, 1)
+        Assert.Equal(50.0F, Dives(0).TankList.Single.O2)
+    End Sub
+
+    Private Shared Function LogbookTable() As DataTable
+        Dim Table As New DataTable("Logbook")
+        Table.Columns.Add("ID", GetType(Integer))
+        Table.Columns.Add("Number", GetType(Integer))
+        Table.Columns.Add("Divedate", GetType(Date))
+        Table.Columns.Add("Depth", GetType(Double))
+        Table.Columns.Add("Place", GetType(String))
+        Table.Columns.Add("UUID", GetType(String))
+        Return Table
+    End Function
+
+    <Fact>
+    Public Sub AddDiveToTableAddsNewRowsAndUpdatesOnlyEmptyFieldsWithoutOverwrite()
+        Dim Table = LogbookTable()
+        Table.Rows.Add(5, 3, New Date(2020, 1, 1), DBNull.Value, "Old")
+        ImportBase.NextID = 10
+        Dim Number = ImportBase.AddDiveToTable(New Dive With {.Number = 4, .Divedate = New Date(2021, 6, 5), .Depth = 12, .Place = "Reef"}, Table)
+        Assert.Equal(4, Number)
+        Assert.Equal(10, CInt(Table.Rows(1)("ID")))
+        Assert.Equal(11L, ImportBase.NextID)
+        Assert.Equal(4, ImportBase.GetLastDiveNumber(Table))
+
+        Number = ImportBase.AddDiveToTable(New Dive With {.Number = 9, .Divedate = New Date(2021, 7, 1), .Depth = 20, .Place = "New"}, Table, 5, False)
+        Assert.Equal(3, Number)
+        Assert.Equal(2, Table.Rows.Count)
+        Assert.Equal("Old", Table.Rows(0)("Place"))
+        Assert.Equal(20.0, CDbl(Table.Rows(0)("Depth")))
+
+        ImportBase.AddDiveToTable(New Dive With {.Divedate = New Date(2021, 7, 1), .Place = "New"}, Table, 5)
+        Assert.Equal("New", Table.Rows(0)("Place"))
+    End Sub
+
+    <Fact>
+    Public Sub AssignLocationSplitsOrAssignsTheWholeText()
+        Dim Importer As New Paralenz With {.SplitLocation = True, .SplitSeperator = ","}
+        Dim Dive As New Dive
+        Importer.AssignLocation(Dive, "Reef, Hurghada, Egypt")
+        Assert.Equal({"Reef", "Hurghada", "Egypt"}, {Dive.Place, Dive.City, Dive.Country})
+
+        Importer.SplitLocation = False
+        Importer.LocationAssignment = ImportBase.eLocationAssignment.LocationToCountry
+        Dive = New Dive
+        Importer.AssignLocation(Dive, "Reef, Hurghada")
+        Assert.Equal("Reef, Hurghada", Dive.Country)
+        Assert.Null(Dive.Place)
+    End Sub
+
 End Class
