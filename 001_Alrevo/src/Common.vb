@@ -167,14 +167,14 @@ Namespace Alrevo
 
         ''' <summary>
         ''' Sets the accent colour of the program's styles: the colour, its brush and two see-through
-        ''' brushes of it (alpha 0x20 and 0x40) for fills and outlines.
+        ''' brushes of it (alpha 0x33 and 0x66, as the application resources have them) for fills and outlines.
         ''' </summary>
         Public Sub SetAccentColor(AccentColor As Color)
             With System.Windows.Application.Current.Resources
                 .Item("AccentColor") = AccentColor
                 .Item("AccentBrush") = New SolidColorBrush(AccentColor)
-                .Item("AccentBrushTransparent2") = New SolidColorBrush(Color.FromArgb(&H20, AccentColor.R, AccentColor.G, AccentColor.B))
-                .Item("AccentBrushTransparent4") = New SolidColorBrush(Color.FromArgb(&H40, AccentColor.R, AccentColor.G, AccentColor.B))
+                .Item("AccentBrushTransparent2") = New SolidColorBrush(Color.FromArgb(&H33, AccentColor.R, AccentColor.G, AccentColor.B))
+                .Item("AccentBrushTransparent4") = New SolidColorBrush(Color.FromArgb(&H66, AccentColor.R, AccentColor.G, AccentColor.B))
             End With
         End Sub
     End Module
