@@ -5,11 +5,12 @@ Imports Alrevo.Export
 ''' Each file-writing export writes a small logbook table the way the export window hands it on,
 ''' and the test reads back what the file holds.
 ''' </summary>
+<Collection("Common")>
 Public Class ExportTests
 
     Private Shared Function Logbook() As DataTable
         Dim Table As New DataTable("Logbook")
-        For Each Column In {"ID", "Number", "Divetime", "Depth", "Watertemp", "Airtemp", "Tanksize", "PresS", "PresE", "PresW", "ProfileInt", "Water"}
+        For Each Column In {"ID", "Number", "Divetime", "Depth", "Watertemp", "Airtemp", "Tanksize", "PresS", "PresE", "PresW", "ProfileInt", "Water", "PlaceID", "Rating", "DepthAvg"}
             Table.Columns.Add(Column, GetType(Double))
         Next
         For Each Column In {"Place", "City", "Country", "Comments", "Profile", "Profile2", "Altitude"}
@@ -18,7 +19,7 @@ Public Class ExportTests
         Table.Columns.Add("Divedate", GetType(Date))
         Table.Columns.Add("Entrytime", GetType(Date))
         Table.Columns.Add("DblTank", GetType(Boolean))
-        Table.Rows.Add(1, 7, 40, 18.5, 22, 25, 12, 200, 60, 200, 20, 1, "Reef", "Hurghada", "Egypt", "Nice dive", "000000000000001850000000000000000000", "", "",
+        Table.Rows.Add(1, 7, 40, 18.5, 22, 25, 12, 200, 60, 200, 20, 1, 0, 4, 9.5, "Reef", "Hurghada", "Egypt", "Nice dive", "000000000000001850000000000000000000", "", "",
                        New Date(2021, 6, 5), New Date(1899, 12, 30, 10, 15, 0), False)
         Return Table
     End Function
@@ -28,7 +29,7 @@ Public Class ExportTests
     End Function
 
     ''' <summary>Runs Export and waits for the exporter's completion, raised on its worker.</summary>
-    Private Shared Sub Export(Exporter As ExportBase, Done As ManualResetEventSlim)
+    Private Shared Sub RunExport(Exporter As ExportBase, Done As ManualResetEventSlim)
         Exporter.DiveTable = Logbook()
         Exporter.Export()
         Assert.True(Done.Wait(20000), "export did not complete")
@@ -39,7 +40,7 @@ Public Class ExportTests
         Dim Exp As New Export.CSV With {.ExportFile = TempFile(".csv")}
         Dim Done As New ManualResetEventSlim
         AddHandler Exp.ExportComplete, Sub() Done.Set()
-        Export(Exp, Done)
+        RunExport(Exp, Done)
         Dim Lines = IO.File.ReadAllLines(Exp.ExportFile)
         Assert.Equal(2, Lines.Length)
         Assert.Contains("Place", Lines(0))
@@ -54,13 +55,13 @@ Public Class ExportTests
         Dim ErrorText As String = Nothing
         AddHandler Exp.ExportComplete, Sub() Done.Set()
         AddHandler Exp.ExportError, Sub(Message) ErrorText = Message
-        Export(Exp, Done)
+        RunExport(Exp, Done)
         Assert.Null(ErrorText)
         Using Stream = IO.File.OpenRead(Exp.ExportFile)
             Dim Sheet = New NPOI.HSSF.UserModel.HSSFWorkbook(Stream).GetSheet("Logbook")
-            Assert.Equal("Number", Sheet.GetRow(0).GetCell(1).StringCellValue)
-            Assert.Equal(7.0, Sheet.GetRow(1).GetCell(1).NumericCellValue)
-            Assert.Equal("Reef", Sheet.GetRow(1).GetCell(12).StringCellValue)
+            Dim Header = Sheet.GetRow(0).Cells.Select(Function(c) c.StringCellValue).ToList
+            Assert.Equal(7.0, Sheet.GetRow(1).GetCell(Header.IndexOf("Number")).NumericCellValue)
+            Assert.Equal("Reef", Sheet.GetRow(1).GetCell(Header.IndexOf("Place")).StringCellValue)
         End Using
     End Sub
 
@@ -69,7 +70,7 @@ Public Class ExportTests
         Dim Exp As New Export.DAN With {.ExportFile = TempFile(".zxu")}
         Dim Done As New ManualResetEventSlim
         AddHandler Exp.ExportComplete, Sub() Done.Set()
-        Export(Exp, Done)
+        RunExport(Exp, Done)
         Dim Lines = IO.File.ReadAllText(Exp.ExportFile).Split({vbCr}, StringSplitOptions.RemoveEmptyEntries)
         Assert.StartsWith("ZDH|1|7|I|Q20S|20210605101500|", Lines.Single(Function(l) l.StartsWith("ZDH")))
         Assert.StartsWith("ZDT|1|7|18.5|20210605105500|", Lines.Single(Function(l) l.StartsWith("ZDT")))
@@ -81,7 +82,7 @@ Public Class ExportTests
         Dim Exp As New Export.UDCF With {.ExportFile = TempFile(".udcf")}
         Dim Done As New ManualResetEventSlim
         AddHandler Exp.ExportComplete, Sub() Done.Set()
-        Export(Exp, Done)
+        RunExport(Exp, Done)
         Dim Doc As New Xml.XmlDocument
         Doc.Load(Exp.ExportFile)
         Dim Dive = Doc.SelectSingleNode("//DIVE")
