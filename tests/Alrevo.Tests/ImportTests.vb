@@ -163,4 +163,15 @@ Public Class ImportTests
         Assert.Null(Dive.Place)
     End Sub
 
+    <Fact>
+    Public Sub ZObtaVanReadsCommaSeparatedLogWithDepthList()
+        Dim Dives = Run(New ZObtaVan, "ZObtaVan.txt")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(12.5, Dives(0).Depth, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal("Ann", Dives(0).Buddy)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
