@@ -1173,6 +1173,9 @@ Public Class DBConn
             ' Only the template for the current type is written; the others keep their value.
             ' OpenDB fills the %...% placeholders.
             m_ConnStrOle = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=%DBFILE%;Jet OLEDB:Database Password=%DBPASSWORD%"
+        ElseIf m_DBType = DBTypes.SqlServerFile AndAlso m_SQLVersion = eSQLVersion.Ver2012 Then
+            ' From SQL Server 2012 on, a database file is attached through LocalDB.
+            m_ConnStrSql = "Data Source=(LocalDB)\v11.0;AttachDbFilename=%DBFILE%;Integrated Security=True"
         ElseIf m_DBType = DBTypes.SqlServerFile Then
             m_ConnStrSql = "Data Source=.\SQLEXPRESS;AttachDbFilename=%DBFILE%;Integrated Security=True;User Instance=True"
         ElseIf m_DBType = DBTypes.SqlServerDB Then
@@ -1239,6 +1242,25 @@ Public Class DBConn
     ''' </summary>
     Private m_RemovePassword As Boolean = False ' Entfernt das Kennwort der SQLite-DB beim Öffnen
     Private m_AutoIncValue As Integer 'Letzter AutoIncrement-Wert
+
+    Public Enum eSQLVersion
+        Ver2008
+        Ver2012
+    End Enum
+
+    Private m_SQLVersion As eSQLVersion = eSQLVersion.Ver2008
+    ''' <summary>
+    ''' The SQL Server version that attaches a database file (SqlServerFile).
+    ''' </summary>
+    Public Property SQLVersion() As eSQLVersion
+        Get
+            Return m_SQLVersion
+        End Get
+        Set(ByVal vData As eSQLVersion)
+            m_SQLVersion = vData
+            Me.SetConnString()
+        End Set
+    End Property
 
     Public Property DBType() As DBTypes
         Get

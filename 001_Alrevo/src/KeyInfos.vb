@@ -514,11 +514,12 @@ Namespace Alrevo
 
         ''' <summary>
         ''' Returns a Double on success and otherwise "" or Nothing, so callers must handle both.
-        ''' Empty text always gives "", even with GetNothing. Non-numeric text leaves impDouble at
+        ''' Empty text and DBNull give "", even with GetNothing, or DBNull with GetDBNull (for a
+        ''' data row's field). Non-numeric text leaves impDouble at
         ''' 0, which is then converted. An impStellen outside 0..15 makes Math.Round throw, which
         ''' ends in the Catch.
         ''' </summary>
-        Public Function impConv(ByVal impWert As Object, ByVal impType As impConvert, ByVal impStellen As Integer, Optional ByVal GetNothing As Boolean = False) As Object
+        Public Function impConv(ByVal impWert As Object, ByVal impType As impConvert, ByVal impStellen As Integer, Optional ByVal GetNothing As Boolean = False, Optional ByVal GetDBNull As Boolean = False) As Object
 
             Dim impDouble As Double
 
@@ -533,6 +534,7 @@ Namespace Alrevo
                 End If
 
                 If impWert.ToString = "" Then
+                    If GetDBNull Then Return DBNull.Value
                     Return ""
                 End If
                 If IsNumeric(impWert) Then

@@ -1,7 +1,7 @@
 Imports System.IO
 
 Namespace Alrevo
-    Module Main
+    Public Module Main
 
 #Region "Public functions and subs"
 
@@ -112,11 +112,11 @@ Namespace Alrevo
 
         End Function
 
-        Public Function LoadImage(ByVal imageName As String) As Bitmap
+        Public Function LoadImage(ByVal imageName As String) As System.Drawing.Bitmap
 
             ' Resource names carry the root namespace as a prefix. If no such resource exists, the
             ' stream is Nothing and the Bitmap constructor throws.
-            Dim image As New Bitmap(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("Alrevo." & imageName))
+            Dim image As New System.Drawing.Bitmap(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("Alrevo." & imageName))
 
             Return image
 
@@ -143,6 +143,14 @@ Namespace Alrevo
 
             Return e_list
 
+        End Function
+
+        ''' <summary>
+        ''' True when the program runs with the administrator role, as attaching a database file
+        ''' to SQL Server needs on Windows Vista and later.
+        ''' </summary>
+        Public Function HasAdminRights() As Boolean
+            Return New Security.Principal.WindowsPrincipal(Security.Principal.WindowsIdentity.GetCurrent()).IsInRole(Security.Principal.WindowsBuiltInRole.Administrator)
         End Function
 
 #End Region
