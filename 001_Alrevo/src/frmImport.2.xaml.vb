@@ -222,6 +222,7 @@ Partial Public Class frmImport
 
     ' The order by Number defines the row order that cmbUpdate and the UpdateIDs indexes rely on.
     Common.LogDB.LoadData("SELECT * FROM Logbook ORDER BY Number", "Logbook")
+    DiveCount = Common.LogDB.DBTable.Rows.Count
     strMsg = "No Diving Log licence found on this computer. There are %1"
     strMsg &= " dives in the logbook, but you can import in the demo version only 10 dives." & vbNewLine & vbNewLine
     strMsg &= "Please go to www.logbook-software.example to obtain a licence or delete some dives from the logbook."
