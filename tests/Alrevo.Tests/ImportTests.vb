@@ -184,4 +184,15 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub CressiLeonardoReadsTabSeparatedLog()
+        Dim Dives = Run(New CressiLeonardo, "CressiLeonardo.txt")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(16.5, Dives(0).Depth, 1)
+        Assert.Equal(35.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
