@@ -195,4 +195,15 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub BftReadsLineOrientedLog()
+        Dim Dives = Run(New BFT, "dive12.txt")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(18.2, Dives(0).Depth, 1)
+        Assert.Equal(35.0, Dives(0).Divetime, 1)
+        Assert.Equal(10, Dives(0).ProfileInt)
+        Assert.Equal(5, Points(Dives(0).Profile))
+    End Sub
+
 End Class
