@@ -37,12 +37,12 @@ Namespace Alrevo.Sync
             End Set
         End Property
 
-        Private m_IndexList As New Dictionary(Of Long, DateTime)
-        Public Property IndexList() As Dictionary(Of Long, DateTime)
+        Private m_IndexList As New Dictionary(Of Long, System.DateTime)
+        Public Property IndexList() As Dictionary(Of Long, System.DateTime)
             Get
                 Return m_IndexList
             End Get
-            Set(ByVal value As Dictionary(Of Long, DateTime))
+            Set(ByVal value As Dictionary(Of Long, System.DateTime))
                 m_IndexList = value
             End Set
         End Property
@@ -69,7 +69,7 @@ Namespace Alrevo.Sync
         End Sub
 
         Public Sub UserProfile()
-            EventProgressChanged(0, "Please wait, logging in...", ProgressBarStyle.Marquee)
+            EventProgressChanged(0, "Please wait, logging in...", System.Windows.Forms.ProgressBarStyle.Marquee)
 
             If Not ProfileWorker.IsBusy Then ProfileWorker.RunWorkerAsync()
         End Sub
@@ -213,7 +213,7 @@ Namespace Alrevo.Sync
             End If
 
             Dim StepSize As Integer
-            Dim DiveDate As DateTime = Format.CombineDateTime(CDate(Row("Divedate")), Row("Entrytime"))
+            Dim DiveDate As System.DateTime = Format.CombineDateTime(CDate(Row("Divedate")), Row("Entrytime"))
             Data.Append("&datetime=" & HttpUtility.UrlEncode(DiveDate.ToString("yyyy-MM-dd HH:mm:ss")))
             Data.Append("&max-depth=" & HttpUtility.UrlEncode(Row("Depth").ToString.Replace(".", ",")))
             Data.Append("&dive-time=" & HttpUtility.UrlEncode(Row("Divetime").ToString))
@@ -390,7 +390,7 @@ Namespace Alrevo.Sync
                 NewDive("Profile2") = Profile(2)
             End If
 
-            NewDive("Updated") = DateTime.UtcNow
+            NewDive("Updated") = System.DateTime.UtcNow
 
             If Not Update Then
                 NewDive("Number") = Info.LastDive + 1
@@ -438,7 +438,7 @@ Namespace Alrevo.Sync
 
                 Dim ms As New IO.MemoryStream(ldata)
 
-                m_ProfileImage = Tools.Graphic.GenerateThumbnail(Image.FromStream(ms), m_ProfileImageSize)
+                m_ProfileImage = Tools.Graphic.GenerateThumbnail(System.Drawing.Image.FromStream(ms), m_ProfileImageSize)
             End If
         End Sub
 
@@ -617,9 +617,9 @@ Namespace Alrevo.Sync
 
         Private Sub BWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles BWorker.ProgressChanged
             If e.UserState.ToString = "Download Dive List" Then
-                EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, ProgressBarStyle.Marquee)
+                EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, System.Windows.Forms.ProgressBarStyle.Marquee)
             Else
-                EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, ProgressBarStyle.Blocks)
+                EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, System.Windows.Forms.ProgressBarStyle.Blocks)
             End If
         End Sub
 

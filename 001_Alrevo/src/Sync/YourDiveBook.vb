@@ -456,7 +456,7 @@ Namespace Alrevo.Sync
       End Select
 
       ' Stamped after all fields are copied, in UTC.
-      R.Item("Updated") = DateTime.UtcNow
+      R.Item("Updated") = System.DateTime.UtcNow
       If IsUpdate = False Then
         ' Only new records get a number, one after the current last dive; updated records keep
         ' theirs.
@@ -508,7 +508,7 @@ Namespace Alrevo.Sync
         Dim data1() As Byte = WebC.DownloadData(imgUrl)
         Dim ms1 As New MemoryStream(data1)
         ' The downloaded picture is reduced to a thumbnail of m_ProfileImageSize.
-        m_ProfileImage = Tools.Graphic.GenerateThumbnail(Image.FromStream(ms1), m_ProfileImageSize)
+        m_ProfileImage = Tools.Graphic.GenerateThumbnail(System.Drawing.Image.FromStream(ms1), m_ProfileImageSize)
       End If
 
     End Sub
@@ -607,9 +607,9 @@ Namespace Alrevo.Sync
       ' The list download has no countable steps, so it shows a marquee; the other commands report
       ' real percentages.
       If e.UserState.ToString = "Download Dive List" Then
-        EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, ProgressBarStyle.Marquee)
+        EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, System.Windows.Forms.ProgressBarStyle.Marquee)
       Else
-        EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, ProgressBarStyle.Blocks)
+        EventProgressChanged(e.ProgressPercentage, e.UserState.ToString, System.Windows.Forms.ProgressBarStyle.Blocks)
       End If
     End Sub
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
