@@ -206,4 +206,16 @@ Public Class ImportTests
         Assert.Equal(5, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub DivePalReadsXmlLogWithTankAndPoints()
+        Dim Dives = Run(New DivePal, "DivePal.xml")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(17.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal(32.0, Dives(0).O2.Value, 1)
+        Assert.Equal(30, Dives(0).ProfileInt)
+        Assert.Equal(3, Points(Dives(0).Profile))
+    End Sub
+
 End Class
