@@ -218,4 +218,14 @@ Public Class ImportTests
         Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub SeikoPCLogBookReadsVersion1Rows()
+        Dim Dives = Run(New SeikoPCLogBook With {.FileVersion = SeikoPCLogBook.eFileVersion.Version1}, "PCLogBook1.csv")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(14.5, Dives(0).Depth, 1)
+        Assert.Equal(38.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+    End Sub
+
 End Class
