@@ -228,4 +228,15 @@ Public Class ImportTests
         Assert.Equal("Reef", Dives(0).Place)
     End Sub
 
+    <Fact>
+    Public Sub LiquivisionReadsCsvExportWithItsSampleInterval()
+        Dim Dives = Run(New Liquivision, "Liquivision.csv")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(20.5, Dives(0).Depth, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(10, Dives(0).ProfileInt)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class

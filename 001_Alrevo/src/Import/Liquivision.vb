@@ -962,12 +962,12 @@ Namespace Alrevo.Import
                                 ' reported with dive number -1.
                                 aData = sTemp.Split(",")
 
-                                If oStartTime = Nothing Then oStartTime = TimeSpan.Parse(aData(0))
-                                If oStartTime <> Nothing Then
-                                    If oTime = Nothing Then
-                                        oTime = TimeSpan.Parse(aData(0))
-                                        oProfileBuilder.Interval = oTime.Subtract(oStartTime).TotalSeconds
-                                    End If
+                                ' The interval is the time from the first sample to the second.
+                                If oStartTime = Nothing Then
+                                    oStartTime = TimeSpan.Parse(aData(0))
+                                ElseIf oTime = Nothing Then
+                                    oTime = TimeSpan.Parse(aData(0))
+                                    oProfileBuilder.Interval = oTime.Subtract(oStartTime).TotalSeconds
                                 End If
 
                                 ' A cell that is not numeric keeps the value from the previous
