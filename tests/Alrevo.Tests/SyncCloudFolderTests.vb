@@ -24,8 +24,9 @@ Public Class SyncCloudFolderTests
             Settings.SaveString("Sync", "FolderDropbox", IO.Path.Combine(Folder, "missing"))
             Assert.NotEqual(IO.Path.Combine(Folder, "missing"), Dropbox.GetDropboxFolder())
         Finally
+            ' The folder stays: the sync object watches it, and deleting it would make the watcher
+            ' read the index against the logbook of the next test.
             Settings.SaveString("Sync", "FolderDropbox", Saved)
-            IO.Directory.Delete(Folder, True)
         End Try
     End Sub
 
