@@ -239,4 +239,14 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub SensusManagerReadsTheDatFilesOfAFolder()
+        Dim Dives = Run(New SensusManager With {.AdjustDepth = False}, "Sensus")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dives(0).Divedate.Date.Add(Dives(0).Entrytime.Value.TimeOfDay))
+        Assert.Equal(20.0, Dives(0).Depth, 1)
+        Assert.Equal("Sensus Ultra", Dives(0).Computer)
+        Assert.Equal(3, Points(Dives(0).Profile))
+    End Sub
+
 End Class

@@ -56,7 +56,7 @@ Namespace Alrevo.Import
             Dim fn As Double
             For i = 0 To UBound(m_ImportFiles)
                 IniF = New Tools.IniFile(m_ImportFiles(i))
-                s = Tools.File.FileOnly(m_ImportFiles(i))
+                s = Tools.File.FileOnly(m_ImportFiles(i), True)
                 ' fn is declared outside the loop, so a file name that is not numeric keeps the
                 ' previous file's value (0 for the first file).
                 If IsNumeric(s) Then fn = s
@@ -99,7 +99,7 @@ Namespace Alrevo.Import
                     Dive.Number = DiveNumber
                     ' i is the 1-based file position and is reported as ImportNr.
                     i = LoopI + 1
-                    s = Tools.File.FileOnly(m_ImportFiles(LoopI))
+                    s = Tools.File.FileOnly(m_ImportFiles(LoopI), True)
                     If IsNumeric(s) Then fn = s
                     Dim fStartTime As Integer = IniF.GetInteger("GENERAL", "SENSUSTIME")
                     Dim sTime As Date
@@ -194,7 +194,7 @@ Namespace Alrevo.Import
                         ' and j = 3 read key 0000000030.
                         For j = 0 To IniF.GetInteger("GENERAL", "DATAPOINTS") - 1
                             'In die Liste setzen
-                            Data = IniF.GetString("ULTRA", (Dive.ProfileInt * j
+                            Data = IniF.GetString("ULTRA", (Dive.ProfileInt.Value * j
                                 ).ToString("0000000000"))
                             Dim ss() = Data.Split(" ")
 
@@ -221,7 +221,7 @@ Namespace Alrevo.Import
                     Else
                         For j = 0 To IniF.GetInteger("GENERAL", "DATAPOINTS") - 1
                             'In die Liste setzen
-                            Data = IniF.GetString("DATA", (Dive.ProfileInt * j
+                            Data = IniF.GetString("DATA", (Dive.ProfileInt.Value * j
                                 ).ToString("0000000000"))
                             Dim ss() = Data.Split(" ")
                             ' ALTCORR is subtracted from the raw depth, then fresh water is scaled
