@@ -90,8 +90,11 @@ Namespace Alrevo
                 ExportComplete()
                 Return
             End If
-            ' The whole logbook, in the order of the dive numbers.
-            Common.LogDB.LoadData("SELECT * FROM Logbook ORDER BY Number", "Logbook")
+            ' The whole logbook in the order of the dive numbers; the table exports (CSV, HTML, Excel)
+            ' take only the columns their SelectedColumns option names.
+            Dim Columns As String = "*"
+            If CType(CurrentExport, ExportBase).SelectedColumns <> "" Then Columns = String.Join(", ", CurrentExport.GetSelectedColums)
+            Common.LogDB.LoadData("SELECT " & Columns & " FROM Logbook ORDER BY Number", "Logbook")
             CurrentExport.ExportFile = txtExportFile.Text
             CurrentExport.DiveTable = Common.LogDB.DBTable
             CurrentExport.Export()
