@@ -249,4 +249,31 @@ Public Class ImportTests
         Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub AndroidAddsNewDivesToTheTableAndSkipsOnesNotNewer()
+        Dim Table = LogbookTable()
+        For Each Column In {"Entrytime", "Updated"}
+            Table.Columns.Add(Column, GetType(Date))
+        Next
+        For Each Column In {"City", "Country", "Comments", "Buddy", "Surfint"}
+            Table.Columns.Add(Column, GetType(String))
+        Next
+        For Each Column In {"PresS", "PresE", "Airtemp", "Watertemp", "Divetime", "Weight", "PlaceID"}
+            Table.Columns.Add(Column, GetType(Double))
+        Next
+        For Pass = 1 To 2
+            Dim Importer As New Android With {.DiveTable = Table, .ImportFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "dives.txt")}
+            Importer.CreatePreview()
+            Importer.ImportAll = True
+            Importer.Import()
+        Next
+        Assert.Equal(1, Table.Rows.Count)
+        Dim Row = Table.Rows(0)
+        Assert.Equal(New Date(2021, 6, 5), CDate(Row("Divedate")).Date)
+        Assert.Equal(18.5, CDbl(Row("Depth")))
+        Assert.Equal(40.0, CDbl(Row("Divetime")))
+        Assert.Equal("Hurghada", Row("City"))
+        Assert.Equal("Egypt", Row("Country"))
+    End Sub
+
 End Class
