@@ -276,4 +276,14 @@ Public Class ImportTests
         Assert.Equal("Egypt", Row("Country"))
     End Sub
 
+    <Fact>
+    Public Sub VPlannerReadsX1CsvWithDateFromTheFileName()
+        Dim Dives = Run(New VPlanner With {.FileFormat = VPlanner.eFileFormat.X1, .FileUnit = VPlanner.eFileUnit.Metric}, "5_05-Jun-2021.csv")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(12.5, Dives(0).Depth, 1)
+        Assert.Equal(10, Dives(0).ProfileInt)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
