@@ -286,4 +286,14 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub PoseidonReadsTheSampleFilesOfAFolder()
+        Dim Dives = Run(New Poseidon, "Poseidon")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(10.0, Dives(0).Depth, 1)
+        Assert.Equal(1, Dives(0).ProfileInt)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
