@@ -296,4 +296,15 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub HSExplorerReadsTextLogWithGasAndSamples()
+        Dim Dives = Run(New HSExplorer, "HSExplorer.txt")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal(21.0, Dives(0).O2.Value, 1)
+        Assert.Equal(5, Points(Dives(0).Profile))
+    End Sub
+
 End Class
