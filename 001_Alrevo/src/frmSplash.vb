@@ -12,7 +12,7 @@ Public Class frmSplash
         Else
             ' The timer is stopped first so a later tick cannot open a second main window.
             Timer1.Enabled = False
-            Dim frm As New frmMain
+            Dim frm As New ao
             frm.Show()
         End If
     End Sub
@@ -39,11 +39,11 @@ Public Class frmSplash
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
         ' The base OnPaint raises Paint, which draws SplashscreenXP. With glass on, that step is
         ' skipped and only the background image is shown.
-        If Tools.SystemTools.GlassIsEnabled = False Then MyBase.OnPaint(e)
+        If Tools.AeroGlass.IsCompositionEnabled() = False Then MyBase.OnPaint(e)
     End Sub
 
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
-        If Not Tools.SystemTools.GlassIsEnabled = False Then
+        If Not Tools.AeroGlass.IsCompositionEnabled() = False Then
 
             e.Graphics.DrawImage(My.Resources.resTools.Splashscreen, Me.ClientRectangle)
         Else
