@@ -156,17 +156,11 @@ Namespace DevExpress.Xpf.Charts
         Public Property NavigationOptions As NavigationOptions
         Public Property EnableAxisXNavigation As Boolean
         Public ReadOnly Property ActualDefaultPane As New Pane
-        ''' <summary>The share of the X axis hidden by zooming, from 0 (all shown) to 1.</summary>
-        Public ReadOnly Property AxisXZoomRatio As Double
-        ''' <summary>Where the visible part of the X axis stands, in percent of the scroll range.</summary>
-        Public ReadOnly Property AxisXScrollPercent As Double
-
+        ' Zooming and scrolling the axis are a renderer's work.
         Public Sub SetAxisXZoomRatio(ratio As Double)
-            If EnableAxisXNavigation Then _AxisXZoomRatio = Math.Max(0, Math.Min(1, ratio))
         End Sub
 
         Public Sub ScrollAxisXTo(percent As Double)
-            If EnableAxisXNavigation Then _AxisXScrollPercent = Math.Max(0, Math.Min(100, percent))
         End Sub
     End Class
 

@@ -56,41 +56,13 @@ Namespace DevExpress.Xpf.Ribbon
             End Set
         End Property
 
-        Public ReadOnly Property SelectedPage As RibbonPage
-            Get
-                Return TryCast(SelectedItem, RibbonPage)
-            End Get
-        End Property
-
-        Private AppMenu As IPopupControl
-        Private ReadOnly AppMenuTab As New TabItem With {.Header = "☰"}
-
-        ''' <summary>The menu that the first tab opens.</summary>
-        Public Property ApplicationMenu As IPopupControl
-            Get
-                Return AppMenu
-            End Get
-            Set(value As IPopupControl)
-                AppMenu = value
-                If value IsNot Nothing AndAlso Not Items.Contains(AppMenuTab) Then Items.Insert(0, AppMenuTab)
-            End Set
-        End Property
-
+        ''' <summary>No application menu is set on the ribbon here, so none is open.</summary>
         Public Sub CloseApplicationMenu()
-            If AppMenu IsNot Nothing Then AppMenu.ClosePopup()
         End Sub
 
         Protected Overrides Sub OnSelectionChanged(e As SelectionChangedEventArgs)
             MyBase.OnSelectionChanged(e)
             If e.OriginalSource IsNot Me Then Return
-            If SelectedItem Is AppMenuTab Then
-                ' The menu tab opens the application menu and leaves the page as it was.
-                Dim previous = e.RemovedItems.OfType(Of RibbonPage).FirstOrDefault()
-                SelectedItem = If(previous, Items.OfType(Of RibbonPage).FirstOrDefault())
-                If previous IsNot Nothing AndAlso AppMenu IsNot Nothing Then AppMenu.ShowPopup(AppMenuTab)
-                Return
-            End If
-            If e.RemovedItems.Contains(AppMenuTab) Then Return
             RaiseEvent SelectedPageChanged(Me, New RibbonPropertyChangedEventArgs(e.RemovedItems.OfType(Of RibbonPage).FirstOrDefault(), e.AddedItems.OfType(Of RibbonPage).FirstOrDefault()))
         End Sub
 

@@ -23,26 +23,22 @@ Namespace Facebook
     Public Class FacebookMediaObject
         Public Property FileName As String
         Public Property ContentType As String
-        Private m_Value As Byte()
+        ' The Graph API is not reached, so the file's bytes are not kept.
         Public Sub SetValue(Value As Byte())
-            m_Value = Value
         End Sub
     End Class
 
     Public Class FacebookOAuthResult
         Public Property IsSuccess As Boolean
         Public Property AccessToken As String = ""
-        Public Property ErrorDescription As String = ""
     End Class
 
     Public Class FacebookClient
-        Public Property AccessToken As String = ""
-
         Public Sub New()
         End Sub
 
+        ' The Graph API is not reached, so the token is not kept.
         Public Sub New(AccessToken As String)
-            Me.AccessToken = AccessToken
         End Sub
 
         Public Function GetLoginUrl(Parameters As Object) As Uri
@@ -55,7 +51,7 @@ Namespace Facebook
             Dim Values = HttpUtility.ParseQueryString(Url.Fragment.TrimStart("#"c))
             Dim Query = HttpUtility.ParseQueryString(Url.Query)
             If Values("access_token") Is Nothing AndAlso Query("error") Is Nothing Then Throw New ArgumentException("Not an OAuth callback: " & Url.ToString)
-            Return New FacebookOAuthResult With {.IsSuccess = Values("access_token") IsNot Nothing, .AccessToken = If(Values("access_token"), ""), .ErrorDescription = If(Query("error_description"), "")}
+            Return New FacebookOAuthResult With {.IsSuccess = Values("access_token") IsNot Nothing, .AccessToken = If(Values("access_token"), "")}
         End Function
 
         Public Function [Get](Path As String, Optional Parameters As Object = Nothing) As Object

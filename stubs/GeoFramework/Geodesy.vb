@@ -18,10 +18,58 @@ Namespace GeoFramework
         South
     End Enum
 
-    Public Structure Latitude
+    ''' <summary>An angle in decimal degrees and the parts of it that a latitude or longitude shows.</summary>
+    Public MustInherit Class Angle
         Public ReadOnly DecimalDegrees As Double
-        Public Sub New(decimalDegrees As Double)
+        Private ReadOnly m_Limit As Double
+
+        Protected Sub New(decimalDegrees As Double, limit As Double)
             Me.DecimalDegrees = decimalDegrees
+            m_Limit = limit
+        End Sub
+
+        ''' <summary>Whole degrees, with the sign of the angle.</summary>
+        Public ReadOnly Property Hours As Integer
+            Get
+                Return CInt(Math.Truncate(DecimalDegrees))
+            End Get
+        End Property
+
+        Public ReadOnly Property DecimalMinutes As Double
+            Get
+                Return (DecimalDegrees - Hours) * 60
+            End Get
+        End Property
+
+        Public ReadOnly Property Minutes As Integer
+            Get
+                Return CInt(Math.Truncate(DecimalMinutes))
+            End Get
+        End Property
+
+        Public ReadOnly Property Seconds As Double
+            Get
+                Return (DecimalMinutes - Minutes) * 60
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return DecimalDegrees = 0
+            End Get
+        End Property
+
+        Public ReadOnly Property IsInvalid As Boolean
+            Get
+                Return Double.IsNaN(DecimalDegrees) OrElse Math.Abs(DecimalDegrees) > m_Limit
+            End Get
+        End Property
+    End Class
+
+    Public Class Latitude
+        Inherits Angle
+        Public Sub New(Optional decimalDegrees As Double = 0)
+            MyBase.New(decimalDegrees, 90)
         End Sub
 
         ''' <summary>North for zero and above, South below.</summary>
@@ -30,44 +78,7 @@ Namespace GeoFramework
                 Return If(DecimalDegrees < 0, LatitudeHemisphere.South, LatitudeHemisphere.North)
             End Get
         End Property
-
-        ''' <summary>Whole degrees, with the sign of the angle.</summary>
-        Public ReadOnly Property Hours As Integer
-            Get
-                Return CInt(Math.Truncate(DecimalDegrees))
-            End Get
-        End Property
-
-        Public ReadOnly Property DecimalMinutes As Double
-            Get
-                Return (DecimalDegrees - Hours) * 60
-            End Get
-        End Property
-
-        Public ReadOnly Property Minutes As Integer
-            Get
-                Return CInt(Math.Truncate(DecimalMinutes))
-            End Get
-        End Property
-
-        Public ReadOnly Property Seconds As Double
-            Get
-                Return (DecimalMinutes - Minutes) * 60
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return DecimalDegrees = 0
-            End Get
-        End Property
-
-        Public ReadOnly Property IsInvalid As Boolean
-            Get
-                Return Double.IsNaN(DecimalDegrees) OrElse Math.Abs(DecimalDegrees) > 90
-            End Get
-        End Property
-    End Structure
+    End Class
 
     Public Enum LongitudeHemisphere
         None
@@ -75,10 +86,10 @@ Namespace GeoFramework
         West
     End Enum
 
-    Public Structure Longitude
-        Public ReadOnly DecimalDegrees As Double
-        Public Sub New(decimalDegrees As Double)
-            Me.DecimalDegrees = decimalDegrees
+    Public Class Longitude
+        Inherits Angle
+        Public Sub New(Optional decimalDegrees As Double = 0)
+            MyBase.New(decimalDegrees, 180)
         End Sub
 
         ''' <summary>East for zero and above, West below.</summary>
@@ -87,44 +98,7 @@ Namespace GeoFramework
                 Return If(DecimalDegrees < 0, LongitudeHemisphere.West, LongitudeHemisphere.East)
             End Get
         End Property
-
-        ''' <summary>Whole degrees, with the sign of the angle.</summary>
-        Public ReadOnly Property Hours As Integer
-            Get
-                Return CInt(Math.Truncate(DecimalDegrees))
-            End Get
-        End Property
-
-        Public ReadOnly Property DecimalMinutes As Double
-            Get
-                Return (DecimalDegrees - Hours) * 60
-            End Get
-        End Property
-
-        Public ReadOnly Property Minutes As Integer
-            Get
-                Return CInt(Math.Truncate(DecimalMinutes))
-            End Get
-        End Property
-
-        Public ReadOnly Property Seconds As Double
-            Get
-                Return (DecimalMinutes - Minutes) * 60
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return DecimalDegrees = 0
-            End Get
-        End Property
-
-        Public ReadOnly Property IsInvalid As Boolean
-            Get
-                Return Double.IsNaN(DecimalDegrees) OrElse Math.Abs(DecimalDegrees) > 180
-            End Get
-        End Property
-    End Structure
+    End Class
 
     Public Structure Distance
         Public Shared ReadOnly Empty As New Distance(0, DistanceUnit.Meters)

@@ -107,11 +107,9 @@ End Class
 
 Public Class ScheduledToastNotification
     Public ReadOnly Property Content As XmlDocument
-    Public ReadOnly Property DeliveryTime As DateTimeOffset
     Public Property Tag As String = ""
 
     Public Sub New(Content As XmlDocument, DeliveryTime As DateTimeOffset)
         Me.Content = Content
-        Me.DeliveryTime = DeliveryTime
     End Sub
 End Class

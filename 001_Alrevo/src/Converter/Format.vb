@@ -499,15 +499,15 @@ Public Class Format
         End If
     End Function
 
-    Public Shared Function ToDateOrNow(Value As Object) As System.DateTime
-        If IsNull(Value) Or Not IsDate(Value) Then Return System.DateTime.Now
+    Public Shared Function ToDateOrNow(Value As Object) As DateTime
+        If IsNull(Value) Or Not IsDate(Value) Then Return DateTime.Now
         Return CDate(Value)
     End Function
-    Public Shared Function ToDateOrUtcNow(Value As Object) As System.DateTime
-        If IsNull(Value) Or Not IsDate(Value) Then Return System.DateTime.UtcNow
+    Public Shared Function ToDateOrUtcNow(Value As Object) As DateTime
+        If IsNull(Value) Or Not IsDate(Value) Then Return DateTime.UtcNow
         Return CDate(Value)
     End Function
-    Public Shared Function ToDateOrEmptyDate(Value As Object) As System.DateTime
+    Public Shared Function ToDateOrEmptyDate(Value As Object) As DateTime
         ' This default Date is what ToDateString shows as "".
         If IsNull(Value) Or Not IsDate(Value) Then Return New Date()
         Return CDate(Value)

@@ -134,10 +134,10 @@ Public Class XML
                     ' Double 0.0.
                     Return Format.ToComma(Value)
                 Case NodeType.TypeDate
-                    Dim MyDate As System.DateTime
+                    Dim MyDate As DateTime
                     ' Parsed with the current culture. Text that does not parse returns Nothing,
                     ' the same as a missing node.
-                    If System.DateTime.TryParse(Value, MyDate) Then
+                    If DateTime.TryParse(Value, MyDate) Then
                         Return MyDate
                     Else
                         Return Nothing
@@ -186,8 +186,8 @@ Public Class XML
                 Case NodeType.TypeDouble
                     Return Format.ToComma(Value)
                 Case NodeType.TypeDate
-                    Dim MyDate As System.DateTime
-                    If System.DateTime.TryParse(Value, MyDate) Then
+                    Dim MyDate As DateTime
+                    If DateTime.TryParse(Value, MyDate) Then
                         Return MyDate
                     Else
                         Return Nothing

@@ -336,7 +336,7 @@ Namespace Alrevo.Printing
 				Dim newRow As DataRow = UserData.NewRow
 				newRow("ID") = 1
 				newRow("UUID") = Guid.NewGuid()
-				newRow("Updated") = System.DateTime.UtcNow
+				newRow("Updated") = DateTime.UtcNow
 
 				UserData.Rows.Add(newRow)
 				LogDB.UpdateData(UserData)
@@ -404,8 +404,8 @@ Namespace Alrevo.Printing
 								' 11:00. It is empty when the entry time is null or cannot be
 								' parsed.
 								LL.Variables.Add(GetName(Prefix, i), Format.ToTimeString(GetValue(i)))
-								Dim exitTime As System.DateTime
-								If Not Format.IsNull(GetValue(i)) AndAlso System.DateTime.TryParse(GetValue(i), exitTime) Then
+								Dim exitTime As DateTime
+								If Not Format.IsNull(GetValue(i)) AndAlso DateTime.TryParse(GetValue(i), exitTime) Then
 									LL.Variables.Add(GetName(Prefix, "Exittime"), Format.ToTimeString(exitTime.AddMinutes(Format.ToNumericDbl(GetValue("Divetime")))))
 								Else
 									LL.Variables.Add(GetName(Prefix, "Exittime"), "")
@@ -759,8 +759,8 @@ Namespace Alrevo.Printing
 								LL.Fields.Add(GetName(Prefix, i), Equipment.GetEquipmentString(EquipmentDict, Format.ToNormalString(GetValue(i))))
 							Case "Entrytime"
 								LL.Fields.Add(GetName(Prefix, i), Format.ToTimeString(GetValue(i)))
-								Dim exitTime As System.DateTime
-								If Not Format.IsNull(GetValue(i)) AndAlso System.DateTime.TryParse(GetValue(i), exitTime) Then
+								Dim exitTime As DateTime
+								If Not Format.IsNull(GetValue(i)) AndAlso DateTime.TryParse(GetValue(i), exitTime) Then
 									LL.Fields.Add(GetName(Prefix, "Exittime"), Format.ToTimeString(exitTime.AddMinutes(Format.ToNumericDbl(GetValue("Divetime")))))
 								Else
 									LL.Fields.Add(GetName(Prefix, "Exittime"), "")

@@ -159,7 +159,7 @@ Public Class Charts
         Dim ActualRow As Integer = 0
         For i = 1 To 12
             ' Only the month name is used; the year just makes a valid date.
-            m_AllValues.LabelList.Add(New System.DateTime(Now.Year, i, 1).ToString("MMM"))
+            m_AllValues.LabelList.Add(New DateTime(Now.Year, i, 1).ToString("MMM"))
             If (LogDB.DBTable.Rows.Count > 0) Then
                 If (ActualRow < LogDB.DBTable.Rows.Count AndAlso i = Format.ToNumericInt(LogDB.DBTable.Rows(ActualRow)("Monat"))) Then
                     m_AllValues.ValueList.Add(LogDB.DBTable.Rows(ActualRow)("Anzahl"))
@@ -317,7 +317,7 @@ Public Class Charts
         Dim Row As DataRow
         ' Only the time of day matters; the date just carries it for ToShortTimeString. The last
         ' label ends at 00:00 because the eighth step wraps to the next day.
-        Dim ActualTime As New System.DateTime(2000, 1, 1, 0, 0, 0)
+        Dim ActualTime As New DateTime(2000, 1, 1, 0, 0, 0)
         Dim i As Integer
         Dim tmpString As String
 
@@ -959,7 +959,7 @@ Public Class Charts
 
         For Each Row As DataRow In LogDB.DBTable.Rows
             If (Not Row("Jahr") Is DBNull.Value AndAlso Not Row("Monat") Is DBNull.Value) Then
-                m_AllValues.LabelList.Add(New System.DateTime(Format.ToNumericInt(Row("Jahr")), Format.ToNumericInt(Row("Monat")), 1).ToString("MMM yy"))
+                m_AllValues.LabelList.Add(New DateTime(Format.ToNumericInt(Row("Jahr")), Format.ToNumericInt(Row("Monat")), 1).ToString("MMM yy"))
                 m_AllValues.ValueList.Add(Row("Anzahl"))
             End If
         Next

@@ -37,12 +37,12 @@ Namespace Alrevo.Sync
             End Set
         End Property
 
-        Private m_IndexList As New Dictionary(Of Long, System.DateTime)
-        Public Property IndexList() As Dictionary(Of Long, System.DateTime)
+        Private m_IndexList As New Dictionary(Of Long, DateTime)
+        Public Property IndexList() As Dictionary(Of Long, DateTime)
             Get
                 Return m_IndexList
             End Get
-            Set(ByVal value As Dictionary(Of Long, System.DateTime))
+            Set(ByVal value As Dictionary(Of Long, DateTime))
                 m_IndexList = value
             End Set
         End Property
@@ -213,7 +213,7 @@ Namespace Alrevo.Sync
             End If
 
             Dim StepSize As Integer
-            Dim DiveDate As System.DateTime = Format.CombineDateTime(CDate(Row("Divedate")), Row("Entrytime"))
+            Dim DiveDate As DateTime = Format.CombineDateTime(CDate(Row("Divedate")), Row("Entrytime"))
             Data.Append("&datetime=" & HttpUtility.UrlEncode(DiveDate.ToString("yyyy-MM-dd HH:mm:ss")))
             Data.Append("&max-depth=" & HttpUtility.UrlEncode(Row("Depth").ToString.Replace(".", ",")))
             Data.Append("&dive-time=" & HttpUtility.UrlEncode(Row("Divetime").ToString))
@@ -390,7 +390,7 @@ Namespace Alrevo.Sync
                 NewDive("Profile2") = Profile(2)
             End If
 
-            NewDive("Updated") = System.DateTime.UtcNow
+            NewDive("Updated") = DateTime.UtcNow
 
             If Not Update Then
                 NewDive("Number") = Info.LastDive + 1

@@ -641,7 +641,7 @@ Namespace Alrevo.Sync
                 Dim count As Integer
                 Dim buddies As String
                 Dim pb As New ProfileBuilder
-                Dim tempDate As System.DateTime
+                Dim tempDate As DateTime
                 Dim tnk As Tank
 
                 'Start with incremented number and incremented ID

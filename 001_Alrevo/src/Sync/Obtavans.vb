@@ -688,7 +688,7 @@ Class Obtavans
                 End If
 
                 ' Set 'updated by obtavans', add to dataset and update the DB
-                NewRow.Item("Updated") = System.DateTime.UtcNow
+                NewRow.Item("Updated") = DateTime.UtcNow
                 If Not Update Then
                     ' New dives are numbered after the current last dive. Updated rows keep their
                     ' number.

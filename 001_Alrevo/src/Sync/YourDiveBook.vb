@@ -456,7 +456,7 @@ Namespace Alrevo.Sync
       End Select
 
       ' Stamped after all fields are copied, in UTC.
-      R.Item("Updated") = System.DateTime.UtcNow
+      R.Item("Updated") = DateTime.UtcNow
       If IsUpdate = False Then
         ' Only new records get a number, one after the current last dive; updated records keep
         ' theirs.
