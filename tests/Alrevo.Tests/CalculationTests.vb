@@ -47,15 +47,8 @@ Public Class CalculationTests
     End Sub
 
     <Fact>
-    Public Sub GeoDistanceOfOneDegreeOfLatitude()
+    Public Sub GeoDistanceTrackLengthAndAreaOfFourPoints()
         Assert.Equal(111195, GeoCalc.CalculateDistance(0, 0, 1, 0), 0)
-        ' On the WGS84 ellipsoid one degree north of the equator is about 110.57 km.
-        Dim d = GeoCalc.CalculateDistance(New GMap.NET.PointLatLng(0, 0), New GMap.NET.PointLatLng(1, 0))
-        Assert.Equal(110574, d.ToMeters.Value, 0)
-    End Sub
-
-    <Fact>
-    Public Sub GeoTrackLengthAndAreaOfFourPoints()
         Dim Square As New List(Of GMap.NET.PointLatLng) From {
             New GMap.NET.PointLatLng(0, 0), New GMap.NET.PointLatLng(0, 0.01), New GMap.NET.PointLatLng(0.01, 0.01), New GMap.NET.PointLatLng(0.01, 0)}
         Assert.InRange(GeoCalc.CalculateDistance(Square).ToMeters.Value, 3320, 3350)

@@ -46,18 +46,13 @@ Public Class DecoTests
     End Sub
 
     <Fact>
-    Public Sub DeeperAndLongerNeedsMoreDeco()
+    Public Sub DeeperAndLongerNeedsMoreDecoAndAHigherGradientFactorLess()
         Dim Smaller As DecoPlan = Calculate(TwoLevelDive(30, 20, 15, 10))
         Dim Larger As DecoPlan = Calculate(TwoLevelDive(45, 30, 20, 10))
         Assert.True(Larger.DecoSegments.Max(Function(S) S.TTS) > Smaller.DecoSegments.Max(Function(S) S.TTS))
         Assert.True(Larger.PlanSegments.Sum(Function(S) S.StopTime) > Smaller.PlanSegments.Sum(Function(S) S.StopTime))
-    End Sub
-
-    <Fact>
-    Public Sub AHigherGradientFactorShortensTheStops()
-        Dim Strict As DecoPlan = Calculate(TwoLevelDive(40, 25, 20, 10), 0.7)
-        Dim Loose As DecoPlan = Calculate(TwoLevelDive(40, 25, 20, 10), 0.95)
-        Assert.True(Loose.PlanSegments.Sum(Function(S) S.StopTime) < Strict.PlanSegments.Sum(Function(S) S.StopTime))
+        Dim Loose As DecoPlan = Calculate(TwoLevelDive(45, 30, 20, 10), 0.95)
+        Assert.True(Loose.PlanSegments.Sum(Function(S) S.StopTime) < Larger.PlanSegments.Sum(Function(S) S.StopTime))
     End Sub
 
     <Fact>

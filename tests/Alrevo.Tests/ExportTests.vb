@@ -7,6 +7,13 @@ Imports Alrevo.Export
 ''' </summary>
 <Collection("Common")>
 Public Class ExportTests
+    Implements IDisposable
+
+    Private ReadOnly Written As New List(Of String)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Written.ForEach(AddressOf IO.File.Delete)
+    End Sub
 
     Private Shared Function Logbook() As DataTable
         Dim Table As New DataTable("Logbook")
@@ -24,8 +31,9 @@ Public Class ExportTests
         Return Table
     End Function
 
-    Private Shared Function TempFile(Extension As String) As String
-        Return IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString & Extension)
+    Private Function TempFile(Extension As String) As String
+        Written.Add(IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString & Extension))
+        Return Written.Last
     End Function
 
     ''' <summary>Runs Export and waits for the exporter's completion, raised on its worker.</summary>

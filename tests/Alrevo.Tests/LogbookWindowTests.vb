@@ -1,9 +1,7 @@
 Imports Alrevo.Logbook
 
-' Jobs of the logbook window's ribbon: the search field list, whose first parameter the window
-' takes on each change of field (Logbook.Search), and the template list of the ribbon and the
-' template view (Logbook.Templates.GetTemplateNames).
-<Collection("Common")>
+' Job of the logbook window's ribbon: the search field list, whose first parameter the window
+' takes on each change of field (Logbook.Search).
 Public Class LogbookWindowTests
 
     <Fact>
@@ -19,16 +17,5 @@ Public Class LogbookWindowTests
         For Each Field In Fields
             Assert.Equal(FirstParameter(Field.ItemFieldType), S.GetParameterList(Field)(0).ItemField)
         Next
-    End Sub
-
-    <Fact>
-    Public Sub TemplateNamesLeaveOutFolderAndExtension()
-        Using Logbook As New TestLogbook
-            Dim T As New Templates With {.Description = "Wreck"}
-            T.Fields.Add("Place", "Thistlegorm")
-            T.SaveTemplate("Wreck")
-            Assert.Equal({"Wreck"}, T.GetTemplateNames(True))
-            Assert.Equal({"Wreck.xml"}, T.GetTemplateNames(False))
-        End Using
     End Sub
 End Class

@@ -1,12 +1,7 @@
 Imports Alrevo
 
 ' Job: the program's start (Common.ReadSettings, Common.OpenLogbook) and the registration check.
-' ReadSettings sets program-wide values (units, folders) that other tests read: these run alone.
-<CollectionDefinition("Start", DisableParallelization:=True)>
-Public Class StartCollection
-End Class
-
-<Collection("Start")>
+<Collection("Common")>
 Public Class StartTests
 
     Private Shared ReadOnly Keys As String()() = {

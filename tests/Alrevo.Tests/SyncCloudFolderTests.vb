@@ -19,14 +19,15 @@ Public Class SyncCloudFolderTests
             Assert.True(Cloud.SyncClientInstalled())
             Assert.True(IO.Directory.Exists(Cloud.ObtavanFolder))
             Assert.False(Cloud.SyncInfo.Available)
+            ' The sync object watches its folder: the watcher stops before the folder goes.
+            CType(GetType(Dropbox).GetField("_FileW", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Cloud), IO.FileSystemWatcher).Dispose()
 
             ' A setting that names no folder is passed over.
             Settings.SaveString("Sync", "FolderDropbox", IO.Path.Combine(Folder, "missing"))
             Assert.NotEqual(IO.Path.Combine(Folder, "missing"), Dropbox.GetDropboxFolder())
         Finally
-            ' The folder stays: the sync object watches it, and deleting it would make the watcher
-            ' read the index against the logbook of the next test.
             Settings.SaveString("Sync", "FolderDropbox", Saved)
+            IO.Directory.Delete(Folder, True)
         End Try
     End Sub
 

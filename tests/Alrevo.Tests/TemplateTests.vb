@@ -1,6 +1,7 @@
 Imports Alrevo.Logbook
 
-' Job: dive templates (Logbook.Templates: save a template and load it back).
+' Job: dive templates (Logbook.Templates: save a template, list it as the ribbon and the template
+' view do, and load it back).
 <Collection("Common")>
 Public Class TemplateTests
 
@@ -11,6 +12,8 @@ Public Class TemplateTests
             T.Fields.Add("Place", "Blue Hole")
             T.Fields.Add("Buddy", "%NULL%")
             T.SaveTemplate("Reef")
+            Assert.Equal({"Reef"}, T.GetTemplateNames(True))
+            Assert.Equal({"Reef.xml"}, T.GetTemplateNames(False))
 
             Dim Loaded As New Templates
             Loaded.LoadTemplate("Reef")
