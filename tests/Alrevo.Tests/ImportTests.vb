@@ -297,6 +297,19 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub SeikoDCReadsTheLogFilesItsListNames()
+        Dim Dives = Run(New SeikoObtaVanBook, "SeikoDC")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(14.5, Dives(0).Depth, 1)
+        Assert.Equal(35.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(32.0, Dives(0).O2.Value, 1)
+        Assert.Equal(20, Dives(0).ProfileInt)
+        Assert.Equal(5, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
     Public Sub HSExplorerReadsTextLogWithGasAndSamples()
         Dim Dives = Run(New HSExplorer, "HSExplorer.txt")
         Assert.Single(Dives)
