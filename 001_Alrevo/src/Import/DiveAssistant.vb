@@ -1,26 +1,14 @@
 Namespace Alrevo.Import
-    ''' <summary>
-    ''' Importer of the Dive Assistant logbook (data.mdb) that the import menu offers. The layout of this
-    ''' format is not known to this build, so it reads no dives: CreatePreview reports that through
-    ''' ImportError and leaves the preview empty.
-    ''' </summary>
+    ''' <summary>Importer of the Dive Assistant logbook (data.mdb) that the import menu offers (see UnknownFormatImport).</summary>
     Public Class DiveAssistant
-        Inherits ImportBase
+        Inherits UnknownFormatImport
 
-        Public Event ImportProgress(ImportNr As Integer, AsNr As Integer, CurCount As Integer, Count As Integer)
-        Public Event ImportError(ErrorMessage As String)
-
-        Public Overrides Sub CreatePreview()
-            ClearPreview()
-            RaiseEvent ImportError("This build cannot read the Dive Assistant logbook (data.mdb).")
+        Public Sub New()
+            MyBase.New("Dive Assistant logbook (data.mdb)")
         End Sub
 
         Public Overloads Sub CreatePreview(ByVal LogbookID As Integer)
             CreatePreview()
-        End Sub
-
-        Public Overrides Sub Import()
-            ClearDives()
         End Sub
     End Class
 End Namespace

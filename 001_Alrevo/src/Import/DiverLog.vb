@@ -1,22 +1,10 @@
 Namespace Alrevo.Import
-    ''' <summary>
-    ''' Importer of the DiverLog logbook (.db3/.bak) that the import menu offers. The layout of this
-    ''' format is not known to this build, so it reads no dives: CreatePreview reports that through
-    ''' ImportError and leaves the preview empty.
-    ''' </summary>
+    ''' <summary>Importer of the DiverLog logbook (.db3/.bak) that the import menu offers (see UnknownFormatImport).</summary>
     Public Class DiverLog
-        Inherits ImportBase
+        Inherits UnknownFormatImport
 
-        Public Event ImportProgress(ImportNr As Integer, AsNr As Integer, CurCount As Integer, Count As Integer)
-        Public Event ImportError(ErrorMessage As String)
-
-        Public Overrides Sub CreatePreview()
-            ClearPreview()
-            RaiseEvent ImportError("This build cannot read the DiverLog logbook (.db3/.bak).")
-        End Sub
-
-        Public Overrides Sub Import()
-            ClearDives()
+        Public Sub New()
+            MyBase.New("DiverLog logbook (.db3/.bak)")
         End Sub
     End Class
 End Namespace

@@ -493,4 +493,31 @@ Namespace Alrevo.Import
 
     End Class
 
+    ''' <summary>
+    ''' An importer of a format that the import menu offers and whose layout is not known to this
+    ''' build (see the README): it reads no dives; CreatePreview reports that through ImportError and
+    ''' leaves the preview empty.
+    ''' </summary>
+    Public MustInherit Class UnknownFormatImport
+        Inherits ImportBase
+
+        Public Event ImportProgress(ImportNr As Integer, AsNr As Integer, CurCount As Integer, Count As Integer)
+        Public Event ImportError(ErrorMessage As String)
+
+        Private ReadOnly m_FormatName As String
+
+        Protected Sub New(FormatName As String)
+            m_FormatName = FormatName
+        End Sub
+
+        Public Overrides Sub CreatePreview()
+            ClearPreview()
+            RaiseEvent ImportError("This build cannot read the " & m_FormatName & ".")
+        End Sub
+
+        Public Overrides Sub Import()
+            ClearDives()
+        End Sub
+    End Class
+
 End Namespace
