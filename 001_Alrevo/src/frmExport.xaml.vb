@@ -91,10 +91,15 @@ Namespace Alrevo
                 Return
             End If
             ' The whole logbook in the order of the dive numbers; the table exports (CSV, HTML, Excel)
-            ' take only the columns their SelectedColumns option names.
+            ' take only the columns their SelectedColumns option names. Google Earth exports the dive
+            ' sites, which the Place table holds, as the details editor hands them to it.
             Dim Columns As String = "*"
             If CType(CurrentExport, ExportBase).SelectedColumns <> "" Then Columns = String.Join(", ", CurrentExport.GetSelectedColums)
-            Common.LogDB.LoadData("SELECT " & Columns & " FROM Logbook ORDER BY Number", "Logbook")
+            If ExportType = eExportType.GoogleEarth Then
+                Common.LogDB.LoadData("SELECT * FROM Place ORDER BY Place", "Place")
+            Else
+                Common.LogDB.LoadData("SELECT " & Columns & " FROM Logbook ORDER BY Number", "Logbook")
+            End If
             CurrentExport.ExportFile = txtExportFile.Text
             CurrentExport.DiveTable = Common.LogDB.DBTable
             CurrentExport.Export()
