@@ -19,7 +19,7 @@ Public Class ImportTests
     End Function
 
     ''' <summary>The samples of a depth profile string.</summary>
-    Private Shared Function Points(Profile As String) As Integer
+    Friend Shared Function Points(Profile As String) As Integer
         Return Profile.Length \ New ProfileBuilder().BlockLength(1)
     End Function
 
@@ -318,6 +318,63 @@ Public Class ImportTests
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal(21.0, Dives(0).O2.Value, 1)
         Assert.Equal(5, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
+    Public Sub AVManagerReadsBinaryHeaderAndProfileBytes()
+        Dim Dives = Run(New AVManager, "AVManager.bin")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dives(0).Divedate.Date.Add(Dives(0).Entrytime.Value.TimeOfDay))
+        Assert.Equal(12.0, Dives(0).Depth, 1)
+        Assert.Equal(35.0, Dives(0).Divetime, 1)
+        Assert.Equal(5, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
+    Public Sub DivesoftReadsHeaderAndSecondSamples()
+        Dim Dives = Run(New Divesoft, "Divesoft.dlf")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(5.0, Dives(0).Depth, 1)
+        Assert.Equal(4.0, Dives(0).Divetime, 1)
+        Assert.Equal(23.5, Dives(0).Watertemp.Value, 1)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
+    Public Sub CitizenReadsFixedWidthTableAndItsLogFile()
+        Dim Dives = Run(New Citizen, "Citizen.csv")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(32.0, Dives(0).O2.Value, 1)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
+End Class
+
+''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
+<Collection("Common")>
+Public Class ImportPlaceTests
+
+    <Fact>
+    Public Sub DiviacReadsQuotedRecordsAndSavesTheSite()
+        Using Logbook As New TestLogbook
+            Common.LogDB.SQLQuery("CREATE TABLE Place (ID INTEGER PRIMARY KEY, Place TEXT, Lat TEXT, Lon TEXT, UUID TEXT, Updated TEXT)")
+            Dim Importer As New Diviac With {.ImportFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "Diviac.csv"), .AddToTable = False}
+            Importer.CreatePreview()
+            Importer.ImportAll = True
+            Importer.Import()
+            Dim Dive = Importer.DiveList.Single
+            Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dive.Divedate.Date.Add(Dive.Entrytime.Value.TimeOfDay))
+            Assert.Equal(18.5, Dive.Depth, 1)
+            Assert.Equal(40.0, Dive.Divetime, 1)
+            Assert.Equal(10, Dive.ProfileInt)
+            Assert.Equal(4, ImportTests.Points(Dive.Profile))
+            Assert.Equal("Reef", Common.LogDB.SQLScalar("SELECT Place FROM Place WHERE ID=?", -1, Dive.PlaceID))
+        End Using
     End Sub
 
 End Class
