@@ -594,7 +594,7 @@ Partial Public Class ao
                 objProcess.StartInfo.FileName = Common.AppPath & "ImportScubase.exe"
                 ' The logbook path is wrapped in quotes so that a path containing spaces arrives
                 ' as a single argument.
-                objProcess.StartInfo.Arguments = """" & LogFile & """ " & "w4bMFu5MoR"
+                objProcess.StartInfo.Arguments = """" & LogFile & """ " & "<SCUBASE_IMPORT_KEY>"
                 ' A failure to start the program is swallowed, so the user sees nothing.
                 Try
                     objProcess.Start()
