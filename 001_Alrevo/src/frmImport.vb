@@ -411,7 +411,7 @@ Partial Public Class frmImport
 
                     ' ProDive and ProLink share one importer. FileFormat, read after the preview,
                     ' decides the header. It also decides whether the location-to-place option is
-                    ' offered; PDL files never get it.
+                    ' offered; ProDive files never get it.
                     If clsProDive.FileFormat = ProDive.eFileFormat.ProDive Then
                         picImport.Source = Tools.SystemTools.GetImageFromResource("Import/Images/Header/ProDive.jpg")
                         optLocToPlace.Visibility = Visibility.Collapsed
@@ -442,7 +442,7 @@ Partial Public Class frmImport
                     clsCitizen.CreatePreview()
                     ShowPreview(clsCitizen.PreviewList)
 
-                    ' The header follows the format found after the preview: CSV gets one picture,
+                    ' The header follows the format found after the preview: Aqualand Graph 2 gets one picture,
                     ' anything else gets the other.
                     If clsCitizen.FileFormat = Citizen.eFileFormat.AqualandGraph2 Then
                         picImport.Source = Tools.SystemTools.GetImageFromResource("Import/Images/Header/CitizenGraph2.jpg")
