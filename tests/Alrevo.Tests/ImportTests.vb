@@ -353,6 +353,21 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub ApdReadsTheBinaryFileWithThePastedProfile()
+        Dim Importer As New APD With {.ImportFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "APD_210605_1015.apd"), .AddToTable = False}
+        Importer.CreatePreview()
+        CType(Importer.PreviewList(0), APD.APDDive).ClipboardProfile = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "APD_profile.txt"))
+        Importer.ImportAll = True
+        Importer.Import()
+        Dim Dive = Importer.DiveList.Single
+        Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dive.Divedate.Date.Add(Dive.Entrytime.Value.TimeOfDay))
+        Assert.Equal(5.0, Dive.Depth, 1)
+        Assert.Equal("Reef", Dive.Place)
+        Assert.Equal("Ann", Dive.Buddy)
+        Assert.Equal(4, Points(Dive.Profile))
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
@@ -376,5 +391,4 @@ Public Class ImportPlaceTests
             Assert.Equal("Reef", Common.LogDB.SQLScalar("SELECT Place FROM Place WHERE ID=?", -1, Dive.PlaceID))
         End Using
     End Sub
-
 End Class
