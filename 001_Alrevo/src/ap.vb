@@ -63,21 +63,11 @@ Partial Public Class ap
 
 #Region "Startup parameters"
 
-    ''' <summary>
-    ''' An array field is Nothing until assigned. Reading its Length or looping over it before then
-    ''' throws.
-    ''' </summary>
 
 #End Region
 
 #End Region
 
-    ''' <summary>
-    ''' The fields from here on are the named elements of the window's markup, connected through the
-    ''' IComponentConnector and IStyleConnector interfaces this partial class implements. Renaming
-    ''' one means renaming the element in the markup as well. Each starts as Nothing until that
-    ''' connection has run.
-    ''' </summary>
 
 End Class
 End Namespace

@@ -152,12 +152,12 @@ Namespace DevExpress.Xpf.Editors
         End Sub
     End Class
 
-    ''' <summary>A date picker whose EditValue is the picked date, or Nothing.</summary>
     ''' <summary>An editor whose value is EditValue.</summary>
     Public Interface IBaseEdit
         Property EditValue As Object
     End Interface
 
+    ''' <summary>A date picker whose EditValue is the picked date, or Nothing.</summary>
     Public Class DateEdit
         Inherits DatePicker
         Implements IBaseEdit
