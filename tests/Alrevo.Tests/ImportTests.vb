@@ -368,6 +368,42 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dive.Profile))
     End Sub
 
+    ''' <summary>
+    ''' A Cochran logbook: an index of dive offsets, the format byte, a header whose byte &amp;H133
+    ''' names the model, then each dive's log entry at 18708 and its samples. The key (its length
+    ''' less one at &amp;H101) is two zero bytes, which leave the data as written.
+    ''' </summary>
+    <Fact>
+    Public Sub CochranReadsCommanderLogEntryAndDepthChanges()
+        Const Header As Integer = 262144, DiveStart As Integer = Header + 512, Entry As Integer = DiveStart + 18708
+        Dim Samples As Byte() = {&H40, 0, &H28, 0, &H68, 0, &H5C, 0}
+        Dim Data(Entry + 256 + Samples.Length - 1) As Byte
+        BitConverter.GetBytes(DiveStart).CopyTo(Data, 0)
+        BitConverter.GetBytes(Data.Length).CopyTo(Data, 4)
+        Data(Header) = &H46
+        Data(Header + &H101) = 1
+        Data(Header + &H133) = AscW("2"c)
+        ' Date, time, bottom time, maximum and start depth (quarter feet), O2 and sample interval.
+        Dim Fields(,) As Integer = {{4, 21}, {5, 6}, {2, 5}, {3, 10}, {0, 15}, {166, 40}, {168, 243}, {56, 28}, {211, 21}, {237, 10}}
+        For i = 0 To Fields.GetUpperBound(0)
+            Data(Entry + Fields(i, 0)) = CByte(Fields(i, 1))
+        Next
+        Samples.CopyTo(Data, Entry + 256)
+        Dim File = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".can")
+        IO.File.WriteAllBytes(File, Data)
+        Try
+            Dim Dives = Run(New Cochran, File)
+            Assert.Single(Dives)
+            Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dives(0).Divedate.Date.Add(Dives(0).Entrytime.Value.TimeOfDay))
+            Assert.Equal(18.5, Dives(0).Depth, 1)
+            Assert.Equal(40.0, Dives(0).Divetime, 1)
+            Assert.Equal("Cochran Commander", Dives(0).Computer)
+            Assert.Equal(4, Points(Dives(0).Profile))
+        Finally
+            IO.File.Delete(File)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
