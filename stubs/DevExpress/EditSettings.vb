@@ -135,8 +135,6 @@ Namespace DevExpress.Xpf.Editors.Settings
             End Set
         End Property
 
-        Public Property DisplayMember As String
-
         Public Overrides ReadOnly Property ValueProperty As DependencyProperty
             Get
                 Return ComboBox.SelectedItemProperty
@@ -144,7 +142,7 @@ Namespace DevExpress.Xpf.Editors.Settings
         End Property
 
         Public Overrides Function CreateEditor() As FrameworkElement
-            Dim box As New ComboBox With {.DisplayMemberPath = DisplayMember, .MinWidth = 80}
+            Dim box As New ComboBox With {.MinWidth = 80}
             box.SetBinding(ItemsControl.ItemsSourceProperty, New Binding("ItemsSource") With {.Source = Me})
             Return box
         End Function

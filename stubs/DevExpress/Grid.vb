@@ -64,14 +64,12 @@ Namespace DevExpress.Xpf.Grid
 
         Public ReadOnly Property Column As GridColumn
         Public ReadOnly Property RowHandle As Integer
-        Public ReadOnly Property ListSourceIndex As Integer
         Public ReadOnly Property Value As Object
         Public Property DisplayText As String
 
-        Public Sub New(column As GridColumn, rowHandle As Integer, listSourceIndex As Integer, value As Object, displayText As String)
+        Public Sub New(column As GridColumn, rowHandle As Integer, value As Object, displayText As String)
             Me.Column = column
             Me.RowHandle = rowHandle
-            Me.ListSourceIndex = listSourceIndex
             Me.Value = value
             Me.DisplayText = displayText
         End Sub
@@ -83,14 +81,12 @@ Namespace DevExpress.Xpf.Grid
         Public ReadOnly Property Column As GridColumn
         Public ReadOnly Property ListSourceRowIndex As Integer
         Public ReadOnly Property IsGetData As Boolean
-        Public ReadOnly Property IsSetData As Boolean
         Public Property Value As Object
 
         Public Sub New(column As GridColumn, listSourceRowIndex As Integer, isGetData As Boolean, value As Object)
             Me.Column = column
             Me.ListSourceRowIndex = listSourceRowIndex
             Me.IsGetData = isGetData
-            Me.IsSetData = Not isGetData
             Me.Value = value
         End Sub
     End Class
@@ -115,14 +111,6 @@ Namespace DevExpress.Xpf.Grid
 
     Public Class SelectedItemChangedEventArgs
         Inherits RoutedEventArgs
-
-        Public ReadOnly Property OldItem As Object
-        Public ReadOnly Property NewItem As Object
-
-        Public Sub New(oldItem As Object, newItem As Object)
-            Me.OldItem = oldItem
-            Me.NewItem = newItem
-        End Sub
     End Class
 
     Public Class GridSelectionChangedEventArgs
@@ -353,7 +341,6 @@ Namespace DevExpress.Xpf.Grid
     Public Class GridCellData
         Public Property Value As Object
         Public Property DisplayText As String
-        Public Property RowData As Object
     End Class
 
     ''' <summary>The DataGrid column of a grid column: shows the display text or the column's cell template, edits through the editor of the EditSettings.</summary>
@@ -1015,9 +1002,9 @@ Namespace DevExpress.Xpf.Grid
             Else
                 text = Convert.ToString(value, CultureInfo.CurrentCulture)
             End If
-            Dim args As New CustomColumnDisplayTextEventArgs(column, GetRowHandle(row), ListIndex(row), value, text)
+            Dim args As New CustomColumnDisplayTextEventArgs(column, GetRowHandle(row), value, text)
             RaiseEvent CustomColumnDisplayText(Me, args)
-            Return New GridCellData With {.Value = value, .DisplayText = args.DisplayText, .RowData = row}
+            Return New GridCellData With {.Value = value, .DisplayText = args.DisplayText}
         End Function
 
         Public Sub RefreshData()
@@ -1198,9 +1185,8 @@ Namespace DevExpress.Xpf.Grid
             RaiseEvent SelectionChanged(Me, New GridSelectionChangedEventArgs)
             Dim selected = SelectedItem
             If Not Equals(selected, LastSelectedItem) Then
-                Dim old = LastSelectedItem
                 LastSelectedItem = selected
-                RaiseEvent SelectedItemChanged(Me, New SelectedItemChangedEventArgs(old, selected))
+                RaiseEvent SelectedItemChanged(Me, New SelectedItemChangedEventArgs)
             End If
         End Sub
 

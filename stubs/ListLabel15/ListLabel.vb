@@ -122,7 +122,6 @@ Namespace combit.ListLabel15
     Public Class LlElement
         Public Property Value As Object
         Public Property FieldType As LlFieldType
-        Public Property IsUserObject As Boolean
     End Class
 
     ''' <summary>Variables or fields of the current record, by name.</summary>
@@ -138,7 +137,7 @@ Namespace combit.ListLabel15
         End Sub
 
         Public Sub AddUserObject(name As String, parameters As String)
-            Me(name) = New LlElement With {.Value = parameters, .FieldType = LlFieldType.Drawing, .IsUserObject = True}
+            Me(name) = New LlElement With {.Value = parameters, .FieldType = LlFieldType.Drawing}
         End Sub
 
         Public Sub AddUserObject(name As String, parameters As String, resizable As Boolean)
@@ -147,7 +146,6 @@ Namespace combit.ListLabel15
     End Class
 
     Public Class LlCore
-        Friend ReadOnly Options As New Dictionary(Of LlOption, Integer)
         Friend ReadOnly ExportParameters As New Dictionary(Of String, String)
         Friend ExportName As String = ""
 
@@ -155,8 +153,8 @@ Namespace combit.ListLabel15
             Return If(version = LlVersion.Major, 15, 0)
         End Function
 
+        ' The options set here change only the engine's own dialogs, which do not exist here.
         Public Sub LlSetOption(opt As LlOption, value As Integer)
-            Options(opt) = value
         End Sub
 
         Public Sub LlPrintSetOptionString(opt As LlPrintOptionString, value As String)
