@@ -404,6 +404,22 @@ Public Class ImportTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DiveSystemReadsTheSampleFilesOfItsArchive()
+        Try
+            Dim Dives = Run(New DiveSystem, "DiveSystem.zip")
+            Assert.Single(Dives)
+            Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
+            Assert.Equal(18.5, Dives(0).Depth, 1)
+            Assert.Equal(10, Dives(0).ProfileInt)
+            Assert.Equal(23.5, Dives(0).Watertemp.Value, 1)
+            Assert.Equal(4, Points(Dives(0).Profile))
+        Finally
+            ' The archive is unpacked into the program's data folder.
+            IO.Directory.Delete(Common.AppDataPath & "ObtaVanger", True)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
