@@ -420,6 +420,17 @@ Public Class ImportTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AquaObtaVanReadsTheLogbookAndEachDiveFile()
+        Dim Dives = Run(New AquaObtaVan, IO.Path.Combine("AquaObtaVan", "logbook.csv"))
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dives(0).Divedate.Date.Add(Dives(0).Entrytime.Value.TimeOfDay))
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
