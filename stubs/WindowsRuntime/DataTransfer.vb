@@ -1,5 +1,5 @@
 ' Stand-in for the Windows Runtime (the Windows host): the share contract, only the members the
-' program calls. The system share panel itself is the host's; a package keeps what is set on it.
+' program calls. The system share panel that reads a package is the host's, so what is set on one goes nowhere.
 Imports Windows.Foundation
 Imports Windows.Storage
 Imports Windows.Storage.Streams
@@ -33,27 +33,21 @@ Namespace Windows.ApplicationModel.DataTransfer
     End Class
 
     Public Class DataPackage
-        Friend ReadOnly Formats As New Dictionary(Of String, Object)
         Public ReadOnly Property Properties As New DataPackagePropertySet
 
         Public Sub SetText(Value As String)
-            Formats("Text") = Value
         End Sub
 
         Public Sub SetRtf(Value As String)
-            Formats("Rtf") = Value
         End Sub
 
         Public Sub SetWebLink(Value As Uri)
-            Formats("WebLink") = Value
         End Sub
 
         Public Sub SetBitmap(Value As RandomAccessStreamReference)
-            Formats("Bitmap") = Value
         End Sub
 
         Public Sub SetStorageItems(Value As IEnumerable(Of IStorageItem))
-            Formats("StorageItems") = Value
         End Sub
     End Class
 End Namespace
