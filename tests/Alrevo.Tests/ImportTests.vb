@@ -431,6 +431,20 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub DataTrakReadsLogbookRecordWithItsAladinProfile()
+        Dim Dives = Run(New DataTrak, "DataTrak.log")
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dives(0).Divedate.Date.Add(Dives(0).Entrytime.Value.TimeOfDay))
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal("Reef", Dives(0).Place)
+        Assert.Equal("Ann", Dives(0).Buddy)
+        Assert.Equal(50.0, Dives(0).PresE.Value, 1)
+        Assert.Equal(20, Dives(0).ProfileInt)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
