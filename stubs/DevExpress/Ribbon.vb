@@ -31,12 +31,6 @@ Namespace DevExpress.Xpf.Ribbon
 
     Public Class RibbonCaptionButtonClickEventArgs
         Inherits RoutedEventArgs
-
-        Public ReadOnly Property PageGroup As RibbonPageGroup
-
-        Public Sub New(pageGroup As RibbonPageGroup)
-            Me.PageGroup = pageGroup
-        End Sub
     End Class
 
     ''' <summary>The ribbon: one tab per RibbonPage; a minimized ribbon shows its tabs only.</summary>
@@ -123,7 +117,7 @@ Namespace DevExpress.Xpf.Ribbon
             head.Children.Add(CaptionText)
             head.Children.Add(CaptionButton)
             Header = head
-            AddHandler CaptionButton.Click, Sub() RaiseEvent CaptionButtonClick(Me, New RibbonCaptionButtonClickEventArgs(Me))
+            AddHandler CaptionButton.Click, Sub() RaiseEvent CaptionButtonClick(Me, New RibbonCaptionButtonClickEventArgs)
         End Sub
 
         Public Property Caption As String

@@ -9,11 +9,6 @@ Namespace PropertyGridEx
     Public Class CustomProperty
         Public Property Name As String
         Public Property Value As Object
-
-        Public Sub New(name As String, value As Object)
-            Me.Name = name
-            Me.Value = value
-        End Sub
     End Class
 
     Public Class CustomPropertyCollection
