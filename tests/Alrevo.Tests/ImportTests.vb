@@ -445,6 +445,18 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    <Fact>
+    Public Sub JObtaVanReadsDiveWithItsSiteTankAndSamples()
+        Dim Dives = Run(New JObtaVan, "JObtaVan.xml", False)
+        Assert.Single(Dives)
+        Assert.Equal(New Date(2021, 6, 5, 10, 15, 0), Dives(0).Divedate.Date.Add(Dives(0).Entrytime.Value.TimeOfDay))
+        Assert.Equal(18.5, Dives(0).Depth, 1)
+        Assert.Equal(40.0, Dives(0).Divetime, 1)
+        Assert.Equal({"Reef", "Hurghada", "Egypt"}, {Dives(0).Place, Dives(0).City, Dives(0).Country})
+        Assert.Equal(32.0, Dives(0).O2.Value, 1)
+        Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>
