@@ -1229,9 +1229,6 @@ Public Class frmMap
         Dim Message As String
         Dim Cancel As Boolean
         Select Case Status
-            Case Location.Status.Ready
-                Message = lngDLL.LoadText(4589) & "..."
-                Cancel = False
             Case Location.Status.Initializing
                 Message = "Initializing GPS..."
                 Cancel = False
@@ -1244,7 +1241,7 @@ Public Class frmMap
             Case Location.Status.NotInitialized
                 Message = "GPS not initialized"
                 Cancel = True
-            Case Location.Status.NotAvailable
+            Case Location.Status.Ready
                 Message = lngDLL.LoadText(4590)
                 Cancel = True
             Case Else
