@@ -23,94 +23,75 @@ Public Class ImportTests
         Return Profile.Length \ New ProfileBuilder().BlockLength(1)
     End Function
 
+    ''' <summary>The one dive a file yields: its date, its depth and the samples of its profile.</summary>
+    Friend Shared Sub AssertDive(Dives As List(Of Dive), Day As Date, Depth As Double, ProfilePoints As Integer)
+        Assert.Single(Dives)
+        Assert.Equal(Day, Dives(0).Divedate.Date)
+        Assert.Equal(Depth, Dives(0).Depth, 1)
+        Assert.Equal(ProfilePoints, Points(Dives(0).Profile))
+    End Sub
+
     <Fact>
     Public Sub ParalenzReadsOneDivePerFile()
         Dim Dives = Run(New Paralenz, "Paralenz.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(3.5, Dives(0).Depth, 1)
-        Assert.Equal(5, Points(Dives(0).Profile))
+        AssertDive(Dives, New Date(2021, 6, 5), 3.5, 5)
     End Sub
 
     <Fact>
     Public Sub DanReadsDl7Dive()
         Dim Dives = Run(New DAN, "DAN.zxu")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(5.0, Dives(0).Depth, 1)
-        Assert.Equal(3, Points(Dives(0).Profile))
+        AssertDive(Dives, New Date(2021, 6, 5), 5.0, 3)
     End Sub
 
     <Fact>
     Public Sub UddfReadsDiveInSIUnits()
         Dim Dives = Run(New UDDF, "UDDF.uddf", False)
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(5.0, Dives(0).Depth, 1)
-        Assert.Equal(3, Points(Dives(0).Profile))
+        AssertDive(Dives, New Date(2021, 6, 5), 5.0, 3)
     End Sub
 
     <Fact>
     Public Sub SharkPointReadsDivesWithTheirProfileFile()
         Dim Dives = Run(New SharkPoint, "Log_Dives.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(18.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 18.5, 3)
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal("Ann", Dives(0).Buddy)
-        Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub UdcfReadsDiveWithDeltaSamples()
         Dim Dives = Run(New UDCF, "UDCF.udcf")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(12.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 12.5, 4)
         Assert.Equal("Reef", Dives(0).Place)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub SubsurfaceReadsDiveWithItsSite()
         Dim Dives = Run(New Subsurface With {.LocationAssignment = ImportBase.eLocationAssignment.LocationToPlace}, "Subsurface.ssrf")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(18.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 18.5, 3)
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal("Reef", Dives(0).Place)
-        Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub VmsReadsRebreatherDive()
         Dim Dives = Run(New VMS, "VMS.xml")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(30.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 30.5, 3)
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal(21.0, Dives(0).O2.Value, 1)
-        Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub WorkbenchReadsLogFile()
         Dim Dives = Run(New Workbench, "Workbench.log")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(21.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 21.5, 4)
         Assert.Equal(35.0, Dives(0).Divetime, 1)
         Assert.Equal("Reef", Dives(0).Place)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub ApecsReadsSamplesAndItsGases()
         Dim Dives = Run(New Apecs, "Apecs.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(12.0, Dives(0).Depth, 1)
-        Assert.Equal(4, Points(Dives(0).Profile))
+        AssertDive(Dives, New Date(2021, 6, 5), 12.0, 4)
         ' The first gas is the dive's own, a second one becomes a further tank.
         Assert.Equal(21.0, Dives(0).O2.Value, 1)
         Assert.Equal(50.0F, Dives(0).TankList.Single.O2)
@@ -166,56 +147,41 @@ Public Class ImportTests
     <Fact>
     Public Sub ZObtaVanReadsCommaSeparatedLogWithDepthList()
         Dim Dives = Run(New ZObtaVan, "ZObtaVan.txt")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(12.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 12.5, 4)
         Assert.Equal("Reef", Dives(0).Place)
         Assert.Equal("Ann", Dives(0).Buddy)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub SeabearReadsHeaderAndSemicolonSamples()
         Dim Dives = Run(New Seabear, "Seabear_5.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(12.0, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 12.0, 4)
         Assert.Equal(10, Dives(0).ProfileInt)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub CressiLeonardoReadsTabSeparatedLog()
         Dim Dives = Run(New CressiLeonardo, "CressiLeonardo.txt")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(16.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 16.5, 4)
         Assert.Equal(35.0, Dives(0).Divetime, 1)
         Assert.Equal("Reef", Dives(0).Place)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub BftReadsLineOrientedLog()
         Dim Dives = Run(New BFT, "dive12.txt")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(18.2, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 18.2, 5)
         Assert.Equal(35.0, Dives(0).Divetime, 1)
         Assert.Equal(10, Dives(0).ProfileInt)
-        Assert.Equal(5, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub DivePalReadsXmlLogWithTankAndPoints()
         Dim Dives = Run(New DivePal, "DivePal.xml")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(17.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 17.5, 3)
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal(32.0, Dives(0).O2.Value, 1)
         Assert.Equal(30, Dives(0).ProfileInt)
-        Assert.Equal(3, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
@@ -231,12 +197,9 @@ Public Class ImportTests
     <Fact>
     Public Sub LiquivisionReadsCsvExportWithItsSampleInterval()
         Dim Dives = Run(New Liquivision, "Liquivision.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(20.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 20.5, 4)
         Assert.Equal("Reef", Dives(0).Place)
         Assert.Equal(10, Dives(0).ProfileInt)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
@@ -279,45 +242,33 @@ Public Class ImportTests
     <Fact>
     Public Sub VPlannerReadsX1CsvWithDateFromTheFileName()
         Dim Dives = Run(New VPlanner With {.FileFormat = VPlanner.eFileFormat.X1, .FileUnit = VPlanner.eFileUnit.Metric}, "5_05-Jun-2021.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(12.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 12.5, 4)
         Assert.Equal(10, Dives(0).ProfileInt)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub PoseidonReadsTheSampleFilesOfAFolder()
         Dim Dives = Run(New Poseidon, "Poseidon")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(10.0, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 10.0, 4)
         Assert.Equal(1, Dives(0).ProfileInt)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub SeikoDCReadsTheLogFilesItsListNames()
         Dim Dives = Run(New SeikoObtaVanBook, "SeikoDC")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(14.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 14.5, 5)
         Assert.Equal(35.0, Dives(0).Divetime, 1)
         Assert.Equal("Reef", Dives(0).Place)
         Assert.Equal(32.0, Dives(0).O2.Value, 1)
         Assert.Equal(20, Dives(0).ProfileInt)
-        Assert.Equal(5, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub HSExplorerReadsTextLogWithGasAndSamples()
         Dim Dives = Run(New HSExplorer, "HSExplorer.txt")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(18.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 18.5, 5)
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal(21.0, Dives(0).O2.Value, 1)
-        Assert.Equal(5, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
@@ -333,24 +284,18 @@ Public Class ImportTests
     <Fact>
     Public Sub DivesoftReadsHeaderAndSecondSamples()
         Dim Dives = Run(New Divesoft, "Divesoft.dlf")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(5.0, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 5.0, 4)
         Assert.Equal(4.0, Dives(0).Divetime, 1)
         Assert.Equal(23.5, Dives(0).Watertemp.Value, 1)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
     Public Sub CitizenReadsFixedWidthTableAndItsLogFile()
         Dim Dives = Run(New Citizen, "Citizen.csv")
-        Assert.Single(Dives)
-        Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-        Assert.Equal(18.5, Dives(0).Depth, 1)
+        AssertDive(Dives, New Date(2021, 6, 5), 18.5, 4)
         Assert.Equal(40.0, Dives(0).Divetime, 1)
         Assert.Equal("Reef", Dives(0).Place)
         Assert.Equal(32.0, Dives(0).O2.Value, 1)
-        Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
     <Fact>
@@ -408,12 +353,9 @@ Public Class ImportTests
     Public Sub DiveSystemReadsTheSampleFilesOfItsArchive()
         Try
             Dim Dives = Run(New DiveSystem, "DiveSystem.zip")
-            Assert.Single(Dives)
-            Assert.Equal(New Date(2021, 6, 5), Dives(0).Divedate.Date)
-            Assert.Equal(18.5, Dives(0).Depth, 1)
+            AssertDive(Dives, New Date(2021, 6, 5), 18.5, 4)
             Assert.Equal(10, Dives(0).ProfileInt)
             Assert.Equal(23.5, Dives(0).Watertemp.Value, 1)
-            Assert.Equal(4, Points(Dives(0).Profile))
         Finally
             ' The archive is unpacked into the program's data folder.
             IO.Directory.Delete(Common.AppDataPath & "ObtaVanger", True)
