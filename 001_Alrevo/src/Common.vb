@@ -3,9 +3,9 @@ Imports System.IO
 Namespace Alrevo
     ''' <summary>
     ''' Program-wide state: the open logbook, the language texts, the unit flags, the folders and the
-    ''' registration state. The members that name windows are in Common.2.vb.
+    ''' registration state.
     ''' </summary>
-    Partial Public Module Common
+    Public Module Common
 
         Public Const ProgramTitle As String = "Alrevo"
         Public ReadOnly FileDialogFilter As String = ProgramTitle & " Logbook (*.mdb)|*.mdb"
@@ -177,5 +177,34 @@ Namespace Alrevo
                 .Item("AccentBrushTransparent4") = New SolidColorBrush(Color.FromArgb(&H66, AccentColor.R, AccentColor.G, AccentColor.B))
             End With
         End Sub
+        ' The members that name windows and themes are properties over Object fields, so that
+        ' Common's other members load where these types cannot.
+        Private m_MainForm As Object
+
+        Public Property MainForm As ao
+            Get
+                Return m_MainForm
+            End Get
+            Set(value As ao)
+                m_MainForm = value
+            End Set
+        End Property
+
+        Private m_DevExpressTheme As Object
+
+        ''' <summary>
+        ''' The DevExpress theme chosen in the settings (Mainwindow\Theme2), until the settings window
+        ''' sets another.
+        ''' </summary>
+        Public Property DevExpressTheme As DevExpress.Xpf.Core.Theme
+            Get
+                If m_DevExpressTheme Is Nothing Then m_DevExpressTheme = DevExpress.Xpf.Core.Theme.FindTheme(Settings.GetString("Mainwindow", "Theme2", "Office2010Silver"))
+                Return m_DevExpressTheme
+            End Get
+            Set(value As DevExpress.Xpf.Core.Theme)
+                m_DevExpressTheme = value
+            End Set
+        End Property
+
     End Module
 End Namespace
