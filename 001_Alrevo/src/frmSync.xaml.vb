@@ -940,7 +940,7 @@ Public Class frmSync
             Next
             frm.Owner = Me
             ' Preselects the first endpoint so that OK works without a click.
-            frm.ListView1.Items(0).Selected = True
+            frm.ListView1.SelectedIndex = 0
             frm.ShowDialog()
             ' When the dialog is cancelled or nothing is selected, Address and Port are not
             ' assigned here.
