@@ -117,6 +117,7 @@ Partial Public Class w
             ' next opening.
             PromptToSave()
             Settings.SaveString("Logbook", "LayoutFile", CurrentLayout)
+            Settings.SaveString("Logbook", "RibbonMinimized", Format.ToBooleanString(Ribbon.IsMinimized, "1", "0"))
             Tools.SystemTools.SetWindowSize(Me)
         End If
     End Sub
@@ -515,7 +516,6 @@ Partial Public Class w
     End Property
 
     Private PushPinDict As New Dictionary(Of Integer, GMap.NET.WindowsPresentation.GMapMarker)
-    Private CloseForm As Boolean
     Private SelectedLayoutItem As FrameworkElement
     Private CurPushPin As GMap.NET.WindowsPresentation.GMapMarker
     Private CurMapPos As GMap.NET.PointLatLng

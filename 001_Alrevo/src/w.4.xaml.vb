@@ -339,6 +339,7 @@ Partial Public Class w
         CType(cmbTemplates.EditSettings, ComboBoxEditSettings).ItemsSource = clsTemplates.GetTemplateNames(True)
         CType(cmbFontfamily.EditSettings, ComboBoxEditSettings).ItemsSource = Fonts.SystemFontFamilies
         CType(cmbFontsize.EditSettings, ComboBoxEditSettings).ItemsSource = New Double() {8, 9, 10, 11, 12, 14, 16, 18, 20, 24, 28, 36, 48, 72}
+        LoadLayouts()
     End Sub
 
     Private Sub LoadLayouts()
@@ -521,10 +522,10 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbDiveSort_ItemClick(ByVal sender As Object, ByVal e As ItemClickEventArgs) Handles tbbDiveSort.ItemClick
-        Dim objDlg As frmRenumber
+        Dim objDlg As frmSort
 
         If CancelNoOpenLogbook() Then Exit Sub
-        objDlg = New frmRenumber
+        objDlg = New frmSort
         objDlg.Owner = Me
         ' The main form reloads its data when the renumber dialog reports a change.
         AddHandler objDlg.DataHasChanged, AddressOf MainForm.RefreshData
@@ -592,6 +593,9 @@ Partial Public Class w
     Private Sub tbbTemplateSave_ItemClick(ByVal sender As Object, ByVal e As DevExpress.Xpf.Bars.ItemClickEventArgs) Handles tbbTemplateSave.ItemClick
         Dim objTemplateManager As New frmTemplateManager
 
+        ' Pending edits are offered for saving first, since the manager reads the dive from the
+        ' database.
+        PromptToSave()
         objTemplateManager.Owner = Me
         objTemplateManager.SaveDialog = True
         objTemplateManager.DiveID = CInt(LogID)
