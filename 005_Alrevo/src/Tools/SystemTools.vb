@@ -332,18 +332,19 @@ Namespace Tools
         Private Const WindowSizesKey As String = "Software\Alrevo\Alrevo60\WindowSizes"
 
         ''' <summary>
-        ''' Gives the open window of the given type, or Nothing.
+        ''' Gives the open (loaded) window of the given type, or Nothing. A window that is only
+        ''' constructed is not open.
         ''' </summary>
         Public Shared Function FormIsOpen(ByVal FormType As Type) As Window
             For Each Win As Window In Application.Current.Windows
-                If Win.GetType Is FormType Then Return Win
+                If Win.IsLoaded AndAlso Win.GetType Is FormType Then Return Win
             Next
             Return Nothing
         End Function
 
         ''' <summary>
-        ''' True if another window of the same type as Form is open; that window is brought to the
-        ''' front.
+        ''' True if a window of the same type as Form, Form itself included, is open (loaded); that
+        ''' window is brought to the front. Nothing is not open.
         ''' </summary>
         Public Shared Function FormIsOpen(ByVal Form As Window) As Boolean
             Return FormIsOpen(Form, Nothing, Nothing)
@@ -353,8 +354,9 @@ Namespace Tools
         ''' As FormIsOpen(Form), counting only windows whose property PropertyName equals Value.
         ''' </summary>
         Public Shared Function FormIsOpen(ByVal Form As Window, ByVal PropertyName As String, ByVal Value As Object) As Boolean
+            If Form Is Nothing Then Return False
             For Each Win As Window In Application.Current.Windows
-                If Win IsNot Form AndAlso Win.GetType Is Form.GetType AndAlso
+                If Win.IsLoaded AndAlso Win.GetType Is Form.GetType AndAlso
                     (PropertyName Is Nothing OrElse Equals(CallByName(Win, PropertyName, CallType.Get), Value)) Then
                     If Win.WindowState = WindowState.Minimized Then Win.WindowState = WindowState.Normal
                     Win.Activate()
