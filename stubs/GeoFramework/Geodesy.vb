@@ -64,12 +64,49 @@ Namespace GeoFramework
                 Return Double.IsNaN(DecimalDegrees) OrElse Math.Abs(DecimalDegrees) > m_Limit
             End Get
         End Property
+
+        ''' <summary>
+        ''' Reads degrees°, minutes' and seconds" (a part is named by the mark after it, a bare number
+        ''' is degrees) in the current culture's decimal separator, signed or followed by the
+        ''' hemisphere letter. Text that does not parse throws a FormatException.
+        ''' </summary>
+        Protected Shared Function Parse(text As String, positive As String, negative As String) As Double
+            Dim rest As String = text.Trim().ToUpperInvariant()
+            Dim sign As Double = 1
+            If rest.StartsWith("-") OrElse rest.StartsWith("+") Then
+                If rest.StartsWith("-") Then sign = -1
+                rest = rest.Substring(1)
+            End If
+            If rest.EndsWith(negative) OrElse rest.EndsWith(positive) Then
+                If rest.EndsWith(negative) Then sign = -sign
+                rest = rest.Substring(0, rest.Length - 1)
+            End If
+            If rest.IndexOfAny({"°"c, "'"c, """"c}) < 0 Then rest &= "°"
+
+            Dim value As Double = 0
+            Dim unit As Double = 1
+            For Each mark As Char In "°'"""
+                Dim at As Integer = rest.IndexOf(mark)
+                If at >= 0 Then
+                    value += Double.Parse(rest.Substring(0, at), Globalization.NumberStyles.AllowDecimalPoint Or
+                        Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite) / unit
+                    rest = rest.Substring(at + 1)
+                End If
+                unit *= 60
+            Next
+            If rest.Trim() <> "" Then Throw New FormatException("Not a coordinate: " & text)
+            Return sign * value
+        End Function
     End Class
 
     Public Class Latitude
         Inherits Angle
         Public Sub New(Optional decimalDegrees As Double = 0)
             MyBase.New(decimalDegrees, 90)
+        End Sub
+
+        Public Sub New(text As String)
+            Me.New(Parse(text, "N", "S"))
         End Sub
 
         ''' <summary>North for zero and above, South below.</summary>
@@ -90,6 +127,10 @@ Namespace GeoFramework
         Inherits Angle
         Public Sub New(Optional decimalDegrees As Double = 0)
             MyBase.New(decimalDegrees, 180)
+        End Sub
+
+        Public Sub New(text As String)
+            Me.New(Parse(text, "E", "W"))
         End Sub
 
         ''' <summary>East for zero and above, West below.</summary>
