@@ -54,7 +54,7 @@ Namespace Alrevo
 
         ''' <summary>
         ''' Reads the stored settings: language, units, logbook options, folders, registration and
-        ''' the logbook to open (a .mdb given on the command line, else the last one used).
+        ''' the logbook to open when none is set (a .mdb given on the command line, else the last one used).
         ''' </summary>
         Public Sub ReadSettings()
             Settings.CopySettings50()
@@ -82,6 +82,8 @@ Namespace Alrevo
             ' A toast that started the program wins over the autostart setting.
             StartupCommand = If(NotificationCommand <> "", NotificationCommand, Settings.GetString("Start", "Autostart", ""))
 
+            ' The logbook is chosen only at the start; a later call keeps the one that is open.
+            If LogFile <> "" Then Return
             Dim Args As String() = Environment.GetCommandLineArgs
             If Args.Length > 1 AndAlso Args(1).ToLower.EndsWith(".mdb") AndAlso File.Exists(Args(1)) Then
                 LogFile = Args(1)

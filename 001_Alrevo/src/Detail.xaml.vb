@@ -348,7 +348,7 @@ Partial Public Class ap
                     RemoveHandler chkEquipRevision.Checked, AddressOf chkEquipRevision_Checked
                     chkEquipRevision.IsChecked = True
                     AddHandler chkEquipRevision.Checked, AddressOf chkEquipRevision_Checked
-                    chkEquipRevision.Content = lngDLL.LoadText(4573, EquipmentNotification)
+                    chkEquipRevision.Content = lngDLL.LoadText(4573, EquipmentNotification.ToString)
                 End If
 
             ' Shops reuse the buddy tab: the buddy-only fields are hidden and the shop rating and

@@ -160,6 +160,9 @@ Partial Public Class ao
     ''' </summary>
     Private Sub LoadSettings()
         Common.ReadSettings()
+        ' The accent colour chosen in Settings; the application resources hold its default.
+        Dim AccentColor As String = Settings.GetString("Mainwindow", "AccentColor", "")
+        If AccentColor <> "" Then Common.SetAccentColor(Graphic.ColorFromArgb(CInt(AccentColor)))
         ' Each toolbar button's Tag is loaded from settings before the Update call for that
         ' button.
         tbbSync.Tag = Settings.GetString("Mainwindow", "ToolbarSync")

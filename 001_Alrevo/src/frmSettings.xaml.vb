@@ -1803,6 +1803,8 @@ Public Class frmSettings
                     If db Then
                         ' set new log filename
                         LogFile = Path.Combine(dlg.SelectedPath, Tools.File.FileOnly(LogFile))
+                        ' The next start opens the moved copy.
+                        SaveString("Start", "History01", LogFile)
                     End If
                 Catch ex As Exception
                     MessageBox.Show(ex.Message, "Copy Folder", MessageBoxButton.OK, MessageBoxImage.Error)

@@ -84,7 +84,7 @@ Public Class Form1
         Else
             ' Without arguments the logbook path defaults to the one stored in the user's
             ' registry.
-            txtAlreVo.Text = CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\Alrevo\Alrevo60\Start", "LogFile", ""))
+            txtAlreVo.Text = CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\Alrevo\Alrevo60\Start", "History01", ""))
         End If
 
         ' Standard der Datenbank

@@ -23,6 +23,7 @@ Public Class StartTests
             Settings.SaveString("Start", "AppDocumentsPath", Folder)
             Settings.SaveString("Logbook", "DiveTimeSeconds", "1")
 
+            Common.LogFile = ""
             Common.ReadSettings()
 
             Assert.True(Common.UnitFeet)
@@ -34,10 +35,13 @@ Public Class StartTests
             Assert.Equal(Folder & IO.Path.DirectorySeparatorChar, Common.AppDocumentsPath)
             Assert.True(IO.Directory.Exists(Common.AppTemplatePath))
 
-            ' A toast that started the program wins over the autostart setting.
+            ' A toast that started the program wins over the autostart setting; a later call
+            ' (after the Settings dialog) keeps the open logbook.
             Common.NotificationCommand = "Equipment"
+            Settings.SaveString("Start", "History01", IO.Path.Combine(Folder, "Other.mdb"))
             Common.ReadSettings()
             Assert.Equal("Equipment", Common.StartupCommand)
+            Assert.Equal(IO.Path.Combine(Folder, "Last.mdb"), Common.LogFile)
         Finally
             Common.NotificationCommand = ""
             For i = 0 To Keys.Length - 1

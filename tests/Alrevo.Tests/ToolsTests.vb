@@ -1,7 +1,8 @@
 Imports Alrevo.Tools
 
 ' Jobs: QR codes of a position or contact (Tools.Graphic), checksums of downloaded and imported
-' data (Tools.CRC16 as the Sensus download sets it, Tools.CRC32).
+' data (Tools.CRC16 as the Sensus download sets it, Tools.CRC32), the countries of the weather
+' widget (Tools.DataCollections).
 Public Class ToolsTests
 
     <Fact>
@@ -26,5 +27,11 @@ Public Class ToolsTests
         Dim Crc As New CRC16 With {.Polynom = &H1021, .InitValue = &HFFFFS, .IndirectInit = False, .FinalValue = 0, .ReverseCRC = False, .ReverseData = False}
         Assert.Equal(&H29B1S, Crc.CRC(Data, 0, 8))
         Assert.Equal(&H29B1S, Crc.CRC_Str("123456789"))
+    End Sub
+
+    <Fact>
+    Public Sub CountryListIsShippedAndKeyedByCode()
+        Assert.Equal("Germany", DataCollections.GetCountryName("de"))
+        Assert.Equal("", DataCollections.GetCountryName("XX"))
     End Sub
 End Class

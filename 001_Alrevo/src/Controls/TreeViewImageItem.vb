@@ -1,5 +1,3 @@
-Imports System.Windows.Media.Imaging
-
 Namespace Alrevo.Controls
 ''' <summary>
 ''' A tree node showing an image and a text; its key is Tag.
@@ -15,7 +13,7 @@ Public Class TreeViewImageItem
         Me.Text = Text
         Me.Tag = Tag
         Dim stkHeader As New StackPanel With {.Orientation = Orientation.Horizontal}
-        stkHeader.Children.Add(New Image With {.Source = New BitmapImage(New Uri(ImagePath, UriKind.Relative)), .Width = 16, .Height = 16, .Margin = New Thickness(0, 0, 4, 0)})
+        stkHeader.Children.Add(New Image With {.Source = Tools.SystemTools.GetImageFromResource(ImagePath), .Width = 16, .Height = 16, .Margin = New Thickness(0, 0, 4, 0)})
         stkHeader.Children.Add(New TextBlock With {.Text = Text})
         Header = stkHeader
     End Sub
