@@ -20,9 +20,12 @@ Public Class LanguageTests
     End Sub
 
     <Fact>
-    Public Sub LoadTextReturnsAText()
+    Public Sub LoadTextReturnsTheEnglishTextWithItsParameter()
         Dim lng As New Global.Alrevo.Language(Global.Alrevo.Language.eLanguages.English)
-        Assert.False(String.IsNullOrEmpty(lng.LoadText(1)))
+        Dim text = lng.LoadText(1019, "Nemo")
+        Assert.DoesNotContain("### error loading text", text)
+        Assert.DoesNotContain("%1", text)
+        Assert.Contains("Nemo", text)
     End Sub
 
 End Class
