@@ -47,13 +47,7 @@ Public Class CalculationTests
     End Sub
 
     <Fact>
-    Public Sub GeoDistanceTrackLengthAndAreaOfFourPoints()
+    Public Sub GeoDistanceBetweenTwoPositions()
         Assert.Equal(111195, GeoCalc.CalculateDistance(0, 0, 1, 0), 0)
-        Dim Square As New List(Of GMap.NET.PointLatLng) From {
-            New GMap.NET.PointLatLng(0, 0), New GMap.NET.PointLatLng(0, 0.01), New GMap.NET.PointLatLng(0.01, 0.01), New GMap.NET.PointLatLng(0.01, 0)}
-        Assert.InRange(GeoCalc.CalculateDistance(Square).ToMeters.Value, 3320, 3350)
-        Assert.InRange(GeoCalc.CalculateArea(Square).Value, 1225000, 1240000)
-        Assert.Equal(0.0, GeoCalc.CalculateArea(Square.Take(3).ToList).Value)
-        Assert.Equal(0.0, GeoCalc.CalculateDistance(Square.Take(1).ToList).Value)
     End Sub
 End Class

@@ -97,7 +97,7 @@ Public Class ImportTests
         Assert.Equal(50.0F, Dives(0).TankList.Single.O2)
     End Sub
 
-    Private Shared Function LogbookTable() As DataTable
+    Friend Shared Function LogbookTable() As DataTable
         Dim Table As New DataTable("Logbook")
         Table.Columns.Add("ID", GetType(Integer))
         Table.Columns.Add("Number", GetType(Integer))
@@ -419,7 +419,47 @@ Public Class ImportPlaceTests
             Assert.Equal(40.0, Dive.Divetime, 1)
             Assert.Equal(10, Dive.ProfileInt)
             Assert.Equal(4, ImportTests.Points(Dive.Profile))
+            Assert.Equal(1L, Dive.PlaceID)
             Assert.Equal("Reef", Common.LogDB.SQLScalar("SELECT Place FROM Place WHERE ID=?", -1, Dive.PlaceID))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The import window's write (AddToTable): a dive with its site and a second gas goes into the
+    ''' Logbook table, the further tank and the site into the logbook. Imported again over the same
+    ''' dive it keeps one tank and its place; a site of that name elsewhere is a place of its own.
+    ''' The Logbook table is a plain DataTable: DBConn.LoadData names WPF's message box, which
+    ''' Mono lacks.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportWritesTheDiveItsTankAndItsSiteAndAnUpdateReplacesThem()
+        Using Logbook As New TestLogbook
+            Common.LogDB.SQLQuery("CREATE TABLE Place (ID INTEGER PRIMARY KEY, Place TEXT, Lat TEXT, Lon TEXT, UUID TEXT, Updated TEXT)")
+            Common.LogDB.SQLQuery("CREATE TABLE Tank (ID INTEGER PRIMARY KEY, LogID INTEGER, TankID INTEGER, SortOrd INTEGER, O2 REAL, He REAL, Tanksize REAL, Tanktype INTEGER, DblTank INTEGER, SupplyType INTEGER, PresS REAL, PresE REAL, PresW REAL, MinPPO2 REAL, MaxPPO2 REAL, UUID TEXT, Updated TEXT)")
+            Dim Table = ImportTests.LogbookTable()
+            Table.Columns.Add("PlaceID", GetType(Long))
+            Table.Columns.Add("O2", GetType(Double))
+            ImportBase.NextID = 1
+            For Pass = 1 To 2
+                Dim Importer As New DAN With {.ImportFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "DANSite.zxu"),
+                                              .DiveTable = Table, .AddToTable = True, .UpdateDives = Pass = 2}
+                If Pass = 2 Then Importer.UpdateIDs.Add(1)
+                Importer.CreatePreview()
+                Importer.ImportAll = True
+                Importer.Import()
+            Next
+            Dim Row As DataRow = Table.Rows.Cast(Of DataRow).Single
+            Assert.Equal(5.0, CDbl(Row("Depth")))
+            Assert.Equal(21.0, CDbl(Row("O2")))
+            Assert.Equal(50.0, CDbl(Common.LogDB.SQLScalar("SELECT O2 FROM Tank WHERE LogID=1 AND TankID=1")))
+            Assert.Equal(1L, Common.LogDB.SQLScalar("SELECT Count(*) FROM Tank"))
+            Assert.Equal(1L, Common.LogDB.SQLScalar("SELECT Count(*) FROM Place"))
+            Assert.Equal("Reef", Common.LogDB.SQLScalar("SELECT Place FROM Place WHERE ID=?", -1, Row("PlaceID")))
+
+            Dim Elsewhere As New Dive With {.Place = "Reef"}
+            ImportBase.ParseLatLon(Elsewhere, 28.0, 34.0, True)
+            Assert.Equal(2L, Elsewhere.PlaceID)
+            Assert.Equal(Converter.Geo.DoubleToWG84(27.2, Converter.Geo.eCoordinateType.Latitude), Common.LogDB.SQLScalar("SELECT Lat FROM Place WHERE ID=1"))
         End Using
     End Sub
 End Class

@@ -2,9 +2,9 @@ Imports System.Data.SQLite
 
 ''' <summary>
 ''' An SQLite logbook for the tests, open as Common.LogDB, with a DBInfo table, and the documents
-''' folders in a new temporary folder. The program's own logbook is Access; Jet's First() aggregate,
-''' which the program's SQL uses, is given to SQLite here. The tests that use it share Common, so
-''' they run one at a time (collection "Common").
+''' folders in a new temporary folder. The program's own logbook is Access; Jet's First() aggregate
+''' and IsNull(), which the program's SQL uses, are given to SQLite here. The tests that use it
+''' share Common, so they run one at a time (collection "Common").
 ''' </summary>
 Public Class TestLogbook
     Implements IDisposable
@@ -22,8 +22,24 @@ Public Class TestLogbook
         End Function
     End Class
 
+    <SQLiteFunction(Name:="IsNull", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Private Class JetIsNull
+        Inherits SQLiteFunction
+
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return IsDBNull(args(0))
+        End Function
+    End Class
+
     Shared Sub New()
         SQLiteFunction.RegisterFunction(GetType(JetFirst))
+        SQLiteFunction.RegisterFunction(GetType(JetIsNull))
+        ' ISNULL is a keyword of SQLite, which calls a function of that name only when it is quoted.
+        AddHandler SQLiteConnection.Changed, Sub(sender, e)
+                                                 If e.EventType = SQLiteConnectionEventType.NewCommand AndAlso e.Command?.CommandText IsNot Nothing Then
+                                                     e.Command.CommandText = e.Command.CommandText.Replace("IsNull(", """IsNull""(")
+                                                 End If
+                                             End Sub
     End Sub
 
     Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "AlrevoTest" & Guid.NewGuid.ToString("N"))

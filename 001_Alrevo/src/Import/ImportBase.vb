@@ -391,7 +391,8 @@ Namespace Alrevo.Import
         ''' <summary>
         ''' Writes the dive into Table: as a new row with the next ID and the dive's number, or into
         ''' the row with the ID UpdateID. On an update, Overwrite False fills only the empty fields.
-        ''' The dive's further tanks and its bookmarks go to the logbook's Tank and Bookmarks tables.
+        ''' The dive's further tanks and its bookmarks go to the logbook's Tank and Bookmarks tables;
+        ''' an overwritten dive's tanks and bookmarks are replaced by those it brings.
         ''' Returns the number the dive has in the table.
         ''' </summary>
         Public Shared Function AddDiveToTable(ByVal Dive As Dive, ByVal Table As DataTable, Optional ByVal UpdateID As Integer = -1, Optional ByVal Overwrite As Boolean = True) As Integer
@@ -425,6 +426,8 @@ Namespace Alrevo.Import
             If IsNew Then Table.Rows.Add(Row)
 
             Dim LogID As Integer = CInt(Row("ID"))
+            If Not IsNew AndAlso Overwrite AndAlso Dive.TankList.Count > 0 Then LogDB.SQLQuery("DELETE FROM Tank WHERE LogID=?", LogID)
+            If Not IsNew AndAlso Overwrite AndAlso Dive.BookmarkList.Count > 0 Then LogDB.SQLQuery("DELETE FROM Bookmarks WHERE LogID=?", LogID)
             For Each Tank As Tank In Dive.TankList
                 AddTankToTable(LogID, Tank)
             Next
@@ -447,7 +450,8 @@ Namespace Alrevo.Import
 
         ''' <summary>
         ''' Gives the dive's place the position Lat/Lon (degrees). With SaveToLogbook the place is
-        ''' also written to the logbook's Place table (found by name, or added) and linked.
+        ''' also written to the logbook's Place table (the place of that name and position, or a new
+        ''' one) and linked.
         ''' </summary>
         Public Shared Sub ParseLatLon(ByVal Dive As Dive, ByVal Lat As Double, ByVal Lon As Double, ByVal SaveToLogbook As Boolean)
             Dive.LinkedPlace = New Place(Format.ToNormalString(Dive.Place))
@@ -471,11 +475,8 @@ Namespace Alrevo.Import
         End Sub
 
         Private Shared Function SavePlace(ByVal NewPlace As Place) As Long
-            Dim Found As Object = LogDB.SQLScalar("SELECT ID FROM Place WHERE Place=?", -1, NewPlace.LocationName)
-            If Found IsNot Nothing AndAlso Not IsDBNull(Found) AndAlso CLng(Found) >= 0 Then
-                LogDB.SQLQuery("UPDATE Place SET Lat=?, Lon=? WHERE ID=?", NewPlace.Lat, NewPlace.Lon, CLng(Found))
-                Return CLng(Found)
-            End If
+            Dim Found As Object = LogDB.SQLScalar("SELECT ID FROM Place WHERE Place=? AND Lat=? AND Lon=?", -1, NewPlace.LocationName, NewPlace.Lat, NewPlace.Lon)
+            If Found IsNot Nothing AndAlso Not IsDBNull(Found) AndAlso CLng(Found) >= 0 Then Return CLng(Found)
             Dim NewID As Long = LogDB.GetNextID("Place")
             LogDB.SQLQuery("INSERT INTO Place (ID, Place, Lat, Lon, UUID, Updated) VALUES (?, ?, ?, ?, ?, ?)",
                            NewID, NewPlace.LocationName, NewPlace.Lat, NewPlace.Lon, Guid.NewGuid.ToString, Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"))

@@ -727,9 +727,9 @@ Namespace Alrevo.Sync
                                 row("O2") = ToDBNullOrDouble(tnk.O2)
                                 row("He") = ToDBNullOrDouble(tnk.He)
                             Else
-                                ' Extra tanks are passed as 2, 3, ... because the embedded tank in
-                                ' the Logbook row counts as the first.
-                                Import.ImportBase.AddTankToTable(i + 1, tnk)
+                                ' Extra tanks go to the Tank table under the new row's ID; the
+                                ' embedded tank in the Logbook row counts as the first.
+                                Import.ImportBase.AddTankToTable(count, tnk)
                             End If
                         Next
                     End If
