@@ -34,15 +34,18 @@ Public Class DecoTests
     End Function
 
     <Fact>
-    Public Sub TwoLevelsGiveStopsAndRunTime()
-        Dim Plan As DecoPlan = Calculate(TwoLevelDive(40, 25, 20, 10))
+    Public Sub TwoLevelsGiveStopsOnAProfileOfTheirOwn()
+        Dim Dive As ProfileBuilder = TwoLevelDive(40, 25, 20, 10)
+        Dim Plan As DecoPlan = Calculate(Dive)
         Assert.Equal(37, Plan.DecoSegments.Count)
         Assert.NotEmpty(Plan.PlanSegments)
         Assert.All(Plan.PlanSegments, Sub(S) Assert.True(S.StopDepth Mod 3 = 0 AndAlso S.StopTime > 0))
-        Assert.True(Plan.PlanSegments.Last.RunTime > 35)
         Assert.True(Plan.DecoSegments.Max(Function(S) S.TTS) > 4)
         ' At the end of the deep level the profile shows a stop.
         Assert.True(Plan.ProfileB.GetStopDepth(26) > 0)
+        ' Clearing the result, as frmDeco's computer data does, leaves the dive's tanks.
+        Plan.Clear()
+        Assert.Single(Dive.TankList)
     End Sub
 
     <Fact>

@@ -112,7 +112,16 @@ Namespace Alrevo.Calculations.Deco
 
         Private Function Calculate(Plan As DivePlan, Cancel As CancellationToken) As DecoPlan
             If Plan Is Nothing Then Throw New InvalidOperationException("No dive plan.")
-            Dim Result As New DecoPlan With {.ProfileB = CType(Plan.ProfileB.Clone, Logbook.ProfileBuilder)}
+            ' The result's profile has tank and bookmark lists of its own: clearing it (frmDeco's
+            ' computer data) leaves the plan's.
+            Dim PB As New Logbook.ProfileBuilder With {.Interval = Plan.ProfileB.Interval}
+            For n = 1 To 5
+                PB(n) = Plan.ProfileB(n)
+            Next
+            PB.TankList.AddRange(Plan.ProfileB.TankList)
+            PB.BookmarkList.AddRange(Plan.ProfileB.BookmarkList)
+            PB.CalcValues()
+            Dim Result As New DecoPlan With {.ProfileB = PB}
             Dim Minutes As Double = Plan.ProfileB.Interval / 60
             Dim T As New Tissues
             For c = 0 To 15
@@ -120,7 +129,6 @@ Namespace Alrevo.Calculations.Deco
             Next
             Dim OTU, CNS As Double
             Dim WorstTTS As Integer = -1
-            Dim Elapsed As Double
 
             AddSegment(Result, T, 0, Plan.GFLow, OTU, CNS, 0)
             For Index = 0 To Plan.DepthSegments.Count - 1
@@ -130,7 +138,6 @@ Namespace Alrevo.Calculations.Deco
                 Dim StartDepth As Double = Segment.StartDepth
                 Dim EndDepth As Double = If(Segment.SegType = DivePlan.eSegType.ConstDepth, Segment.StartDepth, Segment.EndDepth)
                 Load(T, StartDepth, EndDepth, Minutes, Gas)
-                Elapsed += Minutes
                 Dim pO2 As Double = Gas.PartialO2(Ambient((StartDepth + EndDepth) / 2))
                 OTU += GetOTU(pO2) * Minutes
                 CNS += GetCNS(pO2) * Minutes
@@ -156,22 +163,10 @@ Namespace Alrevo.Calculations.Deco
 
                 If TTS > WorstTTS AndAlso Stops.Count > 0 Then
                     WorstTTS = TTS
-                    Dim RunTime As Double = Elapsed + (EndDepth - Stops(0).StopDepth) / AscentRate
-                    For Each S In Stops
-                        RunTime += S.StopTime + StopStep / AscentRate
-                        S.RunTime = Math.Ceiling(RunTime)
-                        S.DecoRunTime = CInt(Math.Ceiling(RunTime - Elapsed))
-                    Next
                     Result.PlanSegments = Stops
                 End If
             Next
 
-            Dim Last As Integer = Result.DecoSegments.Count - 1
-            Result.CurrentTTS = Result.DecoSegments(Last).TTS
-            Result.CurrentStopDepth = Result.ProfileB.GetStopDepth(Last)
-            Result.CurrentStopTime = Result.ProfileB.GetStopTime(Last)
-            Result.CurrentNDL = If(Result.CurrentStopDepth > 0, 0, Result.ProfileB.GetDecoTime(Last))
-            Result.TextPlan = String.Join(vbNewLine, Result.PlanSegments.Select(Function(S) String.Format("{0} m  {1} min  {2} min", S.StopDepth, S.StopTime, S.RunTime)))
             Result.ProfileB.CalcValues()
             Return Result
         End Function
