@@ -62,13 +62,22 @@ Namespace Alrevo
                     Dim Exp As New Export.XMLFile : FileFilter = Export.XMLFile.SaveFileFilter : CurrentExport = Exp
                     AddHandler Exp.ExportProgress, AddressOf ExportProgress : AddHandler Exp.ExportComplete, AddressOf ExportComplete : AddHandler Exp.ExportError, AddressOf ExportError
                 Case eExportType.PDF
-                    ' PDF comes from the logbook report of the print engine, exported without printing.
-                    PDFExport = New Printing.ListLabelLogbook With {.ExportOnly = True, .Owner = Me}
+                    ' PDF comes from the logbook report of the print engine (frmPrint's), exported without printing.
+                    PDFExport = New Printing.ListLabelLogbook With {.ExportOnly = True, .Owner = Me,
+                        .ReportFile = Settings.GetString("Reports", "Logbook", Common.AppReportPath & "Logbook.crd")}
                     FileFilter = Printing.ListLabelExportPDF.SaveFileFilter
                     grdOptions.SelectedObject = PDFExport.ExportPDF
                     Return
             End Select
             grdOptions.SelectedObject = CurrentExport
+            ' The table exports offer the logbook's columns, their own choice checked.
+            If ExportType = eExportType.CSV OrElse ExportType = eExportType.Excel OrElse ExportType = eExportType.HTML Then
+                Dim Selected As String() = CurrentExport.GetSelectedColums
+                For Each Column As String In Common.LogDB.GetColumnNamesList("Logbook")
+                    lstColumns.Items.Add(New CheckBox With {.Content = Column, .IsChecked = Selected.Contains(Column)})
+                Next
+                lstColumns.Visibility = Visibility.Visible
+            End If
         End Sub
 
         Private Sub btnBrowse_Click(sender As Object, e As RoutedEventArgs) Handles btnBrowse.Click
@@ -86,15 +95,34 @@ Namespace Alrevo
             If PDFExport IsNot Nothing Then
                 PDFExport.ExportPDF.ExportPath = IO.Path.GetDirectoryName(txtExportFile.Text)
                 PDFExport.ExportPDF.ExportFile = IO.Path.GetFileName(txtExportFile.Text)
-                PDFExport.Export()
+                Try
+                    PDFExport.Export()
+                Catch exp As combit.ListLabel15.LL_No_Printer_Exception
+                    MessageBox.Show(Common.lngDLL.LoadText(15001), Title, MessageBoxButton.OK, MessageBoxImage.Warning)
+                Catch exp As combit.ListLabel15.LL_CfgNotFound_Exception
+                    MessageBox.Show(Common.lngDLL.LoadText(15019), Title, MessageBoxButton.OK, MessageBoxImage.Warning)
+                Catch exp As combit.ListLabel15.LL_Expression_Exception
+                    MessageBox.Show(Common.lngDLL.LoadText(15020), Title, MessageBoxButton.OK, MessageBoxImage.Warning)
+                Catch exp As combit.ListLabel15.LL_User_Aborted_Exception
+                Catch exp As Exception
+                    MessageBox.Show(exp.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+                End Try
                 ExportComplete()
                 Return
             End If
             ' The whole logbook in the order of the dive numbers; the table exports (CSV, HTML, Excel)
-            ' take only the columns their SelectedColumns option names. Google Earth exports the dive
-            ' sites, which the Place table holds, as the details editor hands them to it.
+            ' take only the columns checked in lstColumns, HTML after the row's key, which it leaves
+            ' out. Google Earth exports the dive sites, which the Place table holds, as the details
+            ' editor hands them to it.
+            If lstColumns.Visibility = Visibility.Visible Then
+                CurrentExport.SetSelectedColumns(lstColumns.Items.Cast(Of CheckBox).Where(Function(Box) Box.IsChecked.GetValueOrDefault).Select(Function(Box) CStr(Box.Content)).ToList)
+            End If
             Dim Columns As String = "*"
             If CType(CurrentExport, ExportBase).SelectedColumns <> "" Then Columns = String.Join(", ", CurrentExport.GetSelectedColums)
+            If ExportType = eExportType.HTML AndAlso Columns <> "*" Then Columns = "ID, " & Columns
+            If ExportType = eExportType.Excel Then
+                CType(CurrentExport, Export.Excel).FileFormat = If(txtExportFile.Text.ToLower.EndsWith(".xlsx"), Export.Excel.eFileFormat.XLSX_OOXML, Export.Excel.eFileFormat.XLS_97_2003)
+            End If
             If ExportType = eExportType.GoogleEarth Then
                 Common.LogDB.LoadData("SELECT * FROM Place ORDER BY Place", "Place")
             Else
