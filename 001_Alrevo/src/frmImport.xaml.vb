@@ -379,6 +379,11 @@ Partial Public Class frmImport
             Group.Visibility = Visibility.Visible
         Next
         SkipOptions = (Groups.Count = 0)
+        ' The formats whose help page lnkInfo_Click opens; APD shows it once binary files are chosen.
+        Select Case m_ImportType
+            Case eImportType.UDCF, eImportType.UDDF, eImportType.DAN, eImportType.VPlannerSW, eImportType.SeikoPCLogBook
+                lnkInfo.Visibility = Visibility.Visible
+        End Select
     End Sub
 
     Private Sub frmImport_KeyUp(sender As System.Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyUp

@@ -397,10 +397,10 @@ Namespace Alrevo.Printing
         Private Sub LL_DefineFields(ByVal sender As Object, ByVal e As DefineElementsEventArgs) _
             Handles LL.DefineFields
 
-            ' This mirrors LL_DefineVariables line for line, so a report can use the same data as
-            ' fields or as variables. Any change to the column handling or the QR codes must be
-            ' made in both handlers, or the two will differ.
-            If m_ReportType = eReportType.Detailed Then
+            ' This mirrors LL_DefineVariables line for line, so a list report gets as fields the
+            ' data a card report gets as variables. Any change to the column handling or the QR
+            ' codes must be made in both handlers, or the two will differ.
+            If m_ReportType = eReportType.List Then
                 ' Read the columns from the data table 
                 For i As Integer = 0 To PrintTable.Columns.Count - 1
 
