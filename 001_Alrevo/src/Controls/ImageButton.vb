@@ -22,7 +22,7 @@ Public Class ImageButton
 
     Protected Overrides Sub OnInitialized(e As EventArgs)
         MyBase.OnInitialized(e)
-        If Not String.IsNullOrEmpty(ImagePath) Then imgImage.Source = New BitmapImage(New Uri(ImagePath, UriKind.Relative))
+        If Not String.IsNullOrEmpty(ImagePath) Then imgImage.Source = Tools.SystemTools.GetImageFromResource(ImagePath)
         imgImage.Width = Width_Image
         imgImage.Height = Height_Image
         imgImage.Opacity = Preview_Opacity
