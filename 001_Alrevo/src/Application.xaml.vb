@@ -16,11 +16,12 @@ Public Class Application
 
         ' This can combine with the Classic branch below when Windows 8 is not themed.
         If Alrevo.Tools.SystemTools.RunsOnWin8 Then
-            Application.Current.Resources.MergedDictionaries.Add(New ResourceDictionary With {.Source = New Uri("Styles/Windows8.xaml", UriKind.Relative)})
-            Dim st As Style = CType(Application.Current.Resources("DefaultTextbox"), Style)
-            ' The style is changed at startup, before any control uses it; WPF seals a style once
-            ' used and then rejects new setters.
+            Dim win8 As New ResourceDictionary With {.Source = New Uri("Styles/Windows8.xaml", UriKind.Relative)}
+            Dim st As Style = CType(win8("DefaultTextbox"), Style)
+            ' The setter is added before the dictionary is merged: WPF seals a style that it hands
+            ' out of the application's resources, and a sealed style rejects new setters.
             st.Setters.Add(New Setter(Control.PaddingProperty, New Thickness(0, 1, 0, 2)))
+            Application.Current.Resources.MergedDictionaries.Add(win8)
         End If
 
         If (Not Tools.SystemTools.RunsOnVista() OrElse Not Tools.SystemTools.AppIsThemed) Then
