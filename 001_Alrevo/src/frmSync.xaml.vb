@@ -490,7 +490,7 @@ Public Class frmSync
             SFD.Filter = AndroidSync.FileFilter
             If SFD.ShowDialog <> True Then Exit Sub
             AndroidSync.ExchangeFile = SFD.FileName
-            Settings.SaveString("Export", "AndroidPath", File.PathOnly(SFD.FileName))
+            Settings.SaveString("Sync", "AndroidPath", File.PathOnly(SFD.FileName))
         End If
 
         ' Show the registration info if necessary
@@ -531,7 +531,7 @@ Public Class frmSync
             OFD.InitialDirectory = Settings.GetString("Sync", "AndroidPath", "")
             If OFD.ShowDialog <> True Then Exit Sub
             AndroidSync.ExchangeFile = OFD.FileName
-            Settings.SaveString("Export", "AndroidPath", File.PathOnly(OFD.FileName))
+            Settings.SaveString("Sync", "AndroidPath", File.PathOnly(OFD.FileName))
         End If
 
         ' Always backup before doing the sync
@@ -1379,7 +1379,7 @@ Public Class frmSync
         FBD.SelectedPath = Settings.GetString("Sync", "AndroidPath", "")
         If FBD.ShowDialog = System.Windows.Forms.DialogResult.OK Then
             AndroidSync.ExchangeFile = FBD.SelectedPath & "\" & AndroidSync.ObtaVanFile
-            Settings.SaveString("Export", "AndroidPath", FBD.SelectedPath)
+            Settings.SaveString("Sync", "AndroidPath", FBD.SelectedPath)
             ' Called directly rather than raised, only to recompute which buttons are enabled.
             AndroidSync_DeviceConnected() ' Update device to enable/disable export and import buttons
         End If

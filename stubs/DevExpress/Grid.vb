@@ -974,8 +974,7 @@ Namespace DevExpress.Xpf.Grid
             If row Is Nothing OrElse String.IsNullOrEmpty(fieldName) Then Return Nothing
             Dim prop = TypeDescriptor.GetProperties(row).Find(fieldName, True)
             If prop Is Nothing Then Return Nothing
-            Dim value = prop.GetValue(row)
-            Return If(TypeOf value Is DBNull, Nothing, value)
+            Return prop.GetValue(row)
         End Function
 
         Private Sub SetFieldValue(row As Object, fieldName As String, value As Object)
@@ -1156,7 +1155,7 @@ Namespace DevExpress.Xpf.Grid
 
         Private Function Summarize(item As GridSummaryItem, rows As List(Of Object)) As Object
             If item.SummaryType = SummaryItemType.Count Then Return rows.Count
-            Dim values = rows.Select(Function(r) GetFieldValue(r, item.FieldName)).ToList()
+            Dim values = rows.Select(Function(r) GetFieldValue(r, item.FieldName)).Select(Function(v) If(TypeOf v Is DBNull, Nothing, v)).ToList()
             If item.SummaryType = SummaryItemType.Custom Then
                 Dim args As New CustomSummaryEventArgs(item, CustomSummaryProcess.Start, Nothing, InvalidRowHandle, Nothing)
                 RaiseEvent CustomSummary(Me, args)
