@@ -172,7 +172,7 @@ namespace Alrevo.Sync
             Divedate = Format.CombineDateTime(row["Divedate"], row["Entrytime"]);
             result.UserId = UserID;
             object uuid = row["UUID"];
-            result.ExternalId = uuid == null ? Guid.Empty : (Guid)uuid;
+            result.ExternalId = uuid == null || uuid is DBNull ? Guid.Empty : (Guid)uuid;
             result.DiveDate = Divedate;
             result.EntryTime = Divedate.ToString("HH:mm");
             result.Number = Format.ToNumericString(row["Number"]);
@@ -215,20 +215,20 @@ namespace Alrevo.Sync
                 result.Longitude = Geo.WG84ToDouble(Convert.ToString(row["Lon"]));
             }
 
-            switch (Format.ToNumericInt(row["Entry"]) - 1)
+            switch (Format.ToNumericInt(row["Entry"]))
             {
                 case (int)Logbook.eEntryType.Shore: result.DiveAccess = "Shore"; break;
                 case (int)Logbook.eEntryType.Boat: result.DiveAccess = "Boat"; break;
                 default: result.DiveAccess = ""; break;
             }
-            switch (Format.ToNumericInt(row["Visibility"]) - 1)
+            switch (Format.ToNumericInt(row["Visibility"]))
             {
                 case (int)Logbook.eVisibility.Good: result.Visibility = "Good"; break;
                 case (int)Logbook.eVisibility.Average: result.Visibility = "Average"; break;
                 case (int)Logbook.eVisibility.Bad: result.Visibility = "Bad"; break;
                 default: result.Visibility = ""; break;
             }
-            switch (Format.ToNumericInt(row["Water"]) - 1)
+            switch (Format.ToNumericInt(row["Water"]))
             {
                 case (int)Logbook.eWaterType.Salt: result.Water = "Salt"; break;
                 case (int)Logbook.eWaterType.Fresh: result.Water = "Fresh"; break;
@@ -249,7 +249,7 @@ namespace Alrevo.Sync
                 row = new Logbook.Dive();
                 row.ID = d.Id;
                 row.UUID = d.ExternalId;
-                row.Number = Microsoft.VisualBasic.CompilerServices.Conversions.ToLong(d.Number);
+                row.Number = Microsoft.VisualBasic.Information.IsNumeric(d.Number) ? Microsoft.VisualBasic.CompilerServices.Conversions.ToLong(d.Number) : 0L;
                 divedate = Format.CombineDateTime(d.DiveDate, d.EntryTime);
                 row.Divedate = divedate;
                 row.Entrytime = divedate;
