@@ -239,7 +239,7 @@ Namespace Alrevo.Export
                                             End If
                                         End If
                                     Case Else
-                                        If Common.LogDB.DBTable.Columns(i).ColumnName = "UUID" Then
+                                        If Common.LogDB.DBTable.Columns(i).ColumnName = "UUID" AndAlso Not IsNull(NewRow(i)) Then
                                             Dim guid As New Guid(NewRow(i).ToString)
                                             Command.Append("'" & guid.ToString("D").ToUpper & "'")
 
