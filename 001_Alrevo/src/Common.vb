@@ -183,11 +183,11 @@ Namespace Alrevo
         ' Common's other members load where these types cannot.
         Private m_MainForm As Object
 
-        Public Property MainForm As ao
+        Public Property MainForm As frmMain
             Get
                 Return m_MainForm
             End Get
-            Set(value As ao)
+            Set(value As frmMain)
                 m_MainForm = value
             End Set
         End Property

@@ -8,7 +8,7 @@ Imports Alrevo.Converter
 Imports Alrevo.Tools
 
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits System.Windows.Window
 
 #Region "Menus"

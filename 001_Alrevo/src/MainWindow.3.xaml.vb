@@ -27,7 +27,7 @@ Imports System.Windows.Controls.Html
 Imports System.Windows.Interop
 
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits System.Windows.Window
 
     Private Sub mnuSync_Click(sender As Object, e As RoutedEventArgs)

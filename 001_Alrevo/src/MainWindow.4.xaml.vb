@@ -3,7 +3,7 @@ Imports Alrevo.Controls
 
 Namespace Alrevo
 
-Partial Public Class ao
+Partial Public Class frmMain
    Inherits System.Windows.Window
 
 End Class

@@ -1,5 +1,5 @@
 Namespace Alrevo
-Partial Class ao
+Partial Class frmMain
     Inherits System.Windows.Window
     Implements System.Windows.Markup.IComponentConnector
     
@@ -7,7 +7,7 @@ Partial Class ao
     '''frmMain Name Field
     '''</summary>
     '''<remarks></remarks>
-    Friend WithEvents frmMain As Global.Alrevo.ao
+    Friend WithEvents frmMain As Global.Alrevo.frmMain
     
     '''<summary>
     '''grdMain Name Field
@@ -520,7 +520,7 @@ Partial Class ao
      System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Never)>  _
     Public Sub Connect(ByVal connectionId As Integer, ByVal target As Object) Implements System.Windows.Markup.IComponentConnector.Connect
         If (connectionId = 1) Then
-            Me.frmMain = CType(target,Global.Alrevo.ao)
+            Me.frmMain = CType(target,Global.Alrevo.frmMain)
             Return
         End If
         If (connectionId = 2) Then

@@ -1,5 +1,5 @@
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits System.Windows.Window
 
     Friend WithEvents cmnuBackground As System.Windows.Controls.MenuItem

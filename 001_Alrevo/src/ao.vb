@@ -3,7 +3,7 @@ Imports Alrevo.Controls
 Imports Alrevo.Tools
 
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits System.Windows.Window
 
     ''' <summary>

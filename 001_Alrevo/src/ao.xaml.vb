@@ -7,7 +7,7 @@ Imports Alrevo.Tools
 Imports Language
 
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits System.Windows.Window
 
 #Region "Menu Handler"

@@ -2,7 +2,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits Window
 
 End Class

@@ -11,7 +11,7 @@ Imports DevExpress.Xpf.Ribbon
 Imports Alrevo.Tools
 Imports Microsoft.Win32
 Namespace Alrevo
-Partial Public Class ao
+Partial Public Class frmMain
     Inherits System.Windows.Window
 
     Private dicImport As New Dictionary(Of String, String)

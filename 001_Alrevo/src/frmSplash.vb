@@ -12,7 +12,7 @@ Public Class frmSplash
         Else
             ' The timer is stopped first so a later tick cannot open a second main window.
             Timer1.Enabled = False
-            Dim frm As New ao
+            Dim frm As New frmMain
             frm.Show()
         End If
     End Sub
