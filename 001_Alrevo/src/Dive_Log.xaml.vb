@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region " Select Buddy/Shop/Trip Buttons "

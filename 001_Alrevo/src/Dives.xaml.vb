@@ -23,7 +23,7 @@ Imports GMap.NET.WindowsPresentation
 Imports GMap.NET
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 

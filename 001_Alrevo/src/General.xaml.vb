@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports Alrevo.Converter
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     Public Sub New()

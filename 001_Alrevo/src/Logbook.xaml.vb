@@ -5,7 +5,7 @@ Imports GMap.NET.WindowsPresentation
 
 Namespace Alrevo
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
     Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 

@@ -191,7 +191,7 @@ Partial Public Class ao
         ' A window that was closed reports IsLoaded False and is replaced, because a closed WPF
         ' window cannot be shown again.
         If frmLog Is Nothing OrElse frmLog.IsLoaded = False Then
-            frmLog = New w
+            frmLog = New frmLogbook
             AddHandler frmLog.DataHasChanged, AddressOf RefreshData
             frmLog.Owner = Me
             frmLog.Show()

@@ -13,7 +13,7 @@ Imports System.Windows.Media.Imaging
 Imports System.Windows.Threading
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region "Photo"

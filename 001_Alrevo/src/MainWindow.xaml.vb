@@ -1,6 +1,6 @@
 Namespace Alrevo
 
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 End Class

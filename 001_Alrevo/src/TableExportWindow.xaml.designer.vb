@@ -1,5 +1,5 @@
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     Friend WithEvents tbbCommentsPrint As DevExpress.Xpf.Bars.BarButtonItem

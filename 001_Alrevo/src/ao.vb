@@ -10,7 +10,7 @@ Partial Public Class ao
     ''' This is declared without WithEvents, so Handles clauses cannot bind to its events. Handlers
     ''' would need AddHandler instead.
     ''' </summary>
-    Public frmLog As w
+    Public frmLog As frmLogbook
 
 End Class
 End Namespace

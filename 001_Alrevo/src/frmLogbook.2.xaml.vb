@@ -21,7 +21,7 @@ Imports vCard
 Imports Alrevo.Devices
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 End Class

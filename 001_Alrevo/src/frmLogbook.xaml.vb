@@ -10,7 +10,7 @@ Imports Alrevo.Controls
 Imports Alrevo.Logbook
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region "Declarations"

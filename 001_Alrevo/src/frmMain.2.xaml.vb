@@ -283,8 +283,8 @@ Partial Public Class ao
         UpdateHistory()
         RefreshLogInfo()
         RefreshWidgets()
-        frmForm = SystemTools.FormIsOpen(GetType(w))
-        If frmForm IsNot Nothing Then DirectCast(frmForm, w).RefreshData(False)
+        frmForm = SystemTools.FormIsOpen(GetType(frmLogbook))
+        If frmForm IsNot Nothing Then DirectCast(frmForm, frmLogbook).RefreshData(False)
     End Sub
 
     ''' <summary>
@@ -292,9 +292,9 @@ Partial Public Class ao
     ''' </summary>
     Public Sub RefreshData(ByVal SourceForm As Window)
         RefreshLogInfo()
-        Dim frmForm As Window = SystemTools.FormIsOpen(GetType(w))
+        Dim frmForm As Window = SystemTools.FormIsOpen(GetType(frmLogbook))
         ' The form that made the change is skipped so it does not reload its own data.
-        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, w).RefreshData(True)
+        If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmLogbook).RefreshData(True)
         frmForm = SystemTools.FormIsOpen(GetType(frmTable))
         If frmForm IsNot SourceForm AndAlso frmForm IsNot Nothing Then DirectCast(frmForm, frmTable).RefreshData(True)
         frmForm = SystemTools.FormIsOpen(GetType(frmStatistics))

@@ -18,7 +18,7 @@ Imports ThoughtWorks.QRCode.Codec
 Imports Point = System.Windows.Point
 
 Namespace Alrevo
-Partial Class w
+Partial Class frmLogbook
 	Inherits DXRibbonWindow
 
 	Public Delegate Sub DataHasChangedEventHandler(ByVal SourceForm As Window)

@@ -5,7 +5,7 @@ Imports System.Windows.Media.Imaging
 Imports DevExpress.Xpf.Ribbon
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DXRibbonWindow
 
 

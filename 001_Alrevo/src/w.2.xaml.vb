@@ -11,7 +11,7 @@ Imports DevExpress.Xpf.Ribbon
 Imports DevExpress.Xpf.Bars
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region "Fields"

@@ -3,7 +3,7 @@ Imports Alrevo.Converter
 Imports Alrevo.Calculations
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     Private Sub LoadDive(ByVal DiveID As Long)

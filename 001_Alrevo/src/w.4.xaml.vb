@@ -24,7 +24,7 @@ Imports DevExpress.Xpf.Editors.Settings
 Imports Alrevo.My
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region "Declarations"

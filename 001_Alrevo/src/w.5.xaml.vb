@@ -20,7 +20,7 @@ Imports Alrevo.Library
 Imports Alrevo.Converter
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     Private Sub tbbProfileCompare_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbProfileCompare.ItemClick

@@ -5,7 +5,7 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     Private LogID As Long

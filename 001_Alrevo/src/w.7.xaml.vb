@@ -4,7 +4,7 @@ Imports DevExpress.Xpf.Ribbon
 Imports System.Windows.Markup
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DXRibbonWindow
     Implements IComponentConnector, IStyleConnector
 

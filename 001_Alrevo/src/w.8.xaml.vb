@@ -3,7 +3,7 @@ Imports DevExpress.Data.Filtering
 Imports GMap.NET.WindowsPresentation
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     ''' <summary>

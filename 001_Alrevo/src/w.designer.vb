@@ -43,7 +43,7 @@ Imports DevExpress.XtraPdfViewer
 Imports DevExpress.Utils.DragDrop
 Imports DevExpress.XtraRichEdit.Layout
 Namespace Alrevo
-Partial Class w
+Partial Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     '''<summary>

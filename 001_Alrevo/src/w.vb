@@ -6,7 +6,7 @@ Imports Alrevo.Tools
 Imports Alrevo.Controls
 Imports Alrevo.Logbook
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
 
 #Region " Save data "
 

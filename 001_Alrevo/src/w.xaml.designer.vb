@@ -3,7 +3,7 @@ Option Explicit On
 
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
     
     Friend WithEvents cmnuPhotoRemove As System.Windows.Controls.MenuItem

@@ -9,7 +9,7 @@ Imports Alrevo.Converter.Format
 #End Region
 
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
 
     ' Translate Window

@@ -1,5 +1,5 @@
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits Global.DevExpress.Xpf.Ribbon.DXRibbonWindow
 
 #Region "Declare"

@@ -17,7 +17,7 @@ Imports Alrevo.Printing
 Imports Alrevo.Tools
 Imports Alrevo.Translation
 Namespace Alrevo
-Partial Public Class w
+Partial Public Class frmLogbook
     Inherits DXRibbonWindow
 
 #Region "Comments"

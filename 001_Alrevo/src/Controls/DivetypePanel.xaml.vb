@@ -217,7 +217,7 @@ Namespace Alrevo.Controls
             frmInput.Title = Replace(lngDLL.LoadText(18175), ":", "")
             frmInput.lblHeader.Text = frmInput.Title
             frmInput.lblMessage.Text = lngDLL.LoadText(18220)
-            frmInput.Owner = SystemTools.FormIsOpen(GetType(w))
+            frmInput.Owner = SystemTools.FormIsOpen(GetType(frmLogbook))
             ' Only a confirmed dialog with non-empty text adds a type, so blank names are never
             ' saved.
             frmInput.ShowDialog()
@@ -332,7 +332,7 @@ Namespace Alrevo.Controls
             frmInput.lblHeader.Text = lngDLL.LoadText(18222)
             frmInput.lblMessage.Text = ""
             frmInput.txtInput.Text = divetype.ToString
-            frmInput.Owner = SystemTools.FormIsOpen(GetType(w))
+            frmInput.Owner = SystemTools.FormIsOpen(GetType(frmLogbook))
             frmInput.ShowDialog()
 
             ' When valid input

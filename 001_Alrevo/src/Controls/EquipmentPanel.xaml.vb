@@ -454,7 +454,7 @@ Public Class EquipmentPanel
       ' Returns early if an equipment editor is already open.
       If Tools.SystemTools.FormIsOpen(w, "DataType", w.DataType) Then Return
 
-      w.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
+      w.Owner = Tools.SystemTools.FormIsOpen(GetType(frmLogbook))
       If lstEquipment.SelectedItem IsNot Nothing Then w.StartupID = CType(CType(lstEquipment.SelectedItem, CheckedListViewItem).Tag, Integer)
       w.CloseOnly = False
 

@@ -166,7 +166,7 @@ Public Class FishPanel
 
     Private Sub tbbSelect_Click(sender As Object, e As RoutedEventArgs) Handles tbbSelect.Click
         Dim f As New ap
-        f.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
+        f.Owner = Tools.SystemTools.FormIsOpen(GetType(frmLogbook))
         f.DataType = ap.eDataType.Fish
         f.CloseOnly = False
         f.ShowCheckboxes = True
@@ -189,7 +189,7 @@ Public Class FishPanel
     Private Sub tbbEdit_Click(sender As Object, e As RoutedEventArgs) Handles tbbEdit.Click
         If lstFish.SelectedItem IsNot Nothing Then
             Dim f As New ap
-            f.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
+            f.Owner = Tools.SystemTools.FormIsOpen(GetType(frmLogbook))
             f.DataType = ap.eDataType.Fish
             f.CloseOnly = False
             f.StartupID = CType(lstFish.SelectedItem, Logbook.Fish).ID

@@ -156,7 +156,7 @@ Namespace Alrevo.Controls
 		Private Sub tbbEdit_Click(sender As Object, e As RoutedEventArgs) Handles tbbEdit.Click
 			Dim form As frmTank
 			form = New frmTank()
-			form.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
+			form.Owner = Tools.SystemTools.FormIsOpen(GetType(frmLogbook))
 			form.DiveID = m_DiveID
 			form.SelectedTankID = CInt(Me.lstTank.SelectedItems.Item(0).Tag)
 			form.ShowDialog()
