@@ -1,8 +1,0 @@
-Namespace Alrevo
-
-Partial Public Class frmLogbook
-    Inherits DevExpress.Xpf.Ribbon.DXRibbonWindow
-
-End Class
-
-End Namespace
