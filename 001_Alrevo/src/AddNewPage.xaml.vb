@@ -7,7 +7,7 @@ Imports GMap.NET.WindowsPresentation
 Imports Microsoft.Win32
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits Window
 
 End Class

@@ -78,7 +78,7 @@ Public Class Application
                                          Common.NotificationCommand = "Equipment"
                                          Common.NotificationID = args.GetInt("Equipment")
                                          If Not Common.MainForm Is Nothing Then
-                                             Common.MainForm.OpenDetailsWindow(Common.MainForm, ap.eDataType.Equipment, Common.NotificationID)
+                                             Common.MainForm.OpenDetailsWindow(Common.MainForm, frmDetails.eDataType.Equipment, Common.NotificationID)
                                          End If
                                      ElseIf args.Contains("Settings") Then
                                          Common.NotificationCommand = "Settings"

@@ -7,7 +7,7 @@ Imports System.Windows.Media
 Imports Alrevo.Converter
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
 

@@ -12,7 +12,7 @@ Imports DevExpress.Xpf.LayoutControl
 
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits Window
 
 #Region "Functions.Save"

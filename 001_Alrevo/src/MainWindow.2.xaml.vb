@@ -323,7 +323,7 @@ Partial Public Class ao
                         mnuStatGeneral_Click(Nothing, Nothing)
 
                     Case "Equipment"
-                        OpenDetailsWindow(Me, ap.eDataType.Equipment, NotificationID)
+                        OpenDetailsWindow(Me, frmDetails.eDataType.Equipment, NotificationID)
 
                     Case "Settings"
                         OpenSettingsForm(NotificationID)

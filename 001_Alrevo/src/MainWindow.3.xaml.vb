@@ -290,19 +290,19 @@ Partial Public Class ao
     End Sub
 
     Private Sub mnuLogDetails_Click(sender As Object, e As RoutedEventArgs)
-        ' The menu item's Tag must be the name of a ap.eDataType member, or Enum.Parse
+        ' The menu item's Tag must be the name of a frmDetails.eDataType member, or Enum.Parse
         ' throws.
-        OpenDetailsWindow(Me, [Enum].Parse(GetType(ap.eDataType), DirectCast(sender, MenuItem).Tag))
+        OpenDetailsWindow(Me, [Enum].Parse(GetType(frmDetails.eDataType), DirectCast(sender, MenuItem).Tag))
     End Sub
 
-    Public Sub OpenDetailsWindow(Owner As Window, DisplayMode As ap.eDataType)
+    Public Sub OpenDetailsWindow(Owner As Window, DisplayMode As frmDetails.eDataType)
         OpenDetailsWindow(Owner, DisplayMode, -1)
     End Sub
 
-    Public Sub OpenDetailsWindow(Owner As Window, DisplayMode As ap.eDataType, SelectedID As Integer)
+    Public Sub OpenDetailsWindow(Owner As Window, DisplayMode As frmDetails.eDataType, SelectedID As Integer)
         If Common.CancelNoOpenLogbook Then Exit Sub
         If Common.CancelUnregistered() Then Exit Sub
-        Dim win As New ap
+        Dim win As New frmDetails
         win.DataType = DisplayMode
         ' There is one details window per DataType. When a window with the same DataType is
         ' already open, no new window is shown and SelectedID is not applied.

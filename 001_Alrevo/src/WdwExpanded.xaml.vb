@@ -7,7 +7,7 @@ Imports DevExpress.Utils
 Imports Alrevo.Drivers
 
 Namespace Alrevo
-    Partial Public Class ap
+    Partial Public Class frmDetails
         Inherits System.Windows.Window
 
         ''' <summary>

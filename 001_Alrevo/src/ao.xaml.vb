@@ -112,7 +112,7 @@ Partial Public Class ao
                     Case frmWelcomeCenter.eResult.Order
                         mnuWebsite_Click(mnuOrder, Nothing)
                     Case frmWelcomeCenter.eResult.Equipment
-                        OpenDetailsWindow(Me, ap.eDataType.Equipment, frmTemp.ResultID)
+                        OpenDetailsWindow(Me, frmDetails.eDataType.Equipment, frmTemp.ResultID)
                 End Select
 
             End If
@@ -471,7 +471,7 @@ Partial Public Class ao
     End Sub
     Private Sub tbbEquipment_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles tbbEquipment.Click
 
-        OpenDetailsWindow(Me, ap.eDataType.Equipment)
+        OpenDetailsWindow(Me, frmDetails.eDataType.Equipment)
 
     End Sub
     Private Sub tbbLogbook_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles tbbLogbook.Click

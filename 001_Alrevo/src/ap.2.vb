@@ -10,7 +10,7 @@ Imports Alrevo.Converter.UnitConverter
 Imports Alrevo.Application
 
 Namespace Alrevo
-    Partial Public Class ap
+    Partial Public Class frmDetails
         Inherits System.Windows.Window
 
         Private Sub lstData_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)

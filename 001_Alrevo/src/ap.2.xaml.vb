@@ -17,7 +17,7 @@ Imports Alrevo.Sync
 Imports Alrevo.Tools
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
 

@@ -21,7 +21,7 @@ Imports ThoughtWorks.QRCode.Codec.Util
 Imports Xceed.Wpf.Toolkit
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits Window
 
     ''' <summary>

@@ -7,7 +7,7 @@ Imports GMap.NET.MapProviders
 Imports System.Data
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
 

@@ -4,7 +4,7 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
 	Inherits System.Windows.Window
 
 #Region "Controls"

@@ -32,7 +32,7 @@ Imports System.Windows.Controls
 Imports System.Math
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits Window
 
     '' Map Section

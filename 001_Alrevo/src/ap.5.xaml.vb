@@ -5,7 +5,7 @@ Imports Alrevo.Converter
 Imports Alrevo.Logbook
 Imports System.Data.SQLite
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
 #Region "Equipment Events"
@@ -209,7 +209,7 @@ Partial Public Class ap
 
         ' A buddy opens in its own details window only when exactly one is selected.
         If lstTripBuddies.SelectedItems.Count = 1 Then
-            Dim newDlg As New ap
+            Dim newDlg As New frmDetails
             newDlg.Owner = Me
             newDlg.DataType = eDataType.Buddy
             newDlg.ShowDialog(CType(lstTripBuddies.SelectedItems(0), Logbook.Buddy).ID)

@@ -18,7 +18,7 @@ Imports ThoughtWorks.QRCode.Codec.Data
 Imports System.Windows.Threading
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
 #Region "Private Variables"

@@ -1,5 +1,5 @@
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
     
     Friend WithEvents lstData As System.Windows.Controls.ListView

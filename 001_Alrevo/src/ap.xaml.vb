@@ -2,7 +2,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits Window
 
 #Region "Fields"

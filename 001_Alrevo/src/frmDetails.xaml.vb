@@ -9,7 +9,7 @@ Imports Alrevo.Printing
 Imports Alrevo.Tools
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
     Private WithEvents FilterDlg As frmFilter

@@ -900,9 +900,9 @@ Public Class frmMap
     End Sub
 
     Private Sub cmnuEdit_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs) Handles cmnuEdit.Click
-        Dim NewPlace As New ap With {
+        Dim NewPlace As New frmDetails With {
             .Owner = Me,
-            .DataType = ap.eDataType.Place,
+            .DataType = frmDetails.eDataType.Place,
             .CloseOnly = False}
         ' In Set mode the site picked in the dialog gets the coordinates of the clicked point.
         If cmnuEdit.Tag = "Edit" Then

@@ -429,9 +429,9 @@ Partial Public Class w
     End Sub
 
     Private Sub tbbDetails_ItemClick(ByVal sender As Object, ByVal e As ItemClickEventArgs)
-        ' The Tag must hold the name of an ap.eDataType member. Enum.Parse throws on any other
+        ' The Tag must hold the name of a frmDetails.eDataType member. Enum.Parse throws on any other
         ' text.
-        MainForm.OpenDetailsWindow(Me, DirectCast([Enum].Parse(GetType(ap.eDataType), CType(sender, BarButtonItem).Tag), ap.eDataType))
+        MainForm.OpenDetailsWindow(Me, DirectCast([Enum].Parse(GetType(frmDetails.eDataType), CType(sender, BarButtonItem).Tag), frmDetails.eDataType))
     End Sub
 
     Private Sub tbbStatistics_ItemClick(ByVal sender As Object, ByVal e As ItemClickEventArgs) Handles tbbStatistics.ItemClick

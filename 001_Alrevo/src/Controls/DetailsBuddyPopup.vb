@@ -50,12 +50,12 @@ Public Class DetailsBuddyPopup
   ''' </summary>
   Public Shared Function OpenDetailsWindow(Owner As Window, Optional CheckedIDs() As String = Nothing, Optional SelectedID As Integer = -1) As BuddyGroup
 
-    Dim DataWindow As New ap
+    Dim DataWindow As New frmDetails
     Dim bg As New BuddyGroup
 
     With DataWindow
       .Owner = Owner
-      .DataType = ap.eDataType.Buddy
+      .DataType = frmDetails.eDataType.Buddy
       .CloseOnly = False
       .ShowCheckboxes = True
       .StartupID = SelectedID

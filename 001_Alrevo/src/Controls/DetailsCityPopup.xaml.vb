@@ -45,10 +45,10 @@ Public Class DetailsCityPopup
     End Function
 
     Public Shared Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-        Dim dlgDetails As New ap
+        Dim dlgDetails As New frmDetails
 
         dlgDetails.Owner = Owner
-        dlgDetails.DataType = ap.eDataType.City
+        dlgDetails.DataType = frmDetails.eDataType.City
         dlgDetails.CloseOnly = False
         dlgDetails.StartupID = ID
 

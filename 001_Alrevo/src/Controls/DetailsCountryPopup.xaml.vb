@@ -46,10 +46,10 @@ Public Class DetailsCountryPopup
     ''' the dialog is cancelled.
     ''' </summary>
     Public Shared Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-        Dim dlgDetails As New ap
+        Dim dlgDetails As New frmDetails
 
         dlgDetails.Owner = Owner
-        dlgDetails.DataType = ap.eDataType.Country
+        dlgDetails.DataType = frmDetails.eDataType.Country
         dlgDetails.CloseOnly = False
         dlgDetails.StartupID = ID
 

@@ -95,9 +95,9 @@ Namespace Alrevo.Controls
         ''' Returns the ID chosen in the dialog, or -1 when it is cancelled or closed.
         ''' </summary>
         Public Shared Shadows Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-            Dim frmDetails As New ap With {
+            Dim frmDetails As New frmDetails With {
                 .Owner = Owner,
-                .DataType = ap.eDataType.Place,
+                .DataType = frmDetails.eDataType.Place,
                 .CloseOnly = False,
                 .StartupID = ID
             }

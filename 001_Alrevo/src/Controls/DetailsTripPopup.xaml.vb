@@ -51,9 +51,9 @@ Public Class DetailsTripPopup
     ''' Returns the ID picked in the details window, or -1 when the dialog is cancelled.
     ''' </summary>
     Public Shared Function OpenDetailsWindow(Owner As Window, Optional ID As Integer = -1) As Integer
-        Dim wndDetails As New ap
+        Dim wndDetails As New frmDetails
         wndDetails.Owner = Owner
-        wndDetails.DataType = ap.eDataType.Trip
+        wndDetails.DataType = frmDetails.eDataType.Trip
         wndDetails.CloseOnly = False
         wndDetails.StartupID = ID
         If wndDetails.ShowDialog Then

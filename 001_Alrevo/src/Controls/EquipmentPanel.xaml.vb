@@ -448,8 +448,8 @@ Public Class EquipmentPanel
 
    Private Sub tbbEdit_Click(sender As Object, e As RoutedEventArgs) Handles tbbEdit.Click
 
-      Dim w As New ap
-      w.DataType = ap.eDataType.Equipment
+      Dim w As New frmDetails
+      w.DataType = frmDetails.eDataType.Equipment
 
       ' Returns early if an equipment editor is already open.
       If Tools.SystemTools.FormIsOpen(w, "DataType", w.DataType) Then Return

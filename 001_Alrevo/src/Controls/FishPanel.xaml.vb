@@ -165,9 +165,9 @@ Public Class FishPanel
     End Sub
 
     Private Sub tbbSelect_Click(sender As Object, e As RoutedEventArgs) Handles tbbSelect.Click
-        Dim f As New ap
+        Dim f As New frmDetails
         f.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
-        f.DataType = ap.eDataType.Fish
+        f.DataType = frmDetails.eDataType.Fish
         f.CloseOnly = False
         f.ShowCheckboxes = True
         If lstFish.SelectedItem IsNot Nothing Then f.StartupID = CType(lstFish.SelectedItem, Logbook.Fish).ID
@@ -188,9 +188,9 @@ Public Class FishPanel
 
     Private Sub tbbEdit_Click(sender As Object, e As RoutedEventArgs) Handles tbbEdit.Click
         If lstFish.SelectedItem IsNot Nothing Then
-            Dim f As New ap
+            Dim f As New frmDetails
             f.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
-            f.DataType = ap.eDataType.Fish
+            f.DataType = frmDetails.eDataType.Fish
             f.CloseOnly = False
             f.StartupID = CType(lstFish.SelectedItem, Logbook.Fish).ID
 
