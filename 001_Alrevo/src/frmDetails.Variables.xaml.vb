@@ -16,6 +16,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports ThoughtWorks.QRCode.Codec
 Imports ThoughtWorks.QRCode.Codec.Data
 Imports System.Windows.Threading
+Imports Microsoft.Win32
 
 Namespace Alrevo
 Partial Public Class frmDetails
