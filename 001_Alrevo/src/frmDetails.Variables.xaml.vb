@@ -16,9 +16,10 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports ThoughtWorks.QRCode.Codec
 Imports ThoughtWorks.QRCode.Codec.Data
 Imports System.Windows.Threading
+Imports Microsoft.Win32
 
 Namespace Alrevo
-Partial Public Class ap
+Partial Public Class frmDetails
     Inherits System.Windows.Window
 
 #Region "Private Variables"
