@@ -214,10 +214,10 @@ Partial Public Class ap
                 TableName = "Country"
 
                 tbbImport.Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpExchange"), MenuItem).Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpExchange").Visibility = Visibility.Visible
                 tbbExport.Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpExchange"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpShare"), MenuItem).Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpExchange").Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpShare").Visibility = Visibility.Visible
 
                 lnkInfo.Text = lngDLL.LoadText(4568)
 
@@ -236,10 +236,10 @@ Partial Public Class ap
                 TableName = "City"
 
                 tbbImport.Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpExchange"), MenuItem).Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpExchange").Visibility = Visibility.Visible
                 tbbExport.Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpExchange"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpShare"), MenuItem).Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpExchange").Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpShare").Visibility = Visibility.Visible
 
                 tbbSort.Visibility = Visibility.Visible
                 CType(tbbSort.Items(0), MenuItem).Header = lngDLL.LoadText(4508, True)
@@ -257,14 +257,14 @@ Partial Public Class ap
                 TableName = "Place"
 
                 tbbImport.Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpExchange"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpGPS"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpGPX"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpGoogleEarth"), MenuItem).Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpExchange").Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpGPS").Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpGPX").Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpGoogleEarth").Visibility = Visibility.Visible
 
                 tbbExport.Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpExchange"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpShare"), MenuItem).Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpExchange").Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpShare").Visibility = Visibility.Visible
 
                 tbbSort.Visibility = Visibility.Collapsed
 
@@ -289,7 +289,7 @@ Partial Public Class ap
                 TableName = "Buddy"
 
                 tbbImport.Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpvCard"), MenuItem).Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpvCard").Visibility = Visibility.Visible
                 tbbExport.Visibility = Visibility.Collapsed
 
                 tbbSort.Visibility = Visibility.Visible
@@ -404,11 +404,11 @@ Partial Public Class ap
                 TableName = "Fish"
 
                 tbbImport.Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpExchange"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbImport.GetMenuItem("mnuImpEOL"), MenuItem).Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpExchange").Visibility = Visibility.Visible
+                tbbImport.GetMenuItem("mnuImpEOL").Visibility = Visibility.Visible
                 tbbExport.Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpExchange"), MenuItem).Visibility = Visibility.Visible
-                CType(tbbExport.GetMenuItem("mnuExpShare"), MenuItem).Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpExchange").Visibility = Visibility.Visible
+                tbbExport.GetMenuItem("mnuExpShare").Visibility = Visibility.Visible
 
                 tbbSort.Visibility = Visibility.Visible
                 CType(tbbSort.Items(0), MenuItem).Header = lngDLL.LoadText(4595)

@@ -30,7 +30,7 @@ Partial Public Class w
             End With
             ' Leaving here keeps the select window from opening as well.
             Exit Sub
-        ElseIf cmbBuddy.Text <> "" AndAlso CBool(sender Is cmbBuddy) Then
+        ElseIf cmbBuddy.Text <> "" AndAlso sender Is cmbBuddy Then
             'Show linking Options if text is entered but not linked yet
             brdSignature3.Visibility = Visibility.Visible
             mnuLinkedConvertAll.CornerRadius = New CornerRadius(0)
@@ -81,7 +81,7 @@ Partial Public Class w
         If cmbShop.SelectedItem IsNot Nothing Then SelectionID = CType(cmbShop.SelectedItem, Logbook.Shop).ID
         ' No selection, or a click inside the details popup, opens the select window; otherwise
         ' the details are shown.
-        If SelectionID = -1 OrElse CBool(sender Is popShopDetails) Then 'Open Select window
+        If SelectionID = -1 OrElse sender Is popShopDetails Then 'Open Select window
             Dim ReturnValue As Integer = Controls.DetailsShopPopup.OpenDetailsWindow(Me, SelectionID)
             ' -1 means nothing was chosen.
             If ReturnValue > -1 Then
@@ -102,7 +102,7 @@ Partial Public Class w
     Private Sub cmbTrip_Click(sender As Object, e As RoutedEventArgs) Handles cmbTrip.Click, popTripDetails.Click
         Dim SelectionID As Integer = -1
         If cmbTrip.SelectedItem IsNot Nothing Then SelectionID = CType(cmbTrip.SelectedItem, Logbook.Trip).ID
-        If SelectionID = -1 OrElse CBool(sender Is popTripDetails) Then 'Open Select window
+        If SelectionID = -1 OrElse sender Is popTripDetails Then 'Open Select window
             Dim ReturnValue As Integer = Controls.DetailsTripPopup.OpenDetailsWindow(Me, SelectionID)
             If ReturnValue > -1 Then
                 cmbTrip.ItemsSource = Logbook.Collections.GetTripList(True) 'Create valid list (e.g. if new items have been added)

@@ -2001,7 +2001,7 @@ Public Class frmProfileEditor
         End If
 
         If tProfileMax < tProfileMin AndAlso ProfileMain.ProfileType <> Controls.Profile.eProfileType.Depth Then
-            Dim tDiff As Single = CSng(tProfileMin - tProfileMax) / 2 + 0.5
+            Dim tDiff As Single = (tProfileMin - tProfileMax) / 2 + 0.5
             tProfileMax += tDiff
             tProfileMin -= tDiff
         End If

@@ -455,9 +455,9 @@ Public Class frmSettings
         txtProxyPassword.Text = GetString("Sync", "ProxyPassword", "")
 
         ' Logbook
-        chkLogShowUnlinked.IsChecked = CBool(ToBoolean(GetString("Logbook", "ShowUnlinked", "1")))
-        chkLogShowDefault.IsChecked = CBool(ToBoolean(GetString("Logbook", "ShowDefault", "1")))
-        chkLogHideEquipment.IsChecked = CBool(ToBoolean(GetString("Logbook", "HideInactiveEquip", "0")))
+        chkLogShowUnlinked.IsChecked = ToBoolean(GetString("Logbook", "ShowUnlinked", "1"))
+        chkLogShowDefault.IsChecked = ToBoolean(GetString("Logbook", "ShowDefault", "1"))
+        chkLogHideEquipment.IsChecked = ToBoolean(GetString("Logbook", "HideInactiveEquip", "0"))
         ' A positive interval in days means the reminder is on.
         chkLogRevision.IsChecked = CType(IIf(EquipmentNotification > 0, True, False), Boolean?)
         If chkLogRevision.IsChecked = True Then lnkLogRevision.Visibility = Visibility.Visible

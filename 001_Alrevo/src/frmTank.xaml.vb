@@ -539,7 +539,7 @@ Public Class frmTank
 
     ' N2 is the remainder of the mix, e.g. O2 21 and He 35 give 44; O2 32 and He 0 give 68.
     mN2 = 100 - mO2 - mHe
-    txtN2.Text = Math.Round(CSng(mN2), 1)
+    txtN2.Text = Math.Round(mN2, 1)
   End Sub
 
   Private Function GetTanktype(DBRow As DataRow) As String

@@ -500,7 +500,7 @@ Partial Public Class w
                 ' The loop only deletes records and does not change lstDives. The list is rebuilt
                 ' afterwards by RefreshData.
                 For Each item In lstDives.SelectedItems
-                    LogItem = DirectCast(item, CheckedListViewItem)
+                    LogItem = item
                     Logbook.Data.DeleteDive(LogItem.Tag)
                 Next
 

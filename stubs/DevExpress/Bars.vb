@@ -265,7 +265,7 @@ Namespace DevExpress.Xpf.Bars
 
         Public Property Glyph As ImageSource
             Get
-                Return TryCast(CType(Content, Image)?.Source, ImageSource)
+                Return CType(Content, Image)?.Source
             End Get
             Set(value As ImageSource)
                 Content = New Image With {.Source = value, .Width = 32, .Height = 32}

@@ -55,14 +55,14 @@ Namespace Alrevo.Calculations
 
             ' The ambient pressure term expects metres, so depths in feet are converted first.
             If DepthInFeet Then
-                AvgDepth = CSng(Units.ToMeter(AvgDepth))
+                AvgDepth = Units.ToMeter(AvgDepth)
             End If
             ' Without a working pressure the inputs are converted to metric units, and the metric
             ' formula produces cuft/min.
             If PresW <= 0 Then
-                PresS = CSng(Units.ToBar(PresS))
-                PresE = CSng(Units.ToBar(PresE))
-                TanksizeCuFt = CSng(Units.ToLiter(TanksizeCuFt))
+                PresS = Units.ToBar(PresS)
+                PresE = Units.ToBar(PresE)
+                TanksizeCuFt = Units.ToLiter(TanksizeCuFt)
                 SAC = GetSAC(PresS, PresE, TanksizeCuFt, Divetime, AvgDepth, SACUnit.CuFtPerMin)
             Else
                 ' The used fraction of the working pressure times the rated volume gives the gas
@@ -77,7 +77,7 @@ Namespace Alrevo.Calculations
             Dim SAC As Single
 
             If DepthInFeet Then
-                AvgDepth = CSng(Units.ToMeter(AvgDepth))
+                AvgDepth = Units.ToMeter(AvgDepth)
             End If
             SAC = PresDiff / PresW * TanksizeCuFt / (Divetime * (AvgDepth / 10 + 1))
             Return SAC

@@ -70,7 +70,7 @@ Namespace Alrevo.Calculations
         ''' impConvert use this overload.
         ''' </summary>
         Public Shared Function ToCuFt(Liter As Single) As Single
-            Return CSng(Liter * 7)
+            Return Liter * 7
         End Function
 
         ''' <summary>
@@ -87,7 +87,7 @@ Namespace Alrevo.Calculations
         End Function
 
         Public Shared Function ToLiter(CuFt As Single) As Single
-            Return CSng(CuFt / 7)
+            Return CuFt / 7
         End Function
 
         ''' <summary>

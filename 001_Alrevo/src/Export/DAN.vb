@@ -148,7 +148,7 @@ Public Class DAN
         sw.Write(CreateZAR())
 
         For DiveCount = 0 To m_DiveTable.Rows.Count - 1
-            DRow = CType(m_DiveTable.Rows(DiveCount), DataRow)
+            DRow = m_DiveTable.Rows(DiveCount)
             If DRow.RowState <> DataRowState.Deleted Then
                 DiveZ += 1
                 CurrDive += 1
@@ -338,7 +338,7 @@ Public Class DAN
                 SB.Append("|")
                 ' Elapsed minutes for the sample, e.g. index 3 at a 20 second interval gives 1.
                 SB.Append((Math.Round((GrabCounter * MyProfileInt) / 60, 2)).ToString(nfi)).Append("|")
-                SB.Append((CType(GrabTemp, Single)).ToString(nfi)).Append("|")
+                SB.Append(GrabTemp.ToString(nfi)).Append("|")
                 ' Only the first sample gets 1 in this field.
                 If GrabCounter = 0 Then
                     SB.Append("1|")

@@ -227,7 +227,7 @@ Public Class Citizen
                             Else
                                 ProfileX = Units.ToMeter(ProfileX)
                             End If
-                            m_DiveProfile.Append1(CType(ProfileX, Single))
+                            m_DiveProfile.Append1(ProfileX)
                         End If
                         cnzTemp = CfgFile.ReadLine()
                     Loop

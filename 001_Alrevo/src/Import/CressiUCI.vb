@@ -181,13 +181,13 @@ Namespace Alrevo.Import
 
                     ' The value is in .NET ticks of 100 ns. For example, 27,000,000,000 ticks
                     ' equals 45 minutes.
-                    dive.Divetime = CDbl(TimeSpan.FromTicks(CLng(Format.ToNumericLng(myrecord("DiveLenghtTicks")))).TotalMinutes)
-                    dive.Airtemp = CDbl(Format.ToNumericDbl(myrecord("AirTemperature")))
+                    dive.Divetime = TimeSpan.FromTicks(Format.ToNumericLng(myrecord("DiveLenghtTicks"))).TotalMinutes
+                    dive.Airtemp = Format.ToNumericDbl(myrecord("AirTemperature"))
 
                     dive.Comments = Format.ToNormalString(myrecord("Note"))
-                    Weather = CInt(Format.ToNumericInt(myrecord("Weather")))
-                    Current = CInt(Format.ToNumericInt(myrecord("Current")))
-                    Visibility = CInt(Format.ToNumericInt(myrecord("Visibility")))
+                    Weather = Format.ToNumericInt(myrecord("Weather"))
+                    Current = Format.ToNumericInt(myrecord("Current"))
+                    Visibility = Format.ToNumericInt(myrecord("Visibility"))
 
                     ' Every stored condition ID must exist in its lookup table. A missing ID
                     ' raises KeyNotFoundException.
@@ -202,7 +202,7 @@ Namespace Alrevo.Import
                         ' empty, so no tanks are attached.
                         TankList.Clear()
                         dive.CNS = CStr(Format.ToNumericInt(myrecord("CNSStart")))
-                        dive.Surfint = Format.ToSurfaceInterval(TimeSpan.FromTicks(CLng(Format.ToNumericLng(myrecord("SurfaceTimeTicks")))))
+                        dive.Surfint = Format.ToSurfaceInterval(TimeSpan.FromTicks(Format.ToNumericLng(myrecord("SurfaceTimeTicks"))))
 
                         ' The field holds at least three values separated by ";". The first is the
                         ' main gas O2, and the next two belong to tanks 1 and 2, where "0" means

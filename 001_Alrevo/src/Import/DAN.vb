@@ -87,7 +87,7 @@ Namespace Alrevo.Import
                 If sLine.ToUpper.StartsWith("ZDH") Then
                     Values = Split(sLine, "|")
                     DateD = ParseDateString(Values(5))
-                    Entry = CStr(Values(1) & " - " & DateD.ToShortDateString)
+                    Entry = Values(1) & " - " & DateD.ToShortDateString
                     m_PreviewList.Add(Entry)
                 End If
             Loop

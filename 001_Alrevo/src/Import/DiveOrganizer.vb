@@ -211,7 +211,7 @@ Public Class DiveOrganizer : Inherits ImportBase
                     If value1 > 120 Then
                         dive.ProfileInt = CInt(value1 / 1000)
                     Else
-                        dive.ProfileInt = CInt(value1)
+                        dive.ProfileInt = value1
                     End If
 
                     'Divetime
@@ -224,7 +224,7 @@ Public Class DiveOrganizer : Inherits ImportBase
                         ts = TimeSpan.FromSeconds(Format.ToNumericInt(row.Item("surface_time")))
                         dive.Surfint = Format.ToSurfaceInterval(ts)
                     Else
-                        dive.Divetime = CInt(value1)
+                        dive.Divetime = value1
                         ts = TimeSpan.FromMinutes(Format.ToNumericInt(row.Item("surface_time")))
                         dive.Surfint = Format.ToSurfaceInterval(ts)
                     End If

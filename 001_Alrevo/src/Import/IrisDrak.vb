@@ -198,11 +198,11 @@ Namespace Alrevo.Import
                         End If
                         If ToNumericDbl(DataRow("STOP_TANK_PRESSURE")) <> 0 Then oDive.PresE = CDbl(DataRow("STOP_TANK_PRESSURE"))
                     End If
-                    If ToNumericInt(DataRow("MIX_NITROX")) <> 0 Then oDive.O2 = CDbl(ToNumericDbl(DataRow("MIX_NITROX")))
+                    If ToNumericInt(DataRow("MIX_NITROX")) <> 0 Then oDive.O2 = ToNumericDbl(DataRow("MIX_NITROX"))
 
                     ' Val reads only the leading number of the field.
-                    If Not IsNull(DataRow("AIR_TEMPERATURE")) Then oDive.Airtemp = CDbl(Val(DataRow("AIR_TEMPERATURE")))
-                    If Not IsNull(DataRow("WEIGHT")) Then oDive.Weight = CDbl(Val(DataRow("WEIGHT")))
+                    If Not IsNull(DataRow("AIR_TEMPERATURE")) Then oDive.Airtemp = Val(DataRow("AIR_TEMPERATURE"))
+                    If Not IsNull(DataRow("WEIGHT")) Then oDive.Weight = Val(DataRow("WEIGHT"))
 
                     AssignLocation(oDive, ToNormalString(DataRow("LOCATION")))
 

@@ -157,9 +157,9 @@ Namespace Alrevo.Import
                                     ' Modes other than OC and CCR leave SupplyType unchanged.
                                     Select Case tmpdiveline
                                         Case "OC"
-                                            CurDive.SupplyType = CInt(0)
+                                            CurDive.SupplyType = 0
                                         Case "CCR"
-                                            CurDive.SupplyType = CInt(2)
+                                            CurDive.SupplyType = 2
                                     End Select
                                 End If
 

@@ -223,23 +223,23 @@ Public Class Subsurface
                 If node IsNot Nothing Then
                     ' Unit suffixes are removed before converting, so values are taken as %, bar,
                     ' litres, kg and °C as written.
-                    rdDive.O2 = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("o2"), Converter.XML.NodeType.TypeString).ToString.Replace("%", ""), 21))
-                    rdDive.PresS = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("start"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", "")))
-                    rdDive.PresE = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("end"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", "")))
-                    rdDive.PresW = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("workpressure"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", "")))
-                    rdDive.Tanksize = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("size"), Converter.XML.NodeType.TypeString).ToString.Replace(" l", "")))
+                    rdDive.O2 = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("o2"), Converter.XML.NodeType.TypeString).ToString.Replace("%", ""), 21)
+                    rdDive.PresS = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("start"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", ""))
+                    rdDive.PresE = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("end"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", ""))
+                    rdDive.PresW = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("workpressure"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", ""))
+                    rdDive.Tanksize = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("size"), Converter.XML.NodeType.TypeString).ToString.Replace(" l", ""))
                 End If
 
                 node = ChildNode.SelectSingleNode("weightsystem")
                 If node IsNot Nothing Then
-                    rdDive.Weight = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("weight"), Converter.XML.NodeType.TypeString).ToString.Replace(" kg", "")))
+                    rdDive.Weight = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("weight"), Converter.XML.NodeType.TypeString).ToString.Replace(" kg", ""))
                 End If
 
                 node = ChildNode.SelectSingleNode("divetemperature")
                 If node IsNot Nothing Then
                     ' Air temperature from divetemperature is overwritten when the divecomputer
                     ' has a temperature element.
-                    rdDive.Airtemp = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("air"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", "")))
+                    rdDive.Airtemp = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("air"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", ""))
                 End If
 
                 nodeParent = ChildNode.SelectSingleNode("divecomputer")
@@ -253,8 +253,8 @@ Public Class Subsurface
 
                     node = nodeParent.SelectSingleNode("temperature")
                     If node IsNot Nothing Then
-                        rdDive.Watertemp = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("water"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", "")))
-                        rdDive.Airtemp = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("air"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", "")))
+                        rdDive.Watertemp = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("water"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", ""))
+                        rdDive.Airtemp = Converter.Format.ToComma(Converter.XML.GetXMLValue(node.Attributes("air"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", ""))
                     End If
 
                     ' Reset per dive. Within a dive each value carries over to later samples that
@@ -285,15 +285,15 @@ Public Class Subsurface
                         For Each SampleNode As System.Xml.XmlNode In nodeSamples
 
                             If Converter.XML.AttributeExists(SampleNode, "depth") Then
-                                rdDepth = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(SampleNode.Attributes("depth"), Converter.XML.NodeType.TypeString).ToString.Replace(" m", "")))
+                                rdDepth = Converter.Format.ToComma(Converter.XML.GetXMLValue(SampleNode.Attributes("depth"), Converter.XML.NodeType.TypeString).ToString.Replace(" m", ""))
                             End If
 
                             If Converter.XML.AttributeExists(SampleNode, "temp") Then
-                                rdTemp = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(SampleNode.Attributes("temp"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", "")))
+                                rdTemp = Converter.Format.ToComma(Converter.XML.GetXMLValue(SampleNode.Attributes("temp"), Converter.XML.NodeType.TypeString).ToString.Replace(" C", ""))
                             End If
 
                             If Converter.XML.AttributeExists(SampleNode, "pressure") Then
-                                rdPressure = CDbl(Converter.Format.ToComma(Converter.XML.GetXMLValue(SampleNode.Attributes("pressure"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", "")))
+                                rdPressure = Converter.Format.ToComma(Converter.XML.GetXMLValue(SampleNode.Attributes("pressure"), Converter.XML.NodeType.TypeString).ToString.Replace(" bar", ""))
                             End If
 
                             If Converter.XML.AttributeExists(SampleNode, "in_deco") Then

@@ -28,34 +28,34 @@ Namespace Alrevo.Logbook
 
         Public Property ID As Integer
             Get
-                Return CType(m_ID, Integer)
+                Return m_ID
             End Get
             Set(ByVal value As Integer)
-                m_ID = CType(value, Integer)
+                m_ID = value
             End Set
         End Property
         Public Property Item As String
             Get
-                Return CType(m_Item, String)
+                Return m_Item
             End Get
             Set(ByVal value As String)
-                m_Item = CType(value, String)
+                m_Item = value
             End Set
         End Property
         Public Property Manufacturer As String
             Get
-                Return CType(m_Manufacturer, String)
+                Return m_Manufacturer
             End Get
             Set(ByVal value As String)
-                m_Manufacturer = CType(value, String)
+                m_Manufacturer = value
             End Set
         End Property
         Public Property Serial As String
             Get
-                Return CType(m_Serial, String)
+                Return m_Serial
             End Get
             Set(ByVal value As String)
-                m_Serial = CType(value, String)
+                m_Serial = value
             End Set
         End Property
         Public Property DatePurchase As Date?
@@ -92,50 +92,50 @@ Namespace Alrevo.Logbook
         End Property
         Public Property Warranty As String
             Get
-                Return CType(m_Warranty, String)
+                Return m_Warranty
             End Get
             Set(ByVal value As String)
-                m_Warranty = CType(value, String)
+                m_Warranty = value
             End Set
         End Property
         Public Property Shop As String
             Get
-                Return CType(m_Shop, String)
+                Return m_Shop
             End Get
             Set(ByVal value As String)
-                m_Shop = CType(value, String)
+                m_Shop = value
             End Set
         End Property
         Public Property Price As Single?
             Get
-                Return CType(m_Price, Single?)
+                Return m_Price
             End Get
             Set(ByVal value As Single?)
-                m_Price = CType(value, Single?)
+                m_Price = value
             End Set
         End Property
         Public Property PhotoPath As String
             Get
-                Return CType(m_PhotoPath, String)
+                Return m_PhotoPath
             End Get
             Set(ByVal value As String)
-                m_PhotoPath = CType(value, String)
+                m_PhotoPath = value
             End Set
         End Property
         Public Property Comments As String
             Get
-                Return CType(m_Comments, String)
+                Return m_Comments
             End Get
             Set(ByVal value As String)
-                m_Comments = CType(value, String)
+                m_Comments = value
             End Set
         End Property
         Public Property Weight As Double?
             Get
-                Return CType(m_Weight, Double?)
+                Return m_Weight
             End Get
             Set(ByVal value As Double?)
-                m_Weight = CType(value, Double?)
+                m_Weight = value
             End Set
         End Property
         Public Property Inactive As Boolean

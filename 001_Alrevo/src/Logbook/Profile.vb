@@ -1751,7 +1751,7 @@ Public Class Profile
                 m_AvgMeasValue = CalcValue / CalcPoints
 
                 If ShowAverage Then
-                    AvgDrawPos = CInt(GetDrawValueY(CSng(m_AvgMeasValue)))
+                    AvgDrawPos = CInt(GetDrawValueY(m_AvgMeasValue))
                     ValuePen.DashPattern = New Single() {10, 5, 3, 5}
                     ValuePen.Color = ProfileColor
                     gr.DrawLine(ValuePen, InnerRec.X, AvgDrawPos, InnerRec.X + InnerRec.Width, AvgDrawPos)
@@ -2063,9 +2063,9 @@ Public Class Profile
                     'TANK
                     If m_TankList.Item(TankBefore).IsInvalid = False Then
                         TRect = New Rectangle(GasPntXLast, CInt((InnerRec.Top + InnerRec.Height / 2) - (TStepAll / 2)), CInt(GasPnt - GasPntXLast), CInt(TStepAll))
-                        gr.FillRectangle(FontBrushO2, CSng(GasPntXLast), ValuePntO2, GasPnt - GasPntXLast, StepO2)
-                        gr.FillRectangle(FontBrush, CSng(GasPntXLast), ValuePntN2, GasPnt - GasPntXLast, StepN2)
-                        gr.FillRectangle(FontBrushN2, CSng(GasPntXLast), ValuePntHe, GasPnt - GasPntXLast, StepHe)
+                        gr.FillRectangle(FontBrushO2, GasPntXLast, ValuePntO2, GasPnt - GasPntXLast, StepO2)
+                        gr.FillRectangle(FontBrush, GasPntXLast, ValuePntN2, GasPnt - GasPntXLast, StepN2)
+                        gr.FillRectangle(FontBrushN2, GasPntXLast, ValuePntHe, GasPnt - GasPntXLast, StepHe)
 
                         gr.DrawRectangle(Pens.Black, TRect)
 
@@ -2254,9 +2254,9 @@ Public Class Profile
             ' and larger values go down, so depth grows downward. Example: Max 40, Diff 40, top
             ' 10, height 170, depth 20 gives 180 - 170*20/40 = 95. Diff is the divisor, so a zero
             ' range gives infinity or NaN in Single arithmetic.
-            Return (OuterRec.Y + InnerMargin.Top + InnerRec.Height) - ((InnerRec.Height * (Max - CSng(ProfileValue))) / Diff)
+            Return (OuterRec.Y + InnerMargin.Top + InnerRec.Height) - ((InnerRec.Height * (Max - ProfileValue)) / Diff)
         Else
-            Return (OuterRec.Y + InnerMargin.Top) + ((InnerRec.Height * (Max - CSng(ProfileValue))) / Diff)
+            Return (OuterRec.Y + InnerMargin.Top) + ((InnerRec.Height * (Max - ProfileValue)) / Diff)
         End If
 
     End Function

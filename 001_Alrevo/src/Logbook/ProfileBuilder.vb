@@ -2750,23 +2750,23 @@ Public Class ProfileBuilder
                 m_Interval = CInt(FieldArr(1))
                 Select Case Position
                     Case ePastePosition.Append
-                        If Profile1 Then m_ProfileString1 &= CStr(FieldArr(2))
-                        If Profile2 Then m_ProfileString2 &= CStr(FieldArr(3))
-                        If Profile3 Then m_ProfileString3 &= CStr(FieldArr(4))
-                        If Profile4 Then m_ProfileString4 &= CStr(FieldArr(5))
-                        If Profile5 Then m_ProfileString5 &= CStr(FieldArr(6))
+                        If Profile1 Then m_ProfileString1 &= FieldArr(2)
+                        If Profile2 Then m_ProfileString2 &= FieldArr(3)
+                        If Profile3 Then m_ProfileString3 &= FieldArr(4)
+                        If Profile4 Then m_ProfileString4 &= FieldArr(5)
+                        If Profile5 Then m_ProfileString5 &= FieldArr(6)
                     Case ePastePosition.InsertBefore
-                        If Profile1 Then m_ProfileString1 = CStr(FieldArr(2)) & m_ProfileString1
-                        If Profile2 Then m_ProfileString2 = CStr(FieldArr(3)) & m_ProfileString2
-                        If Profile3 Then m_ProfileString3 = CStr(FieldArr(4)) & m_ProfileString3
-                        If Profile4 Then m_ProfileString4 = CStr(FieldArr(5)) & m_ProfileString4
-                        If Profile5 Then m_ProfileString5 = CStr(FieldArr(6)) & m_ProfileString5
+                        If Profile1 Then m_ProfileString1 = FieldArr(2) & m_ProfileString1
+                        If Profile2 Then m_ProfileString2 = FieldArr(3) & m_ProfileString2
+                        If Profile3 Then m_ProfileString3 = FieldArr(4) & m_ProfileString3
+                        If Profile4 Then m_ProfileString4 = FieldArr(5) & m_ProfileString4
+                        If Profile5 Then m_ProfileString5 = FieldArr(6) & m_ProfileString5
                     Case ePastePosition.Overwrite
-                        If Profile1 Then m_ProfileString1 = CStr(FieldArr(2))
-                        If Profile2 Then m_ProfileString2 = CStr(FieldArr(3))
-                        If Profile3 Then m_ProfileString3 = CStr(FieldArr(4))
-                        If Profile4 Then m_ProfileString4 = CStr(FieldArr(5))
-                        If Profile5 Then m_ProfileString5 = CStr(FieldArr(6))
+                        If Profile1 Then m_ProfileString1 = FieldArr(2)
+                        If Profile2 Then m_ProfileString2 = FieldArr(3)
+                        If Profile3 Then m_ProfileString3 = FieldArr(4)
+                        If Profile4 Then m_ProfileString4 = FieldArr(5)
+                        If Profile5 Then m_ProfileString5 = FieldArr(6)
                 End Select
                 CalcValues()
             End If

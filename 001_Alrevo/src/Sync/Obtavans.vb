@@ -553,8 +553,8 @@ Class Obtavans
                 End If
 
                 ' Set Divedate
-                NewRow.Item("Divedate") = CDate(dtDate).ToShortDateString
-                NewRow.Item("Entrytime") = Converter.Format.ToShortTimeString(CDate(dtDate))
+                NewRow.Item("Divedate") = dtDate.ToShortDateString
+                NewRow.Item("Entrytime") = Converter.Format.ToShortTimeString(dtDate)
                 NewRow.Item("Computer") = XML.GetXMLValue(XMLRoot.SelectSingleNode("COMPUTERMODEL"), XML.NodeType.TypeString)
 
                 ' Set Divetime, Depth and Surface interval

@@ -141,7 +141,7 @@ Public Class CRC16
                     tmp = tmp Or &H8000S
                 End If
                 If (shortTemp And &H8000%) <> 0 Then
-                    shortTemp = CShort(tmp Xor Poly)
+                    shortTemp = tmp Xor Poly
                 Else
                     shortTemp = tmp
                 End If
@@ -171,7 +171,7 @@ Public Class CRC16
         If bReverseCRC Then
             chrAcc = Reflect(chrAcc, 16)
         End If
-        chrAcc = CShort(chrAcc Xor Final)
+        chrAcc = chrAcc Xor Final
         Return chrAcc
     End Function
 
