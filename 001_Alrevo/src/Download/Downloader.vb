@@ -1560,7 +1560,7 @@ Namespace Alrevo.Download
             Dim ErrNr As dc_status_t = CType(CType(e.Result, Integer), dc_status_t)
             ' Any nonzero status counts as an error, including DC_STATUS_DONE. DownloadComplete is
             ' raised in both cases.
-            If CInt(ErrNr) <> 0 Then
+            If ErrNr <> dc_status_t.DC_STATUS_SUCCESS Then
                 WriteErrorLog("ERROR: " & ErrNr.ToString)
                 RaiseEvent DownloadError(ErrNr)
             Else

@@ -1865,10 +1865,10 @@ Namespace Alrevo.Download
 						' Codes 0 and 4 are recorded as open circuit and 2 and 5 as rebreather.
 						' Other codes leave the supply type and tank unchanged.
 						Case 0, 4     ' V Releases 1/2
-							CurDive.SupplyType = 0
+							CurDive.SupplyType = Logbook.eSupplyType.OC
 							GasList(CurGas).Rebreather = False
 						Case 2, 5     ' CCR or CCRel
-							CurDive.SupplyType = 2
+							CurDive.SupplyType = Logbook.eSupplyType.CCR
 							GasList(CurGas).Rebreather = True
 						Case Else    ' Undefined (Future use)
 					End Select

@@ -722,7 +722,7 @@ Public Class APD
     TempDive.Profile2 = Profile.Profile(2)
     TempDive.Profile4 = Profile.Profile(4)
     TempDive.Profile5 = Profile.Profile(5)
-    TempDive.SupplyType = 2
+    TempDive.SupplyType = eSupplyType.CCR
     TempDive.Depth = Profile.MaxDepth(True)
     TempDive.Divetime = Profile.DiveTime
     TempDive.Watertemp = Profile.MinTemp(True)

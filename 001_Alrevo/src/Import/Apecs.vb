@@ -65,7 +65,7 @@ Public Class Apecs
                 NewNumber = GetLastDiveNumber() + 1
                 ThisDive.Number = NewNumber
                 ThisDive.Computer = "APECS"
-                ThisDive.SupplyType = 2
+                ThisDive.SupplyType = Logbook.eSupplyType.CCR
                 'Datum
                 If Date.TryParse(ArrImport(0), ImportDate) Then
                     ThisDive.Divedate = Format.ToDateWithoutTime(ImportDate)

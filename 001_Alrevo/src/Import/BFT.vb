@@ -194,7 +194,7 @@ Public Class BFT
                 FileLine = ImportReader.ReadLine
                 Field = Split(FileLine, ":" & vbTab)
                 If Field(1) = "PO2" Then
-                    CurDive.SupplyType = 2
+                    CurDive.SupplyType = Logbook.eSupplyType.CCR
                 End If
                 If m_chkMode Then
                     Notes = Notes & FileLine & vbNewLine

@@ -267,7 +267,7 @@ Public Class HSExplorer
                                 obtaVan.O2 = sT.Value.O2
                                 obtaVan.He = sT.Value.He
                                 If sT.Value.Rebreather = True Then
-                                    obtaVan.SupplyType = 2
+                                    obtaVan.SupplyType = eSupplyType.CCR
                                 End If
                             Else
                                 obtaVan.TankList.Add(sT.Value)

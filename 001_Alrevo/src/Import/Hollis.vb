@@ -121,7 +121,7 @@ Public Class Hollis
                 obtaVan.ProfileInt = ToNumericInt(row.Item("INTERVAL"))
                 obtaVan.Comments = ToNormalString(row.Item("MEMO"))
                 obtaVan.CNS = ToNumericDbl(row.Item("DCNS"))
-                obtaVan.SupplyType = 2
+                obtaVan.SupplyType = eSupplyType.CCR
                 obtaVan.PresS = ToNumericInt(row.Item("HPCYLINDER1"))
 
                 ' Divesite & city & country

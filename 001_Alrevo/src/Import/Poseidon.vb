@@ -174,7 +174,7 @@ Public Class Poseidon
                 Dive.Divedate = CDate(DiveDat.ToShortDateString)
                 Dive.Entrytime = Converter.Format.ToEntrytime(DiveDat)
                 Dive.Computer = "Poseidon MkVI"
-                Dive.SupplyType = 2                                    ' 2 := Rebreather
+                Dive.SupplyType = Logbook.eSupplyType.CCR                                    ' 2 := Rebreather
                 Dive.O2 = 21
 
                 'Profile ...

@@ -157,9 +157,9 @@ Namespace Alrevo.Import
                                     ' Modes other than OC and CCR leave SupplyType unchanged.
                                     Select Case tmpdiveline
                                         Case "OC"
-                                            CurDive.SupplyType = 0
+                                            CurDive.SupplyType = Logbook.eSupplyType.OC
                                         Case "CCR"
-                                            CurDive.SupplyType = 2
+                                            CurDive.SupplyType = Logbook.eSupplyType.CCR
                                     End Select
                                 End If
 

@@ -272,7 +272,7 @@ Public Class SeikoPCLogBook
         ImportNr = ArrImport(i, 1)
 
         'Divedatum
-        If Not Date.TryParse(ArrImport(i, 2), System.Globalization.CultureInfo.InvariantCulture, 0, objDive.Divedate) Then objDive.Divedate = New Date(Mid(ArrImport(i, 2), 7, 4), Mid(ArrImport(i, 2), 1, 2), Mid(ArrImport(i, 2), 4, 2))
+        If Not Date.TryParse(ArrImport(i, 2), System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, objDive.Divedate) Then objDive.Divedate = New Date(Mid(ArrImport(i, 2), 7, 4), Mid(ArrImport(i, 2), 1, 2), Mid(ArrImport(i, 2), 4, 2))
 
         'Divetabletime
         If InStr(1, ArrImport(i, 9), "'") > 0 Then

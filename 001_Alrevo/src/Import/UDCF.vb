@@ -323,7 +323,7 @@ Namespace Alrevo.Import
             ' Oxygen sensor data also sets the supply type.
             If ProfileBuilder.Profile(5) <> "" Then
                 TempDive.Profile5 = ProfileBuilder.Profile(5)
-                TempDive.SupplyType = 2
+                TempDive.SupplyType = Logbook.eSupplyType.CCR
             End If
         End Sub
 

@@ -513,7 +513,7 @@ Public Class UDDF
                             isrebreather = Converter.XML.NodeExists(xmlDiveTmp.Item(1), "setpo2") Or (m_DeviceModel = "SPX42")
 
                             If isrebreather Then
-                                dive.SupplyType = 2
+                                dive.SupplyType = Logbook.eSupplyType.CCR
                             End If
 
                             If tstart = tslm Then

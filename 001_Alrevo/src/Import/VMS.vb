@@ -84,7 +84,7 @@ Public Class VMS
                     Dive.Depth = Converter.XML.GetXMLValue(Element.Attributes("max-depth"), Converter.XML.NodeType.TypeDouble)
                     Dive.DepthAvg = Converter.XML.GetXMLValue(Element.SelectSingleNode("calculated").Attributes("average-depth"), Converter.XML.NodeType.TypeDouble)
                     Dive.CNS = Converter.XML.GetXMLValue(Element.SelectSingleNode("tissues").Attributes("cns"), Converter.XML.NodeType.TypeDouble)
-                    Dive.SupplyType = 2
+                    Dive.SupplyType = Logbook.eSupplyType.CCR
                     ' The same dictionary and profile builder serve every file, so they are reset
                     ' before each dive.
                     TankArray.Clear()

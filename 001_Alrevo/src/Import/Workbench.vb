@@ -179,9 +179,9 @@ Namespace Alrevo.Import
                         ' Only "oc" gives SupplyType 0; any other spmode, including an empty one,
                         ' gives 2. A missing gas node or spmode attribute throws.
                         If xSubNode.Attributes.GetNamedItem("spmode").Value = "oc" Then
-                            Dive.SupplyType = 0
+                            Dive.SupplyType = eSupplyType.OC
                         Else
-                            Dive.SupplyType = 2
+                            Dive.SupplyType = eSupplyType.CCR
                         End If
 
                         Dive.O2 = Converter.XML.GetXMLValue(xSubNode.Attributes("fo2"), Converter.XML.NodeType.TypeDouble)

@@ -506,7 +506,7 @@ Public Class Data
     ''' <param name="StartNumber">The divenumber to begin with (normally 1)</param>
     Public Shared Sub SortDives(ByVal SortMode As eSortMode, ByVal StartNumber As Integer)
         Dim strSQL As String
-        If SortMode = 0 Then ' DateTime
+        If SortMode = eSortMode.DateTime Then
             ' Dives on the same date are ordered by entry time.
             strSQL = "SELECT ID, Number, Updated FROM Logbook ORDER BY Divedate, Entrytime"
         Else ' Number

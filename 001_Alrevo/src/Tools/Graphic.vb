@@ -227,7 +227,7 @@ Public Class Graphic
 
         ' Orientation 1, and any value outside 2 to 8, leaves flip at RotateNoneFlipNone (0), so
         ' the image is not touched.
-        If flip <> 0 Then
+        If flip <> RotateFlipType.RotateNoneFlipNone Then
             Original.RotateFlip(flip)
             Return True
         Else
