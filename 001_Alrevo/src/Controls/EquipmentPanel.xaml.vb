@@ -448,13 +448,13 @@ Public Class EquipmentPanel
 
    Private Sub tbbEdit_Click(sender As Object, e As RoutedEventArgs) Handles tbbEdit.Click
 
-      Dim w As New ap
-      w.DataType = ap.eDataType.Equipment
+      Dim w As New frmDetails
+      w.DataType = frmDetails.eDataType.Equipment
 
       ' Returns early if an equipment editor is already open.
       If Tools.SystemTools.FormIsOpen(w, "DataType", w.DataType) Then Return
 
-      w.Owner = Tools.SystemTools.FormIsOpen(GetType(w))
+      w.Owner = Tools.SystemTools.FormIsOpen(GetType(frmLogbook))
       If lstEquipment.SelectedItem IsNot Nothing Then w.StartupID = CType(CType(lstEquipment.SelectedItem, CheckedListViewItem).Tag, Integer)
       w.CloseOnly = False
 
