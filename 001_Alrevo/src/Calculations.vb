@@ -122,9 +122,8 @@ Public Class Calculations
                 End If
             Next i
             tmp = BinToDez(Dez)
-            ' DezToBin keeps only 8 bits, so the sign step works on 8-bit values.
-            getNumber = DezToBin(tmp + 1)
-            BinToDez = CDbl(-Val("&H" & BinToHex(getNumber)))
+            ' The sign step works on the full width of the string.
+            BinToDez = -(tmp + 1)
         End If
 
     End Function
