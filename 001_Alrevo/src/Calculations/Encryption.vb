@@ -27,11 +27,12 @@ Public Class Encryption
         If File.Exists(sFile) Then
             Try
                 Dim oMd5 As New System.Security.Cryptography.MD5CryptoServiceProvider
-                Dim sFs As New System.IO.FileStream(sFile, IO.FileMode.Open,
+                Using sFs As New System.IO.FileStream(sFile, IO.FileMode.Open,
                 IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
 
-                oMd5.ComputeHash(sFs)
-                sFs.Close()
+                    oMd5.ComputeHash(sFs)
+                    sFs.Close()
+                End Using
                 Return Replace(BitConverter.ToString(oMd5.Hash), "-", "")
 
             Catch ex As Exception
