@@ -111,6 +111,7 @@ Public Class GeoCalc
         ' Sort point list by using mergesort algorithm
         ' reference: http://en.wikipedia.org/wiki/Merge_sort
         If leftPoints.Count <= 1 Then
+            If Points.Count > 0 Then leftPoints.Insert(0, lowestPoint)
             Return leftPoints
         End If
 
