@@ -83,8 +83,8 @@ Public Class Nitrox
         If (m_FO2 <> 0) And (m_Depth <> 0) Then m_ResultPO2 = (((LDepth + 10) / 10) * (m_FO2 / 100))
 
         If Common.UnitFeet Then
-            If m_ResultMOD <> 0 Then m_ResultMOD = Units.ToFeet(m_ResultMOD)
-            If m_ResultEAD <> 0 Then m_ResultEAD = Units.ToFeet(m_ResultEAD)
+            If (m_PO2 <> 0) And (m_FO2 <> 0) Then m_ResultMOD = Units.ToFeet(m_ResultMOD)
+            If (m_FO2 <> 0) And (m_Depth <> 0) Then m_ResultEAD = Units.ToFeet(m_ResultEAD)
         End If
 
     End Sub
