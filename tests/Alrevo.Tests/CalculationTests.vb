@@ -11,6 +11,12 @@ Public Class CalculationTests
     End Sub
 
     <Fact>
+    Public Sub SacOfATankWithoutDiveTimeIsZero()
+        Dim t As New Logbook.Tank With {.PresS = 200, .PresE = 50, .Tanksize = 12, .DepthAvg = 20}
+        Assert.Equal(0.0F, SAC.GetSAC(t, SAC.SACUnit.LiterPerMin))
+    End Sub
+
+    <Fact>
     Public Sub NitroxGivesModBestMixEadAndPo2()
         Dim Calc As New Nitrox With {.PO2 = 1.4F, .FO2 = 32, .Depth = 30}
         Calc.Calculate()

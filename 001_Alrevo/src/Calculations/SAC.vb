@@ -92,8 +92,9 @@ Namespace Alrevo.Calculations
             Dim SAC As Single = 0
 
             ' Returns 0 unless the start pressure is positive and above a non-negative end
-            ' pressure, the tank size is positive and the average depth is positive.
-            If Format.ToNumericSng(t.PresS) > 0 And Format.ToNumericSng(t.PresE) >= 0 And Format.ToNumericSng(t.PresS) > Format.ToNumericSng(t.PresE) And Format.ToNumericSng(t.Tanksize) > 0 And t.DepthAvg > 0 Then
+            ' pressure, the tank size is positive, the average depth is positive and the dive
+            ' time is positive.
+            If Format.ToNumericSng(t.PresS) > 0 And Format.ToNumericSng(t.PresE) >= 0 And Format.ToNumericSng(t.PresS) > Format.ToNumericSng(t.PresE) And Format.ToNumericSng(t.Tanksize) > 0 And t.DepthAvg > 0 And Format.ToNumericSng(t.Divetime) > 0 Then
                 If Unit = SACUnit.LiterPerMin Then
                     SAC = GetSAC(Format.ToNumericSng(t.PresS), Format.ToNumericSng(t.PresE), Logbook.Tank.GetTanksize(Format.ToNumericSng(t.Tanksize), t.DblTank), Format.ToNumericSng(t.Divetime), Format.ToNumericSng(t.DepthAvg), Unit)
                 ElseIf Format.ToNumericSng(t.PresW) > 0 Then
