@@ -33,7 +33,7 @@ Public Class CheckedListViewItem
         Set(value As ObjectModel.ObservableCollection(Of String))
             m_SubItems = value
             Content = value
-            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("IsChecked"))
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("SubItems"))
         End Set
     End Property
 
