@@ -284,7 +284,7 @@ Public Class EquipmentPanel
       xmlElement.AppendChild(xmlChild)
 
       xmlChild = xmlDoc.CreateElement("ItemCount")
-      xmlChild.InnerText = strEquipmentIDs.Split(",".ToCharArray()).Length
+      xmlChild.InnerText = strEquipmentIDs.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries).Length
       xmlElement.AppendChild(xmlChild)
 
       xmlChild = xmlDoc.CreateElement("EquipmentIDs")
