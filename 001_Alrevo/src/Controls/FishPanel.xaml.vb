@@ -247,9 +247,9 @@ Public Class FishPanel
 
         sText = Clipboard.GetText
         If sText.StartsWith("AlrevoFish:") Then
-            ' Skips "AlrevoFish:" (14 characters), the file name and the colon; for a file
-            ' named "Log.sql" that is 14 + 7 + 1 = 22 characters.
-            a = sText.Substring(14 + Tools.File.FileOnly(LogFile).Length + 1).Split(","c)
+            ' Skips "AlrevoFish:" (11 characters), the file name and the colon; for a file
+            ' named "Log.sql" that is 11 + 7 + 1 = 19 characters.
+            a = sText.Substring(11 + Tools.File.FileOnly(LogFile).Length + 1).Split(","c)
             For Each b In a
                 ' Parts that are not numbers are dropped, so an empty or damaged list pastes
                 ' nothing.
