@@ -137,6 +137,7 @@ Public Class ImagePanel1
 				ShowDropShadow = False
 				RaiseEvent ImageChanged(Me, New RoutedEventArgs())
 			Catch ex2 As Exception
+				MessageBox.Show(ex2.Message, String.Empty, MessageBoxButton.OK, MessageBoxImage.Warning)
 			End Try
 		End If
 	End Sub
