@@ -324,6 +324,8 @@ Namespace Alrevo.Controls
 
 				'check to see that placement is handled by this function
 				Select Case p.Placement
+					Case PlacementMode.Absolute
+						' Not handled here. Listed first because a masked case below can equal zero.
 					' The And turns Invert into -1 or 0, so only one mode in each pair can match.
 					' With Invert False, Left shows the right arrow. With Invert True, Right shows
 					' it instead. The arrow always faces the side the target is actually on.
