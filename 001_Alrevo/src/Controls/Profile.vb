@@ -85,6 +85,7 @@ Public Class Profile
     Private Cur As Point 'Current mouse position
     Private DefaultFont As Typeface
     Private CursorOverMarker As Boolean
+    Private KeyWindow As Window
 
     'Pens
     Private BorderPen As Pen
@@ -498,8 +499,15 @@ Public Class Profile
         ' The handler is attached to the window's PreviewKeyDown so arrow, Home and End keys reach
         ' the control before other elements handle them. It acts only while this control has
         ' focus.
+        If KeyWindow IsNot Nothing Then RemoveHandler KeyWindow.PreviewKeyDown, AddressOf Profile_PreviewKeyDown
+        KeyWindow = _Window
         AddHandler _Window.PreviewKeyDown, AddressOf Profile_PreviewKeyDown
 
+    End Sub
+
+    Private Sub Profile_Unloaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Unloaded
+        If KeyWindow IsNot Nothing Then RemoveHandler KeyWindow.PreviewKeyDown, AddressOf Profile_PreviewKeyDown
+        KeyWindow = Nothing
     End Sub
 
     Private Sub Profile_PreviewKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
@@ -1824,7 +1832,7 @@ Public Class Profile
     Private Sub DrawAllMarkers(ByVal gr As DrawingContext)
         If m_ShowAllGasLabels Then
             For Each MyMarker As KeyValuePair(Of Point, Bookmark) In MarkerDict
-                If MyMarker.Value.BookmarkType <> Bookmark.eBookmarkType.Photo Then
+                If MyMarker.Value IsNot Nothing AndAlso MyMarker.Value.BookmarkType <> Bookmark.eBookmarkType.Photo Then
                     CurMarker = MyMarker
                     DrawMarkerText(gr)
                 End If
@@ -2367,8 +2375,8 @@ Public Class Profile
 
         DecoRect = New Rect(0, InnerRec.Y + InnerRec.Height, 0, SpaceLineHight)
 
-        ' Nothing is drawn with fewer than 16 entries.
-        If m_ValueList.Count >= 16 Then
+        ' Each entry holds all 16 compartment values, so one entry is enough to draw.
+        If m_ValueList.Count > 0 Then
             For ListIdx = 1 To 16
                 DecoValue = m_ValueList.Item(CursorIndex).ProfileValueArr(ListIdx)
                 DrawPoint = New Point(Math.Round(InnerRec.X + BarSpace + (ListIdx - 1) * (BarWidth + BarSpace)), Math.Round(GetDrawValueY(DecoValue)))
@@ -2567,7 +2575,7 @@ Public Class Profile
                 aRate = (CurrentDepth - NextDepth) * 60 / timeCnt
                 timeCnt = 0
                 CurrentDepth = NextDepth
-                For j = 0 To AscentRateIdx
+                For j = 1 To AscentRateIdx
                     m_ValueList.Add(New ProfilePoint(CSng(aRate)))
                 Next
                 AscentRateIdx = 0
