@@ -126,6 +126,7 @@ Partial Public Class ProfileDataPanel
 		If TempProfID > -1 Then
 			ProfileID = TempProfID
 			LoadGrid ()
+			lstProfileData.ItemsSource = ProfileData (ProfileID)
 		End If
 
 	End Sub
@@ -144,6 +145,7 @@ Partial Public Class ProfileDataPanel
 		If TempProfID > -1 Then
 			ProfileID = TempProfID
 			LoadGrid ()
+			lstProfileData.ItemsSource = ProfileData (ProfileID)
 		End If
 	End Sub
 
@@ -161,6 +163,7 @@ Partial Public Class ProfileDataPanel
 		If TempProfID > -1 Then
 			ProfileID = TempProfID
 			LoadGrid ()
+			lstProfileData.ItemsSource = ProfileData (ProfileID)
 		End If
 	End Sub
 
@@ -174,17 +177,28 @@ Partial Public Class ProfileDataPanel
 		End If
 
 		Dim TempData() As String
+		Dim Prefixed As New System.Collections.Generic.List(Of String())
 		For Each TempData In ProfileData (ProfID)
 			' Only a first field with exactly one colon is prefixed, e.g. "12:30" becomes
-			' "00:12:30", while "01:12:30" is left alone. Exporting again never doubles the
-			' prefix, because a prefixed value already has two colons.
-			If TempData (0).Count (Function (f As Char) f = ":"c) = 1 Then TempData (0) = "00:" + TempData (0)
+			' "00:12:30", while "01:12:30" is left alone. The prefix is removed again after
+			' the export, so the shared rows keep their original values.
+			If TempData (0).Count (Function (f As Char) f = ":"c) = 1 Then
+				TempData (0) = "00:" + TempData (0)
+				Prefixed.Add (TempData)
+			End If
 		Next
-		ListViewData.ToExcelFile (ProfileData (ProfID), grdProfileData.Columns, Filename)
+		Try
+			ListViewData.ToExcelFile (ProfileData (ProfID), grdProfileData.Columns, Filename)
+		Finally
+			For Each TempData In Prefixed
+				TempData (0) = TempData (0).Substring (3)
+			Next
+		End Try
 
 		If TempProfID > -1 Then
 			ProfileID = TempProfID
 			LoadGrid ()
+			lstProfileData.ItemsSource = ProfileData (ProfileID)
 		End If
 	End Sub
 
@@ -203,6 +217,7 @@ Partial Public Class ProfileDataPanel
 		If TempProfID > -1 Then
 			ProfileID = TempProfID
 			LoadGrid ()
+			lstProfileData.ItemsSource = ProfileData (ProfileID)
 		End If
 	End Sub
 
