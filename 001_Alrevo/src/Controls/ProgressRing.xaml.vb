@@ -14,9 +14,9 @@ Partial Public Class ProgressRing
     End Sub
 
     Private Sub ProgressRing_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
-        ' Visibility is read rather than the new IsVisible value, so a ring whose own Visibility
-        ' stays Visible is restarted.
-        If Me.Visibility = Windows.Visibility.Visible Then
+        ' The new IsVisible value is read, so a ring hidden by a parent container is stopped
+        ' even while its own Visibility stays Visible.
+        If CBool(e.NewValue) Then
             Me.Start()
         Else
             Me.Stop()
