@@ -11,8 +11,14 @@ Namespace Alrevo.Controls
                 Return GetValue(TextHintProperty)
             End Get
             Set(value As String)
+                Dim oldHint As String = Me.TextHint
                 SetValue(TextHintProperty, value)
-                ' If the box is empty, the new hint is shown right away.
+                ' If the box is empty or shows the old hint, the new hint is shown right away.
+                If Me.Text = oldHint Then
+                    RemoveHandler Me.TextChanged, AddressOf SearchTextBox_TextChanged
+                    Me.Text = ""
+                    AddHandler Me.TextChanged, AddressOf SearchTextBox_TextChanged
+                End If
                 SearchTextBox_LostFocus(Nothing, Nothing)
             End Set
         End Property
