@@ -323,11 +323,13 @@ Public Class Signature
 
         'renders the signature into dvis 
         Dim tmpR As Rect = OuterRec
+        Dim tmpInner As Rect = InnerRec
         ' OuterRec is swapped temporarily because DrawSignature derives InnerRec and the scale
-        ' factors from it. The control's own OuterRec is put back right after.
+        ' factors from it. The control's own OuterRec and InnerRec are put back right after.
         OuterRec = New Rect(BitmapSize)
         DrawSignature(dcon)
         OuterRec = tmpR
+        InnerRec = tmpInner
         dcon.Close()
 
         'renders dvis to BitM
@@ -346,12 +348,15 @@ Public Class Signature
 
     Public Sub SetFromByteArray(ByVal Arr As Byte())
         If Arr.Length > 2 Then
-            ' Arrays of two bytes or fewer are ignored. Only one of the two strings is replaced;
-            ' the other string and the undo stacks keep their contents.
+            ' Arrays of two bytes or fewer are ignored. A high-res array replaces only the high-res
+            ' string; a normal array also drops the high-res string and the undo stacks.
             If Arr(0) = 255 And Arr(1) = 255 Then
                 SignatureStringHighRes = BitConverter.ToString(Arr).Replace("-", "")
             Else
                 SignatureString = BitConverter.ToString(Arr).Replace("-", "")
+                SignatureStringHighRes = ""
+                UndoStack.Clear()
+                UndoStackHighRes.Clear()
             End If
         End If
     End Sub
