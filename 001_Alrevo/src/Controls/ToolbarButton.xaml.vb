@@ -198,7 +198,7 @@ Public Class ToolbarButton
         ' a 16-wide icon gives a label width of 72.
         If Not Double.IsNaN(Me.Width) AndAlso Orientation = Global.System.Windows.Controls.Orientation.Horizontal Then
             lblText.TextWrapping = TextWrapping.Wrap
-            lblText.Width = Me.Width - imgIcon.ActualWidth - 12
+            lblText.Width = Global.System.Math.Max(0, Me.Width - imgIcon.ActualWidth - 12)
         End If
     End Sub
 
@@ -291,7 +291,11 @@ Public Class ToolbarButton
         End If
     End Sub
     Private Sub mnuDropdown_Closed(ByVal sender As Object, ByVal e As Global.System.Windows.RoutedEventArgs) Handles mnuDropdown.Closed
-        SetBackground(br5, br5)
+        If IsChecked = True Then
+            SetBackground(br2, br3)
+        Else
+            SetBackground(br5, br5)
+        End If
         brdBackground.BorderThickness = New Thickness(1)
         UpdateArrow()
         MenuWasOpen = False
