@@ -170,9 +170,15 @@ Public Class UserdefinedPanel
                 If Tools.Web.IsEmail(txtBox.Text) Then
                     System.Diagnostics.Process.Start("mailto:" & txtBox.Text)
                 Else
-                    ' Anything that is not an e-mail address goes to Process.Start as it stands.
+                    ' Anything that is not an e-mail address must form an http, https or ftp address.
                     ' The shell picks the handler.
-                    System.Diagnostics.Process.Start(txtBox.Text)
+                    Dim target As String = txtBox.Text
+                    If target.ToLower().StartsWith("www.") Then target = "http://" & target
+                    If target.ToLower().StartsWith("ftp.") Then target = "ftp://" & target
+                    Dim link As Uri = Nothing
+                    If Uri.TryCreate(target, UriKind.Absolute, link) AndAlso (link.Scheme = Uri.UriSchemeHttp OrElse link.Scheme = Uri.UriSchemeHttps OrElse link.Scheme = Uri.UriSchemeFtp) Then
+                        System.Diagnostics.Process.Start(link.AbsoluteUri)
+                    End If
                 End If
             End If
         End If
