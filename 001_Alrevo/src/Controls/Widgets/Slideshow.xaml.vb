@@ -181,6 +181,12 @@ Partial Public Class Slideshow
     RaiseEvent RemoveWidget(Me)
   End Sub
 
+  ' The widget is unloaded when it is closed and when the main window reloads its widgets.
+  Private Sub Slideshow_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+    StopSlideshow()
+    SlideshowTimer.Dispose()
+  End Sub
+
   Private Sub picImage_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles picImage.MouseLeftButtonUp
     ' An already open viewer is reused instead of opening a second one.
     Dim frmImage As frmImageViewer = Tools.SystemTools.FormIsOpen(GetType(frmImageViewer))
