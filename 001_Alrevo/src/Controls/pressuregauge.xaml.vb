@@ -58,7 +58,8 @@ Namespace Alrevo.Controls
             Else
                 PressureLabel.Content = "BAR"
                 PressureLabel.Value = 150
-                PressureScale.EndValue = 400
+                ' As on the depth gauge, the stored maximum widens the dial and never shrinks it.
+                PressureScale.EndValue = Math.Max(400, m_MaxPresScale)
                 PressureScale.EndAngle = 60
                 PressureScale.MajorIntervalCount = 8
                 PressureScale.Ranges(0).EndValue = New DevExpress.Xpf.Gauges.RangeValue(50)
