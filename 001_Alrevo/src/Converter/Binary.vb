@@ -123,12 +123,11 @@ Public Class Binary
         ' 1 addieren:
         wzkh = xwdh
         ' Two's complement: the inverted bits plus one give the magnitude, so "11111110" becomes
-        ' "00000001", 1 + 1 = 2, result -2. DezToBin keeps only the low 8 bits, so the magnitude
-        ' comes from at most 8 bits.
-        BinaryNumber = DezToBin(BinToDez(wzkh) + 1.0F)
+        ' "00000001", 1 + 1 = 2, result -2. The sum is negated directly, so the magnitude
+        ' comes from all bits of the input.
 
         'Das Ergebnis umkehren.
-        Return -Val("&H" & BinToHex(BinaryNumber))
+        Return -(BinToDez(wzkh) + 1)
     End Function
 
     ''' <summary>
