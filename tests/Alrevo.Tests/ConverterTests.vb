@@ -11,6 +11,7 @@ Public Class ConverterTests
         Assert.Equal("", Format.ToNormalString(DBNull.Value))
         Assert.Equal("13", Format.ToNumericString(12.6))
         Assert.Equal("", Format.ToNumericString("deep"))
+        Assert.Equal(7200.0, Format.ToDBNullOrTimeZone("UTC+2"))
     End Sub
 
     <Fact>

@@ -443,6 +443,7 @@ Public Class Format
             ' printed again as "UTC+02:00". "UTC-03:00" becomes "-03:00" and prints as
             ' "UTC-03:00". Unparsable text returns "".
             Dim s As String = Value.ToString.TrimStart("UTC+".ToCharArray)
+            If Not s.Contains(":") Then s = s & ":00"
             Try
                 s = Format.ToTimeZoneString(TimeSpan.Parse(s).Negate)
             Catch ex As Exception
@@ -451,6 +452,7 @@ Public Class Format
             Return s
         ElseIf Value.ToString.StartsWith("GMT") Then
             Dim s As String = Value.ToString.TrimStart("GMT+".ToCharArray)
+            If Not s.Contains(":") Then s = s & ":00"
             Try
                 s = Format.ToTimeZoneString(TimeSpan.Parse(s).Negate)
             Catch ex As Exception
@@ -479,6 +481,7 @@ Public Class Format
             Return 0
         ElseIf o.StartsWith("UTC") Then
             o = o.TrimStart("UTC+".ToCharArray)
+            If Not o.Contains(":") Then o = o & ":00"
             Try
                 ' The stored seconds keep the sign of the text: "UTC+02:00" gives 7200 and
                 ' "UTC-03:00" gives -10800. Reading these back through ToTimeZoneString yields the
@@ -489,6 +492,7 @@ Public Class Format
             End Try
         ElseIf o.StartsWith("GMT") Then
             o = o.TrimStart("GMT+".ToCharArray)
+            If Not o.Contains(":") Then o = o & ":00"
             Try
                 Return TimeSpan.Parse(o).TotalSeconds
             Catch ex As Exception
