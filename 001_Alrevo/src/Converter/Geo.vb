@@ -93,6 +93,9 @@ Public Class Geo
         Grad = System.Math.Truncate(System.Math.Abs(Coordinate))
         Minuten = System.Math.Truncate((System.Math.Abs(Coordinate) - Grad) * 60)
         Sekunden = ((((System.Math.Abs(Coordinate) - Grad) * 60) - Minuten) * 60)
+        Sekunden = System.Math.Round(Sekunden, 2)
+        If Sekunden >= 60 Then Sekunden -= 60 : Minuten += 1
+        If Minuten >= 60 Then Minuten -= 60 : Grad += 1
 
         ' Degrees and minutes are whole numbers, so only the seconds can carry a decimal
         ' separator. The seconds are rounded to two places and passed through
@@ -135,7 +138,7 @@ Public Class Geo
             ' A plain number with no marks is kept as the degree value, and minutes and seconds
             ' stay 0.
             If IsNumeric(Coordinate) Then
-                GradValue = Coordinate
+                GradValue = Val(Coordinate)
             End If
 
             '1. Das ° Zeichen ermitteln
@@ -236,8 +239,8 @@ Public Class Geo
     End Function
 
     Public Shared Function GetGoogleMapsURL(ByVal Search As String) As String
-        ' Search must not be Nothing. Only spaces are changed here, each one becoming +.
-        Search = Search.Replace(" ", "+")
+        ' The search text is URL-encoded, and each space becomes +.
+        Search = System.Web.HttpUtility.UrlEncode(Search)
         Return "http://maps.google.com/?q=" & Search
     End Function
     ''' <summary>
