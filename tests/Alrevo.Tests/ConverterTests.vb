@@ -47,6 +47,7 @@ Public Class ConverterTests
         Assert.Equal("T&auml;tigkeit &lt;b&gt;", HTML.TextToHTML("Tätigkeit <b>"))
         Assert.Equal("a<br>b", HTML.TextToHTML2("a" & vbCrLf & "b"))
         Assert.Equal("&nbsp;", HTML.TextToHTML2(DBNull.Value))
+        Assert.Equal("it&#39;s &amp;", HTML.TextToHTML2("it's &"))
         Assert.Equal("a" & vbCrLf & "b <c>", HTML.GetPlainText("<p>a<br>b &lt;c&gt;</p>"))
         Assert.True(RTF.IsRTF("{\rtf1 x}"))
         Assert.Equal("a b", RTF.ReplaceLineFeed("a" & vbCrLf & "b"))

@@ -23,7 +23,9 @@ Public Class HTML
     ''' <param name="Value">Text</param>
     ''' <returns>Text in HTML</returns>
     Public Shared Function TextToHTML2(ByVal Value As Object) As String
-        Dim Text As String = TextToHTML(Value)
+        ' The ampersand and the single quote become entities here, so the page shows them as
+        ' typed; TextToHTML itself doubles single quotes for the MySQL export's SQL.
+        Dim Text As String = TextToHTML(Replace(Replace(Format.ToNormalString(Value), "&", "&amp;"), "'", "&#39;"))
 
         Text = Replace(Text, """", "&quot;")
         Text = Replace(Text, "°", "&deg;")
