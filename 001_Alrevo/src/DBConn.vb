@@ -304,7 +304,7 @@ Public Class DBConn
                 End If
             End If
 
-            Return True
+            Return m_DBDataView IsNot Nothing
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error loading data", MessageBoxButton.OK, MessageBoxImage.Error)
             Return False
@@ -574,6 +574,8 @@ Public Class DBConn
                 End Try
             End If
         End If
+
+        Return -1
     End Function
 
     ''' <summary>
@@ -937,7 +939,7 @@ Public Class DBConn
     ''' <returns>True bei Vorhandensein, false bei Fehler oder Nichtvorhandensein</returns>
     ''' <remarks>Es wird immer vom Feld "ID" als Autoincrement-Feld ausgegangen</remarks>
     Public Function IDExists(TableName As String, ID As Long) As Boolean
-        Dim Result As Long = CLng(SQLScalar(String.Format("SELECT Count(ID) AS IDCount FROM {0} HAVING ID={1}", TableName, ID), -1))
+        Dim Result As Long = CLng(SQLScalar(String.Format("SELECT Count(ID) AS IDCount FROM {0} WHERE ID={1}", TableName, ID), -1))
 
         Return (Result > 0)
     End Function
