@@ -162,7 +162,7 @@ Partial Public Class frmLogbook
             ' Splits on single spaces: the first word is the first name and the rest is the last
             ' name, e.g. "A B C" gives "A" and "B C"; a single word gives an empty last name.
             Dim Names() As String = RowText.Split(" ")
-            Dim FirstName As String = Converter.SQL.ToSQLString(Names(0))
+            Dim FirstName As String = Names(0)
             Dim Lastname As String = ""
             If Names.Length > 1 Then
                 For i As Integer = 1 To Names.Length - 1
@@ -170,8 +170,8 @@ Partial Public Class frmLogbook
                 Next
             End If
             'Delete trailing space
-            Lastname = Converter.SQL.ToSQLString(New String(Lastname.TrimEnd(" ").ToCharArray))
-            Query = $"SELECT * FROM Buddy WHERE FirstName='{FirstName}' AND LastName='{Lastname}'"
+            Lastname = New String(Lastname.TrimEnd(" ").ToCharArray)
+            Query = $"SELECT * FROM Buddy WHERE FirstName='{Converter.SQL.ToSQLString(FirstName)}' AND LastName='{Converter.SQL.ToSQLString(Lastname)}'"
             Common.LogDB.LoadData(Query, TableName)
             ' No match: a new row is created with the next free ID and written back through
             ' UpdateData.
