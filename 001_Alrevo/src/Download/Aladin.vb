@@ -414,6 +414,7 @@ Namespace Alrevo.Download
             br = New IO.BinaryReader(fs)
             ' ReadBytes returns at most 2048 bytes.
             ArrDives = br.ReadBytes(2048)
+            ReDim Preserve ArrDives(2047)
 
             br.Close()
             fs.Close()
@@ -533,6 +534,8 @@ Namespace Alrevo.Download
                 RaiseEvent DownloadError(1)
                 If Not m_ReadFromBinary Then StartDownload()
             ElseIf e.Error IsNot Nothing Then
+                RaiseEvent DownloadError(1)
+                If Not m_ReadFromBinary Then StartDownload()
             End If
         End Sub
 
