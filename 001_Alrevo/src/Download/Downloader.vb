@@ -417,7 +417,7 @@ Namespace Alrevo.Download
             MemBuffer = dc_buffer_new(UIntPtr.Zero)
 
             Status = dc_device_dump(m_Device, MemBuffer)
-            If ConfirmSuccess(Status) = False Then Return Status
+            If ConfirmSuccess(Status) = False Then dc_buffer_free(MemBuffer) : Return Status
 
             Dim data As IntPtr = dc_buffer_get_data(MemBuffer)
             Dim size As UIntPtr = dc_buffer_get_size(MemBuffer)

@@ -191,6 +191,7 @@ Public Class Libdivecomputer
     Private SysTime As Long
 
     Private DeviceList As New List(Of LibdivecomputerIO)
+    Private m_OpenIndex As Integer
     ''' <summary>
     ''' Kept as a field because the context holds this log delegate's pointer, and it may call it
     ''' after DLUniversal returns.
@@ -287,6 +288,11 @@ Public Class Libdivecomputer
         End If
     End Function
 
+    Private Function CancelCallback(userdata As IntPtr) As Integer
+        If BWorker.CancellationPending Then Return 1
+        Return 0
+    End Function
+
     Private Sub EventCallback(ByRef device As IntPtr, events As Libdivecomputer.DeviceEvent, data As IntPtr, userdata As IntPtr)
         Dim ProgressPercentage As Integer
         Select Case events
@@ -344,7 +350,7 @@ Public Class Libdivecomputer
         ' Closes the native device before the IO stream. Any exception from either is swallowed.
         Try
             dc_device_close(m_Device)
-            If DeviceList.Count > 0 Then DeviceList(0).CloseDevice()
+            If DeviceList.Count > m_OpenIndex Then DeviceList(m_OpenIndex).CloseDevice()
         Catch ex As Exception
         End Try
     End Sub
@@ -368,6 +374,7 @@ Public Class Libdivecomputer
     Private Function DLUniversal(ByVal Desc As LibdivecomputerDescriptor) As DeviceStatusEnum
         Dim cbDive As New dive_callback(AddressOf UniversalCallback)
         Dim cbDevice As New device_event_callback(AddressOf EventCallback)
+        Dim cbCancel As New device_cancel_callback(AddressOf CancelCallback)
         LogCB = New LibdivecomputerContext.dc_logfunc_t(AddressOf LogCallback)
         Dim EventMask As UInt32 = CType(DeviceEvent.DEVICE_EVENT_CLOCK Or _
         DeviceEvent.DEVICE_EVENT_DEVINFO Or DeviceEvent.DEVICE_EVENT_PROGRESS _
@@ -394,6 +401,7 @@ Public Class Libdivecomputer
             m_Context.LogLevel = LibdivecomputerContext.eLogLevel.DC_LOGLEVEL_NONE
         End If
 
+        m_OpenIndex = 0
         DeviceList = LibdivecomputerIO.GetDevices(m_Context, Desc)
         If DeviceList.Count = 0 Then
             DCResult = DeviceStatusEnum.DC_STATUS_NODEVICE
@@ -408,6 +416,7 @@ Public Class Libdivecomputer
             For count = 0 To (DeviceList.Count - 1)
                 DCResult = DeviceList(count).OpenDevice(Desc.SelectedTransport, IOStream, m_PortName)
                 If DCResult = DeviceStatusEnum.DC_STATUS_SUCCESS Then
+                    m_OpenIndex = count
                     DCResult = dc_device_open(m_Device, m_Context.m_Context, Desc.m_Descriptor, IOStream)
                     Exit For
                 End If
@@ -419,6 +428,8 @@ Public Class Libdivecomputer
         ' Events are enabled only after the device is open, because they need a valid handle.
         DCResult = dc_device_set_events(m_Device, EventMask, cbDevice, Nothing)
         If Not ConfirmSuccess(m_Device, DCResult) Then Return DCResult
+        DCResult = dc_device_set_cancel(m_Device, cbCancel, IntPtr.Zero)
+        If Not ConfirmSuccess(m_Device, DCResult) Then Return DCResult
 
         '========= DEVICE DOWNLOAD HERE ========
         If m_WriteToBinary Then
@@ -426,7 +437,7 @@ Public Class Libdivecomputer
             Dim buf As IntPtr = dc_buffer_new(UIntPtr.Zero)
             BWorker.ReportProgress(0, StatusMessage.DeviceDump)
             DCResult = dc_device_dump(m_Device, buf)
-            If Not ConfirmSuccess(m_Device, DCResult) Then Return DCResult
+            If Not ConfirmSuccess(m_Device, DCResult) Then dc_buffer_free(buf) : Return DCResult
             Dim ptr As IntPtr = dc_buffer_get_data(buf)
             Dim sz As System.UInt32 = CType(dc_buffer_get_size(buf), UInt32)
             Dim s As Integer = CInt(sz)
@@ -444,6 +455,7 @@ Public Class Libdivecomputer
         '========================================
         GC.KeepAlive(cbDive)
         GC.KeepAlive(cbDevice)
+        GC.KeepAlive(cbCancel)
         GC.KeepAlive(LogCB)
         GC.KeepAlive(IOStream)
 
