@@ -1,6 +1,7 @@
 Imports System.Runtime.InteropServices
 Namespace Alrevo.Download
     Public Class LibdivecomputerContext
+        Implements IDisposable
 
 
         ''' <summary>
@@ -8,6 +9,8 @@ Namespace Alrevo.Download
         ''' it to native calls.
         ''' </summary>
         Friend m_Context As IntPtr
+
+        Private m_LogFunc As LibdivecomputerContext.dc_logfunc_t
 
         <DllImport("libdivecomputer-0.dll", CallingConvention:=CallingConvention.Cdecl)>
         Private Shared Function dc_context_new(ByRef context As IntPtr) As Libdivecomputer.DeviceStatusEnum
@@ -99,9 +102,17 @@ Namespace Alrevo.Download
             Set(value As LibdivecomputerContext.dc_logfunc_t)
                 ' Userdata is always IntPtr.Zero, so the callback receives zero as its last
                 ' argument.
+                Me.m_LogFunc = value
                 dc_context_set_logfunc(Me.m_Context, value, IntPtr.Zero)
             End Set
         End Property
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Me.m_Context <> IntPtr.Zero Then
+                dc_context_free(Me.m_Context)
+                Me.m_Context = IntPtr.Zero
+            End If
+        End Sub
 
     End Class
 End Namespace
