@@ -652,6 +652,7 @@ Namespace Alrevo.Download
                 List.Add(New Descriptor(Desc))
                 rc = dc_iterator_next(Iterator, Desc)
             End While
+            dc_iterator_free(Iterator)
             Return List
         End Function
 
@@ -741,6 +742,7 @@ Namespace Alrevo.Download
                 List.Add(DevPtr)
                 Status = dc_iterator_next(Iterator, DevPtr)
             End While
+            dc_iterator_free(Iterator)
 
             Return List
         End Function
@@ -1858,10 +1860,12 @@ Namespace Alrevo.Download
                 While rc = dc_status_t.DC_STATUS_SUCCESS
                     Computer = New Descriptor(Desc)
                     If Computer.Vendor = Manufacturer AndAlso Computer.Product = DeviceName Then
+                        dc_iterator_free(Iterator)
                         Return Computer.Descriptor
                     End If
                     rc = dc_iterator_next(Iterator, Desc)
                 End While
+                dc_iterator_free(Iterator)
                 Return IntPtr.Zero
             End Function
         End Class

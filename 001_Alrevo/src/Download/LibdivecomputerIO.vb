@@ -87,10 +87,11 @@ Public Class LibdivecomputerIO
             '
             ' Add the name to the list.
             '
-            List.Add(New LibdivecomputerIO(Device, Context, Desc.AvailableTransports))
+            List.Add(New LibdivecomputerIO(Device, Context, Desc.SelectedTransport))
 
             rc = dc_iterator_next(Iterator, Device)
         Loop
+        dc_iterator_free(Iterator)
         Return List
     End Function
 
@@ -165,6 +166,7 @@ Public Class LibdivecomputerIO
         m_WriteToLogfile = False
         ' The log builder is created here so LogBLE can be read before any connection attempt.
         m_LogBLE = New System.Text.StringBuilder
+        dw = Stopwatch.StartNew()
         ConnectBLE = New BluetoothLE(Desc.Vendor, Desc.Product)
         ConnectBLE.OwnerForm = OwnerForm
     End Sub
@@ -476,6 +478,9 @@ Public Class LibdivecomputerIO
     End Function
     <DllImport("libdivecomputer-0.dll", CallingConvention:=CallingConvention.Cdecl)>
     Private Shared Function dc_iterator_next(ByVal iterator As IntPtr, ByRef item As IntPtr) As Libdivecomputer.DeviceStatusEnum
+    End Function
+    <DllImport("libdivecomputer-0.dll", CallingConvention:=CallingConvention.Cdecl)>
+    Private Shared Function dc_iterator_free(ByVal iterator As IntPtr) As Libdivecomputer.DeviceStatusEnum
     End Function
     <DllImport("libdivecomputer-0.dll", CallingConvention:=CallingConvention.Cdecl)>
     Private Shared Function dc_iostream_close(iostream As IntPtr) As Libdivecomputer.DeviceStatusEnum
