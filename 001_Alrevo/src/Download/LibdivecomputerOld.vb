@@ -27,6 +27,7 @@ Namespace Alrevo.Download
         ''' </summary>
         Private Function SensusUltraCallback(ByVal data() As Byte, ByVal size As UInteger, ByVal userdata As IntPtr) As Integer
             Dim result As Integer
+            If BWorker.CancellationPending Then Return 0
             ' 2000-01-01 means "no stop date": every block is raised and kept. With a real stop
             ' date the blocks are only collected in m_DataList, and DataBlockReceived is not
             ' raised.
@@ -60,6 +61,7 @@ Namespace Alrevo.Download
             Return result
         End Function
         Private Function UwatecSmartCallback(ByVal data() As Byte, ByVal size As UInteger, ByVal userdata As IntPtr) As Integer
+            If BWorker.CancellationPending Then Return 0
             RaiseEvent DataBlockReceived(data)
             ' The file is opened and closed again for each block.
             If m_WriteToBinary Then WriteBinary(data, FileMode.Append)
@@ -107,8 +109,8 @@ Namespace Alrevo.Download
         End Sub
         Public Sub DownloadSensusUltra(ByVal StopDate As DateTime)
             Dim Device As DeviceTypeEnum = DeviceTypeEnum.DEVICE_TYPE_REEFNET_SENSUSULTRA
-            TimestampDate = StopDate
             If BWorker.IsBusy <> True Then
+                TimestampDate = StopDate
                 ' Start the asynchronous operation.
                 BWorker.RunWorkerAsync(Device)
 
@@ -214,9 +216,9 @@ Namespace Alrevo.Download
             'Handshake with device (low level communication)
             Me.BWorker.ReportProgress(0, StatusMessage.DeviceHandshake)
             m_DeviceType = device_get_type(device)
-            ' Returning before device_close leaves the handle open on failure paths.
+            ' A failed handshake closes the handle before returning.
             res = device_handshake(device, m_Handshake, UBound(m_Handshake))
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
             RaiseEvent HandshakeReceived()
 
             'Downloaden der Datensätze (high level communication)
@@ -229,7 +231,8 @@ Namespace Alrevo.Download
 
             'Device schließen
             Me.BWorker.ReportProgress(100, StatusMessage.DeviceClose)
-            res = device_close(device)
+            Dim closeRes As Integer = device_close(device)
+            If res = DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then res = closeRes
 
             ' The native library keeps the event function pointer after device_set_events returns.
             ' The delegate must stay reachable until device_close. The foreach callback is only
@@ -270,12 +273,12 @@ Namespace Alrevo.Download
             Me.BWorker.ReportProgress(0, StatusMessage.DeviceHandshake)
             m_DeviceType = device_get_type(device)
             res = uwatec_smart_device_handshake(device)
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
 
             'Version ermitteln
             Me.BWorker.ReportProgress(0, StatusMessage.DeviceVersion)
             res = uwatec_smart_device_version(device, m_Handshake, m_Handshake.Length)
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
             'Handshake = Version in Binärdatei übertragen 
             If Me.m_WriteToBinary = True Then WriteBinary(m_Handshake, FileMode.Append)
             RaiseEvent HandshakeReceived()
@@ -308,13 +311,13 @@ Namespace Alrevo.Download
                 If NewTimestamp < 0 Then NewTimestamp = 0
             End If
             res = uwatec_smart_device_set_timestamp(device, NewTimestamp)
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
 
 
             'Downloaden der Datensätze (high level communication)
             Me.BWorker.ReportProgress(0, StatusMessage.DeviceForEach)
             res = device_foreach(device, cancallback, Nothing)
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
 
             'Device schließen
             Me.BWorker.ReportProgress(100, StatusMessage.DeviceClose)
@@ -352,7 +355,8 @@ Namespace Alrevo.Download
             res = device_dump(device, m_Data, UBound(m_Data), Len)
             'Device schließen
             Me.BWorker.ReportProgress(100, StatusMessage.DeviceClose)
-            res = device_close(device)
+            Dim closeRes As Integer = device_close(device)
+            If res = DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then res = closeRes
 
             GC.KeepAlive(EventFunc) 'GarbageCollector can't delete EventFunc
             Return res
@@ -384,11 +388,11 @@ Namespace Alrevo.Download
             res = device_set_events(device, events, EventFunc, Nothing)
             Me.BWorker.ReportProgress(0, StatusMessage.DeviceSetTimestamp)
             res = uwatec_memomouse_device_set_timestamp(device, Stoptime)
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
 
             'Downloaden der Datensätze (high level communication)
             res = device_dump(device, m_Data, UBound(m_Data), Len)
-            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then Return res
+            If res <> DeviceStatusEnum.DEVICE_STATUS_SUCCESS Then device_close(device) : Return res
             ' Trims the buffer to the byte count the dump reported. A count of 0 leaves an empty
             ' array.
             ReDim Preserve m_Data(Len - 1)
@@ -724,6 +728,8 @@ Namespace Alrevo.Download
                         arrReadBytes = r.ReadBytes(BlockSize)
                         RaiseEvent DataBlockReceived(arrReadBytes)
                     Loop
+                Case DeviceTypeEnum.DEVICE_TYPE_UWATEC_MEMOMOUSE
+                    m_Data = r.ReadBytes(CInt(fs.Length))
             End Select
             r.Close()
 
