@@ -1213,6 +1213,8 @@ Namespace Alrevo.Download
                 DepthValue = 0
                 TempValue = 0
                 PresValue1 = 0
+                PresValue2 = 0
+                PresValue3 = 0
                 TankID = 0
                 TankIDList.Clear()
                 RBTValue = 0

@@ -340,6 +340,8 @@ Public Class LibdivecomputerParser
     DepthValue = 0
     TempValue = 0
     PresValue1 = 0
+    PresValue2 = 0
+    PresValue3 = 0
     TankID = 0
     RBTValue = 0
     O2 = 21
