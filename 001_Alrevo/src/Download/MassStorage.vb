@@ -120,6 +120,7 @@ Namespace Alrevo.Download
                     DeviceCollection.Refresh()
                     For Each Dev In DeviceCollection
                         Dev.Connect()
+                        Try
 
                         For Each Obj In Dev.GetContents().Files
                             Dim BaseFolder As PortableDeviceFolder
@@ -144,7 +145,9 @@ Namespace Alrevo.Download
                             End If
                         Next
 
-                        Dev.Disconnect()
+                        Finally
+                            Dev.Disconnect()
+                        End Try
                     Next
 
                     If Filelist.Count > 0 Then
