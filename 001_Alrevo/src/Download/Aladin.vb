@@ -329,7 +329,7 @@ Namespace Alrevo.Download
 
                     'Surface Interval
                     TempTime = GetSurfaceInterval(ArrDives(1540 + counter * 12), ArrDives(1541 + counter * 12))
-                    Dive.Surfint = TempTime.Hours.ToString("00") & ":" & TempTime.Minutes.ToString("00")
+                    Dive.Surfint = CInt(System.Math.Floor(TempTime.TotalHours)).ToString("00") & ":" & TempTime.Minutes.ToString("00")
 
                     'Pressure Display
                     Pressure = ArrDives(1542 + counter * 12)

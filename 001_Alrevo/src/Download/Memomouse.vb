@@ -224,8 +224,8 @@ Public Class Memomouse
                 CurrDive.Divetime += CInt(Hex(ArrDives(ProfileStart + 5)))
                 CurrDive.Depth = Math.Round(Import.AladinShared.GetDepth(ArrDives(ProfileStart + 6), ArrDives(ProfileStart + 7)), 1)
                 Dim Surfint As TimeSpan = Import.AladinShared.GetSurfaceInterval(ArrDives(ProfileStart + 8), ArrDives(ProfileStart + 9))
-                ' TimeSpan.Hours drops whole days, so 25 h 10 min shows as 01:10.
-                CurrDive.Surfint = Surfint.Hours.ToString("00") & ":" & Surfint.Minutes.ToString("00")
+                ' Whole days are counted into the hours, so 25 h 10 min shows as 25:10.
+                CurrDive.Surfint = CInt(Math.Floor(Surfint.TotalHours)).ToString("00") & ":" & Surfint.Minutes.ToString("00")
 
 
                 Pres = ArrDives(ProfileStart + 10)
@@ -269,9 +269,9 @@ Public Class Memomouse
                     m_TimestampList.Add(CType(TimeStamp, UInt32))
                 End If
 
-                ' With the increment below this moves 13 bytes on; the profile bytes after it are
-                ' scanned like any other bytes.
-                ProfileStart += 12
+                ' With the increment below this moves past the 18-byte header and the profile to
+                ' the next record.
+                ProfileStart += 17 + ProfileLength
             End If
             ProfileStart += 1
         Loop
@@ -355,11 +355,14 @@ Public Class Memomouse
         RaiseEvent DownloadStatus(2, 0)
 
         FS = New System.IO.FileStream(m_BinaryInputfile, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-        BR = New System.IO.BinaryReader(FS)
-        ' Reads the whole file at once; CInt limits it to files under 2 GB.
-        ReadDives(BR.ReadBytes(CInt(FS.Length)))
-        BR.Close()
-        FS.Close()
+        Try
+            BR = New System.IO.BinaryReader(FS)
+            ' Reads the whole file at once; CInt limits it to files under 2 GB.
+            ReadDives(BR.ReadBytes(CInt(FS.Length)))
+            BR.Close()
+        Finally
+            FS.Close()
+        End Try
 
         RaiseEvent DownloadComplete()
     End Sub
