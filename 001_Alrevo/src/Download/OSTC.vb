@@ -1448,7 +1448,17 @@ Namespace Alrevo.Download
 					Timer1.Stop()
 					Timer2.Stop()
 					RaiseEvent DownloadStatus(eDownLoadStatus.ParsingData, CInt((DiveblockCount - 1) * 100 / DiveblockCount))
-					ReadHeader()
+					If m_AnalyzeData Then
+						ReadHeader()
+					Else
+						If SerialPort1.IsOpen Then SerialPort1.Close()
+						If m_WriteToBinary AndAlso m_BinaryOutputfile <> "" Then
+							WriteBinary()
+						Else
+							RaiseEvent DownloadStatus(eDownLoadStatus.OK, 100)
+							RaiseEvent DownloadComplete()
+						End If
+					End If
 				End If
 			End If
 		End Sub
@@ -1494,8 +1504,9 @@ Namespace Alrevo.Download
 				Timer3.Stop()
 				' BytesToRead may be zero here; the array is then empty and nothing is appended.
 				Dim sps(SerialPort1.BytesToRead - 1) As Byte
-				SerialPort1.Read(sps, 0, SerialPort1.BytesToRead)
-				ScreenBuffer.Write(sps, 0, sps.Length)
+				Dim n As Integer = SerialPort1.Read(sps, 0, sps.Length)
+				ScreenBuffer.Write(sps, 0, n)
+				If ScreenBuffer.Length > 0 Then Timer1.Stop()
 				If SerialPort1.IsOpen Then SerialPort1.Close()
 				ParseScreenshot()
 			End If
@@ -1519,9 +1530,10 @@ Namespace Alrevo.Download
 				Timer2.Stop()
 				If SerialPort1.IsOpen Then SerialPort1.Close()
 				RaiseEvent DownloadStatus(eDownLoadStatus.ParsingData, CInt((DiveblockCount - 1) * 100 / DiveblockCount))
-				If m_WriteToBinary Then WriteBinary()
 				If m_AnalyzeData Then
 					ReadHeader()
+				ElseIf m_WriteToBinary AndAlso m_BinaryOutputfile <> "" Then
+					WriteBinary()
 				Else
 					RaiseEvent DownloadStatus(eDownLoadStatus.OK, 100)
 					RaiseEvent DownloadComplete()
@@ -1750,8 +1762,11 @@ Namespace Alrevo.Download
 				If m_DiveList.Count > 0 Then
 					' Get the interval between dives
 					Dim TimeDiff = dtTimeStamp.Subtract(m_DiveList(m_DiveList.Count - 1).Divedate)
+					If LogVersion = &H21 AndAlso Not m_UseExitTime Then
+						TimeDiff = TimeDiff.Subtract(TimeSpan.FromMinutes(System.Math.Floor(BitConverter.ToUInt16(ArrDives, j + 47) / 60)))
+					End If
 					' The surface interval runs from the previous dive's end (its start plus its
-					' dive time) to this dive's timestamp. For example, a previous dive at 10:00
+					' dive time) to this dive's start. For example, a previous dive at 10:00
 					' lasting 50 min followed by this one at 12:00 gives 70 min.
 					TimeDiff = TimeDiff.Subtract(TimeSpan.FromMinutes(m_DiveList(m_DiveList.Count - 1).Divetime))
 					' If the defined desat time is less than the interval, it's a repetitive dive.
@@ -2234,7 +2249,7 @@ Namespace Alrevo.Download
 			'ChargeCyclesCompl
 			m_OstcChargeCyclesComplete = BitConverter.ToUInt16(ArrHeader, 58)
 			'TempMin
-			m_OstcTempMin = BitConverter.ToUInt16(ArrHeader, 60) / 10
+			m_OstcTempMin = BitConverter.ToInt16(ArrHeader, 60) / 10
 			'TempMinDate
 			m_OstcTempMinDate = DateSerial(CInt(ArrHeader(64)), CInt(ArrHeader(62)), CInt(ArrHeader(63)))
 			'TempMax
