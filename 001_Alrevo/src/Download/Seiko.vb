@@ -14,7 +14,7 @@ Namespace Alrevo.Download
         Public Event DownloadProgress(ByVal Progress As Integer, ByVal strStatus As String)
         Public Event DownloadComplete()
         ''' <summary>
-        ''' 1 means the downloader exe is missing, 2 means the output file is missing, and 5 means
+        ''' 1 means the downloader exe is missing or could not be started, 2 means the output file is missing, and 5 means
         ''' reading the output file returned False.
         ''' </summary>
         Public Event DownloadError(ByVal ErrNr As Integer)
@@ -313,6 +313,7 @@ Namespace Alrevo.Download
             Next
 
             ' Create a new process, do all with that process 
+            If DLProcess IsNot Nothing Then DLProcess.Dispose()
             DLProcess = New Process()
 
             ' Set all the startup parameters
@@ -332,6 +333,7 @@ Namespace Alrevo.Download
                 DLProcess.Start()
                 DLProcess.BeginOutputReadLine()
             Catch ex As Exception
+                RaiseEvent DownloadError(1)
             End Try
         End Sub
 
