@@ -411,6 +411,7 @@ Public Class Sensus
                 UltraZ = -1
                 AbortDueToDate = False
                 ArrDives.Clear()
+                Array.Clear(ArrHeader, 0, ArrHeader.Length)
 
                 'Create binary file
                 If m_WriteToBinaryBlock And m_WriteToBinaryEnd Then m_WriteToBinaryBlock = False
@@ -439,6 +440,7 @@ Public Class Sensus
                 Catch
                     RaiseEvent DownloadError(4)
                     WriteLogfile("Failed to open serial port", True)
+                    Exit Sub
                 End Try
 
                 TimerVar = 10
@@ -604,8 +606,11 @@ Public Class Sensus
         SetValue(2) = Alrevo.Converter.Binary.HexToDez(Left(HexValue, 2))   'Set value
 
         ' The write sequence runs in SerialPort1_DataReceived, which is only used when
-        ' DownloadEngine is AlreVo.
+        ' DownloadEngine is AlreVo, so that engine is used while the write is started.
+        Dim Engine As DLEngine = m_DownloadEngine
+        m_DownloadEngine = DLEngine.AlreVo
         SensusUltraDownload()  'Start writing value
+        m_DownloadEngine = Engine
     End Sub
 
 #End Region
@@ -669,7 +674,7 @@ Public Class Sensus
                                 Ausgabe(0) = CType(SetType, Byte)
                             ElseIf SenseOK = False And WriteSetting = True And SetValueCounter = 3 Then
                                 ' That header is the device's reply to the completed write. The
-                                ' port is closed without decoding it.
+                                ' port is closed, then the reply is decoded and checked.
                                 WriteSetting = False
                                 Timer1.Stop()
 
@@ -677,6 +682,12 @@ Public Class Sensus
                                 If SerialPort1.IsOpen Then
                                     SerialPort1.Close()
                                 End If
+
+                                For a = 0 To 26  'Store header data
+                                    ArrHeader(a) = TempArr(a)
+                                Next
+                                UltraHeader()
+                                UltraCheckSetting()
 
                                 Exit Sub
                             Else
@@ -711,7 +722,6 @@ Public Class Sensus
 
                         'Check CRC failed
                         SerialPort1.DiscardInBuffer()
-                        SerialPort1.Close()
                         FehlerCount = FehlerCount + 1
                         WriteLogfile("Read Error " & FehlerCount.ToString, True)
 
@@ -1450,6 +1460,13 @@ Public Class Sensus
     Private Sub ReadBinary()
         If m_BinaryInputfile = "" Then Exit Sub
         If File.Exists(m_BinaryInputfile) = False Then Exit Sub
+        'Reset class vars, so a replay is not merged with earlier data
+        StopDownload = False
+        DiveDownloadCounter = 0
+        FehlerCount = 0
+        UltraZ = -1
+        AbortDueToDate = False
+        ArrDives = New ArrayList
         'Reset output to file variable
         If m_WriteToBinaryBlock Then m_WriteToBinaryBlock = False
         ' BinaryInputfile and BinaryOutputfile default to the same path. With these flags left
@@ -1469,6 +1486,7 @@ Public Class Sensus
 
         If Datastart = "BLK" Then
             'Daten blockweise schreiben
+            UltraHeader()
             AnzData = CLng((fs.Length - 38) / 517)
             For a = 1 To AnzData
                 UltraConvertBlock(br.ReadBytes(517))
