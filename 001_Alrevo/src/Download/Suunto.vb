@@ -276,7 +276,7 @@ Namespace Alrevo.Download
             x(0) = " -file=""" & m_XMLFile & """"
 
             'PortName "COM10" --> "\\.\COM10"
-            If CInt(Regex.Matches(m_PortName, "(?:[A-Za-z]*)(\d*)")(0).Groups(1).Value) >= 10 Then
+            If Val(Regex.Matches(m_PortName, "(?:[A-Za-z]*)(\d*)")(0).Groups(1).Value) >= 10 Then
                 ' Port numbers of 10 and above need the device namespace prefix, so "COM10" is
                 ' passed as "\\.\COM10" while "COM3" stays as it is. The number is the digit run
                 ' after the leading letters of the port name.
@@ -602,6 +602,7 @@ Namespace Alrevo.Download
 
                             '   statistics maxdepth
                             Try
+                                Depth = 0
                                 xmlSubNode = xmlNode.SelectSingleNode("statistics")
                                 If m_XMLUnit = SuuntoProperties.UnitTypes.Imperial Then
                                     If Not IsNothing(xmlSubNode.Attributes.Item("maxdepth")) Then
@@ -621,7 +622,7 @@ Namespace Alrevo.Download
                             End Try
 
                             '   statistics divetime
-                            If Not IsNothing(xmlSubNode.Attributes.Item("divetime")) Then
+                            If Not IsNothing(xmlSubNode) AndAlso Not IsNothing(xmlSubNode.Attributes.Item("divetime")) Then
                                 Try
                                     ' The value is parsed as hh:mm:ss, e.g. "00:45:30" gives 45.5
                                     ' minutes. A value that fails to parse leaves 0, which the
