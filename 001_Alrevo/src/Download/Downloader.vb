@@ -470,7 +470,7 @@ Namespace Alrevo.Download
                 DC.DBFile = DBFile
                 If DC.OpenDB() = False Then Exit Sub
 
-                If DevDevice Is Nothing Then Exit Sub
+                If DevDevice Is Nothing Then DC.CloseDB() : Exit Sub
                 Version = GetVersion()
 
                 'Check Sqlite DB and table
@@ -488,7 +488,7 @@ Namespace Alrevo.Download
                                         "{1} BLOB" &
                                         ")", TableName, TableName)
 
-                    If DC.SQLQuery(SQL) = -1 Then Exit Sub
+                    If DC.SQLQuery(SQL) = -1 Then DC.CloseDB() : Exit Sub
                     id = 1
 
                 Else
@@ -553,7 +553,7 @@ Namespace Alrevo.Download
             DC.DBType = DBConn.DBTypes.SQLiteDB
             DC.DBFile = DBFile
             If DC.OpenDB() = False Then Return False
-            If DC.TableExists(TableName) = False Then Return False
+            If DC.TableExists(TableName) = False Then DC.CloseDB() : Return False
 
             SQL = String.Format("SELECT * FROM {0} WHERE Manufacturer='{1}' AND Model='{2}'",
                                 TableName, Replace(Manufacturer, "'", "''"), Replace(Model, "'", "''"))
@@ -583,14 +583,14 @@ Namespace Alrevo.Download
             DC.DBType = DBConn.DBTypes.SQLiteDB
             DC.DBFile = DBFile
             If DC.OpenDB() = False Then Return Nothing
-            If DC.TableExists(TableName) = False Then Return Nothing
+            If DC.TableExists(TableName) = False Then DC.CloseDB() : Return Nothing
 
             'Load data
             SQL = String.Format("SELECT * FROM {0} WHERE Manufacturer='{1}' AND Model='{2}' AND Serial='{3}' ORDER BY DLDate DESC",
                                 TableName, Replace(DevDevice.Manufacturer, "'", "''"), Replace(DevDevice.DeviceName, "'", "''"), DevInfo.Serial)
             DC.LoadData(SQL, TableName)
 
-            If DC.DBTable.Rows.Count = 0 Then Return Nothing
+            If DC.DBTable.Rows.Count = 0 Then DC.CloseDB() : Return Nothing
 
             Dim Data As Byte() = DC.DBTable.Rows(0)(TableName)
             DC.CloseDB()

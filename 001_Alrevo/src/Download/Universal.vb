@@ -537,6 +537,7 @@ Public Class Universal
                 Exit Sub
             End If
             If DevDevice Is Nothing Then
+                dbc.CloseDB()
                 Exit Sub
             End If
 
@@ -547,6 +548,7 @@ Public Class Universal
             If Not dbexists Then
                 sqlquery = "CREATE TABLE Fingerprint(ID INTEGER PRIMARY KEY, DLDate TEXT, Manufacturer TEXT, Model TEXT, Serial TEXT, Version TEXT, Fingerprint BLOB)"
                 If dbc.SQLQuery(sqlquery) = -1 Then
+                    dbc.CloseDB()
                     Exit Sub
                 End If
                 NewID = 1
@@ -615,6 +617,7 @@ Public Class Universal
         sqlquery = String.Format("SELECT * FROM Fingerprint WHERE Manufacturer='{0}' AND Model='{1}' AND Serial='{2}' ORDER BY DLDate DESC", Replace(DevDevice.Manufacturer, "'", "''"), Replace(DevDevice.DeviceName, "'", "''"), DevInfo.Serial)
         dbc.LoadData(sqlquery, "Fingerprint")
         If dbc.DBTable.Rows.Count = 0 Then
+            dbc.CloseDB()
             Return Nothing
         End If
         fingerprint = dbc.DBTable.Rows(0).Item("Fingerprint")
@@ -642,8 +645,10 @@ Public Class Universal
         sqlquery = String.Format("SELECT * FROM Fingerprint WHERE Manufacturer='{0}' AND Model='{1}'", Replace(Manufacturer, "'", "''"), Replace(Model, "'", "''"))
         dbc.LoadData(sqlquery, "Fingerprint")
         If dbc.DBTable.Rows.Count > 0 Then
+            dbc.CloseDB()
             Return True
         End If
+        dbc.CloseDB()
         Return False
     End Function
 
@@ -1141,8 +1146,8 @@ Public Class Universal
                     End If
                 Case Else
                     ' Any model not listed ends parsing of every remaining block, and the close
-                    ' below is skipped. Dives already inserted are kept.
-                    Exit Sub
+                    ' below still runs. Dives already inserted are kept.
+                    Exit For
             End Select
 
             If nowdive IsNot Nothing Then
