@@ -73,8 +73,8 @@ Namespace Alrevo.Export
       End If
       ' N2 is whatever O2 and He leave, e.g. O2 32 and He 0 give N2 68. An O2 of 0 has already
       ' become 21.
-      sOpt = sOpt & o2 & ";" & n2 & ";" & he & ";"
-      sOpt = sOpt & ToNumericDbl(DBRow("MinPPO2")) & ";" & ToNumericDbl(DBRow("MaxPPO2")) & ";"
+      sOpt = sOpt & CommaToPeriod(o2) & ";" & CommaToPeriod(n2) & ";" & CommaToPeriod(he) & ";"
+      sOpt = sOpt & CommaToPeriod(ToNumericDbl(DBRow("MinPPO2"))) & ";" & CommaToPeriod(ToNumericDbl(DBRow("MaxPPO2"))) & ";"
       ' The UUID and Updated fields below each add a separator even when null, so every dive has
       ' the same number of fields.
       sOpt = sOpt & ";"
@@ -136,6 +136,7 @@ Namespace Alrevo.Export
 
       ' False overwrites any existing file. Encoding.UTF8 writes a byte-order mark.
       Dim sw As New System.IO.StreamWriter(m_ExportFile, False, System.Text.Encoding.UTF8)
+      Try
       P = 0
       Dim DiveCounter As Integer = 0
       For Each row As DataRow In m_DiveTable.Rows
@@ -191,7 +192,9 @@ Namespace Alrevo.Export
         ' The percentage counts deleted rows too, e.g. row 3 of 12 gives 25.
         RaiseEvent ExportProgress(CInt((P / m_DiveTable.Rows.Count) * 100), Common.lngDLL.LoadText(12036) & " " & P.ToString & "/" & m_DiveTable.Rows.Count.ToString)
       Next
-      sw.Close()
+      Finally
+        sw.Close()
+      End Try
       ' This is raised even when the ten-dive limit ends the loop early.
       RaiseEvent ExportComplete()
     End Sub
