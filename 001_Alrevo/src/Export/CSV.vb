@@ -91,7 +91,7 @@ Public Class CSV
     End Sub
 
     Public Overrides Sub Export()
-        Dim sw As IO.StreamWriter
+        Dim sw As IO.StreamWriter = Nothing
         Dim ColString As String
         Dim ColSep As String
         Dim SB As New System.Text.StringBuilder
@@ -153,6 +153,7 @@ Public Class CSV
 
         Catch ex As Exception
             ' ExportComplete and OpenFile still run after an error.
+            If sw IsNot Nothing Then sw.Dispose()
             RaiseEvent ExportError(ex.Message)
 
         End Try
