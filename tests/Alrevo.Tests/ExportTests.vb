@@ -86,6 +86,20 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub DanReportsAFileItCannotWrite()
+        Dim Exp As New Export.DAN With {.ExportFile = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"), "Log.zxu")}
+        Dim Done As New ManualResetEventSlim
+        Dim ErrorText As String = Nothing
+        AddHandler Exp.ExportComplete, Sub() Done.Set()
+        AddHandler Exp.ExportError, Sub(Message)
+                                        ErrorText = Message
+                                        Done.Set()
+                                    End Sub
+        RunExport(Exp, Done)
+        Assert.NotNull(ErrorText)
+    End Sub
+
+    <Fact>
     Public Sub UdcfWritesPlaceDateAndSamples()
         Dim Exp As New Export.UDCF With {.ExportFile = TempFile(".udcf")}
         Dim Done As New ManualResetEventSlim

@@ -43,6 +43,14 @@ Public Class ImportTests
         AssertDive(Dives, New Date(2021, 6, 5), 5.0, 3)
     End Sub
 
+    ''' <summary>Each dive of a file takes the site and memo of the ZAR block before its ZDH.</summary>
+    <Fact>
+    Public Sub DanGivesEachDiveTheZarBlockBeforeIt()
+        Dim Dives = Run(New DAN, "DANTwoDives.zxu")
+        Assert.Equal({"Reef", "Wreck"}, Dives.Select(Function(Dive) Dive.Place))
+        Assert.Equal({"First", "Second"}, Dives.Select(Function(Dive) Dive.Comments))
+    End Sub
+
     <Fact>
     Public Sub UddfReadsDiveInSIUnits()
         Dim Dives = Run(New UDDF, "UDDF.uddf", False)

@@ -135,6 +135,7 @@ Public Class DAN
 
         ' Encoding.Default is the system ANSI code page, not UTF-8 as in the CSV export.
         sw = New IO.StreamWriter(m_ExportFile, False, System.Text.Encoding.Default)
+        Try
 
         ' Starts at -1 so the first dive gets 0; ZDH and ZDT write DiveZ + 1, giving 1, 2, 3.
         DiveZ = -1
@@ -162,7 +163,9 @@ Public Class DAN
             End If
         Next
 
-        sw.Close()
+        Finally
+            sw.Close()
+        End Try
 
     End Sub
 
@@ -178,6 +181,10 @@ Public Class DAN
     End Sub
 
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            RaiseEvent ExportError(e.Error.Message)
+            Return
+        End If
         RaiseEvent ExportComplete()
         OpenFile()
     End Sub
