@@ -122,6 +122,10 @@ Public Class UDDF
     End Sub
 
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            RaiseEvent ExportError(e.Error.Message)
+            Exit Sub
+        End If
         ' This is also raised when DoWork left early because no export file was set.
         RaiseEvent ExportComplete()
         Call OpenFile()
@@ -460,6 +464,7 @@ Public Class UDDF
                     ' Empties the group so the next saved file holds only the next dive. Generator
                     ' and gas definitions stay in the document.
                     RepetitiongroupElement.RemoveAll()
+                    RepetitiongroupElement.SetAttribute("id", "1")
                 End If
             End If
             ' p is reused here as the 1-based row counter for progress.
@@ -562,7 +567,7 @@ Public Class UDDF
 
 
                 currentSite = New UDDF32.siteType
-                currentSite.id = "site" & New Random().Next
+                currentSite.id = "site" & Guid.NewGuid.ToString("N")
                 currentSite.name = Converter.Format.ToNormalString(l_row.Item("Place"))
                 currentSite.geography = New UDDF32.geographyType() With {.address = New UDDF32.addressType() With {.country = Converter.Format.ToNormalString(l_row.Item("Country")), .city = Converter.Format.ToNormalString(l_row.Item("City"))}}
 

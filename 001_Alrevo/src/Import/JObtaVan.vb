@@ -123,6 +123,7 @@ Public Class JObtaVan
         End If
         'fill list of Divesites
         JDiveSites.Clear()
+        Dim KeyRandom As New Random
         n_Fss = xmlDoc.SelectNodes("JObtaVan/Masterdata/DiveSites/DiveSite")
         For Each n_Fs In n_Fss
             SiteTemp = New JDivesite
@@ -133,7 +134,7 @@ Public Class JObtaVan
             ' A repeated privateId is stored under a random key, so Add does not throw. Dives with
             ' that id still resolve to the first site stored.
             If JDiveSites.ContainsKey(i_Profilename) Then
-                i_Profilename = New Random().Next
+                i_Profilename = KeyRandom.Next
             End If
             JDiveSites.Add(i_Profilename, SiteTemp)
         Next
