@@ -208,7 +208,7 @@ Namespace Alrevo.Export
                     el7 = doc.CreateElement("coordinates")
                     ' KML expects longitude, latitude, altitude in that order, so z (longitude)
                     ' comes before x (latitude).
-                    el7.InnerText = z & "," & x & "," & ViewAltitude.ToString
+                    el7.InnerText = z & "," & x & "," & NumberToXMLString(ViewAltitude)
                     el5.AppendChild(el7)
 
                     CurrentStep += 1
@@ -234,6 +234,10 @@ Namespace Alrevo.Export
         End Sub
 
         Private Sub BWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+            If e.Error IsNot Nothing Then
+                RaiseEvent ExportError(e.Error.Message)
+                Exit Sub
+            End If
             RaiseEvent ExportComplete()
             Me.OpenFile()
         End Sub
