@@ -108,6 +108,7 @@ Public Class HTML
         Dim Alternate As Boolean = False
 
         Str = New IO.StreamWriter(m_ExportFile, False, System.Text.Encoding.UTF8)
+        Try
         CounterProgress = 0
 
         '-----Kopfdaten-----
@@ -220,7 +221,9 @@ Public Class HTML
         Str.WriteLine("</body>")
         Str.WriteLine("</html>")
 
-        Str.Close()
+        Finally
+            Str.Close()
+        End Try
     End Sub
 
     Private Sub BWorker_ProgressChanged(sender As Object, e As ComponentModel.ProgressChangedEventArgs) Handles BWorker.ProgressChanged
@@ -231,9 +234,13 @@ Public Class HTML
     End Sub
 
     ''' <summary>
-    ''' This runs after DoWork has ended and always opens the exported file.
+    ''' This runs after DoWork has ended and opens the exported file unless the export failed.
     ''' </summary>
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            RaiseEvent ExportError(e.Error.Message)
+            Return
+        End If
         RaiseEvent ExportComplete()
         Me.OpenFile()
     End Sub
