@@ -75,7 +75,7 @@ Public Class UDCF : Inherits ExportBase
 
         ' NumDives is the denominator of the progress percentage only. The loop itself runs over
         ' Rows.Count.
-        NumDives = m_DiveTable.Select().Length
+        NumDives = m_DiveTable.Rows.Count
 
         '-------- XML File output
         If m_ExportFile <> "" Then
@@ -123,9 +123,8 @@ Public Class UDCF : Inherits ExportBase
             End If
 
             xmlelement2 = xmlDoc.CreateElement("TOTALDIVES")
-            ' This counts every row, including deleted ones and dives skipped for lacking a
-            ' profile, so it can be larger than the number of DIVE elements.
-            xmlelement2.InnerText = m_DiveTable.Rows.Count.ToString
+            ' Set after the loop to the number of DIVE elements written.
+            xmlelement2.InnerText = "0"
             xmlelement1.AppendChild(xmlelement2)
 
 
@@ -363,12 +362,12 @@ Public Class UDCF : Inherits ExportBase
 
                     End If
                 End If
-                ' NumDives counts through Select(), which skips deleted rows, while i walks every
-                ' row, so the percentage can pass 100. For example, 10 rows with 2 deleted give
-                ' NumDives 8, and the last report is 10/8*100 = 125. CInt rounds halves to even,
-                ' so 1/8*100 = 12.5 reports 12.
+                ' NumDives counts every row, deleted ones included, just as i walks every row,
+                ' so the percentage ends at 100. CInt rounds halves to even, so 1/8*100 = 12.5
+                ' reports 12.
                 BWorker.ReportProgress(CInt((i + 1) / NumDives * 100), Common.lngDLL.LoadText(12036) & " " & (i + 1).ToString & "/" & NumDives.ToString)
             Next i
+            xmlroot.Item("ADDINFO").Item("TOTALDIVES").InnerText = xmlelement7.ChildNodes.Count.ToString
             ' The document is saved only once, after all dives, so a failure inside the loop
             ' leaves no partial file behind.
             xmlDoc.Save(m_ExportFile)
@@ -382,8 +381,7 @@ Public Class UDCF : Inherits ExportBase
     ''' listeners run there rather than on the worker thread.
     ''' </summary>
     Private Sub BWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles BWorker.ProgressChanged
-        ' Drops the reports above 100 that come from deleted rows being counted in the loop but
-        ' not in NumDives.
+        ' Drops any report above 100.
         If e.ProgressPercentage <= 100 Then
             RaiseEvent ExportProgress(e.ProgressPercentage, e.UserState.ToString)
         End If
@@ -393,6 +391,10 @@ Public Class UDCF : Inherits ExportBase
     ''' Runs after DoWork ends, including when no export file was set and nothing was written.
     ''' </summary>
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            RaiseEvent ExportError(e.Error.Message)
+            Return
+        End If
         RaiseEvent ExportComplete()
         OpenFile()
     End Sub
