@@ -365,10 +365,10 @@ Namespace Alrevo.Export
 
                     End Try
                 ElseIf Me.Compression = eCompression.Zip Then
-                    Dim Zip As New ZipFile(Path.ChangeExtension(ExportFile, "zip"))
-
-                    Zip.AddFile(ExportFile, "")
-                    Zip.Save()
+                    Using Zip As New ZipFile(Path.ChangeExtension(ExportFile, "zip"))
+                        Zip.AddFile(ExportFile, "")
+                        Zip.Save()
+                    End Using
 
                     Try
                         System.IO.File.Delete(ExportFile)
@@ -386,6 +386,10 @@ Namespace Alrevo.Export
         End Sub
 
         Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+            If e.Error IsNot Nothing Then
+                RaiseEvent ExportError(e.Error.Message)
+                Return
+            End If
             RaiseEvent ExportComplete()
         End Sub
 

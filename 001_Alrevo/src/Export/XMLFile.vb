@@ -130,7 +130,7 @@ Public Class XMLFile
 
         Dim profile As New ProfileBuilder
 
-        Count = m_DiveTable.Select.Length
+        Count = m_DiveTable.Rows.Count
 
         ' With an empty path nothing is written, but RunWorkerCompleted still raises
         ' ExportComplete and calls OpenFile.
@@ -518,9 +518,7 @@ Public Class XMLFile
                 End If
 
                 Current = i + 1
-                ' Count comes from Select(), which leaves out deleted rows, while Current follows
-                ' every row index including deleted ones. With 10 rows of which 2 are deleted,
-                ' Count is 8 and the last report is 10/8, which is 125 %.
+                ' Count and Current both include deleted rows, so the last report is 100 %.
                 BWorker.ReportProgress(CInt(Current / Count * 100), Common.lngDLL.LoadText(12036) & " " & Current.ToString & "/" & Count.ToString)
             Next
 
@@ -539,10 +537,11 @@ Public Class XMLFile
                 End Try
             ElseIf m_Compression = eCompression.Zip Then
                 ' "log.xml" becomes "log.zip".
-                Dim z As New Ionic.Zip.ZipFile(IO.Path.ChangeExtension(m_ExportFile, "zip"))
-                ' An empty directory path puts the file at the root of the archive.
-                z.AddFile(m_ExportFile, "")
-                z.Save()
+                Using z As New Ionic.Zip.ZipFile(IO.Path.ChangeExtension(m_ExportFile, "zip"))
+                    ' An empty directory path puts the file at the root of the archive.
+                    z.AddFile(m_ExportFile, "")
+                    z.Save()
+                End Using
                 Try
                     IO.File.Delete(m_ExportFile)
                 Catch ex As Exception
@@ -556,16 +555,19 @@ Public Class XMLFile
     ''' of ExportProgress may touch the UI.
     ''' </summary>
     Private Sub BWorker_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles BWorker.ProgressChanged
-        ' Percentages above 100 are dropped here; they occur when deleted rows precede the end of
-        ' the table.
+        ' Percentages above 100 are dropped here.
         If e.ProgressPercentage <= 100 Then
             RaiseEvent ExportProgress(e.ProgressPercentage, e.UserState.ToString)
         End If
     End Sub
     ''' <summary>
-    ''' This is raised whether DoWork finished normally or threw; e.Error is not examined here.
+    ''' This is raised whether DoWork finished normally or threw; an error raises ExportError.
     ''' </summary>
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            RaiseEvent ExportError(e.Error.Message)
+            Return
+        End If
         RaiseEvent ExportComplete()
         OpenFile()
     End Sub
