@@ -8,6 +8,8 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 #Region " Globals "
+    Private Label9Base As String
+    Private Label15Base As String
 
 
 #End Region
@@ -382,11 +384,13 @@ Partial Public Class Form1
             Label6.Text = .LoadText(1504)
             Label7.Text = .LoadText(1505)
             Label8.Text = .LoadText(1506)
-            ' "TG" is replaced in the label's current text, so a later call finds no "TG" and
-            ' keeps the earlier language for Label9 and Label15.
-            Label9.Text = Replace(Label9.Text, "TG", .LoadText(1509))
+            ' "TG" is replaced in the label's designer text, kept from the first call, so each
+            ' call shows the current language for Label9 and Label15.
+            If Label9Base Is Nothing Then Label9Base = Label9.Text
+            If Label15Base Is Nothing Then Label15Base = Label15.Text
+            Label9.Text = Replace(Label9Base, "TG", .LoadText(1509))
             Label10.Text = .LoadText(1510)
-            Label15.Text = Replace(Label15.Text, "TG", .LoadText(1509))
+            Label15.Text = Replace(Label15Base, "TG", .LoadText(1509))
             ButtonStats1.Text = .LoadText(1508)
             ButtonStats2.Text = .LoadText(1007)
             ' The water and entry texts are reused from the detail lists, so a colon is appended
@@ -419,7 +423,7 @@ Partial Public Class Form1
             ComboOptions2.Items.Add(.LoadText(1705)) 'aktuell
             ComboOptions2.Items.Add(.LoadText(1706)) 'historisch
             ButtonOptions1.Text = .LoadText(1010)
-            ButtonOptions2.Text = .LoadText(1008)
+            ButtonOptions2.Text = .LoadText(1007)
             chkOptions1.Text = .LoadText(1707)
             chkOptions2.Text = .LoadText(1708)
 

@@ -10,6 +10,9 @@ Namespace Obtavan
 Partial Public Class Form1
     Inherits Form
 
+    Private Label9Base As String
+    Private Label15Base As String
+
     Public Shared Sub Main()
 
         ' The splash runs its own message loop on a second thread, so it is shown while the Form1
@@ -445,14 +448,15 @@ Partial Public Class Form1
             Label8.Text = .LoadText(1506)
 
             'Tiefenbereich
-            Label9.Text = Replace(Label9.Text, "TG", .LoadText(1509))
+            ' "TG" is replaced in the designer text, kept from the first call, so each call shows
+            ' the current language for Label9 and Label15.
+            If Label9Base Is Nothing Then Label9Base = Label9.Text
+            If Label15Base Is Nothing Then Label15Base = Label15.Text
+            Label9.Text = Replace(Label9Base, "TG", .LoadText(1509))
 
             'Entried an einem Tauchplatz
             Label10.Text = .LoadText(1510)
-            ' This replaces the "TG" placeholder in the designer text, so it only takes effect the
-            ' first time. On a second call the placeholder is already gone and the earlier
-            ' language stays.
-            Label15.Text = Replace(Label15.Text, "TG", .LoadText(1509))
+            Label15.Text = Replace(Label15Base, "TG", .LoadText(1509))
 
             '"Weiter"
             ButtonStats1.Text = .LoadText(1508)
