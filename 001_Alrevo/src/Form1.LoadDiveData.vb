@@ -106,7 +106,7 @@ Partial Public Class Form1
 
         Dim comment As String = NullCheck(MyDataRow("Comments"), FTyp.Text)
         ' Bare line feeds become CR/LF so the Windows TextBox shows the stored line breaks.
-        comment = comment.Replace(ChrW(10), ChrW(13) & ChrW(10))
+        comment = comment.Replace(ChrW(13) & ChrW(10), ChrW(10)).Replace(ChrW(10), ChrW(13) & ChrW(10))
         Comments.Text = comment
 
         Cursor.Current = Cursors.Default
