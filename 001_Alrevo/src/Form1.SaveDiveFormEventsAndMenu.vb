@@ -47,7 +47,7 @@ Partial Public Class Form1
         End If
 
         'edit Row with data
-        r("ID") = LogDB.GetNextAutoInc("ID", "Logbook")
+        If AddNew = True Then r("ID") = LogDB.GetNextAutoInc("ID", "Logbook")
         r("Number") = DetView1.Items.Item("Number").Value
         If IsDate(DetView1.Items.Item("Divedate").Value) Then
             ' The date is stored as yyyy-MM-dd text, so the strings sort chronologically. If the
@@ -513,7 +513,12 @@ Partial Public Class Form1
                 ' then becomes the current logbook and is stored for the next start.
                 LogDB.CloseDB()
 
-                File.Copy(LogFile, SaveFileDialog1.FileName, True)
+                Try
+                    File.Copy(LogFile, SaveFileDialog1.FileName, True)
+                Catch
+                    LogDB.OpenDB()
+                    Throw
+                End Try
                 LogFile = SaveFileDialog1.FileName
                 LogDB.DBFile = LogFile
                 Reg.LogFile = LogFile
@@ -529,6 +534,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub MenuItem11_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuItem11.Click
+        If AdvList1.ActiveRowIndex = -1 Then Exit Sub
         ' Deletion happens only after the user confirms. The list is then reloaded with no row
         ' selected.
         If MessageBox.Show(lngDLL.LoadText(1036), Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
