@@ -22,10 +22,10 @@ Partial Public Class Form1
             ' The lists are filled only once, so repeat clicks do not add duplicates. Oxygen
             ' values run 1.2 to 1.7 in Single steps of 0.1, and percentages run 30 to 40 (11
             ' entries).
-            Dim I As Single = 1.2
-            While I <= 1.7F
-                txtNitrox1.Items.Add(I)
-                I = I + 0.1F
+            Dim I As Integer = 12
+            While I <= 17
+                txtNitrox1.Items.Add(CSng(I / 10))
+                I = I + 1
             End While
         End If
 
