@@ -139,6 +139,7 @@ Public Class APD
     Dim LastLoc As Boolean = False
     Dim HasDate As Boolean = False
 
+    Try
     profile.Clear()
 
     strRead = DiveReader.ReadLine()
@@ -332,7 +333,9 @@ Public Class APD
       strRead = DiveReader.ReadLine()
     End While
 
+    Finally
     DiveReader.Close()
+    End Try
   End Sub
 
   ''' <summary>
@@ -349,6 +352,7 @@ Public Class APD
     Dim Encoder As System.Text.Encoding = New ASCIIEncoding
     Dim strByte As String
 
+    Try
     TempDive.Divedate = GetDateFromFilename(FileName).ToShortDateString
     TempDive.Entrytime = Format.ToEntrytime(GetDateFromFilename(FileName))
     TempDive.Computer = "APD"
@@ -541,8 +545,10 @@ Public Class APD
       Binary.InvertBytes(DiveReaderBR.ReadBytes(4))
     End If
 
+    Finally
     DiveReaderBR.Close()
     DiveReaderFS.Close()
+    End Try
   End Sub
 
   ''' <summary>
