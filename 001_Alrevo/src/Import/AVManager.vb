@@ -153,6 +153,7 @@ Public Class AVManager
                     TempDepth = 0
                     NDL = 0
                     LastTankID = 0
+                    Tank1Pres = 0
                     Diluent = False
                     SetpointHigh = False
                     SetpointLo = False
