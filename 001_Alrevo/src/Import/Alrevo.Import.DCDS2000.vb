@@ -117,6 +117,7 @@ Namespace Alrevo.Import
                 ' and other versions.
                 If DBVersion <> "1.1" Then
                     RaiseEvent ImportError(lngDLL.LoadText(16431) & vbNewLine & vbNewLine & lngDLL.LoadText(16432) & DBVersion)
+                    DBLocal.CloseDB()
                     Exit Sub
                 End If
 
