@@ -218,7 +218,7 @@ Public Class AladinShared
         Dim DepthWithFlags As Int64
         Dim DiveHeaderSize As Integer
         Dim Warnings As New Logbook.ProfileBuilder.WarningFlags
-        Dim NewProfile As Boolean = False
+        Dim NewProfile As Boolean = (StartIndex = 0) AndAlso (ProfileData(0) = 255)
 
         TmpProfile.Interval = 20
 
@@ -267,12 +267,11 @@ Public Class AladinShared
                         Depth = (DepthWithFlags And &HFFC0L) / 410
                         ByteString = Converter.Binary.DezToBin(DepthWithFlags And &H3FL)
 
-                        ' Append1 gets the flags decoded from the previous sample, because
-                        ' Warnings is only replaced below.
-                        TmpProfile.Append1(Depth, Warnings)
-
                         ' Mid positions 8 down to 4 are passed to WarningFlags in that order.
                         Warnings = New Logbook.ProfileBuilder.WarningFlags(Mid(ByteString, 8, 1), Mid(ByteString, 7, 1), Mid(ByteString, 6, 1), Mid(ByteString, 5, 1), Mid(ByteString, 4, 1))
+
+                        ' Append1 gets the flags decoded from this sample.
+                        TmpProfile.Append1(Depth, Warnings)
 
                         If Mid(ByteString, 8, 1) Then
                             TmpProfile.DecoDive = True
