@@ -145,6 +145,7 @@ Namespace Alrevo.Import
                     m_DBVersion = New Version(LogDB.SQLScalar("SELECT First(DBVersion) AS Ver FROM DBInfo", -1))
                 Else
                     RaiseEvent ImportError(lngDLL.LoadText(18704, m_ImportFile))
+                    ImportDB.CloseDB()
                     Exit Sub
                 End If
             Catch Ex As OleDbException
@@ -214,6 +215,7 @@ Namespace Alrevo.Import
                     m_DBVersion = New Version(LogDB.SQLScalar("SELECT First(DBVersion) AS Ver FROM DBInfo", -1))
                 Else
                     RaiseEvent ImportError(lngDLL.LoadText(18704, m_ImportFile))
+                    ImportDB.CloseDB()
                     Exit Sub
                 End If
 
@@ -226,6 +228,7 @@ Namespace Alrevo.Import
                 Exit Sub
             End Try
 
+            Try
             ' Counts the tables that have at least one selected row; this is the table total in
             ' every progress report.
             LogCount = 0
@@ -329,7 +332,9 @@ Namespace Alrevo.Import
                 End If
             Next TableName
 
-            ImportDB.CloseDB()
+            Finally
+                ImportDB.CloseDB()
+            End Try
         End Sub
 
         ''' <summary>
@@ -347,6 +352,9 @@ Namespace Alrevo.Import
         ''' </summary>
         Private Sub BWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) _
             Handles BWorker.RunWorkerCompleted
+            If e.Error IsNot Nothing Then
+                RaiseEvent ImportError("Error: " & e.Error.Message)
+            End If
             RaiseEvent ImportComplete()
         End Sub
 
