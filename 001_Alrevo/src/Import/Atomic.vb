@@ -105,6 +105,7 @@ Public Class Atomic
 
         ' Reuses the query CreatePreview last built, so CreatePreview must run first. Row order
         ' then matches the preview list, which the selection indexes depend on.
+        Try
         db.LoadData(SQLstr, "Logbook")
         tbl = db.DBTable
 
@@ -272,7 +273,9 @@ Public Class Atomic
             DiveNr += 1
         Next
 
+        Finally
         db.CloseDB()
+        End Try
     End Sub
 
 End Class
