@@ -145,6 +145,7 @@ Public Class BFT
                 ' A byte order mark selects the encoding; without one the system default code page
                 ' is used.
                 ImportReader = New StreamReader(m_ImportFiles(Nr), System.Text.Encoding.Default, True)
+                Try
 
                 NewDiveId = GetLastDiveNumber() + 1
                 CurDive.Number = NewDiveId
@@ -301,7 +302,9 @@ Public Class BFT
                 FileLine = ImportReader.ReadLine
                 Field = Split(FileLine, ":" & vbTab)
                 CurDive.Watertemp = Format.ToComma(Field(1))
+                Finally
                 ImportReader.Close()
+                End Try
 
                 If m_AddToList Then m_DiveList.Add(CurDive)
                 If m_AddToTable Then
