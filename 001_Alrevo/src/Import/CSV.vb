@@ -20,8 +20,6 @@ Public Class CSV
 
     Public Sub New(ByVal pCSVFile As String)
         Me.m_CSVFile = pCSVFile
-        ' Encoding.Default is the system code page, not UTF-8.
-        Me.sReader = New IO.StreamReader(Me.m_CSVFile, System.Text.Encoding.Default)
     End Sub
 
     ''' <summary>
@@ -163,11 +161,14 @@ Public Class CSV
         Dim ArrSplitString() As String
         Dim iLauf As Integer = 0
 
+        ' Encoding.Default is the system code page, not UTF-8.
+        If Me.sReader Is Nothing Then Me.sReader = New IO.StreamReader(Me.m_CSVFile, System.Text.Encoding.Default)
+
         Do While Not sReader.EndOfStream
             LineString = sReader.ReadLine
             ' Blank lines are skipped and take no row.
             If LineString.Trim <> "" Then
-                If ColumnCount = 0 Then
+                If ColumnCount = 0 AndAlso iLauf = 0 Then
                     ColumnCount = CountCharF(LineString, Seperator)
                     ReDim ArrCSV(ColumnCount, 0)
                 End If
