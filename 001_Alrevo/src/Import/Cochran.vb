@@ -146,6 +146,7 @@ Public Class Cochran
         Dim Curpos As Integer
         Dim fs As New FileStream(m_ImportFile, FileMode.Open, FileAccess.Read)
         Dim reader As New BinaryReader(fs, System.Text.Encoding.Default)
+        Try
 
         'The first 65534*4 Bytes of data seem not be to be encrypted, get count of divetimes
         Dim PosArr(65533) As Integer
@@ -202,9 +203,11 @@ Public Class Cochran
         Else
             RaiseEvent ImportError("Unknown logbook format (0x46 not found): " & Hex(Curpos))
         End If
+        Finally
         reader.Close()
         fs.Close()
         fs.Dispose()
+        End Try
     End Sub
 
 
@@ -358,7 +361,7 @@ Public Class Cochran
             If ParseProfiles Then
                 If m_PreviewListSel.Contains(m_PreviewList.Count) OrElse m_ImportAll Then
                     CurCount += 1
-                    RaiseEvent ImportProgress(TempDive.Number, AsNr + CurCount, CurCount, PreviewListSel.Count)
+                    RaiseEvent ImportProgress(TempDive.Number, AsNr + CurCount, CurCount, Count)
                 End If
             End If
         End If
@@ -520,7 +523,7 @@ Public Class Cochran
         End If
 
         CurCount += 1
-        RaiseEvent ImportProgress(TempDive.Number, AsNr + CurCount, CurCount, PreviewListSel.Count)
+        RaiseEvent ImportProgress(TempDive.Number, AsNr + CurCount, CurCount, Count)
     End Sub
 
 
@@ -536,9 +539,9 @@ Public Class Cochran
                 AlarmDeco = False
             Case &HAD 'Deeper Stop
                 ' StopDepth moves in steps of 10 and is not lowered below 0.
-                If StopDepth >= 10 Then StopDepth -= 10
-            Case &HAB 'Shallower Stop
                 StopDepth += 10
+            Case &HAB 'Shallower Stop
+                If StopDepth >= 10 Then StopDepth -= 10
             Case &HC1 'Ascent Alarm Start
                 AlarmAsc = True
             Case &HCD 'Selected Gas 2
