@@ -130,6 +130,7 @@ Namespace Alrevo.Import
                 RaiseEvent ImportError("Error opening Cressi UCI database!")
                 Exit Sub
             End If
+            Try
 
             ' Condition names are read from the column named after the selected UI language. If
             ' that column is absent, the English column is used.
@@ -209,13 +210,13 @@ Namespace Alrevo.Import
                         ' unused. For example, "32;50;0" gives O2 32 and one tank with 50.
                         MxStr = Format.ToNormalString(myrecord("MixPercOssigenoSerialize")).Split(";")
                         dive.O2 = CDbl(MxStr(0))
-                        If MxStr(1) <> "0" Then TankList.Add(New Tank(1, "", CSng(MxStr(1))))
+                        If MxStr(1) <> "0" Then TankList.Add(New Tank(1, "", CSng(MxStr(1)))) Else TankList.Add(Nothing)
                         If MxStr(2) <> "0" Then TankList.Add(New Tank(2, "", CSng(MxStr(2))))
 
                         MxStr = Format.ToNormalString(myrecord("MixPPO2MaxSerialize")).Split(";")
                         dive.MaxPPO2 = Format.ToComma(MxStr(0))
                         ' Indices follow the order in which the tanks were added above.
-                        If MxStr(1) <> "0" AndAlso TankList.Count > 0 Then TankList(0).MaxPPO2 = Format.ToComma(MxStr(1))
+                        If MxStr(1) <> "0" AndAlso TankList.Count > 0 AndAlso TankList(0) IsNot Nothing Then TankList(0).MaxPPO2 = Format.ToComma(MxStr(1))
                         If MxStr(2) <> "0" AndAlso TankList.Count > 1 Then TankList(1).MaxPPO2 = Format.ToComma(MxStr(2))
                     End If
 
@@ -265,7 +266,7 @@ Namespace Alrevo.Import
                     dive.Profile2 = pb(2)
 
                     ' A tank is attached only if its gas ID occurs in the profile.
-                    If pb.TankIDs.Contains(1) AndAlso TankList.Count > 0 Then dive.TankList.Add(TankList(0))
+                    If pb.TankIDs.Contains(1) AndAlso TankList.Count > 0 AndAlso TankList(0) IsNot Nothing Then dive.TankList.Add(TankList(0))
                     If pb.TankIDs.Contains(2) AndAlso TankList.Count > 1 Then dive.TankList.Add(TankList(1))
 
                     If m_AddToList = True Then
@@ -286,7 +287,9 @@ Namespace Alrevo.Import
                 AsNumber += 1
             Next
 
-            DB.CloseDB()
+            Finally
+                DB.CloseDB()
+            End Try
         End Sub
 
     End Class
