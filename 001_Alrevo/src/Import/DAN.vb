@@ -80,6 +80,7 @@ Namespace Alrevo.Import
             Dim Values() As String
 
             ClearPreview()
+            Try
             Do While Not SR.EndOfStream
                 sLine = SR.ReadLine()
                 ' Adds one entry per ZDH line, in file order. Import counts ZDH lines the same
@@ -92,7 +93,9 @@ Namespace Alrevo.Import
                 End If
             Loop
 
+            Finally
             SR.Close()
+            End Try
         End Sub
 
         Public Overrides Sub Import()
@@ -115,6 +118,7 @@ Namespace Alrevo.Import
 
             SR = New System.IO.StreamReader(m_ImportFile, System.Text.Encoding.Default, True)
 
+            Try
             Do While Not SR.EndOfStream
                 sLine = SR.ReadLine()
 
@@ -179,11 +183,14 @@ Namespace Alrevo.Import
                                 doneCount += 1
                                 RaiseEvent ImportProgress(DiveNr, AsNr, doneCount, doneTotal)
                             End If
+                            TempDive = New Logbook.Dive
 
                         Case Else
                             If skip Then
                                 If sLine.EndsWith("}") Then
                                     ParseZAR(LineBuilder.ToString, TempDive)
+                                    skip = False
+                                    LineBuilder.Length = 0
                                 Else
                                     LineBuilder.Append(sLine).Append(vbCrLf)
                                 End If
@@ -209,7 +216,9 @@ Namespace Alrevo.Import
                 End If
 
             Loop
+            Finally
             SR.Close()
+            End Try
 
         End Sub
 
@@ -515,7 +524,7 @@ Namespace Alrevo.Import
                 CInt(Zeitstempel.Substring(6, 2)))
             ElseIf Zeitstempel.Length > 8 And Zeitstempel.Length <= 12 Then
                 DTime = New DateTime(CInt(Zeitstempel.Substring(0, 4)), CInt(Zeitstempel.Substring(4, 2)), _
-                 CInt(Zeitstempel.Substring(6, 2)), CInt(Zeitstempel.Substring(8, 2)), CInt(Zeitstempel.Substring(10, 2)), 0)
+                 CInt(Zeitstempel.Substring(6, 2)), CInt(Val(Mid(Zeitstempel, 9, 2))), CInt(Val(Mid(Zeitstempel, 11, 2))), 0)
             ElseIf Zeitstempel.Length >= 14 Then
                 DTime = New DateTime(CInt(Zeitstempel.Substring(0, 4)), CInt(Zeitstempel.Substring(4, 2)), _
                CInt(Zeitstempel.Substring(6, 2)), CInt(Zeitstempel.Substring(8, 2)), CInt(Zeitstempel.Substring(10, 2)), _
