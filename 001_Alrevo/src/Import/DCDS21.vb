@@ -39,6 +39,7 @@ Public Class DCDS21
         If LogbookID = -1 Then
             ClearPreview(True)
             Dim TableName As String
+            Dim PreviewSQL As String = SQLstr, PreviewID As Int32 = ComputerID
             For Each TableName In importData.GetTableNamesList()
                 'Mares Guardian
                 If TableName = "Model" Then
@@ -68,6 +69,8 @@ Public Class DCDS21
 
                 ' Create Preview
                 If (m_PreviewList.Count = 0) Then
+                    PreviewSQL = SQLstr
+                    PreviewID = ComputerID
                     Dim row As DataRow
                     Dim dDate As Date
                     For Each row In importData.DBTable.Rows
@@ -80,6 +83,8 @@ Public Class DCDS21
                 End If
 
             Next
+            SQLstr = PreviewSQL
+            ComputerID = PreviewID
         Else
             ClearPreview(False)
             ComputerID = LogbookID
@@ -121,8 +126,9 @@ Public Class DCDS21
         End If
 
         ' Import runs the query last stored in SQLstr by CreatePreview and uses the ComputerID it
-        ' set, so CreatePreview must run first. After a scan of all tables these hold the last
-        ' model table found.
+        ' set, so CreatePreview must run first. After a scan of all tables these hold the
+        ' model table shown in the preview.
+        Try
         dataimport.LoadData(SQLstr, "Logbook")
         Dim ImportTable As DataTable = dataimport.DBTable
 
@@ -315,7 +321,9 @@ Public Class DCDS21
             ID = ID + 1
         Next
 
-        dataimport.CloseDB()
+        Finally
+            dataimport.CloseDB()
+        End Try
 
     End Sub
 
