@@ -108,6 +108,7 @@ Public Class DataTrak
 
         ImportStream = New System.IO.FileStream(m_ImportFile, IO.FileMode.Open, IO.FileAccess.Read)
         BinaryIn = New System.IO.BinaryReader(ImportStream, System.Text.Encoding.Default)
+        Try
         ClearPreview()
 
         If BinaryIn.ReadUInt16 = 161 Then
@@ -152,8 +153,10 @@ Public Class DataTrak
             RaiseEvent ImportError("Error reading file (Byte 161 not found)")
         End If
 
-        BinaryIn.Close()
-        ImportStream.Close()
+        Finally
+            BinaryIn.Close()
+            ImportStream.Close()
+        End Try
 
 
     End Sub
@@ -180,6 +183,7 @@ Public Class DataTrak
 
         ImportStream = New System.IO.FileStream(m_ImportFile, IO.FileMode.Open, IO.FileAccess.Read)
         BinaryIn = New System.IO.BinaryReader(ImportStream, System.Text.Encoding.Default)
+        Try
         ClearDives()
 
         ImportCount = 0
@@ -428,8 +432,10 @@ Public Class DataTrak
             RaiseEvent ImportError("Error reading file (Byte 161 not found)")
         End If
 
-        BinaryIn.Close()
-        ImportStream.Close()
+        Finally
+            BinaryIn.Close()
+            ImportStream.Close()
+        End Try
 
 
     End Sub
@@ -503,6 +509,7 @@ Public Class DataTrak
         FileName = System.IO.Path.ChangeExtension(m_ImportFile, "add")
         ImportStream = New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read)
         BinaryIn = New System.IO.BinaryReader(ImportStream, System.Text.Encoding.Default)
+        Try
 
         Dim DataCount As UInt16
 
@@ -559,8 +566,10 @@ Public Class DataTrak
             End If
         End If
 
-        BinaryIn.Close()
-        ImportStream.Close()
+        Finally
+            BinaryIn.Close()
+            ImportStream.Close()
+        End Try
 
         Return FileSuccessfullyLoaded
     End Function
