@@ -45,13 +45,16 @@ Public Class DiveMate
 
         m_DB.LoadData("SELECT Number, Divedate FROM Logbook ORDER BY Number", "Logbook")
 
+        Try
         For Each DBRow In m_DB.DBTable.Rows
             ' Divedate goes through Format.ToNormalString before parsing. A value that still does
             ' not parse throws here.
             m_PreviewList.Add(DBRow("Number") & " - " & DateTime.Parse(Format.ToNormalString(DBRow("Divedate"))).ToShortDateString())
         Next
 
-        m_DB.CloseDB()
+        Finally
+            m_DB.CloseDB()
+        End Try
     End Sub
 
     Public Overrides Sub Import()
@@ -81,6 +84,7 @@ Public Class DiveMate
             Exit Sub
         End If
 
+        Try
         ''Get all Tables to import into m_ImportLB
         m_ImportLB.Add("Logbook")
 
@@ -94,7 +98,7 @@ Public Class DiveMate
             Dim ATI As Integer = 0
             'Only execute if table exists
             If Tables.Contains(m_TableName) Then
-                m_ImportDB.LoadData("SELECT * FROM " & m_TableName, m_TableName)
+                m_ImportDB.LoadData("SELECT * FROM " & m_TableName & " ORDER BY Number", m_TableName)
                 LogDB.LoadData("SELECT * FROM " & m_TableName, m_TableName)
 
                 Dim m_CountImports As Integer
@@ -106,6 +110,7 @@ Public Class DiveMate
                     m_CountImports = m_PreviewListSel.Count
                 End If
 
+                Try
                 For Each ImportDBRow In m_ImportDB.DBTable.Rows
                     ' ATI is the row's position in read order and is compared against the selected
                     ' preview indices.
@@ -228,6 +233,8 @@ Ende:
                             Else
                                 ImportAsNr = ImportNr
                             End If
+                        Else
+                            ImportAsNr = ImportNr
                         End If
 
                         ' Merged rows are counted too, so progress still reaches the total.
@@ -238,9 +245,10 @@ Ende:
                     ' positions.
                     ATI += 1
                 Next
-
+                Finally
                 ' All new rows of this table are written in one update after the loop.
                 LogDB.UpdateData(LogDB.DBDataSet, m_TableName, LogDB.DBDataAdapterOle)
+                End Try
 
                 m_TableNr += 1
 
@@ -248,7 +256,9 @@ Ende:
             End If
         Next
 
-        m_ImportDB.CloseDB()
+        Finally
+            m_ImportDB.CloseDB()
+        End Try
 
     End Sub
 
