@@ -129,6 +129,7 @@ Public Class DiveOrganizer : Inherits ImportBase
                 End If
             End If
 
+            Try
             If m_LogbookID = -1 Then
                 SelectCmd = "SELECT * FROM tab_dive ORDER BY dive_date"
             Else
@@ -369,6 +370,7 @@ Public Class DiveOrganizer : Inherits ImportBase
 
                     'Profile
                     pBuilder.Clear()
+                    value4 = 0
                     SelectCmd = String.Format("SELECT * FROM tab_profile WHERE dive_id={0} ORDER BY dive_profile_id", row.Item("dive_id"))
                     .LoadData(SelectCmd, "Profile")
                     For Each SectionRow In .DBTable.Rows
@@ -409,7 +411,9 @@ Public Class DiveOrganizer : Inherits ImportBase
                 End If
                 rowIndex = rowIndex + 1
             Next
-            .CloseDB()
+            Finally
+                .CloseDB()
+            End Try
         End With
     End Sub
 
