@@ -45,19 +45,24 @@ Public Class DivePal
 
         ' The extension test ignores case, so "DVNL" also takes the encrypted path.
         If m_ImportFile.ToLower.EndsWith("dvnl") Then
-            Dim fr As Stream = File.OpenRead(ImportFile)
-            Dim rm As New RijndaelManaged()
+            Using fr As Stream = File.OpenRead(ImportFile)
+            Using rm As New RijndaelManaged()
             ' GenKeys must run before CreateDecryptor, which uses Key1 as the key and Key2 as the
             ' IV.
             GenKeys()
             ' The padding mode has to match the one used when the file was written, or the final
             ' block fails to decrypt.
             rm.Padding = PaddingMode.ISO10126
-            Dim fs As CryptoStream = New CryptoStream(fr, rm.CreateDecryptor(Key1, Key2), System.Security.Cryptography.CryptoStreamMode.Read)
+            Using dec As ICryptoTransform = rm.CreateDecryptor(Key1, Key2)
+            Using fs As CryptoStream = New CryptoStream(fr, dec, System.Security.Cryptography.CryptoStreamMode.Read)
             ' With the resolver set to Nothing, DTDs and external entities referenced by the file
             ' are not fetched.
             XmlDoc.XmlResolver = Nothing
             XmlDoc.Load(fs)
+            End Using
+            End Using
+            End Using
+            End Using
         Else
             XmlDoc.XmlResolver = Nothing
             XmlDoc.Load(m_ImportFile)
