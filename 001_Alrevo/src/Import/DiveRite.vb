@@ -51,6 +51,10 @@ Namespace Alrevo.Import
             End Set
         End Property
 
+        Private Function IsCopy(ByVal FileName As String) As Boolean
+            Return FileName IsNot Nothing AndAlso Not String.Equals(FileName, m_ImportFile, StringComparison.OrdinalIgnoreCase)
+        End Function
+
         Public Overrides Sub CreatePreview()
             Dim DB As New DBConn
             Dim Row As DataRow
@@ -70,7 +74,7 @@ Namespace Alrevo.Import
                 If IO.File.Exists(m_ImportFile) Then
                     'For OLEDB we need '.dbf', but some users have dbf-files with another extension.
                     FileName = IO.Path.ChangeExtension(m_ImportFile, ".dbf")
-                    IO.File.Copy(m_ImportFile, FileName, True)
+                    If IsCopy(FileName) Then IO.File.Copy(m_ImportFile, FileName, True)
 
                     DB.DBType = DBConn.DBTypes.AccessDB
                     DB.DBFile = FileName
@@ -79,6 +83,7 @@ Namespace Alrevo.Import
                         DB.OpenDB(ConnStr, True)
                     Catch ex
                         MessageBox.Show("Error opening Dive Rite database!" & vbCrLf & ex.Message, "Importing...", MessageBoxButton.OK, MessageBoxImage.Error)
+                        If IsCopy(FileName) Then IO.File.Delete(FileName)
                         Exit Sub
                     End Try
 
@@ -100,7 +105,7 @@ Namespace Alrevo.Import
                     ' connection uses that file.
                     DB.CloseDB()
                     'Clean up
-                    IO.File.Delete(FileName)
+                    If IsCopy(FileName) Then IO.File.Delete(FileName)
                 End If
             End If
         End Sub
@@ -127,13 +132,14 @@ Namespace Alrevo.Import
                 If IO.File.Exists(m_ImportFile) Then
                     'For OLEDB we need '.dbf', but some users have dbf-files with another extension.
                     FileName = IO.Path.ChangeExtension(m_ImportFile, ".dbf")
-                    IO.File.Copy(m_ImportFile, FileName, True)
+                    If IsCopy(FileName) Then IO.File.Copy(m_ImportFile, FileName, True)
 
                     DR.DBType = DBConn.DBTypes.AccessDB
                     DR.DBFile = FileName
 
                     If Not DR.OpenDB(ConnStr, False) Then
                         MessageBox.Show("Error opening Dive Rite database!", "Importing...", MessageBoxButton.OK, MessageBoxImage.Error)
+                        If IsCopy(FileName) Then IO.File.Delete(FileName)
                         Exit Sub
                     End If
 
@@ -290,9 +296,12 @@ Namespace Alrevo.Import
                     DR.CloseDB()
                     If DRProf.IsOpen Then DRProf.CloseDB()
                     'Clean up
-                    IO.File.Delete(FileName)
+                    If IsCopy(FileName) Then IO.File.Delete(FileName)
                 End If
             Catch ex As Exception
+                If DR.IsOpen Then DR.CloseDB()
+                If DRProf.IsOpen Then DRProf.CloseDB()
+                If IsCopy(FileName) AndAlso IO.File.Exists(FileName) Then IO.File.Delete(FileName)
                 RaiseEvent ImportError(ex.Message)
             End Try
         End Sub
