@@ -34,8 +34,11 @@ Public Class DiveSystem
 
         ' Extract all zip files
         Dim aZipFile As New Ionic.Zip.ZipFile(m_ImportFile)
-        aZipFile.ExtractAll(BaseDir, True)
-        aZipFile.Dispose()
+        Try
+            aZipFile.ExtractAll(BaseDir, True)
+        Finally
+            aZipFile.Dispose()
+        End Try
 
         lstFiles.Clear()
         xmlfiles = IO.Directory.GetFiles(BaseDir, "*.xml", IO.SearchOption.AllDirectories)
