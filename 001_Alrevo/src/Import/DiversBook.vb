@@ -71,6 +71,7 @@ Public Class DiversBook
             Exit Sub
         End If
 
+        Try
         strSql = "SELECT ZDDECO, ZDTZOFFSET, trim(ZDDATE) AS Divedate, ZDDURATION, trim(ZDSTARTTIME) AS Starttime, ZDSURFACEINTERVAL, ZDPPO2, "
         strSql += "ZDAIRMIX, ZDAIRTEMP, ZDALTITUDE, ZDBOTTOMTEMP, ZDBUDDY, ZDCITY, ZDCOMMENT, ZDCOUNTRY, ZDCURRENT, ZDENDTANK, ZDENTRYTYPE, "
         strSql += "ZDFINALPG, ZDINITIALPG, ZDMAXDEPTH, ZDPRESSURE, ZDRBT, ZDSAMPINT, ZDSAMPLES, ZDSITE, ZDSTARTTANK, ZDSURFACE, ZDTANKSIZE, ZDTANKTYPE, "
@@ -182,7 +183,9 @@ Public Class DiversBook
             RowIndex = RowIndex + 1
         Next
 
-        Dives.CloseDB()
+        Finally
+            Dives.CloseDB()
+        End Try
     End Sub
 #End Region
 
