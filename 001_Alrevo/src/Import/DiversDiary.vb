@@ -69,6 +69,7 @@ Public Class DiversDiary
             Exit Sub
         End If
 
+        Try
         TanksSql = "SELECT Z_PK, ZWATERTYPE, ZWEATHERCONDITION, trim(ZIMMERSION) AS Divedate, ZDURATION, ZALTITUDECLASS, "
         TanksSql &= "ZWATERCURRENT, ZSURFACEINTERVAL, ZSPOT, ZO2CNSEND, ZWATERVISIBILITY, ZTEMPWATERMIN, ZDEPTHMAX, ZTEMPAIR, ZTEMPWATERMAX, "
         TanksSql &= "ZWEIGHT, ZDCMANUFACTOR, ZDCNAME, ZDIVETYPE, ZCOMMENTS FROM ZDIVE ORDER BY ZIMMERSION"
@@ -209,22 +210,24 @@ Public Class DiversDiary
             RowNr = RowNr + 1
         Next
 
-        DBConn.CloseDB()
+        Finally
+            DBConn.CloseDB()
+        End Try
     End Sub
     ''' <summary>
-    ''' Reads the stamp as seconds counted from 2001-01-01 and adds a fixed two hours, so "86400"
-    ''' gives 2001-01-02 02:00. Text that is not a number yields the base date plus two hours.
+    ''' Reads the stamp as seconds counted from 2001-01-01 UTC and converts it to local time, so "86400"
+    ''' gives 2001-01-02 00:00 UTC in local time. Text that is not a number yields the base date in local time.
     ''' </summary>
     Private Function ConvertFromCoreDataTimestamp(Divedate As String) As Date
         '-978307200 Seconds Differentz von 2001 to 1970
         ' Any way Timestamps before 2001 can be ignored!!!
-        ConvertFromCoreDataTimestamp = New Date(2001, 1, 1)
+        ConvertFromCoreDataTimestamp = New Date(2001, 1, 1, 0, 0, 0, DateTimeKind.Utc)
         Dim Timestamp As Double
 
         Timestamp = Format.ToNumericDbl(Divedate)
 
-        ConvertFromCoreDataTimestamp = ConvertFromCoreDataTimestamp.AddHours(2)
         ConvertFromCoreDataTimestamp = ConvertFromCoreDataTimestamp.AddSeconds(Timestamp)
+        ConvertFromCoreDataTimestamp = ConvertFromCoreDataTimestamp.ToLocalTime()
     End Function
 
 End Class
