@@ -21,8 +21,8 @@ Public Class Divesoft
 	End Property
 
 	Public Overrides Sub CreatePreview()
-		Dim fs As FileStream
-		Dim sr As BinaryReader
+		Dim fs As FileStream = Nothing
+		Dim sr As BinaryReader = Nothing
 		Dim Datadate As Date
 
 		ClearPreview()
@@ -51,6 +51,8 @@ Public Class Divesoft
 				sr.Dispose()
 				fs.Dispose()
 			Catch ex As Exception
+				If sr IsNot Nothing Then sr.Close()
+				If fs IsNot Nothing Then fs.Close()
 				m_PreviewList.Add("File Error")
 			End Try
 		Next
@@ -197,6 +199,7 @@ Public Class Divesoft
 						rbdil = 0
 						rbeo2 = 0
 
+						ttime = 0
 						TankDic.Clear()
 						' Each record is 16 bytes: a 4-byte bit field (type in bits 0..3, time in
 						' bits 4..20) and a 12-byte payload.
@@ -378,7 +381,7 @@ Public Class Divesoft
 						' Channels 1 to 3 go to the tank with the same position in TankDic. If
 						' that tank has the dive's own O2/He mix, the pressures go on the dive
 						' itself.
-						If pb.MaxPress1(True) > 0 AndAlso pb.MinPress1(True) > 0 Then
+						If pb.MaxPress1(True) > 0 AndAlso pb.MinPress1(True) > 0 AndAlso TankDic.Count >= 1 Then
 							If Dive.O2 = TankDic.Values(0).O2 AndAlso Dive.He = TankDic.Values(0).He Then
 								'Single tank
 								Dive.PresS = pb.MaxPress1(True)
@@ -396,7 +399,7 @@ Public Class Divesoft
 							End If
 						End If
 
-						If pb.MaxPress2(True) > 0 AndAlso pb.MinPress2(True) > 0 Then
+						If pb.MaxPress2(True) > 0 AndAlso pb.MinPress2(True) > 0 AndAlso TankDic.Count >= 2 Then
 							If Dive.O2 = TankDic.Values(1).O2 AndAlso Dive.He = TankDic.Values(1).He Then
 								'Single tank
 								Dive.PresS = pb.MaxPress2(True)
@@ -414,7 +417,7 @@ Public Class Divesoft
 							End If
 						End If
 
-						If pb.MaxPress3(True) > 0 AndAlso pb.MinPress3(True) > 0 Then
+						If pb.MaxPress3(True) > 0 AndAlso pb.MinPress3(True) > 0 AndAlso TankDic.Count >= 3 Then
 							If Dive.O2 = TankDic.Values(2).O2 AndAlso Dive.He = TankDic.Values(2).He Then
 								'Single tank
 								Dive.PresS = pb.MaxPress3(True)
