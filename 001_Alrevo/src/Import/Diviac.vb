@@ -153,13 +153,14 @@ Namespace Alrevo.Import
                         ' before.
                         NewDive.Tanksize = ToLiter(RemoveUnit(Field(29)), NewDive.PresW)
                     Else
-                        ' Values are taken as exported, and PresW is not set in this branch.
+                        ' Values are taken as exported.
                         NewDive.Airtemp = RemoveUnit(Field(16))
                         NewDive.Watertemp = RemoveUnit(Field(18))
                         NewDive.Weight = RemoveUnit(Field(19))
                         NewDive.Depth = ToNumericDbl(RemoveUnit(Field(23)))
                         NewDive.PresS = RemoveUnit(Field(26))
                         NewDive.PresE = RemoveUnit(Field(27))
+                        NewDive.PresW = RemoveUnit(Field(28))
                         NewDive.Tanksize = RemoveUnit(Field(29))
                     End If
 
