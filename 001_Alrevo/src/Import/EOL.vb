@@ -49,7 +49,7 @@ Public Class EOL
     Public Sub Search(ByVal Query As String, Optional ByVal Page As Integer = 1, Optional ByVal Exact As Boolean = False)
         ' Page numbers below 1 are clamped to 1.
         If Page < 1 Then Page = 1
-        Dim Url As String = String.Format(m_APIUrl & "search/1.0.json?q={0}&page={1}&exact={2}", Query, Page, IIf(Exact, "true", "false"))
+        Dim Url As String = String.Format(m_APIUrl & "search/1.0.json?q={0}&page={1}&exact={2}", WebUtility.UrlEncode(Query), Page, IIf(Exact, "true", "false"))
         If BWorker.IsBusy Then
             ' CancelAsync only raises a request flag; DoWork never checks it, so the download in
             ' progress runs to its end before the timer can start the queued one.
@@ -206,6 +206,14 @@ Public Class EOL
     Private Function GetLanguageCode() As String
         Dim Language As String = Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName
         Dim SupportedLanguages As String() = {"ms", "de", "en", "es", "fr", "gl", "it", "nl", "nb", "oc", "pt-BR", "sv", "tl", "mk", "sr", "uk", "ar", "zh-Hans", "zh-Hant", "ko"}
+        ' Region-tagged entries are matched against the culture name and its parents first.
+        Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentUICulture
+        Do While Culture IsNot Nothing AndAlso Culture.Name <> ""
+            If SupportedLanguages.Contains(Culture.Name) Then
+                Return Culture.Name
+            End If
+            Culture = Culture.Parent
+        Loop
         ' Falls back to "en" for any UI language not in the list. The match is case-sensitive.
         If SupportedLanguages.Contains(Language) Then
             Return Language
