@@ -85,7 +85,7 @@ Namespace Alrevo.Import
                         ExHRTimeS = 0
                         ActTimeS = 0
 
-                        connect = New FileStream(m_ImportFile, FileMode.Open)
+                        connect = New FileStream(m_ImportFile, FileMode.Open, FileAccess.Read)
 
                         If (Decoder.IsFIT(connect) And Decoder.CheckIntegrity(connect)) Then
                             Decoder.Read(connect)
@@ -302,7 +302,7 @@ Namespace Alrevo.Import
                         EventTimestamp = e.mesg.GetField("EventTimestamp").GetValue
                     End If
                     NumHRV = e.mesg.GetNumFieldValues("FilteredBpm")
-                    For i = 0 To NumHRV
+                    For i = 0 To NumHRV - 1
                         ActToLocTimeS = ActTimeS - ExHRTimeS 'Zeitdifferenz Startzeit und Herzfrequenzmesssung
                         ActBeatTimeS = e.mesg.GetFieldValue("EventTimestamp", i) - ActToLocTimeS - EventTimestamp
                         HeartRate = e.mesg.GetFieldValue("FilteredBpm", i)
