@@ -26,6 +26,7 @@ Public Class HSExplorer
         Dim divedate As Date
 
         stream = New StreamReader(m_ImportFile, Encoding.Default, True)
+        Try
 
         ClearPreview()
         DiveNumber = ""
@@ -55,7 +56,9 @@ Public Class HSExplorer
             End If
         Loop
 
-        stream.Close()
+        Finally
+            stream.Close()
+        End Try
 
     End Sub
 #End Region
@@ -96,6 +99,7 @@ Public Class HSExplorer
         End If
 
         stream = New StreamReader(m_ImportFile, Encoding.Default, True)
+        Try
         ' Loop through file
         Do While stream.EndOfStream = False
             line = stream.ReadLine
@@ -297,7 +301,9 @@ Public Class HSExplorer
                 lineNr += 1
             End If
         Loop
-        stream.Close()
+        Finally
+            stream.Close()
+        End Try
     End Sub
 #End Region
 End Class
