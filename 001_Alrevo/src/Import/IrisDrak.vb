@@ -77,6 +77,7 @@ Namespace Alrevo.Import
 
                 ' Versions below 2 are rejected, and neither list is filled with dives.
                 If ver.Major < 2 Then
+                    db.CloseDB()
                     RaiseEvent ImportError(Common.lngDLL.LoadText(15832) & vbNewLine & vbNewLine & Common.lngDLL.LoadText(15833) & DBVersion)
                 Else
                     'Logbuecher laden:
