@@ -407,6 +407,21 @@ Public Class ImportTests
         Assert.Equal(4, Points(Dives(0).Profile))
     End Sub
 
+    ''' <summary>A dive that has only its DIVE node keeps the date, depth and time read from it.</summary>
+    <Fact>
+    Public Sub JObtaVanKeepsTheValuesOfADiveNode()
+        Dim File = IO.Path.GetTempFileName()
+        Try
+            IO.File.WriteAllText(File, "<JObtaVan><JDive><DIVE><DATE><YEAR>2021</YEAR><MONTH>6</MONTH><DAY>5</DAY></DATE><SURFACEINTERVAL>infinity</SURFACEINTERVAL>" &
+                                       "<SAMPLES><DELTA>20</DELTA><D>0</D><D>18.5</D><D>9</D><D>0</D></SAMPLES></DIVE></JDive></JObtaVan>")
+            Dim Dives = Run(New JObtaVan, File, False)
+            AssertDive(Dives, New Date(2021, 6, 5), 18.5, 4)
+            Assert.True(Dives(0).Divetime > 0)
+        Finally
+            IO.File.Delete(File)
+        End Try
+    End Sub
+
 End Class
 
 ''' <summary>Importers that give a dive site its position save it in the open logbook.</summary>

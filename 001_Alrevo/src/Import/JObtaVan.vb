@@ -45,24 +45,28 @@ Public Class JObtaVan
         Catch ex As Exception
             'try without encoding declaration
             xmlFile = New StreamReader(m_ImportFile, System.Text.Encoding.Default)
+            Dim xmlWriter As StreamWriter = Nothing
+            Try
 
             ' The import file now points at the rewritten .tmp copy, so a later Import() loads
             ' that copy instead of the original.
             m_ImportFile = Tools.File.PathOnly(m_ImportFile) + "\" + Tools.File.FileOnly(m_ImportFile, True) + ".tmp"
-            Dim xmlWriter As New StreamWriter(m_ImportFile, False, System.Text.Encoding.UTF8)
+            xmlWriter = New StreamWriter(m_ImportFile, False, System.Text.Encoding.UTF8)
             Dim xmlData = xmlFile.ReadToEnd
             ' Dropping the declaration makes the parser use its UTF-8 default, which matches the
             ' writer. Only these exact spellings with a trailing space are removed.
             xmlData = xmlData.Replace("encoding=""UTF8"" ", "")
             xmlData = xmlData.Replace("encoding=""Cp1252"" ", "")
             xmlWriter.Write(xmlData)
-            xmlFile.Close()
-            xmlWriter.Close()
+            Finally
+                xmlFile.Close()
+                If xmlWriter IsNot Nothing Then xmlWriter.Close()
+            End Try
             Try
                 xmlDoc.XmlResolver = Nothing
                 xmlDoc.Load(m_ImportFile)
             Catch ex2 As Exception
-                MessageBox.Show("Error loading JObtaVan file!" + vbCrLf + ex.Message, "JObtaVan Import", MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show("Error loading JObtaVan file!" + vbCrLf + ex2.Message, "JObtaVan Import", MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
             End Try
         End Try
@@ -174,16 +178,18 @@ Public Class JObtaVan
                 Catch ex As Exception
                     dt_Entrytime = Date.Now
                 End Try
-                DiveTemp.Divedate = dt_Entrytime.ToShortDateString
-                DiveTemp.Entrytime = Converter.Format.ToEntrytime(dt_Entrytime)
-                DiveTemp.Buddy = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Buddy"), Converter.XML.NodeType.TypeString)
-                DiveTemp.Comments = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Comment"), Converter.XML.NodeType.TypeString)
+                If n_Profilelist.SelectSingleNode("DATE") IsNot Nothing OrElse Not Converter.XML.NodeExists(n_Profilelist, "DIVE") Then
+                    DiveTemp.Divedate = dt_Entrytime.ToShortDateString
+                    DiveTemp.Entrytime = Converter.Format.ToEntrytime(dt_Entrytime)
+                End If
+                If n_Profilelist.SelectSingleNode("Buddy") IsNot Nothing Then DiveTemp.Buddy = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Buddy"), Converter.XML.NodeType.TypeString)
+                If n_Profilelist.SelectSingleNode("Comment") IsNot Nothing Then DiveTemp.Comments = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Comment"), Converter.XML.NodeType.TypeString)
                 '## DIVE-Database
-                DiveTemp.Depth = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Depth"), Converter.XML.NodeType.TypeDouble)
-                DiveTemp.DepthAvg = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Average_Depth"), Converter.XML.NodeType.TypeDouble)
-                DiveTemp.VisHor = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Visibility"), Converter.XML.NodeType.TypeString)
-                DiveTemp.Weight = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Equipment/Weight"), Converter.XML.NodeType.TypeDouble)
-                DiveTemp.Divesuit = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Equipment/Suit"), Converter.XML.NodeType.TypeString)
+                If n_Profilelist.SelectSingleNode("Depth") IsNot Nothing Then DiveTemp.Depth = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Depth"), Converter.XML.NodeType.TypeDouble)
+                If n_Profilelist.SelectSingleNode("Average_Depth") IsNot Nothing Then DiveTemp.DepthAvg = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Average_Depth"), Converter.XML.NodeType.TypeDouble)
+                If n_Profilelist.SelectSingleNode("Visibility") IsNot Nothing Then DiveTemp.VisHor = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Visibility"), Converter.XML.NodeType.TypeString)
+                If n_Profilelist.SelectSingleNode("Equipment/Weight") IsNot Nothing Then DiveTemp.Weight = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Equipment/Weight"), Converter.XML.NodeType.TypeDouble)
+                If n_Profilelist.SelectSingleNode("Equipment/Suit") IsNot Nothing Then DiveTemp.Divesuit = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Equipment/Suit"), Converter.XML.NodeType.TypeString)
                 'Location/divesite
                 If IsNumeric(Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("diveSiteId"), Converter.XML.NodeType.TypeString)) Then
                     i_Profilename = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("diveSiteId"), Converter.XML.NodeType.TypeInteger)
@@ -196,7 +202,7 @@ Public Class JObtaVan
                 End If
                 If UnitType = UnitTypes.Imperial Then
                     ' Seconds to minutes: 2700 becomes 45.
-                    DiveTemp.Divetime = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Duration"), Converter.XML.NodeType.TypeDouble) / 60
+                    If n_Profilelist.SelectSingleNode("Duration") IsNot Nothing Then DiveTemp.Divetime = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Duration"), Converter.XML.NodeType.TypeDouble) / 60
                     ' Empty text leaves the temperature as it was, so a missing value never
                     ' becomes 0 °C.
                     If Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("TEMPERATURE"), Converter.XML.NodeType.TypeString) <> "" Then
@@ -207,7 +213,7 @@ Public Class JObtaVan
                         DiveTemp.Airtemp = Calculations.Units.KelvinToCelsius(Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("surfaceTemperature"), Converter.XML.NodeType.TypeDouble))
                     End If
                 Else
-                    DiveTemp.Divetime = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Duration"), Converter.XML.NodeType.TypeDouble)
+                    If n_Profilelist.SelectSingleNode("Duration") IsNot Nothing Then DiveTemp.Divetime = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("Duration"), Converter.XML.NodeType.TypeDouble)
                     If Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("TEMPERATURE"), Converter.XML.NodeType.TypeString) <> "" Then
                         DiveTemp.Watertemp = Converter.XML.GetXMLValue(n_Profilelist.SelectSingleNode("TEMPERATURE"), Converter.XML.NodeType.TypeDouble)
                     End If

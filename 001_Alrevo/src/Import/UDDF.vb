@@ -135,14 +135,18 @@ Public Class UDDF
 
                 ' ---------- Error: Die XML-Datei ist beschädigt ------------
                 Dim fsread As New StreamReader(m_ImportFile, System.Text.Encoding.Default)
+                Dim fswrite As StreamWriter = Nothing
+                Try
                 ' From here on m_ImportFile points to a UTF-8 copy ending in .tmp. The copy is
                 ' read with the system ANSI encoding and written as UTF-8 so that a second load
                 ' can succeed.
                 m_ImportFile = Tools.File.PathOnly(m_ImportFile) & "\" & Tools.File.FileOnly(m_ImportFile, True) & ".tmp"
-                Dim fswrite As New StreamWriter(m_ImportFile, False, System.Text.Encoding.UTF8)
+                fswrite = New StreamWriter(m_ImportFile, False, System.Text.Encoding.UTF8)
                 fswrite.Write(fsread.ReadToEnd)
-                fsread.Close()
-                fswrite.Close()
+                Finally
+                    fsread.Close()
+                    If fswrite IsNot Nothing Then fswrite.Close()
+                End Try
 
                 Try
                     ' Zur Sicherheit versuche ich den Exeption Handler zu umgehen
@@ -160,7 +164,7 @@ Public Class UDDF
                     End If
                 Catch ex2 As Exception
                     ' ---------- Error: Die XML-Datei ist beschädigt ------------
-                    MessageBox.Show("Error loading UDDF file!" & vbNewLine & ex.Message, "UDDF Import", MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show("Error loading UDDF file!" & vbNewLine & ex2.Message, "UDDF Import", MessageBoxButton.OK, MessageBoxImage.Error)
                     ' A file that fails on both attempts ends the preview for it and for all
                     ' remaining files.
                     Exit For
