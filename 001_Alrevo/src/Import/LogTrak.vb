@@ -260,8 +260,8 @@ Namespace Alrevo.Import
         Private Function ConvertText(s As String) As String
             Dim t As String = ""
 
-            ' Any text shorter than four characters is dropped and returns "".
-            If s.Length < 4 Then Return ""
+            ' Empty text returns "".
+            If s.Length = 0 Then Return ""
             Dim i As Integer = 0
             While i <= s.Length - 2
                 If s.Substring(i, 2) = "\u" Then
