@@ -117,6 +117,7 @@ Public Class MacDive
             Exit Sub
         End If
 
+        Try
         DBCon.LoadData(strSQL, "Logbook")
         dbTable = DBCon.DBTable
 
@@ -327,7 +328,9 @@ Public Class MacDive
             counter += 1
         Next
 
-        DBCon.CloseDB()
+        Finally
+            DBCon.CloseDB()
+        End Try
 
     End Sub
 
