@@ -67,7 +67,7 @@ Public Class Movescount
 
         For i = 0 To UBound(m_ImportFiles)
             srcFilename = File.FileOnly(m_ImportFiles(i), True)
-            srcFilename = srcFilename.TrimStart("Move_".ToCharArray())
+            If srcFilename.StartsWith("Move_", StringComparison.Ordinal) Then srcFilename = srcFilename.Substring("Move_".Length)
 
             m_PreviewList.Add(srcFilename)
         Next
