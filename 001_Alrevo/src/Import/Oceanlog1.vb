@@ -130,6 +130,7 @@ Namespace Alrevo.Import
             ' SQLstr is only set by CreatePreview, so the preview must be built first, with the
             ' same logbook and deleted-dive filter, for row positions here to match the preview
             ' selection.
+            Try
             impDB.LoadData(SQLstr, "Logbook")
             dt = impDB.DBTable
 
@@ -188,13 +189,13 @@ Namespace Alrevo.Import
                     If sTmp <> "" Then
                         ' Only the text before the first "*" in MEMO is used as a file path; a
                         ' relative path is looked up next to the import file.
-                        sTmp = sTmp.Substring(0, sTmp.IndexOf("*"))
+                        If sTmp.Contains("*") Then sTmp = sTmp.Substring(0, sTmp.IndexOf("*"))
                         If (Not File.Exists(sTmp)) Then
                             sTmp = Tools.File.PathOnly(m_ImportFile) & "\" & sTmp
                         End If
 
                         If (File.Exists(sTmp)) Then
-                            r.Comments = File.ReadAllText(sTmp)
+                            r.Comments &= File.ReadAllText(sTmp)
                         End If
                     End If
 
@@ -232,7 +233,7 @@ Namespace Alrevo.Import
                     If r.Computer = "-1" Then
                         r.Computer = ""
 
-                        sTmp = "SELECT * FROM DC WHERE DCCODE = " & CInt(row("UNITCODE"))
+                        sTmp = "SELECT * FROM DC WHERE DCCODE = " & CInt(If(p_UnitCode, row("UNITCODE"), row("UNITID")))
                         impDB.LoadData(sTmp, "DC")
                         If impDB.DBTable.Rows.Count > 0 Then
                             If impDB.DBTable.Rows(0)("DCNAME") = "SEEMANN XP5" Then
@@ -324,7 +325,9 @@ Namespace Alrevo.Import
                 nextAbsDiveNumber += 1
             Next
 
-            impDB.CloseDB()
+            Finally
+                impDB.CloseDB()
+            End Try
         End Sub
 
         Private Function GetComputerName(ByVal ComputerID As Integer) As String
