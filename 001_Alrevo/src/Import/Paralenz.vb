@@ -70,6 +70,8 @@ Namespace Alrevo.Import
 
                         'Convert values
                         Profile.Clear()
+                        bookmarkPos = -1
+                        BmCount = 0
                         ' The builder is shared by all files, so it is cleared for each dive.
                         Profile.Interval = 1
                         For Pos = 1 To CsvFile.RowCount - 1
