@@ -261,6 +261,22 @@ Public Class ImportTests
         Assert.Equal(1, Dives(0).ProfileInt)
     End Sub
 
+    ''' <summary>
+    ''' A file named without its date is dated today, and a second with no depth after a logged
+    ''' surface stays at the surface.
+    ''' </summary>
+    <Fact>
+    Public Sub PoseidonReadsAFileNamedWithoutItsDateAndKeepsTheSurface()
+        Dim Folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(Folder)
+        Try
+            IO.File.WriteAllText(IO.Path.Combine(Folder, "MkVI.csv"), "0,8,0" & vbLf & "1,8,20" & vbLf & "2,8,0" & vbLf & "3,39,120" & vbLf)
+            AssertDive(Run(New Poseidon, Folder), Date.Today, 10.0, 4)
+        Finally
+            IO.Directory.Delete(Folder, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SeikoDCReadsTheLogFilesItsListNames()
         Dim Dives = Run(New SeikoObtaVanBook, "SeikoDC")

@@ -121,8 +121,8 @@ Public Class Poseidon
             Parts = FileName.Split("_"c)
             ' Expects at least four underscore-separated name parts, with part 2 as the date and
             ' part 3 as the time. A time such as 14-05-30 becomes 14:05:30. If parsing fails, the
-            ' raw text is shown instead.
-            DateString = Parts(2) & " " & Parts(3).Replace("-", ":")
+            ' raw text is shown instead; a name with fewer parts is shown as it is.
+            DateString = If(Parts.Length < 4, FileName, Parts(2) & " " & Parts(3).Replace("-", ":"))
             If Date.TryParse(DateString, Dat) Then DateString = Dat.ToString
             m_PreviewList.Add(DateString)
         Next
@@ -158,7 +158,7 @@ Public Class Poseidon
                 ' Basisdaten erfassen ...
 
                 DatStr = Tools.File.FileOnly(m_ImportFiles(FNr), True).Split("_"c)
-                If Not Date.TryParse(DatStr(2) & " " & DatStr(3).Replace("-", ":"), DiveDat) Then
+                If DatStr.Length < 4 OrElse Not Date.TryParse(DatStr(2) & " " & DatStr(3).Replace("-", ":"), DiveDat) Then
                     ' Falls back to the current time when the file name cannot be parsed.
                     DiveDat = Now
                 End If
@@ -258,10 +258,11 @@ Public Class Poseidon
                 End If
             End If
             If .Depth = 0 AndAlso .DepthIsZero = False Then
-                If PrevPoint.Depth = 0 Then
+                If PrevPoint.Depth = 0 AndAlso PrevPoint.DepthIsZero = False Then
                     .Depth = FirstPoint.Depth
                 Else
                     .Depth = PrevPoint.Depth
+                    .DepthIsZero = PrevPoint.DepthIsZero
                 End If
             End If
             If .PO21 = 0 Then
