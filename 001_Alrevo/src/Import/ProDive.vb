@@ -203,6 +203,7 @@ Public Class ProDive
         If DBDMC.OpenDB = False Then
             RaiseEvent ImportError("Error opening import database!")
         Else
+            Try
             DBDMC.LoadData(SQLstr, "Logbook")
             Dt = DBDMC.DBTable
             i = 0
@@ -306,6 +307,7 @@ Public Class ProDive
                             Dim recordLine As String
                             Dim tmp() As String
 
+                            Try
                             Do While dbr.EndOfStream = False
 
                                 recordLine = dbr.ReadLine()
@@ -340,7 +342,9 @@ Public Class ProDive
                             ' gave no water temperature.
                             If CurDive.Watertemp Is Nothing Then CurDive.Watertemp = PBuilder.MinTemp
 
-                            dbr.Close()
+                            Finally
+                                dbr.Close()
+                            End Try
                         End If
                     End If
                     'End Profile
@@ -359,7 +363,9 @@ Public Class ProDive
                 End If
                 i += 1
             Next
-            DBDMC.CloseDB()
+            Finally
+                DBDMC.CloseDB()
+            End Try
         End If
     End Sub
 
