@@ -88,6 +88,7 @@ Namespace Alrevo.Import
                 Exit Sub
             End If
 
+            Try
             'Get Logbook
             DB.LoadData("SELECT * FROM rl_log ORDER BY DiveNo", "Logbook")
 
@@ -135,11 +136,11 @@ Namespace Alrevo.Import
 
                     AssignLocation(TmpDive, Format.ToNormalString(Row("Divelocation")))
 
-                    TmpDive.Place = Row("DiveSite")
+                    TmpDive.Place = Format.ToNormalString(Row("DiveSite"))
                     TmpDive.Surfint = Row("SurfaceInterval")
                     TmpDive.Altitude = Row("Altitude")
-                    TmpDive.Comments = Row("Comments")
-                    TmpDive.Buddy = Row("DiveBuddy")
+                    TmpDive.Comments = Format.ToNormalString(Row("Comments"))
+                    TmpDive.Buddy = Format.ToNormalString(Row("DiveBuddy"))
                     ' Source values pass through the Units converters before they are stored.
                     TmpDive.Depth = Calculations.Units.ToMeter(Format.ToNumericSng(Row("Depth")))
                     TmpDive.Divetime = Format.ToNumericSng(Row("BottomTime"))
@@ -218,8 +219,10 @@ Namespace Alrevo.Import
                 CurInd += 1
             Next
 
+            Finally
             'Close Database
             DB.CloseDB()
+            End Try
         End Sub
 
 
