@@ -66,6 +66,7 @@ Namespace Alrevo.Import
                 MessageBox.Show("Error opening import database!", "Importing...", MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
             End If
+            Try
             m_IDBConn.LoadData("SELECT * FROM [dive log] ORDER BY [secondary number]", "Logbook")
             m_CurLine = 0
             m_Count = 0
@@ -138,7 +139,9 @@ Namespace Alrevo.Import
                 End If
                 m_CurLine = m_CurLine + 1
             Next
+            Finally
             m_IDBConn.CloseDB()
+            End Try
         End Sub
 
 #End Region
