@@ -905,7 +905,7 @@ Namespace Alrevo.Import
 
             ClearDives()
             iCount = 0
-            iImport = m_PreviewListSel.Count
+            iImport = If(m_ImportAll, UBound(m_ImportFiles) + 1, m_PreviewListSel.Count)
             iFile = 0
             For l = 0 To UBound(m_ImportFiles)
                 If m_PreviewListSel.Contains(l) = True Or m_ImportAll = True Then

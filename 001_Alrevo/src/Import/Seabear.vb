@@ -70,7 +70,7 @@ Namespace Alrevo.Import
 
             'Optimize Counts
             CurCount = 0
-            DCount = m_PreviewListSel.Count
+            DCount = If(m_ImportAll, UBound(m_ImportFiles) + 1, m_PreviewListSel.Count)
 
             'loop through all files
             For i = 0 To UBound(m_ImportFiles)

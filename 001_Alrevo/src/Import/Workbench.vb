@@ -83,7 +83,7 @@ Namespace Alrevo.Import
 
             CurCount = 0
             AsNr = 1
-            Count = m_PreviewListSel.Count
+            Count = If(m_ImportAll, UBound(m_ImportFiles) + 1, m_PreviewListSel.Count)
 
             For I = 0 To UBound(m_ImportFiles)
                 ' Selection holds zero-based preview positions. AsNr - 1 equals this file's index
