@@ -79,6 +79,7 @@ Public Class Hollis
             Exit Sub
         End If
 
+        Try
         ' Same order as in CreatePreview. Changing either would import different dives than the
         ' ones picked.
         sqlQuery = "SELECT * FROM divedata ORDER BY STARTTIME"
@@ -231,7 +232,9 @@ Public Class Hollis
             St_RowNr += 1
         Next
 
-        dbCon.CloseDB()
+        Finally
+            dbCon.CloseDB()
+        End Try
     End Sub
 
 #End Region

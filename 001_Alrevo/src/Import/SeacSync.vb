@@ -80,6 +80,7 @@ Namespace Alrevo.Import
                 Exit Sub
             End If
 
+            Try
             db.LoadData("SELECT * FROM headers_dive ORDER BY dive_number", "Logbook")
             ' The header rows are held in their own reference because db.DBTable is loaded again
             ' below for each dive's samples.
@@ -234,7 +235,9 @@ Namespace Alrevo.Import
 
             Next
 
-            db.CloseDB()
+            Finally
+                db.CloseDB()
+            End Try
 
         End Sub
 
