@@ -219,7 +219,7 @@ Public Class SeikoPCLogBook
               Temp = Single.Parse(Converter.Format.ToComma(ArrImport(i, x)))
             End If
             objPrBuild.Append1(Temp)
-          ElseIf ArrImport(i, x) = 0 And Not IsNothing(ArrImport(i, x)) Then
+          ElseIf ArrImport(i, x) = "0" And Not IsNothing(ArrImport(i, x)) Then
             objPrBuild.Append1()
           End If
         Next x
@@ -336,7 +336,7 @@ Public Class SeikoPCLogBook
               Temp = Single.Parse(Converter.Format.ToComma(ArrImport(i, x)))
             End If
             objPrBuild.Append1(Temp)
-          ElseIf ArrImport(i, x) = 0 And Not IsNothing(ArrImport(i, x)) Then
+          ElseIf ArrImport(i, x) = "0" And Not IsNothing(ArrImport(i, x)) Then
             objPrBuild.Append1()
           End If
         Next x
