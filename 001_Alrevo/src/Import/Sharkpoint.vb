@@ -117,7 +117,11 @@ Namespace Alrevo.Import
                         Dive.Buddy = DivesCSV.GetValue(i, "Dive Buddy 1")
                     End If
                     If Not DivesCSV.GetValue(i, "Dive Buddy 2") = "None" Then
-                        Dive.Buddy &= ", " & DivesCSV.GetValue(i, "Dive Buddy 2")
+                        If String.IsNullOrEmpty(Dive.Buddy) Then
+                            Dive.Buddy = DivesCSV.GetValue(i, "Dive Buddy 2")
+                        Else
+                            Dive.Buddy &= ", " & DivesCSV.GetValue(i, "Dive Buddy 2")
+                        End If
                     End If
                     ' The surface interval text is copied only for repetitive dives.
                     If Not DivesCSV.GetValue(i, "Dive S.I. Time") = "No repetitive dive" Then Dive.Surfint = DivesCSV.GetValue(i, "Dive S.I. Time")
