@@ -111,6 +111,8 @@ Public Class SmartShared
                         Return "Galileo Terra"
                     Case eGalileoName.Aladin2G
                         Return "Aladin 2G"
+                    Case eGalileoName.Meridian
+                        Return "Meridian"
                     Case eGalileoName.XPH
                         Return "XP-H"
                     Case Else
