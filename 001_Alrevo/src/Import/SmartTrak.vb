@@ -115,6 +115,8 @@ Public Class SmartTrak
             Exit Sub
         End If
 
+        Try
+
         ' Read internal lists
         '    Dive types
         ImportDB.LoadData("SELECT * FROM Type ORDER BY Idx", "Type")
@@ -411,8 +413,10 @@ Public Class SmartTrak
             RowCount += 1
         Next
 
+        Finally
         ' Close database
         ImportDB.CloseDB()
+        End Try
     End Sub
 
     Private Sub ParseProfiles(ByRef TempDive As Logbook.Dive, ByVal DBRow As DataRow)
