@@ -130,8 +130,8 @@ Public Class Suunto1
 		' The file is opened outside the Try, so a failure to open goes to the caller instead of
 		' raising ImportError.
 		readstream = IO.File.Open(m_ImportFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-		dbase = New Tps.TpsFile(readstream)
 		Try
+			dbase = New Tps.TpsFile(readstream)
 			TableDef = dbase.GetTableDefinitions
 			TableDiveDefinition = GetTable(TableDef, DiveTableNum)
 			DiveFields = TableDiveDefinition.Fields
@@ -139,7 +139,7 @@ Public Class Suunto1
 			ProfileFields = TableProfileDefinition.Fields
 			DiveIndex = 0
 			importedcount = 0
-			If m_ImportAll Then dispcount = TableDiveDefinition.RecordLength Else dispcount = m_PreviewListSel.Count
+			dispcount = m_PreviewListSel.Count
 			ProfileSysID = -1
 			ProfileRecords = dbase.GetDataRecords(TableProfileDefinition)
 			' This groups profile record positions by the dive id in column 1, keeping file order.
@@ -155,6 +155,7 @@ Public Class Suunto1
 				ProfileIndex.Add(ct)
 			Next
 			DiveTable = dbase.GetDataRecords(TableDiveDefinition)
+			If m_ImportAll Then dispcount = DiveTable.Count
 			For Each row In From d As Tps.Record.DataRecord In DiveTable Order By d.Values(4)
 				                Select d
 				If m_PreviewListSel.Contains(DiveIndex) Or m_ImportAll Then
@@ -338,7 +339,6 @@ endimport:
 								profile.Append4(0, DataTime, DecoDepth)
 							Else
 								profile.Append1(depth, False, False, IsAlarm, False, False)
-								profile.Append2(0, pressure, 0, 0)
 								profile.Append4(DataTime, 0, 0)
 							End If
 						Next
