@@ -181,6 +181,7 @@ Public Class Suunto2
             System.Windows.MessageBox.Show("Error opening import database!", "Importing...", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
             Exit Sub
         End If
+        Try
         bHasGases = dbSuunto.TableExists("GasChanges")
         ' Reuses the query built by the last CreatePreview call, so the preview must run first
         ' with the same user and ShowIgnoredDives settings. Rows come in the same StartTime order,
@@ -360,6 +361,7 @@ Public Class Suunto2
                         End If
                         curDive.TankList.Clear()
                         dic.Clear()
+                        If Not curDive.O2 Is Nothing Then dic.Add(curDive.O2, 0)
                         For i = 1 To dbSuunto.DBTable.Rows.Count - 1
                             Dim t As New Tank(i, "", ToNumericSng(dbSuunto.DBTable.Rows(i)("Oxygenmix")), ToNumericSng(dbSuunto.DBTable.Rows(i)("Heliummix")))
                             t.PresS = Math.Round(dbSuunto.DBTable.Rows(i)("StartPressure") / 1000)
@@ -368,7 +370,7 @@ Public Class Suunto2
                             If dbSuunto.DBTable.Rows(i)("CylinderUnits") = 0 Then
                                 t.Tanksize = ToNothingOrDouble(dbSuunto.DBTable.Rows(i)("CylinderSize"))
                             Else
-                                t.Tanksize = ToLiter(dbSuunto.DBTable.Rows(i)("CylinderSize"), curDive.PresW)
+                                t.Tanksize = ToLiter(dbSuunto.DBTable.Rows(i)("CylinderSize"), t.PresW)
                             End If
                             curDive.TankList.Add(t)
                             If Not dic.ContainsKey(t.O2) Then
@@ -457,7 +459,9 @@ Public Class Suunto2
             curDiveID = curDiveID + 1
         Next
 
-        dbSuunto.CloseDB()
+        Finally
+            dbSuunto.CloseDB()
+        End Try
     End Sub
 
 
