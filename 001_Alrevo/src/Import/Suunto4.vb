@@ -151,6 +151,7 @@ Namespace Alrevo.Import
                 RaiseEvent ImportError("Error opening import database!")
                 Exit Sub
             End If
+            Try
             If (UnitFeet) Then
                 vis = {"", "Below 7 ft", "7-20 ft", "20-33 ft", "33-66 ft", "Above 66 ft"}
             Else
@@ -260,18 +261,18 @@ Namespace Alrevo.Import
                             intCurrentTank += 1
                             tanks.Add(gas_mix_nr, intCurrentTank)
                             If (intCurrentTank = 0) Then
-                                tempDive.O2 = ToNumericDbl(myDT.Rows(0)("Oxygen"))
-                                tempDive.He = ToNumericDbl(myDT.Rows(0)("Helium"))
-                                tempDive.MaxPPO2 = ToNumericDbl(myDT.Rows(0)("PO2"))
+                                tempDive.O2 = ToNumericDbl(myDT.Rows(intTemp)("Oxygen"))
+                                tempDive.He = ToNumericDbl(myDT.Rows(intTemp)("Helium"))
+                                tempDive.MaxPPO2 = ToNumericDbl(myDT.Rows(intTemp)("PO2"))
                                 If (PressureInProfile) Then
-                                    dblValue = ToNumericDbl(myDT.Rows(0)("StartPressure")) / 1000
+                                    dblValue = ToNumericDbl(myDT.Rows(intTemp)("StartPressure")) / 1000
                                     ' Header pressures from the mixture replace the Dive row
                                     ' values only when 0 < value < 1000 after scaling. Otherwise
                                     ' the Dive row values stay.
                                     If (dblValue > 0 AndAlso dblValue < 1000) Then
                                         tempDive.PresS = dblValue
                                     End If
-                                    dblValue = ToNumericDbl(myDT.Rows(0)("EndPressure")) / 1000
+                                    dblValue = ToNumericDbl(myDT.Rows(intTemp)("EndPressure")) / 1000
                                     If (dblValue > 0 AndAlso dblValue < 1000) Then
                                         tempDive.PresE = dblValue
                                     End If
@@ -347,9 +348,9 @@ Namespace Alrevo.Import
                         sample_interval = GetSampleSize(sampleBlob(0))
                         ' Each record consumes exactly sample_interval bytes: 3 skipped, 4 float,
                         ' 4 depth, then the rest. With 26 that is 11 + 8 + 7 = 26, and with 19 it
-                        ' is 11 + 1 + 7 = 19. The loop stops once fewer than sample_interval + 1
+                        ' is 11 + 1 + 7 = 19. The loop stops once fewer than sample_interval
                         ' bytes remain.
-                        While binProfile.BaseStream.Position < binProfile.BaseStream.Length - sample_interval - 1
+                        While binProfile.BaseStream.Position <= binProfile.BaseStream.Length - sample_interval
                             binProfile.ReadByte()
                             binProfile.ReadByte()
                             binProfile.ReadByte()
@@ -450,15 +451,15 @@ Namespace Alrevo.Import
                         ' The legacy format holds one 4-byte float per sample in ProfileBlob. The
                         ' temperature blob gives one byte per sample and the pressure blob four.
                         ' When either side stream runs out, its last value repeats.
-                        While binProfile.BaseStream.Position < binProfile.BaseStream.Length - 4
+                        While binProfile.BaseStream.Position <= binProfile.BaseStream.Length - 4
                             'read depth
                             flt_Pressure = binProfile.ReadSingle()
                             'read temp
-                            If binTemperature.BaseStream.Position < binTemperature.BaseStream.Length - 1 Then
+                            If binTemperature.BaseStream.Position <= binTemperature.BaseStream.Length - 1 Then
                                 dblTemp = binTemperature.ReadByte()
                             End If
                             'read pressure
-                            If binPressure.BaseStream.Position < binPressure.BaseStream.Length - 4 Then
+                            If binPressure.BaseStream.Position <= binPressure.BaseStream.Length - 4 Then
                                 dblDepth = CSng(binPressure.ReadUInt32() / 1000)
                             End If
                             For Each mixture As KeyValuePair(Of Integer, Integer) In gas
@@ -525,7 +526,9 @@ Namespace Alrevo.Import
                 End If
                 intRow += 1
             Next
-            db.CloseDB()
+            Finally
+                db.CloseDB()
+            End Try
         End Sub
         ''' <summary>
         ''' StartTime is stored as 100 ns ticks from 1 January of year 1. Dividing by 10000 gives
