@@ -121,6 +121,7 @@ Namespace Alrevo.Import
                 If m_ImportAll Then
                     ' When importing all, this counts only the current file's dives. A selection
                     ' count covers every file.
+                    Count = 0
                     ItemCount = xml.GetElementsByTagName("DIVE").Count
                 Else
                     ItemCount = m_PreviewListSel.Count
@@ -309,7 +310,7 @@ Namespace Alrevo.Import
                         Case "3"
                             val3 = Converter.XML.GetXMLValue(node, Converter.XML.NodeType.TypeDouble)
                     End Select
-                    ProfileBuilder.Append5(val1, val2, val3)
+                    If node.NextSibling Is Nothing OrElse node.NextSibling.Name.ToUpper <> "PPO2" Then ProfileBuilder.Append5(val1, val2, val3)
                 End If
             Next
 
