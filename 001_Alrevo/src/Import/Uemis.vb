@@ -23,10 +23,10 @@ Public Class Uemis
             Dim xmlNode As XmlNode
             ' With no resolver, external DTDs and entities are not fetched while loading.
             xmlDoc.XmlResolver = Nothing
-            xmlDoc.Load(m_ImportFile)
             ' A file without a dive root, dive number or date is counted and skipped instead of
             ' ending the preview.
             Try
+                xmlDoc.Load(m_ImportFile)
                 xmlNode = xmlDoc.SelectSingleNode("dive")
                 AsNr = XML.GetXMLValue(xmlNode.SelectSingleNode("dive_no"), XML.NodeType.TypeInteger)
                 Dte = XML.GetXMLValue(xmlNode.SelectSingleNode("date"), XML.NodeType.TypeDate)
