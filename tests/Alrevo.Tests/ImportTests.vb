@@ -255,6 +255,13 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub VPlannerTakesTheWholeMinuteBetweenRowsAsInterval()
+        Dim Dives = Run(New VPlanner With {.FileFormat = VPlanner.eFileFormat.X1, .FileUnit = VPlanner.eFileUnit.Metric}, "6_06-Jun-2021.csv")
+        Assert.Equal(60, Dives(0).ProfileInt)
+        Assert.Equal(4.0, Dives(0).Divetime, 1)
+    End Sub
+
+    <Fact>
     Public Sub PoseidonReadsTheSampleFilesOfAFolder()
         Dim Dives = Run(New Poseidon, "Poseidon")
         AssertDive(Dives, New Date(2021, 6, 5), 10.0, 4)

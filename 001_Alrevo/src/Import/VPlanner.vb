@@ -71,7 +71,7 @@ Public Class VPlanner
             If File.Exists(FileName) Then
                 Dim infile As New StreamReader(FileName)
                 Dim TempLine As String = infile.ReadLine
-                Do Until infile.EndOfStream
+                Do Until TempLine Is Nothing
                     ' The "Date: " value is joined with the following "Start: " value. Removing
                     ' "Start:" without its blank leaves a space that separates date from time.
                     If TempLine.StartsWith("Date: ") Then
@@ -140,6 +140,7 @@ Public Class VPlanner
                 CurDive = New Logbook.Dive
                 ' True lets a byte order mark override the default encoding.
                 infile = New StreamReader(m_ImportFiles(i), System.Text.Encoding.Default, True)
+                Try
                 InfoLine = ""
 
                 Data = Tools.File.FileOnly(m_ImportFiles(i), True)
@@ -254,7 +255,7 @@ Public Class VPlanner
                             DiveProfile.Append5(NTG, 0, 0, 0, 0, CNS)
 
                             ' The sample interval comes from the first used row and the line after
-                            ' it. TimeSpan.Seconds is the 0–59 seconds part, so rows 10 s apart
+                            ' it. The whole span in seconds is used, so rows 10 s apart
                             ' give 10. While the result stays 0, it is measured again on later
                             ' rows.
                             If NoneZeroDepth = 0 Then
@@ -263,11 +264,11 @@ Public Class VPlanner
                             ' This line is the next row, and the loop handles it without another
                             ' read.
                             Data = infile.ReadLine
-                            If NoneZeroDepth = 0 Then
+                            If NoneZeroDepth = 0 AndAlso Not String.IsNullOrEmpty(Data) Then
                                 FileData = CSV.SplitLine(Data, Delimiter)
                                 Decent = DateTime.Parse(FileData(1))
                                 DiveInterval = Decent.Subtract(Ascent)
-                                NoneZeroDepth = DiveInterval.Seconds
+                                NoneZeroDepth = CInt(DiveInterval.TotalSeconds)
                             End If
                         Else
                             Data = infile.ReadLine
@@ -291,7 +292,9 @@ Public Class VPlanner
                 CurDive.Profile2 = DiveProfile(2)
                 CurDive.Profile4 = DiveProfile(4)
                 CurDive.Profile5 = DiveProfile(5)
+                Finally
                 infile.Close()
+                End Try
 
                 ' Side-file values override the date from the file name and add the entry time and
                 ' surface interval.
@@ -299,7 +302,7 @@ Public Class VPlanner
                 If File.Exists(Data) Then
                     metafile = New StreamReader(Data)
                     InfoLine = metafile.ReadLine
-                    Do Until metafile.EndOfStream
+                    Do Until InfoLine Is Nothing
                         If InfoLine.StartsWith("Date: ") Then
                             Data = InfoLine.Replace("Date: ", "")
                         End If
