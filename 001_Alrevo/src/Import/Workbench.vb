@@ -139,6 +139,7 @@ Namespace Alrevo.Import
                         '	 "feet" or "m"(=default)
                         '	 "fresh" or "salt"(=default)
                         xList = xMainNode.SelectNodes("preferences/attribute")
+                        bIsFeet = False
                         For Each xSubNode In xList
                             If xSubNode.Attributes.GetNamedItem("key").Value = "maxdepth" Then
                                 Dive.Depth = Converter.XML.GetXMLValue(xSubNode.Attributes("value"), Converter.XML.NodeType.TypeDouble)
