@@ -41,13 +41,16 @@ Namespace Alrevo.Import
                 Exit Sub
             End If
 
+            Try
             DBtemp.LoadData("SELECT Number, Divedate FROM Logbook ORDER BY Number", "Logbook")
             For Each DRow In DBtemp.DBTable.Rows
                 ' Divedate is normalised by ToNormalString before parsing. Each entry reads
                 ' "Number - short date".
                 m_PreviewList.Add(DRow("Number") & " - " & Date.Parse(Format.ToNormalString(DRow("Divedate"))).ToShortDateString)
             Next
-            DBtemp.CloseDB()
+            Finally
+                DBtemp.CloseDB()
+            End Try
         End Sub
 
         ''' <summary>
@@ -85,6 +88,7 @@ Namespace Alrevo.Import
                         Exit Sub
                     End If
 
+                    Try
                     DTable = LogDB.GetTableNames
                     For Each DRowSQ In DTable.Rows
                         If DRowSQ("TABLE_TYPE").ToString.ToUpper = "TABLE" Then
@@ -152,12 +156,11 @@ Namespace Alrevo.Import
                                 DTable = LogDB.DBTable.Copy
                                 For Each DRowMdb In DTable.Rows
                                     Try
-                                        ' A local row without a valid UUID gets a fresh Guid that
-                                        ' cannot match any source row, so it is always queued for
-                                        ' deletion.
+                                        ' A local row without a valid UUID cannot be addressed by
+                                        ' UUID, so it is not queued for deletion.
                                         UUID = New Guid(DRowMdb("UUID").ToString)
                                     Catch ex As Exception
-                                        UUID = Guid.NewGuid
+                                        Continue For
                                     End Try
                                     DRowsMdb = DBtemp.DBTable.Select("UUID='" & UUID.ToString & "'")
                                     If DRowsMdb.GetLength(0) = 0 Then
@@ -236,9 +239,10 @@ Namespace Alrevo.Import
                                                         Select Case DBtemp.DBTable.Columns(i).ColumnName
                                                             Case "ID"
                                                                 ' Only new rows get a fresh ID when the source ID is
-                                                                ' taken. Existing matched rows keep the source ID.
-                                                                If Not Exists AndAlso LogDB.IDExists(LogDB.DBTable, CType(DRowSQ("ID"), Long)) Then
-                                                                    DRowMdb("ID") = LogDB.GetNextID(LogDB.DBTable)
+                                                                ' taken. Existing matched rows take the source ID
+                                                                ' only while no row holds it, else keep their own.
+                                                                If LogDB.IDExists(LogDB.DBTable, CType(DRowSQ("ID"), Long)) Then
+                                                                    If Not Exists Then DRowMdb("ID") = LogDB.GetNextID(LogDB.DBTable)
                                                                 Else
                                                                     Try
                                                                         DRowMdb("ID") = DRowSQ("ID")
@@ -284,7 +288,9 @@ Namespace Alrevo.Import
                             RaiseEvent ImportProgress2(0, 0, cnt, Tables.Count)
                         End If
                     Next
-                    DBtemp.CloseDB()
+                    Finally
+                        DBtemp.CloseDB()
+                    End Try
                 End If
             End If
         End Sub
