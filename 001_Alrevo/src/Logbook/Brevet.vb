@@ -101,10 +101,12 @@ Public Class Brevet
     End Function
 
     Public Shared Operator =(Brevet1 As Brevet, Brevet2 As Brevet) As Boolean
+        If Brevet1 Is Nothing OrElse Brevet2 Is Nothing Then Return Brevet1 Is Brevet2
         Return Brevet1.Equals(Brevet2)
     End Operator
 
     Public Shared Operator <>(Brevet1 As Brevet, Brevet2 As Brevet) As Boolean
+        If Brevet1 Is Nothing OrElse Brevet2 Is Nothing Then Return Brevet1 IsNot Brevet2
         Return Not Brevet1.Equals(Brevet2)
     End Operator
 
