@@ -103,6 +103,7 @@ Public Class Buddy
     ''' <param name="other">Buddy to be compared with the current instance for equality</param>
     ''' <returns>If the Buddy is equal or not</returns>
     Public Overloads Function Equals(ByVal other As Buddy) As Boolean Implements IEquatable(Of Buddy).Equals
+        If other Is Nothing Then Return False
         If Me.m_ID = other.ID Then Return True Else Return False
     End Function
     ''' <summary>
@@ -128,6 +129,7 @@ Public Class Buddy
     ''' <param name="Buddy2">Second Buddy to compare</param>
     ''' <returns>If the Buddy is equal or not</returns>
     Public Shared Operator =(ByVal Buddy1 As Buddy, ByVal Buddy2 As Buddy) As Boolean
+        If Buddy1 Is Nothing Then Return Buddy2 Is Nothing
         Return Buddy1.Equals(Buddy2)
     End Operator
     ''' <summary>
@@ -137,7 +139,7 @@ Public Class Buddy
     ''' <param name="Buddy2">Second Buddy to compare</param>
     ''' <returns>If the Buddy is equal or not</returns>
     Public Shared Operator <>(ByVal Buddy1 As Buddy, ByVal Buddy2 As Buddy) As Boolean
-        Return Not Buddy1.Equals(Buddy2)
+        Return Not (Buddy1 = Buddy2)
     End Operator
 
     ''' <summary>
