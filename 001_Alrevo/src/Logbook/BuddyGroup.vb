@@ -157,6 +157,10 @@ Public Class BuddyGroup
     Public Overloads Function Equals(other As BuddyGroup) As Boolean Implements IEquatable(Of BuddyGroup).Equals
         ' ID strings keep list order, so the same buddies in a different order are not equal. A
         ' linked group never equals an unlinked one.
+        If other Is Nothing Then
+            Return False
+        End If
+
         Dim ThisID As String = Me.ToIDString
 
         If ThisID = "" AndAlso other.ToIDString = "" Then
@@ -189,11 +193,11 @@ Public Class BuddyGroup
     End Function
 
     Public Shared Operator =(ByVal BuddyGroup1 As BuddyGroup, ByVal BuddyGroup2 As BuddyGroup) As Boolean
-        Return BuddyGroup1.Equals(BuddyGroup2)
+        Return Object.Equals(BuddyGroup1, BuddyGroup2)
     End Operator
 
     Public Shared Operator <>(ByVal BuddyGroup1 As BuddyGroup, ByVal BuddyGroup2 As BuddyGroup) As Boolean
-        Return Not (BuddyGroup1.Equals(BuddyGroup2))
+        Return Not (Object.Equals(BuddyGroup1, BuddyGroup2))
     End Operator
 End Class
 End Namespace
