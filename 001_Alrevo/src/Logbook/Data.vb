@@ -240,6 +240,7 @@ Public Class Data
             strDataLine(2) = NewProfile.BookmarkList(i).Comments
             m_ProfileBookmarks.Add(strDataLine)
         Next
+        If BWorker.CancellationPending Then e.Cancel = True
     End Sub
 
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
@@ -761,7 +762,7 @@ Public Class Data
                 ' row before it takes i, which swaps them. For example, with A, B, C and C moved
                 ' up, the order becomes A=1, C=2, B=3.
                 drCurrent = LogDB.DBTable.Rows(i - 1)
-                If drCurrent.Item("ID") = TankID Then
+                If drCurrent.Item("ID") = TankID AndAlso i > 1 Then
                     drCurrent.Item("Updated") = DateTime.UtcNow
                     drCurrent.Item("SortOrd") = i - 1 'Set current to one higher
                     ' i is stepped back to reach the previous row and then restored, so the loop
@@ -790,7 +791,7 @@ Public Class Data
         If LogDB.DBTable.Rows.Count > 0 Then
             For i = 1 To LogDB.DBTable.Rows.Count
                 drCurrent = LogDB.DBTable.Rows(i - 1)
-                If drCurrent.Item("ID") = TankID Then
+                If drCurrent.Item("ID") = TankID AndAlso i < LogDB.DBTable.Rows.Count Then
                     drCurrent.Item("Updated") = DateTime.UtcNow
                     drCurrent.Item("SortOrd") = i + 1 'Set current to one lower
                     ' The chosen tank takes i+1, and the next row is set to the old position.
@@ -841,6 +842,7 @@ Public Class Data
         ' The ppO2 values are passed as strings, so the SQL text always uses a dot as the decimal
         ' separator whatever the current culture is.
         Dim parameters() = New Object() {NewID, DiveID, NewTankID, NewSort, 21, "0.19", "1.6", Guid.NewGuid, DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")}
+        ' The main tank is kept in the Logbook row, so nine rows here make ten tanks (TankIDs 0 to 9).
         If CInt(LogDB.SQLScalar("SELECT Count(ID) FROM Tank WHERE LogID=" & DiveID, -1)) >= 9 Then
             MessageBox.Show("You can add only 10 tanks per dive.", "Add Tank", MessageBoxButton.OK, MessageBoxImage.Information)
             Return False
