@@ -196,10 +196,12 @@ Namespace Alrevo.Logbook
         End Function
 
         Public Shared Operator =(ByVal Equipment1 As Equipment, ByVal Equipment2 As Equipment) As Boolean
+            If Equipment1 Is Nothing OrElse Equipment2 Is Nothing Then Return Equipment1 Is Equipment2
             Return Equipment1.Equals(Equipment2)
         End Operator
 
         Public Shared Operator <>(ByVal Equipment1 As Equipment, ByVal Equipment2 As Equipment) As Boolean
+            If Equipment1 Is Nothing OrElse Equipment2 Is Nothing Then Return Equipment1 IsNot Equipment2
             Return Not Equipment1.Equals(Equipment2)
         End Operator
 
@@ -265,13 +267,13 @@ Namespace Alrevo.Logbook
                     DateRevisionNext = Converter.Format.ToDateOrEmptyDate(dr("DateRN"))
                     DateRevisionO2 = Converter.Format.ToDateOrEmptyDate(dr("O2ServiceDate"))
 
-                    ' Nothing as a Date is Date.MinValue, so the first row always seeds
-                    ' NextRevision. Later rows replace it only with a date after the cutoff and
-                    ' earlier than the current pick.
-                    If (DateRevisionNext > DateNextRevision And DateRevisionNext < NextRevision) OrElse NextRevision = Nothing Then
+                    ' Nothing as a Date is Date.MinValue, which means no pick yet. A row
+                    ' replaces it only with a date after the cutoff and earlier than the current
+                    ' pick.
+                    If DateRevisionNext > DateNextRevision AndAlso (DateRevisionNext < NextRevision OrElse NextRevision = Nothing) Then
                         NextRevision = DateRevisionNext
                     End If
-                    If (DateRevisionO2 > DateNextRevision And DateRevisionO2 < NextRevision) OrElse NextRevision = Nothing Then
+                    If DateRevisionO2 > DateNextRevision AndAlso (DateRevisionO2 < NextRevision OrElse NextRevision = Nothing) Then
                         NextRevision = DateRevisionO2
                     End If
                 Next
