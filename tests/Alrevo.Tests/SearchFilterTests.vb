@@ -37,4 +37,14 @@ Public Class SearchFilterTests
         Assert.Contains("Depth > 30", SQL)
         Assert.Contains("Place = 'Malta'", SQL)
     End Sub
+
+    <Fact>
+    Public Sub FilterTestsEmptyValuesForNull()
+        Dim F As New Filter("Logbook")
+        Dim Depth As New Search.SearchField("Depth", "Depth", Search.SearchField.FieldType.ftNumber)
+        F.FilterList.Add(New Filter.FilterValue(Depth, New Search.SearchParameter("<>", "<> ?"), ""))
+        Dim Place As New Search.SearchField("Place", "Place", Search.SearchField.FieldType.ftString)
+        F.FilterList.Add(New Filter.FilterValue(Place, New Search.SearchParameter("=", "= '?'"), ""))
+        Assert.Equal("Depth Is Not Null AND (Place = '' OR Place Is Null)", F.GetSQL())
+    End Sub
 End Class

@@ -348,13 +348,13 @@ Public Class Filter
                 ' becomes a Null test and Value2 is ignored.
                 If itmFilter.Field.ItemFieldType = Search.SearchField.FieldType.ftString Then
                     If itmFilter.Parameter.ItemField.StartsWith("<>") Then
-                        strCompare = itmFilter.Field.ItemField & " <> ''" & " AND " & itmFilter.Field.ItemField & " <> Null"
+                        strCompare = itmFilter.Field.ItemField & " <> ''" & " AND " & itmFilter.Field.ItemField & " Is Not Null"
                     Else
-                        strCompare = itmFilter.Field.ItemField & " = ''" & " OR " & itmFilter.Field.ItemField & " Is Null"
+                        strCompare = "(" & itmFilter.Field.ItemField & " = ''" & " OR " & itmFilter.Field.ItemField & " Is Null)"
                     End If
                 Else
                     If itmFilter.Parameter.ItemField.StartsWith("<>") Then
-                        strCompare = itmFilter.Field.ItemField & " <> Null"
+                        strCompare = itmFilter.Field.ItemField & " Is Not Null"
                     Else
                         strCompare = itmFilter.Field.ItemField & " Is Null"
                     End If
