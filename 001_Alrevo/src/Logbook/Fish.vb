@@ -41,7 +41,7 @@ Public Class Fish
     End Function
 
     Public Overloads Function Equals(ByVal other As Fish) As Boolean Implements IEquatable(Of Fish).Equals
-        If Me.ID = other.ID Then Return True Else Return False
+        If other IsNot Nothing AndAlso Me.ID = other.ID Then Return True Else Return False
     End Function
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
         ' Base Object.Equals compares references, so Nothing gives False.
@@ -53,10 +53,10 @@ Public Class Fish
         End If
     End Function
     Public Shared Operator =(ByVal Fish1 As Fish, ByVal Fish2 As Fish) As Boolean
-        Return Fish1.Equals(Fish2)
+        Return If(Fish1 Is Nothing, Fish2 Is Nothing, Fish1.Equals(Fish2))
     End Operator
     Public Shared Operator <>(ByVal Fish1 As Fish, ByVal Fish2 As Fish) As Boolean
-        Return Not Fish1.Equals(Fish2)
+        Return Not If(Fish1 Is Nothing, Fish2 Is Nothing, Fish1.Equals(Fish2))
     End Operator
 
     Public Overrides Function ToString() As String
