@@ -38,6 +38,7 @@ Namespace Alrevo.Logbook
         End Function
 
         Public Overloads Function Equals(other As DiveType) As Boolean Implements IEquatable(Of DiveType).Equals
+            If other Is Nothing Then Return False
             If (Me.ID = other.ID) Then
                 Return True
             Else
@@ -52,10 +53,12 @@ Namespace Alrevo.Logbook
         End Function
 
         Public Shared Operator =(DiveType1 As DiveType, DiveType2 As DiveType) As Boolean
+            If DiveType1 Is Nothing Then Return DiveType2 Is Nothing
             Return DiveType1.Equals(DiveType2)
         End Operator
 
         Public Shared Operator <>(DiveType1 As DiveType, DiveType2 As DiveType) As Boolean
+            If DiveType1 Is Nothing Then Return DiveType2 IsNot Nothing
             Return Not DiveType1.Equals(DiveType2)
         End Operator
 
