@@ -131,6 +131,13 @@ Namespace Alrevo.Logbook
             End If
         End Function
 
+        Public Overrides Function GetHashCode() As Integer
+            If m_ID = -1 Then
+                Return If(m_LocationName, "").GetHashCode()
+            End If
+            Return m_ID.GetHashCode()
+        End Function
+
         ''' <summary>
         ''' Location1 must not be Nothing. To test for Nothing, use Is Nothing instead of this
         ''' operator.
