@@ -990,6 +990,7 @@ Public Class Profile
         g.FillRectangle(Brushes.White, outerRect)
 
         DrawProfile(g, outerRect)
+        g.Dispose()
 
         Return bmp
     End Function
@@ -1335,7 +1336,9 @@ Public Class Profile
                         gr.FillEllipse(MarkerBrush, LastOneProfile - CSng(MarkerSize / 2), LastTwoProfile - CSng(MarkerSize / 2), MarkerSize, MarkerSize)
 
                     Case eMarkerType.VertLine
-                        gr.DrawLine(New Pen(MarkerColor), LastOneProfile, InnerMargin.Top, LastOneProfile, InnerMargin.Top + InnerRec.Height)
+                        Using VertPen As New Pen(MarkerColor)
+                            gr.DrawLine(VertPen, LastOneProfile, InnerMargin.Top, LastOneProfile, InnerMargin.Top + InnerRec.Height)
+                        End Using
                 End Select
             End If
 
@@ -1418,7 +1421,7 @@ Public Class Profile
         Dim OldTank As Integer
         Dim FillPointList As List(Of System.Drawing.PointF) = Nothing
 
-        OldTank = 0
+        OldTank = m_ValueList(0).TankID
 
         LastPntWarning = False
 
@@ -1512,7 +1515,9 @@ Public Class Profile
                         gr.DrawEllipse(MarkerPen, LastOneProfile - CSng(MarkerSize / 2), LastTwoProfile - CSng(MarkerSize / 2), MarkerSize, MarkerSize)
 
                     Case eMarkerType.VertLine
-                        gr.DrawLine(New Pen(MarkerColor), LastOneProfile, InnerMargin.Top, LastOneProfile, InnerMargin.Top + InnerRec.Height)
+                        Using VertPen As New Pen(MarkerColor)
+                            gr.DrawLine(VertPen, LastOneProfile, InnerMargin.Top, LastOneProfile, InnerMargin.Top + InnerRec.Height)
+                        End Using
                 End Select
             End If
 
@@ -1554,6 +1559,11 @@ Public Class Profile
 
         'Dipsose
         MarkerPen.Dispose()
+        ProfPath.Dispose()
+        RBTPath.Dispose()
+        CeilingPath.Dispose()
+        RightPath.Dispose()
+        FillPath.Dispose()
         GasSwitchPen.Dispose()
         ProfPen1.Dispose()
         ProfPen2.Dispose()
@@ -1961,6 +1971,7 @@ Public Class Profile
         gr.DrawString("RBT", PntFont, FontBrush, OuterRec.X, PntDeco - (TxtHeight / 2))
         gr.DrawString("Work", PntFont, FontBrush, OuterRec.X, PntOld - (TxtHeight / 2))
 
+        PntFont.Dispose()
         PntFont = New Font("Wingdings", FontType.Size)
         ' The symbol-font characters mark the rows for ignored deco and ascent warnings.
         gr.DrawString(Chr(226), PntFont, FontBrush, OuterRec.X + 4, PntRBT - (TxtHeight / 2))
@@ -1981,6 +1992,7 @@ Public Class Profile
         WarningPen.Dispose()
         DecoPen.Dispose()
         FontBrush.Dispose()
+        PntFont.Dispose()
 
     End Sub
 
@@ -2037,24 +2049,28 @@ Public Class Profile
 
                     'Set color of text depending on OZO2
                     If m_TankList.Item(TankBefore).IsOxygen Then
+                        FontBrush.Dispose() : FontBrushO2.Dispose() : FontBrushN2.Dispose()
                         FontBrush = New SolidBrush(Color.FromArgb(61, 155, 225))
                         FontBrushO2 = New SolidBrush(Color.White)
                         FontBrushN2 = New SolidBrush(Color.FromArgb(61, 155, 225))
                     End If
 
                     If m_TankList.Item(TankBefore).IsAir Then
+                        FontBrush.Dispose() : FontBrushO2.Dispose() : FontBrushN2.Dispose()
                         FontBrush = New SolidBrush(Color.Black)
                         FontBrushO2 = New SolidBrush(Color.White)
                         FontBrushN2 = New SolidBrush(Color.Black)
                     End If
 
                     If m_TankList.Item(TankBefore).IsNitrox Then
+                        FontBrush.Dispose() : FontBrushO2.Dispose() : FontBrushN2.Dispose()
                         FontBrush = New SolidBrush(Color.FromArgb(0, 153, 0))
                         FontBrushO2 = New SolidBrush(Color.Yellow)
                         FontBrushN2 = New SolidBrush(Color.FromArgb(0, 153, 0))
                     End If
 
                     If m_TankList.Item(TankBefore).IsTrimix Then
+                        FontBrush.Dispose() : FontBrushO2.Dispose() : FontBrushN2.Dispose()
                         FontBrush = New SolidBrush(Color.DarkGray)
                         FontBrushO2 = New SolidBrush(Color.White)
                         FontBrushN2 = New SolidBrush(Color.DarkGray)
@@ -2165,8 +2181,8 @@ Public Class Profile
 
         GroupRect = New Rectangle(CInt(OuterRec.X + InnerMargin.Left + Distance), OuterRec.Y + OuterRec.Height - InnerMargin.Bottom, 0, InnerMargin.Bottom - 3)
 
-        ' Bars are drawn only when the list has at least 16 values.
-        If m_ValueList.Count >= 16 Then
+        ' Bars are drawn only when the list has at least one segment.
+        If m_ValueList.Count > 0 Then
             'Draw Bars 
             For i As Integer = 1 To 16
                 BarValue = m_ValueList(CursorIndex).ProfileValueArr(i)
@@ -2222,11 +2238,14 @@ Public Class Profile
             GroupRect.X = CInt(GroupRect.X + Textwidth + Distance)
             gr.DrawString("Bones", FontType, FontBrush, GroupRect, SFormat)
 
-            'Dispose
-            BarBrush.Dispose()
-            FontBrush.Dispose()
-            GridPen.Dispose()
         End If
+
+        gr.SmoothingMode = SmoothingMode.HighQuality
+
+        'Dispose
+        BarBrush.Dispose()
+        FontBrush.Dispose()
+        GridPen.Dispose()
     End Sub
 
 #End Region
@@ -2304,7 +2323,7 @@ Public Class Profile
                 AscHelp1 = 0
                 DepthOld = DepthNew
 
-                For i = 0 To ProfPntCount
+                For i = 1 To ProfPntCount
                     m_ValueList.Add(New ProfilePoint(AscRate))
                 Next
 
