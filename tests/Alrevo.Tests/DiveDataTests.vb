@@ -41,6 +41,23 @@ Public Class DiveDataTests
     End Sub
 
     <Fact>
+    Public Sub SacProfileFollowsTheSampleInterval()
+        ' Two minutes at 10 m in 2 s samples, 1 bar of a 10 l tank used a sample.
+        Dim PB As New ProfileBuilder With {.Interval = 2}
+        For i = 0 To 59
+            PB.Append1(10)
+            PB.Append2(20, 200 - i, 0)
+        Next
+        PB.TankList.Add(New Tank With {.ID = 0, .Tanksize = 10})
+        PB.CalcValues()
+        PB.CalcSACProfile(30)
+        Assert.Equal(60, PB.SACProfile.Count)
+        ' The second block of 30 samples uses 30 bar in one minute.
+        Assert.Equal(Calculations.SAC.GetSAC(30, 10, 1, 10, Calculations.SAC.SACUnit.LiterPerMin), CSng(PB.GetSAC(59)), 3)
+        Assert.True(PB.MinSAC > 0)
+    End Sub
+
+    <Fact>
     Public Sub NewTankTakesTheFirstFreeNumberOfTheDive()
         Using Logbook As New TestLogbook
             Common.LogDB.SQLQuery("CREATE TABLE Tank (ID INTEGER PRIMARY KEY, LogID INTEGER, TankID INTEGER, SortOrd INTEGER)")

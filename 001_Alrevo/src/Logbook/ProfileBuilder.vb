@@ -54,11 +54,11 @@ Public Class ProfileBuilder
         End Sub
 
         Public Sub New(WarningFlags As String)
-            Me.Deco = WarningFlags.Substring(1, 1)
-            Me.RBT = WarningFlags.Substring(2, 1)
-            Me.Ascent = WarningFlags.Substring(3, 1)
-            Me.Descent = WarningFlags.Substring(4, 1)
-            Me.Work = WarningFlags.Substring(5, 1)
+            Me.Deco = WarningFlags.Substring(0, 1)
+            Me.RBT = WarningFlags.Substring(1, 1)
+            Me.Ascent = WarningFlags.Substring(2, 1)
+            Me.Descent = WarningFlags.Substring(3, 1)
+            Me.Work = WarningFlags.Substring(4, 1)
         End Sub
 
         Public Overrides Function ToString() As String
@@ -854,7 +854,7 @@ Public Class ProfileBuilder
             m_ProfileArr1(0, i - 1) = TempSingle
             j = (i * m_BlockLength1) + 1
         Next
-        m_AvgDepth = m_AvgDepth / NoDecoDepths
+        If NoDecoDepths > 0 Then m_AvgDepth = m_AvgDepth / NoDecoDepths
         ' Minutes spent at least DepthThreshold deep: 300 such points at 2 s give 10 min.
         m_DiveTimeSAC = (NoDecoDepths * m_Interval) / 60.0#
 
@@ -903,7 +903,7 @@ Public Class ProfileBuilder
 
             j = (i * m_BlockLength2) + 1
         Next
-        m_AvgTemp = m_AvgTemp / m_ProfilePoints2
+        If m_ProfilePoints2 > 0 Then m_AvgTemp = m_AvgTemp / m_ProfilePoints2
 
         ' Profile 3 Max Min ermitteln
         j = 1
@@ -946,7 +946,7 @@ Public Class ProfileBuilder
             m_AvgHeartRate = m_AvgHeartRate + TempSingle
             j = (i * m_BlockLength3) + 1
         Next
-        m_AvgHeartRate = m_AvgHeartRate / m_ProfilePoints3
+        If m_ProfilePoints3 > 0 Then m_AvgHeartRate = m_AvgHeartRate / m_ProfilePoints3
 
 
         ' Profile 4 Max Min ermitteln
@@ -1205,7 +1205,7 @@ Public Class ProfileBuilder
                         Pressure = Pressure / TempCounter
                         ' Testing 
                         Pressure = Math.Round(Pressure, 2)
-                        BlockTimeSpan = TempCounter / 60.0#
+                        BlockTimeSpan = (TempCounter * m_Interval) / 60.0#
                         TempSingle = 0
 
                         ' Each channel adds only a decrease, so a rise within a block never makes
@@ -1223,11 +1223,14 @@ Public Class ProfileBuilder
 
                         ' The block's value is repeated into m_SACProfile so GetSAC can be indexed
                         ' by point.
-                        For j = 0 To TempCounter
+                        For j = 0 To TempCounter - 1
                             ' Store Saves for every interval a SAC point
                             m_SACProfile.Add(TempSingle)
                             m_AvgSAC += TempSingle
                         Next
+
+                        If TempSingle > m_MaxSAC Then m_MaxSAC = TempSingle
+                        If TempSingle < m_MinSAC Then m_MinSAC = TempSingle
 
                         TempCounter = 0
                         BlockTimeSpan = 0
@@ -1238,9 +1241,6 @@ Public Class ProfileBuilder
                         StartPressures(1) = GetPress2(i, True)
                         StartPressures(2) = GetPress3(i, True)
                     End If
-
-                    If TempSingle > m_MaxSAC Then m_MaxSAC = TempSingle
-                    If TempSingle < m_MinSAC Then m_MinSAC = TempSingle
 
                     Rebr_Start = NextTankID
                     BlockTimeSpan = BlockTimeSpan + m_Interval
@@ -1584,8 +1584,8 @@ Public Class ProfileBuilder
         If Tank > 9 Then Tank = 9
         ' Right keeps the last digits, so a value too wide for its field loses leading digits: RBT
         ' 1234 is stored as "234". Pressure is stored ×10, so 200.5 bar becomes "2005".
-        Dim NewEntry As String = Right("000" & Math.Round(Temp, 1) * 10, 3)
-        NewEntry &= Right("0000" & Math.Round(Pres, 1) * 10, 4)
+        Dim NewEntry As String = Right("000" & CInt(Math.Round(Temp, 1) * 10), 3)
+        NewEntry &= Right("0000" & CInt(Math.Round(Pres, 1) * 10), 4)
         NewEntry &= Right("0" & Tank, 1)
         NewEntry &= Right("000" & RBT, 3)
 
@@ -1607,8 +1607,8 @@ Public Class ProfileBuilder
 
         ' There is no clamping here, so a negative or oversized value is cut to the field width by
         ' Right.
-        Dim NewEntry As String = Right("0000" & Math.Round(Pres2, 1) * 10, 4)
-        NewEntry &= Right("0000" & Math.Round(Pres3, 1) * 10, 4)
+        Dim NewEntry As String = Right("0000" & CInt(Math.Round(Pres2, 1) * 10), 4)
+        NewEntry &= Right("0000" & CInt(Math.Round(Pres3, 1) * 10), 4)
         NewEntry &= Right("000" & HeartR, 3)
         NewEntry &= Right("000" & Comp, 3)
 
