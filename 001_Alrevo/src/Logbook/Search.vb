@@ -275,6 +275,9 @@ Public Class Search
     Public Function GetSQL(pSearchstring As String, pSearchField As SearchField) As String
         m_SearchString = pSearchstring
         m_Field = pSearchField
+        ' Keep the stored parameter only if it belongs to the field's type; otherwise use the first one listed for that type.
+        Dim FieldParameters As List(Of SearchParameter) = GetParameterList(pSearchField)
+        If FieldParameters.Count > 0 AndAlso Not FieldParameters.Contains(m_Parameter) Then m_Parameter = FieldParameters(0)
         Return GetSQL()
     End Function
 
