@@ -74,6 +74,7 @@ Public Class Shop
     End Function
 
     Public Overloads Function Equals(ByVal other As Shop) As Boolean Implements IEquatable(Of Shop).Equals
+        If other Is Nothing Then Return False
         If Me.m_ID = other.ID Then
             Equals = True
         Else
@@ -93,10 +94,12 @@ Public Class Shop
     End Function
 
     Public Shared Operator =(ByVal Shop1 As Shop, ByVal Shop2 As Shop) As Boolean
+        If Shop1 Is Nothing Then Return Shop2 Is Nothing
         Return Shop1.Equals(Shop2)
     End Operator
 
     Public Shared Operator <>(ByVal Shop1 As Shop, ByVal Shop2 As Shop) As Boolean
+        If Shop1 Is Nothing Then Return Shop2 IsNot Nothing
         Return Not Shop1.Equals(Shop2)
     End Operator
 
