@@ -254,6 +254,7 @@ Public Class Tank
     ''' Only IDs are compared; name, gas, size and pressures are ignored.
     ''' </summary>
     Public Overloads Function Equals(other As Tank) As Boolean Implements IEquatable(Of Tank).Equals
+        If other Is Nothing Then Return False
         If Me.m_ID = other.ID Then
             Return True
         Else
@@ -273,10 +274,12 @@ Public Class Tank
     End Function
 
     Public Shared Operator =(Tank1 As Tank, Tank2 As Tank) As Boolean
+        If Tank1 Is Nothing Then Return Tank2 Is Nothing
         Return Tank1.Equals(Tank2)
     End Operator
 
     Public Shared Operator <>(Tank1 As Tank, Tank2 As Tank) As Boolean
+        If Tank1 Is Nothing Then Return Tank2 IsNot Nothing
         Return Not Tank1.Equals(Tank2)
     End Operator
 
@@ -446,7 +449,7 @@ Public Class Tank
         ' The pressure suffix is added only in cubic-feet mode, and only when size or type text
         ' already exists.
         If UnitCuft AndAlso m_PresW IsNot Nothing AndAlso Size <> "" Then
-            Size &= $" @{Math.Round(Alrevo.Calculations.Units.ToPSI(m_PresW.Value))} {Alrevo.Calculations.Units.GetPressureString(UnitPsi)}"
+            Size &= $" @{ToPresWString()}"
         End If
         If Size <> "" Then
             Return ToGasString() & " (" & Size.Trim & ")"
@@ -486,7 +489,7 @@ Public Class Tank
 
     Public Function ToPresWString() As String
         If m_PresW IsNot Nothing Then
-            If UnitCuft Then
+            If UnitPsi Then
                 Return $"{Math.Round(Alrevo.Calculations.Units.ToPSI(m_PresW.Value))} {Alrevo.Calculations.Units.GetPressureString(UnitPsi)}"
             Else
                 Return $"{Math.Round(m_PresW.Value)} {Alrevo.Calculations.Units.GetPressureString(UnitPsi)}"
