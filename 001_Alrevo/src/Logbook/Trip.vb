@@ -57,6 +57,7 @@ Public Class Trip
     End Function
 
     Public Overloads Function Equals(other As Trip) As Boolean Implements IEquatable(Of Trip).Equals
+        If other Is Nothing Then Return False
         If Me.m_ID = other.ID Then
             Return True
         Else
@@ -74,11 +75,17 @@ Public Class Trip
         End If
     End Function
 
+    Public Overrides Function GetHashCode() As Integer
+        Return m_ID.GetHashCode()
+    End Function
+
     Public Shared Operator =(Trip1 As Trip, Trip2 As Trip) As Boolean
+        If Trip1 Is Nothing Then Return Trip2 Is Nothing
         Return Trip1.Equals(Trip2)
     End Operator
 
     Public Shared Operator <>(Trip1 As Trip, Trip2 As Trip) As Boolean
+        If Trip1 Is Nothing Then Return Trip2 IsNot Nothing
         Return Not Trip1.Equals(Trip2)
     End Operator
 
