@@ -82,7 +82,7 @@ Namespace Alrevo
                     Return Feld.ToString
                 End If
 
-                Return CType(Feld, String)
+                Return NullString
             End If
 
         End Function
