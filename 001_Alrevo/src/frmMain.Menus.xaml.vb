@@ -595,11 +595,11 @@ Partial Public Class frmMain
                 ' The logbook path is wrapped in quotes so that a path containing spaces arrives
                 ' as a single argument.
                 objProcess.StartInfo.Arguments = """" & LogFile & """ " & "<SCUBASE_IMPORT_KEY>"
-                ' A failure to start the program is swallowed, so the user sees nothing.
+                ' A failure to start the program is reported to the user.
                 Try
                     objProcess.Start()
                 Catch ex As Exception
-                    ' Nothing
+                    MessageBox.Show(ex.Message, "Diving Log", MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
                 ' Close releases this Process object's resources. It does not end the started
                 ' program.
