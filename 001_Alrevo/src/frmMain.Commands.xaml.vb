@@ -309,7 +309,7 @@ Partial Public Class frmMain
         If SystemTools.FormIsOpen(win, "DataType", win.DataType) = False Then
             AddHandler win.DataHasChanged, AddressOf RefreshData
             win.StartupID = SelectedID
-            win.Owner = Me
+            win.Owner = Owner
             win.Show()
         End If
     End Sub
