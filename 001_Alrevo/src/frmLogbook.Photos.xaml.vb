@@ -302,7 +302,8 @@ Partial Public Class frmLogbook
             If NewDiveAdded = False Then DataChanged = False
 
         Catch ex As Exception
-
+            If NewDiveAdded = False Then DataChanged = False
+            MessageBox.Show(ex.Message, "Photos", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
 
     End Sub
@@ -611,6 +612,8 @@ Partial Public Class frmLogbook
             Else
                 ImageBlob = Tools.Database.ImageToBlob(ResImage, System.Drawing.Imaging.ImageFormat.Jpeg)
             End If
+
+            ResImage.Dispose()
 
         ElseIf imgStamp.Source Is Nothing Then
 
