@@ -88,10 +88,12 @@ Partial Public Class frmImport
             Dim FileNames As List(Of String) = New List(Of String)
 
             Cursor = Cursors.Wait
+            Try
             'Collect files
             Devices.Refresh()
             For Each Device As PortableDevice In Devices
                 Device.Connect()
+                Try
                 For Each RootFile As PortableDeviceObject In Device.GetContents.Files
                     ' Both spellings of the activity folder are tried, because a folder lookup may
                     ' match the name exactly.
@@ -154,18 +156,21 @@ Partial Public Class frmImport
                             End If
 
                             ' This path is taken even when the dialog was cancelled. Disconnect
-                            ' and cursor reset must come before the early return.
-                            Device.Disconnect()
+                            ' and cursor reset also run in the Finally blocks on the early return.
                             Cursor = Nothing
                             Return True
                         End If
                     End If
                 Next
+                Finally
                 ' Devices with no matching folder are disconnected before the next one is
                 ' connected.
                 Device.Disconnect()
+                End Try
             Next
+            Finally
             Cursor = Nothing
+            End Try
         End If
 
         Return False
