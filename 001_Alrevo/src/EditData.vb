@@ -86,8 +86,8 @@ Public Class EditData
 
     ''' <summary>
     ''' Doubles every single quote: O'Neil becomes O''Neil. The search restarts two characters on,
-    ''' so an inserted quote is never doubled again. Every comma, text fields included, becomes a
-    ''' period.
+    ''' so an inserted quote is never doubled again. Every comma becomes a period; numbers use it,
+    ''' while text only has its quotes doubled.
     ''' </summary>
     Private Function SQLExpr(ByVal sExpr As String) As String
         Dim i As Integer = -1
@@ -128,7 +128,7 @@ Public Class EditData
                 Case 0 ' Text Eingabe
                     If IsNothing(Wert) Then Wert = CType(m_DetailView.Items.Item(Feldname).Value, String)
                     m_Str1 = m_Str1 + Feldname + vergl
-                    m_Str2 = m_Str2 + "'" + SQLExpr(Wert) + "'" + vergl
+                    m_Str2 = m_Str2 + "'" + Replace(Wert, "'", "''") + "'" + vergl
 
                 Case FTyp.Zahl ' Zahl
                     If IsNothing(Wert) Then Wert = CType(m_DetailView.Items.Item(Feldname).Value, String)
@@ -166,7 +166,7 @@ Public Class EditData
             Select Case Feldtyp
                 Case 0 'Text Eingabe
                     If IsNothing(Wert) Then Wert = CType(m_DetailView.Items.Item(Feldname).Value, String)
-                    m_Str1 = m_Str1 + Feldname + "='" + SQLExpr(Wert) + "'" + vergl
+                    m_Str1 = m_Str1 + Feldname + "='" + Replace(Wert, "'", "''") + "'" + vergl
 
                 Case FTyp.Zahl ' Zahl
                     If IsNothing(Wert) Then Wert = CType(m_DetailView.Items.Item(Feldname).Value, String)

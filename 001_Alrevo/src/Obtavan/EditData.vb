@@ -158,9 +158,9 @@ Public Class EditData
                 'Komma und SQL-String als Field einsetzen
                 m_Str1 = m_Str1 & Feldname & komma
                 ' A passed Wert is used instead of the control value, and only Nothing reads the
-                ' control, so an empty string is kept as given. Text goes through SQLExpr, so its
-                ' commas become points.
-                m_Str2 = m_Str2 & "'" & SQLExpr(Wert) & "'" & komma
+                ' control, so an empty string is kept as given. Text only has its quotes doubled,
+                ' so its commas are kept.
+                m_Str2 = m_Str2 & "'" & Replace(Wert, "'", "''") & "'" & komma
             ElseIf Feldtyp = FTyp.Zahl Then 'Zahl
                 'Feld einlesen
                 If IsNothing(Wert) Then Wert = CStr(m_DetailView.Items(Feldname).Value)
@@ -215,7 +215,7 @@ Public Class EditData
                 'Feld einlesen
                 If IsNothing(Wert) Then Wert = CStr(m_DetailView.Items(Feldname).Value)  'hier Text lesen
                 'Komma und SQL-String als Field einsetzen
-                m_Str1 = m_Str1 & Feldname & "='" & SQLExpr(Wert) & "'" & komma
+                m_Str1 = m_Str1 & Feldname & "='" & Replace(Wert, "'", "''") & "'" & komma
             ElseIf Feldtyp = FTyp.Zahl Then ' Zahl
                 'Feld einlesen
                 If IsNothing(Wert) Then Wert = CStr(m_DetailView.Items(Feldname).Value)
