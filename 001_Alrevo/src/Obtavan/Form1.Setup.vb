@@ -504,7 +504,7 @@ Partial Public Class Form1
             '"Speichern"
             ButtonOptions1.Text = .LoadText(1010)
             '"Abbrechen"
-            ButtonOptions2.Text = .LoadText(1008)
+            ButtonOptions2.Text = .LoadText(1007)
 
             chkOptions1.Text = .LoadText(1707)
             chkOptions2.Text = .LoadText(1708)
