@@ -200,14 +200,17 @@ Partial Public Class Form1
                 TGListe("SELECT * FROM Logbook ORDER BY Number", -1)
             Catch e2 As FileNotFoundException
                 MessageBox.Show("Templatefile not found.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                Logbook.OpenDB()
             Catch e1 As Exception
                 MessageBox.Show(e1.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                Logbook.OpenDB()
             Finally
             End Try
         End If
     End Sub
 
     Private Sub MenuItem11_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem11.Click
+        If AdvList1.ActiveRowIndex = -1 Then Exit Sub
         ' DefaultButton2 makes No the default answer for this irreversible delete.
         If MsgBox(lngDLL.LoadText(1036), MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.DefaultButton2, Me.Text) = MsgBoxResult.Yes Then
             Dim strSQL As String
