@@ -287,10 +287,10 @@ Public Class Logbook
             Dim cmd As New SqlServerCe.SqlCeCommand("SELECT * FROM Logbook ORDER BY Number", m_Conn)
             Dim Reader As SqlServerCe.SqlCeDataReader = cmd.ExecuteReader
             ' Rows come sorted by Number, so the first row gives FirstNumber and the last row
-            ' gives LastNumber. m_LastNumber is not reset, so an empty table keeps the previous
-            ' last number while the count and the first number become 0.
+            ' gives LastNumber. An empty table leaves the count and both numbers at 0.
             m_DiveCount = 0
             m_FirstNumber = 0
+            m_LastNumber = 0
 
             Do While Reader.Read
 
