@@ -517,8 +517,8 @@ Public Class Statistics
             ' Catch then sets all six values to -1. Codes other than 1, 2 and 3 are ignored.
             cmd = "SELECT Water, Count(Water) AS Anzahl FROM Logbook GROUP BY Water"
             m_Logbook.LoadData(cmd, "Statistics")
-            ' The slots are not cleared first. A water code with no rows keeps its value from an
-            ' earlier call on this instance, or 0 on a new instance.
+            ' The slots are cleared first, so a water code with no rows reads 0.
+            Array.Clear(m_WaterType, 0, m_WaterType.Length)
             For Each DataRow In m_Logbook.DBTable.Rows
                 If CInt(DataRow.Item("Water")) = 1 Then
                     m_WaterType(0) = DataRow.Item("Anzahl")
@@ -544,7 +544,8 @@ Public Class Statistics
             cmd = "SELECT Entry, Count(Entry) AS Anzahl FROM Logbook GROUP BY Entry"
             m_Logbook.LoadData(cmd, "Statistics")
             ' The same rules as for Water apply here: a NULL Entry sets all four values to -1,
-            ' codes other than 1 and 2 are ignored, and slots are not cleared first.
+            ' codes other than 1 and 2 are ignored, and slots are cleared first.
+            Array.Clear(m_EntryType, 0, m_EntryType.Length)
             For Each DataRow In m_Logbook.DBTable.Rows
                 If CInt(DataRow.Item("Entry")) = 1 Then
                     m_EntryType(0) = DataRow.Item("Anzahl")

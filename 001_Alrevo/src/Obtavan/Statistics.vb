@@ -520,9 +520,10 @@ Public Class Statistics
         Try
             SQL = "SELECT Water, Count(Water) AS Anzahl FROM Logbook GROUP BY Water"
             m_Logbook.LoadData(SQL)
-            ' Only slots whose code appears in the result are written. A water type with no dives
-            ' keeps the value it held from a previous call, or 0 on a new instance. Codes other
+            ' All slots are cleared first, then only slots whose code appears in the result are
+            ' written, so a water type with no dives reads 0. Codes other
             ' than 1, 2 and 3 are skipped.
+            Array.Clear(m_WaterType, 0, m_WaterType.Length)
             While m_Logbook.LogReader.Read = True
                 If CInt(m_Logbook.LogReader("Water")) = 1 Then
                     m_WaterType(0) = m_Logbook.LogReader("Anzahl")
@@ -547,9 +548,10 @@ Public Class Statistics
         Try
             SQL = "SELECT Entry, Count(Entry) AS Anzahl FROM Logbook GROUP BY Entry"
             m_Logbook.LoadData(SQL)
+            Array.Clear(m_EntryType, 0, m_EntryType.Length)
             While m_Logbook.LogReader.Read = True
                 ' Entry code 1 counts as Ufer and code 2 as Boot. Other codes are skipped, and a
-                ' code with no rows keeps its earlier value.
+                ' code with no rows reads 0.
                 If CInt(m_Logbook.LogReader("Entry")) = 1 Then
                     m_EntryType(0) = m_Logbook.LogReader("Anzahl")
                     m_EntryType(1) = (m_EntryType(0) / m_DiveCount) * 100
