@@ -54,7 +54,7 @@ Namespace Alrevo.Printing
 			''' </summary>
 			Public Sub SetParameters(Parameters As String)
 				If Parameters.Length > 0 Then
-					Dim arr() As String = Parameters.Split(Sep)
+					Dim arr() As String = Parameters.Split(Sep.ToCharArray(), 6)
 
 					If arr.Length = 6 Then
 						ShowBorder = Boolean.Parse(arr(0))
