@@ -173,7 +173,9 @@ Namespace Alrevo.Printing
 				Return m_ExportPDF
 			End Get
 			Set(ByVal value As ListLabelExportPDF)
+				RemoveHandler m_ExportPDF.PropertyChanged, AddressOf ExportPropertyChanged
 				m_ExportPDF = value
+				AddHandler m_ExportPDF.PropertyChanged, AddressOf ExportPropertyChanged
 				CompatibilityDL40 = value.CompatibilityDL40
 			End Set
 		End Property
