@@ -28,6 +28,7 @@ Public Class PrintProfile
 
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
         e.Graphics.DrawString(PD.DocumentName, f, Brushes.Black, pi)
+        f.Dispose()
         clsProfile.DrawProfile(e.Graphics, r)
 
     End Sub
