@@ -115,6 +115,7 @@ Public Class PrintPropertyGrid
 
         FieldList.Clear()
         ReadGridItems(CI, MeasuringGraphics)
+        MeasuringGraphics.Dispose()
 
     End Sub
 
@@ -146,7 +147,7 @@ Public Class PrintPropertyGrid
                         Dim col As PropertyGridEx.CustomPropertyCollection = CI.Value
                         Dim s As String = ""
                         For i As Integer = 0 To col.Count - 1
-                            s &= String.Format("{0}={1}, ", col(i).Name, col(i).Value.ToString)
+                            s &= String.Format("{0}={1}, ", col(i).Name, Convert.ToString(col(i).Value))
                         Next
                         ' TrimEnd removes every trailing comma and space, including any that end
                         ' the last value itself.
@@ -157,12 +158,12 @@ Public Class PrintPropertyGrid
                         End If
                         FieldList.Add(New PGItem(CI.Label, s))
                     Else
-                        MaxWidth = gr.MeasureString(CI.Value.ToString, PG.Font).Width + 20
+                        MaxWidth = gr.MeasureString(Convert.ToString(CI.Value), PG.Font).Width + 20
                         'Save max. Width of column 2
                         If ColumnWidth(1) + 20 < MaxWidth Then
                             ColumnWidth(1) = MaxWidth
                         End If
-                        FieldList.Add(New PGItem(CI.Label, CI.Value.ToString))
+                        FieldList.Add(New PGItem(CI.Label, Convert.ToString(CI.Value)))
                     End If
                 ' Array values and root items add no row.
                 Case GridItemType.ArrayValue
