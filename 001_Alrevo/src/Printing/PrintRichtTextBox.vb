@@ -63,7 +63,7 @@ Namespace Alrevo.Printing
                 'Printing Lines on Header and create Page String
                 Dim newRect As System.Drawing.Rectangle = e.MarginBounds
                 ' With a top margin of 50, the rule lands at y = 35 and the page text at y = 15.
-                e.Graphics.DrawLine(PenHeaderLine, newRect.X, newRect.Y - HeaderLineDist, e.PageBounds.Width - newRect.X - (e.PageBounds.Right - newRect.Right), newRect.Y - HeaderLineDist)
+                e.Graphics.DrawLine(PenHeaderLine, newRect.X, newRect.Y - HeaderLineDist, newRect.Right, newRect.Y - HeaderLineDist)
 
                 ' While pages are being counted the total is not yet known, so "?" is printed
                 ' instead.
@@ -73,6 +73,8 @@ Namespace Alrevo.Printing
                     e.Graphics.DrawString("Page: " & iPage & "/" & iPages, ttFontHeader, System.Drawing.Brushes.Black, newRect.X, newRect.Y - (HeaderLineDist * 2 + 5))
                 End If
             End If
+            PenHeaderLine.Dispose()
+            ttFontHeader.Dispose()
 
             'Nun kann der Inhalt des Comments einfach über FormatRange ausgegeben werden
             With RichTextBoxEx1
