@@ -58,6 +58,8 @@ Public Class PrintListView
         Loop
 
         e.HasMorePages = NextRow < LV.Items.Count
+        fnt.Dispose()
+        fntHeader.Dispose()
     End Sub
 End Class
 End Namespace

@@ -17,7 +17,9 @@ Public Class PrintText
 
     Private Sub PD_PrintPage(sender As Object, e As PrintPageEventArgs) Handles PD.PrintPage
         ' Text that does not fit the margin rectangle is cut off, since HasMorePages is never set.
-        e.Graphics.DrawString(Txt, New Font("Calibri", 11), Brushes.Black, e.MarginBounds)
+        Using PrintFont As New Font("Calibri", 11)
+            e.Graphics.DrawString(Txt, PrintFont, Brushes.Black, e.MarginBounds)
+        End Using
     End Sub
 End Class
 End Namespace
