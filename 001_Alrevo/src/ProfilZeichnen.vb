@@ -342,8 +342,9 @@ Public Class ProfilZeichnen
                 End If
 
                 If m_GridHor = True Then
-                    StiftProfil = New Pen(m_StiftF_Grid)
+                    StiftProfil = New Pen(m_StiftF_Grid, m_StiftD_Grid)
                     e.Graphics.DrawLine(StiftProfil, m_RandL, GridDist, PicW - m_RandR, GridDist)
+                    StiftProfil.Dispose()
                 End If
             End If
         Next
@@ -358,7 +359,7 @@ Public Class ProfilZeichnen
 
         ' The step is counted in records. 5 minutes at a 20 s interval is 300 / 20 = 15 records
         ' per line.
-        For Grid = 0 To elAnz Step (GridInc2 * 60) / m_Interval
+        For Grid = 0 To elAnz Step Math.Max(1L, CLng((GridInc2 * 60) / m_Interval))
             GridDist = m_RandL + (((PicW - m_RandL - m_RandR) * Grid) / elAnz)  'GridLinie X Position
 
             myZeit = (Grid * m_Interval) / 60                                   'Beschriftungen x Achse
@@ -374,15 +375,17 @@ Public Class ProfilZeichnen
 
             ' No line at time zero, because the frame's left edge is there.
             If Grid > 0 And m_GridVer = True Then
-                StiftProfil = New Pen(m_StiftF_Grid)
+                StiftProfil = New Pen(m_StiftF_Grid, m_StiftD_Grid)
                 e.Graphics.DrawLine(StiftProfil, GridDist, m_RandO, GridDist, PicH - m_RandU)
+                StiftProfil.Dispose()
             End If
         Next
 
         ' Drawn after the grid so the frame lies on top of the grid lines.
-        StiftRand = New Pen(m_StiftF_Rand)                      'Rand zeichnen
+        StiftRand = New Pen(m_StiftF_Rand, m_StiftD_Rand)                      'Rand zeichnen
         RectangleF1 = New Rectangle(m_RandL, m_RandO, PicW - m_RandL - m_RandR, PicH - m_RandO - m_RandU)
         e.Graphics.DrawRectangle(StiftRand, RectangleF1)
+        StiftRand.Dispose()
 
 
         Ele = 1
@@ -400,9 +403,9 @@ Public Class ProfilZeichnen
             If Mid$(elArr(x), 10, 1) = 1 Then Warning = True
 
             If Warning = True Then
-                StiftProfil = New Pen(m_StiftF_ProfilW)
+                StiftProfil = New Pen(m_StiftF_ProfilW, m_StiftD_Profil)
             Else
-                StiftProfil = New Pen(m_StiftF_Profil)
+                StiftProfil = New Pen(m_StiftF_Profil, m_StiftD_Profil)
             End If
 
             ' Record x ends at x / elAnz of the plot width, so the last record reaches the right
@@ -419,6 +422,7 @@ Public Class ProfilZeichnen
             End If
 
             e.Graphics.DrawLine(StiftProfil, myFLast1, myFLast2, myF2, myF1)
+            StiftProfil.Dispose()
 
             myFLast1 = myF2
             myFLast2 = myF1
@@ -426,6 +430,9 @@ Public Class ProfilZeichnen
             Ele = (x * m_Satzlaenge) + 1
             Warning = False
         Next
+
+        SchriftBrush.Dispose()
+        Bmp.Dispose()
 
         SuccZeichnen = True
         Zeichnen = SuccZeichnen
