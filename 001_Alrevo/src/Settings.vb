@@ -54,11 +54,14 @@ Public Class Settings
 	''' Returns all string values in one registry subkey
 	''' </summary>
 	Public Shared Function GetAllStrings(Category As String) As String()
-		Dim Root = GetRootKey()
-		Root = Root.OpenSubKey(Category)
-		' Creates a missing category, so the caller gets an empty array instead of Nothing.
-		If Root Is Nothing Then Root = GetRootKey.CreateSubKey(Category)
-		Return Root.GetValueNames
+		Using Base As RegistryKey = GetRootKey()
+			Dim Root = Base.OpenSubKey(Category)
+			' Creates a missing category, so the caller gets an empty array instead of Nothing.
+			If Root Is Nothing Then Root = Base.CreateSubKey(Category)
+			Using Root
+				Return Root.GetValueNames
+			End Using
+		End Using
 	End Function
 
 
@@ -76,24 +79,27 @@ Public Class Settings
 	''' Deletes a complete registry subkey
 	''' </summary>
 	Public Shared Sub DeleteAll(Category As String)
-		Dim Root As RegistryKey = GetRootKey()
-		Try
-			' DeleteSubKeyTree throws when the subkey is absent; that case is ignored.
-			Root.DeleteSubKeyTree(Category)
-		Catch ex As Exception
-		End Try
+		Using Root As RegistryKey = GetRootKey()
+			Try
+				' DeleteSubKeyTree throws when the subkey is absent; that case is ignored.
+				Root.DeleteSubKeyTree(Category)
+			Catch ex As Exception
+			End Try
+		End Using
 	End Sub
 
 	Public Shared Sub DeleteSetting(Category As String, ValueName As String)
-		Dim Root As RegistryKey = GetRootKey()
+		Dim Base As RegistryKey = GetRootKey()
 		' Opened writable because DeleteValue needs write access.
-		Root = Root.OpenSubKey(Category, True)
+		Dim Root As RegistryKey = Base.OpenSubKey(Category, True)
+		Base.Close()
 		If Not Root Is Nothing Then
 			Try
 				Root.DeleteValue(ValueName)
 			Catch ex As Exception
 
 			End Try
+			Root.Close()
 		End If
 	End Sub
 
@@ -186,12 +192,16 @@ Public Class Settings
 		If Not Source Is Nothing AndAlso Not CopiedSetting Then
 			Dim ObtaVanRoot As RegistryKey
 			ObtaVanRoot = Registry.CurrentUser.OpenSubKey("Software\Alrevo")
+			If Dest IsNot Nothing Then Dest.Close()
 			Dest = Registry.CurrentUser.CreateSubKey("Software\Alrevo")
 			CopyKey(ObtaVanRoot, "Alrevo50", Dest, "Alrevo60")
+			ObtaVanRoot.Close()
 
 			SaveString("Start", "Settings50Copied", "1")
 			SaveString("Logbook", "LayoutFile", "") 'Copying own layout file made no sense
 		End If
+		If Source IsNot Nothing Then Source.Close()
+		If Dest IsNot Nothing Then Dest.Close()
 	End Sub
 	Public Shared Function RenameSubKey(ParentKey As RegistryKey, SubKeyName As String, NewSubKeyName As String) As Boolean
 
