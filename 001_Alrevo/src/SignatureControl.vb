@@ -37,6 +37,8 @@ Public Class SignatureControl
     ' Store the GDI bitmap
     Private _bmp As Bitmap
     Private _graphics As Graphics
+    ' Control size when the memory bitmap was created
+    Private _bmpSize As Size
     ' Pen to draw the signature line
     Private _pen As Pen
     ' Lines of the signature
@@ -74,11 +76,13 @@ Public Class SignatureControl
 
         m_SigOldX = e.X / DPIfac
         m_SigOldY = e.Y / DPIfac
-        m_SigArrayX(m_SigMoves) = e.X / DPIfac
-        ' Adding 128 marks the first point of a stroke. DrawSignature moves there without drawing
-        ' a line.
-        m_SigArrayY(m_SigMoves) = e.Y / DPIfac + 128
-        m_SigMoves = m_SigMoves + 1
+        If m_SigMoves < 500 And e.X >= 0 And e.X <= 197 * DPIfac And e.Y >= 0 And e.Y <= 94 * DPIfac Then
+            m_SigArrayX(m_SigMoves) = e.X / DPIfac
+            ' Adding 128 marks the first point of a stroke. DrawSignature moves there without drawing
+            ' a line.
+            m_SigArrayY(m_SigMoves) = e.Y / DPIfac + 128
+            m_SigMoves = m_SigMoves + 1
+        End If
 
     End Sub
 
@@ -150,7 +154,7 @@ Public Class SignatureControl
         If _bmp Is Nothing Then
             InitMemoryBitmap()
         Else
-            If (_bmp.Width <> Width) Or (_bmp.Height <> Height) Then
+            If (_bmpSize.Width <> Width) Or (_bmpSize.Height <> Height) Then
                 'Re-initialize Doublebuffer / Memory Bitmap if User has resized Window
                 InitMemoryBitmap()
             End If
@@ -159,20 +163,23 @@ Public Class SignatureControl
     End Sub
 
     ''' <summary>
-    ''' Only 96 and 192 dpi are handled; any other DPI leaves _bmp and DPIfac as they were.
+    ''' Below 192 dpi the 96-dpi image and a factor of 1 are used; otherwise the 192-dpi image and 2.
     ''' Reloading the background image also erases any strokes drawn into it.
     ''' </summary>
     Private Sub InitMemoryBitmap()
         ' Bitmap for storing the control's background
-        If (formGraphics.DpiX = 96) Then
+        If _graphics IsNot Nothing Then _graphics.Dispose()
+        If _bmp IsNot Nothing Then _bmp.Dispose()
+        If (formGraphics.DpiX < 192) Then
             _bmp = LoadImage("sign here.png")
             DPIfac = 1
-        ElseIf (formGraphics.DpiX = 192) Then
+        Else
             _bmp = LoadImage("sign here_vga.png")
             DPIfac = 2
         End If
 
         _graphics = Graphics.FromImage(_bmp)
+        _bmpSize = Me.Size
     End Sub
 
     Private Sub RaiseSignatureUpdateEvent()
