@@ -23,6 +23,12 @@ Public Class Splashscreen
         m_Ypos = (225 * formGraphics.DpiX / 96) 'Screen Scale 96dpi
 
     End Sub
+    Private Sub Splashscreen_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        If formGraphics IsNot Nothing Then
+            formGraphics.Dispose()
+            formGraphics = Nothing
+        End If
+    End Sub
     Private Sub Splashscreen_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         Picture1.Left = 0
         Picture1.Top = 0
@@ -68,6 +74,8 @@ Public Class Splashscreen
         RectangleF1.X = (Picture1.Width / 2) - (e.Graphics.MeasureString(m_Status, myFont).Width / 2)
         RectangleF1.Y = m_Ypos
         e.Graphics.DrawString(m_Status, myFont, myBrush, RectangleF1.X, RectangleF1.Y)
+        myFont.Dispose()
+        myBrush.Dispose()
     End Sub
 End Class
 End Namespace
