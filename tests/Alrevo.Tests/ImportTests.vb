@@ -43,6 +43,14 @@ Public Class ImportTests
         AssertDive(Dives, New Date(2021, 6, 5), 5.0, 3)
     End Sub
 
+    ''' <summary>Each dive of a file takes the site and memo of the ZAR block before its ZDH.</summary>
+    <Fact>
+    Public Sub DanGivesEachDiveTheZarBlockBeforeIt()
+        Dim Dives = Run(New DAN, "DANTwoDives.zxu")
+        Assert.Equal({"Reef", "Wreck"}, Dives.Select(Function(Dive) Dive.Place))
+        Assert.Equal({"First", "Second"}, Dives.Select(Function(Dive) Dive.Comments))
+    End Sub
+
     <Fact>
     Public Sub UddfReadsDiveInSIUnits()
         Dim Dives = Run(New UDDF, "UDDF.uddf", False)
@@ -247,10 +255,33 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub VPlannerTakesTheWholeMinuteBetweenRowsAsInterval()
+        Dim Dives = Run(New VPlanner With {.FileFormat = VPlanner.eFileFormat.X1, .FileUnit = VPlanner.eFileUnit.Metric}, "6_06-Jun-2021.csv")
+        Assert.Equal(60, Dives(0).ProfileInt)
+        Assert.Equal(4.0, Dives(0).Divetime, 1)
+    End Sub
+
+    <Fact>
     Public Sub PoseidonReadsTheSampleFilesOfAFolder()
         Dim Dives = Run(New Poseidon, "Poseidon")
         AssertDive(Dives, New Date(2021, 6, 5), 10.0, 4)
         Assert.Equal(1, Dives(0).ProfileInt)
+    End Sub
+
+    ''' <summary>
+    ''' A file named without its date is dated today, and a second with no depth after a logged
+    ''' surface stays at the surface.
+    ''' </summary>
+    <Fact>
+    Public Sub PoseidonReadsAFileNamedWithoutItsDateAndKeepsTheSurface()
+        Dim Folder = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        IO.Directory.CreateDirectory(Folder)
+        Try
+            IO.File.WriteAllText(IO.Path.Combine(Folder, "MkVI.csv"), "0,8,0" & vbLf & "1,8,20" & vbLf & "2,8,0" & vbLf & "3,39,120" & vbLf)
+            AssertDive(Run(New Poseidon, Folder), Date.Today, 10.0, 4)
+        Finally
+            IO.Directory.Delete(Folder, True)
+        End Try
     End Sub
 
     <Fact>
@@ -397,6 +428,21 @@ Public Class ImportTests
         Assert.Equal({"Reef", "Hurghada", "Egypt"}, {Dives(0).Place, Dives(0).City, Dives(0).Country})
         Assert.Equal(32.0, Dives(0).O2.Value, 1)
         Assert.Equal(4, Points(Dives(0).Profile))
+    End Sub
+
+    ''' <summary>A dive that has only its DIVE node keeps the date, depth and time read from it.</summary>
+    <Fact>
+    Public Sub JObtaVanKeepsTheValuesOfADiveNode()
+        Dim File = IO.Path.GetTempFileName()
+        Try
+            IO.File.WriteAllText(File, "<JObtaVan><JDive><DIVE><DATE><YEAR>2021</YEAR><MONTH>6</MONTH><DAY>5</DAY></DATE><SURFACEINTERVAL>infinity</SURFACEINTERVAL>" &
+                                       "<SAMPLES><DELTA>20</DELTA><D>0</D><D>18.5</D><D>9</D><D>0</D></SAMPLES></DIVE></JDive></JObtaVan>")
+            Dim Dives = Run(New JObtaVan, File, False)
+            AssertDive(Dives, New Date(2021, 6, 5), 18.5, 4)
+            Assert.True(Dives(0).Divetime > 0)
+        Finally
+            IO.File.Delete(File)
+        End Try
     End Sub
 
 End Class

@@ -417,7 +417,7 @@ Namespace Alrevo.Download
             MemBuffer = dc_buffer_new(UIntPtr.Zero)
 
             Status = dc_device_dump(m_Device, MemBuffer)
-            If ConfirmSuccess(Status) = False Then Return Status
+            If ConfirmSuccess(Status) = False Then dc_buffer_free(MemBuffer) : Return Status
 
             Dim data As IntPtr = dc_buffer_get_data(MemBuffer)
             Dim size As UIntPtr = dc_buffer_get_size(MemBuffer)
@@ -470,7 +470,7 @@ Namespace Alrevo.Download
                 DC.DBFile = DBFile
                 If DC.OpenDB() = False Then Exit Sub
 
-                If DevDevice Is Nothing Then Exit Sub
+                If DevDevice Is Nothing Then DC.CloseDB() : Exit Sub
                 Version = GetVersion()
 
                 'Check Sqlite DB and table
@@ -488,7 +488,7 @@ Namespace Alrevo.Download
                                         "{1} BLOB" &
                                         ")", TableName, TableName)
 
-                    If DC.SQLQuery(SQL) = -1 Then Exit Sub
+                    If DC.SQLQuery(SQL) = -1 Then DC.CloseDB() : Exit Sub
                     id = 1
 
                 Else
@@ -553,7 +553,7 @@ Namespace Alrevo.Download
             DC.DBType = DBConn.DBTypes.SQLiteDB
             DC.DBFile = DBFile
             If DC.OpenDB() = False Then Return False
-            If DC.TableExists(TableName) = False Then Return False
+            If DC.TableExists(TableName) = False Then DC.CloseDB() : Return False
 
             SQL = String.Format("SELECT * FROM {0} WHERE Manufacturer='{1}' AND Model='{2}'",
                                 TableName, Replace(Manufacturer, "'", "''"), Replace(Model, "'", "''"))
@@ -583,14 +583,14 @@ Namespace Alrevo.Download
             DC.DBType = DBConn.DBTypes.SQLiteDB
             DC.DBFile = DBFile
             If DC.OpenDB() = False Then Return Nothing
-            If DC.TableExists(TableName) = False Then Return Nothing
+            If DC.TableExists(TableName) = False Then DC.CloseDB() : Return Nothing
 
             'Load data
             SQL = String.Format("SELECT * FROM {0} WHERE Manufacturer='{1}' AND Model='{2}' AND Serial='{3}' ORDER BY DLDate DESC",
                                 TableName, Replace(DevDevice.Manufacturer, "'", "''"), Replace(DevDevice.DeviceName, "'", "''"), DevInfo.Serial)
             DC.LoadData(SQL, TableName)
 
-            If DC.DBTable.Rows.Count = 0 Then Return Nothing
+            If DC.DBTable.Rows.Count = 0 Then DC.CloseDB() : Return Nothing
 
             Dim Data As Byte() = DC.DBTable.Rows(0)(TableName)
             DC.CloseDB()
@@ -652,6 +652,7 @@ Namespace Alrevo.Download
                 List.Add(New Descriptor(Desc))
                 rc = dc_iterator_next(Iterator, Desc)
             End While
+            dc_iterator_free(Iterator)
             Return List
         End Function
 
@@ -741,6 +742,7 @@ Namespace Alrevo.Download
                 List.Add(DevPtr)
                 Status = dc_iterator_next(Iterator, DevPtr)
             End While
+            dc_iterator_free(Iterator)
 
             Return List
         End Function
@@ -1211,6 +1213,8 @@ Namespace Alrevo.Download
                 DepthValue = 0
                 TempValue = 0
                 PresValue1 = 0
+                PresValue2 = 0
+                PresValue3 = 0
                 TankID = 0
                 TankIDList.Clear()
                 RBTValue = 0
@@ -1858,10 +1862,12 @@ Namespace Alrevo.Download
                 While rc = dc_status_t.DC_STATUS_SUCCESS
                     Computer = New Descriptor(Desc)
                     If Computer.Vendor = Manufacturer AndAlso Computer.Product = DeviceName Then
+                        dc_iterator_free(Iterator)
                         Return Computer.Descriptor
                     End If
                     rc = dc_iterator_next(Iterator, Desc)
                 End While
+                dc_iterator_free(Iterator)
                 Return IntPtr.Zero
             End Function
         End Class

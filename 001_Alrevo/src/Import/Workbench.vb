@@ -83,7 +83,7 @@ Namespace Alrevo.Import
 
             CurCount = 0
             AsNr = 1
-            Count = m_PreviewListSel.Count
+            Count = If(m_ImportAll, UBound(m_ImportFiles) + 1, m_PreviewListSel.Count)
 
             For I = 0 To UBound(m_ImportFiles)
                 ' Selection holds zero-based preview positions. AsNr - 1 equals this file's index
@@ -139,6 +139,7 @@ Namespace Alrevo.Import
                         '	 "feet" or "m"(=default)
                         '	 "fresh" or "salt"(=default)
                         xList = xMainNode.SelectNodes("preferences/attribute")
+                        bIsFeet = False
                         For Each xSubNode In xList
                             If xSubNode.Attributes.GetNamedItem("key").Value = "maxdepth" Then
                                 Dive.Depth = Converter.XML.GetXMLValue(xSubNode.Attributes("value"), Converter.XML.NodeType.TypeDouble)
