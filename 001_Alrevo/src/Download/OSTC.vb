@@ -1448,17 +1448,7 @@ Namespace Alrevo.Download
 					Timer1.Stop()
 					Timer2.Stop()
 					RaiseEvent DownloadStatus(eDownLoadStatus.ParsingData, CInt((DiveblockCount - 1) * 100 / DiveblockCount))
-					If m_AnalyzeData Then
-						ReadHeader()
-					Else
-						If SerialPort1.IsOpen Then SerialPort1.Close()
-						If m_WriteToBinary AndAlso m_BinaryOutputfile <> "" Then
-							WriteBinary()
-						Else
-							RaiseEvent DownloadStatus(eDownLoadStatus.OK, 100)
-							RaiseEvent DownloadComplete()
-						End If
-					End If
+					FinishTransfer()
 				End If
 			End If
 		End Sub
@@ -1530,9 +1520,20 @@ Namespace Alrevo.Download
 				Timer2.Stop()
 				If SerialPort1.IsOpen Then SerialPort1.Close()
 				RaiseEvent DownloadStatus(eDownLoadStatus.ParsingData, CInt((DiveblockCount - 1) * 100 / DiveblockCount))
-				If m_AnalyzeData Then
-					ReadHeader()
-				ElseIf m_WriteToBinary AndAlso m_BinaryOutputfile <> "" Then
+				FinishTransfer()
+			End If
+		End Sub
+
+		''' <summary>
+		''' Parses the received logbook, or, without analysis, closes the port and saves or
+		''' reports it.
+		''' </summary>
+		Private Sub FinishTransfer()
+			If m_AnalyzeData Then
+				ReadHeader()
+			Else
+				If SerialPort1.IsOpen Then SerialPort1.Close()
+				If m_WriteToBinary AndAlso m_BinaryOutputfile <> "" Then
 					WriteBinary()
 				Else
 					RaiseEvent DownloadStatus(eDownLoadStatus.OK, 100)
