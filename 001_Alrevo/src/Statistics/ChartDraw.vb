@@ -164,14 +164,14 @@ Public Class ChartDraw
             m_LineMarkers = value
 
             If Not (DiagramXY Is Nothing) Then
-                ' The casts assume the existing series were built for the current chart type.
+                ' Series not yet rebuilt for the current chart type are skipped.
                 For i = 0 To DiagramXY.Series.Count - 1
                     Select Case m_ChartType
                         Case eChartType.Line
-                            CType(DiagramXY.Series(i), LineSeries2D).MarkerVisible = m_LineMarkers
+                            If TypeOf DiagramXY.Series(i) Is LineSeries2D Then CType(DiagramXY.Series(i), LineSeries2D).MarkerVisible = m_LineMarkers
 
                         Case eChartType.Area
-                            CType(DiagramXY.Series(i), AreaSeries2D).MarkerVisible = m_LineMarkers
+                            If TypeOf DiagramXY.Series(i) Is AreaSeries2D Then CType(DiagramXY.Series(i), AreaSeries2D).MarkerVisible = m_LineMarkers
 
                     End Select
                 Next
@@ -444,10 +444,11 @@ Public Class ChartDraw
     End Sub
 
     Public Sub SetData(ValueList As List(Of ChartValues)) Implements IChart.SetData
+        Dim copy As New List(Of ChartValues)(ValueList)
         ChartValueList.Clear()
         ' The caller's list items are copied into ChartValueList, so later changes to the caller's
         ' list do not reach the chart.
-        ChartValueList.AddRange(ValueList)
+        ChartValueList.AddRange(copy)
         SetData()
 
     End Sub
@@ -516,7 +517,6 @@ Public Class ChartDraw
         Dim printableLink As New DevExpress.Xpf.Printing.PrintableControlLink(CType(Chart1, DevExpress.Xpf.Printing.IPrintableControl), Title)
         Dim previewWindow As New DevExpress.Xpf.Printing.DocumentPreviewWindow()
         previewWindow.PreviewControl.DocumentSource = printableLink
-        printableLink.CreateDocument(True)
         ' The preview uses the chart's theme, so the two match.
         DevExpress.Xpf.Core.ThemeManager.SetThemeName(previewWindow, DevExpress.Xpf.Core.ThemeManager.GetThemeName(Chart1))
 
@@ -525,6 +525,7 @@ Public Class ChartDraw
         DiagramXY.ActualDefaultPane.AxisXScrollBarOptions = New ScrollBarOptions With {.Visible = False}
 
         Chart1.PrintOptions = New ChartPrintOptions With {.SizeMode = PrintSizeMode.ProportionalZoom}
+        printableLink.CreateDocument(True)
         previewWindow.Show()
 
         DiagramXY.ActualDefaultPane.AxisXScrollBarOptions.Visible = True
@@ -541,11 +542,13 @@ Public Class ChartDraw
         Dim memStream As New System.IO.MemoryStream()
 
         Chart1.ExportToImage(memStream)
+        memStream.Position = 0
         ' GDI+ reads the bitmap from its stream, so the stream is only closed after the image is
         ' on the clipboard.
         Dim bm As New System.Drawing.Bitmap(memStream)
 
         My.Computer.Clipboard.SetImage(bm)
+        bm.Dispose()
 
         memStream.Close()
         memStream.Dispose()
