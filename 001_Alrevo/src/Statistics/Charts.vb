@@ -66,10 +66,9 @@ Public Class Charts
     End Property
     Public ReadOnly Property AllValuesCount(ByVal Series As Integer) As Integer
         Get
-            ' The check is "> 0", so index 0 and any index out of range fall back to m_AllValues
-            ' rather than to the first list entry. GetValueRange(Series) and GetAllValues(Series)
-            ' follow the same rule.
-            If (Series > 0 And Series < m_AllValuesList.Count) Then
+            ' Any index outside m_AllValuesList falls back to m_AllValues. GetValueRange(Series)
+            ' and GetAllValues(Series) follow the same rule.
+            If (Series >= 0 And Series < m_AllValuesList.Count) Then
                 Return m_AllValuesList(Series).ValueList.Count
             Else
                 Return m_AllValues.ValueList.Count
@@ -1098,7 +1097,7 @@ Public Class Charts
         Return GetValueRange(m_AllValues)
     End Function
     Public Function GetValueRange(ByVal Series As Integer) As ChartValues
-        If (Series > 0 And Series < m_AllValuesList.Count) Then
+        If (Series >= 0 And Series < m_AllValuesList.Count) Then
             Return GetValueRange(m_AllValuesList(Series))
         Else
             Return GetValueRange(m_AllValues)
@@ -1154,7 +1153,7 @@ Public Class Charts
         Return m_AllValues
     End Function
     Public Function GetAllValues(ByVal Series As Integer) As ChartValues
-        If (Series > 0 And Series < m_AllValuesList.Count) Then
+        If (Series >= 0 And Series < m_AllValuesList.Count) Then
             Return m_AllValuesList(Series)
         Else
             Return m_AllValues
