@@ -705,8 +705,9 @@ Public Class RMChart
         SetData()
     End Sub
     Public Sub SetData(ByVal ValueList As List(Of ChartValues)) Implements IChart.SetData
+        Dim copy As New List(Of ChartValues)(ValueList)
         m_ChartValueList.Clear()
-        m_ChartValueList.AddRange(ValueList)
+        m_ChartValueList.AddRange(copy)
         SetData()
     End Sub
     ''' <summary>
@@ -733,6 +734,7 @@ Public Class RMChart
     End Sub
 
     Private Declare Function CreateDC Lib "gdi32.dll" Alias "CreateDC" (ByVal lpszDriver As String, ByVal lpszDevice As String, ByVal lpszOutput As String, ByVal lpInitData As IntPtr) As IntPtr
+    Private Declare Function DeleteDC Lib "gdi32.dll" (ByVal hdc As IntPtr) As Boolean
 
     ''' <summary>
     ''' Draw to printer
@@ -744,6 +746,7 @@ Public Class RMChart
         ' The "WINSPOOL" driver with a printer name yields a device context for that printer.
         Dim handle As IntPtr = CreateDC("WINSPOOL", PrinterName, Nothing, IntPtr.Zero)
         Dim lResult As Long = RMC_Draw2Printer(ID_RMC1, handle.ToInt32, 0, 0, 0, 0, 0)
+        DeleteDC(handle)
     End Sub
     Public Sub DrawToPrinter(ByVal PrinterName As String, ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, ByVal height As Integer) Implements IChart.DrawToPrinter
         DrawToPrinter(PrinterName, New Rectangle(x, y, width, height))
@@ -754,6 +757,7 @@ Public Class RMChart
     Public Sub DrawToPrinter(ByVal PrinterName As String, ByVal rect As Rectangle) Implements IChart.DrawToPrinter
         Dim handle As IntPtr = CreateDC("WINSPOOL", PrinterName, Nothing, IntPtr.Zero)
         Dim lResult As Long = RMC_Draw2Printer(ID_RMC1, handle.ToInt32, rect.X, rect.Y, rect.Width, rect.Height, 0)
+        DeleteDC(handle)
     End Sub
 
     Public Sub CopyAsBMP() Implements IChart.CopyAsBMP
