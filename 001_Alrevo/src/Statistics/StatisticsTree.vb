@@ -12,21 +12,20 @@ Namespace Alrevo.Statistics
         ''' Get dives related to each country
         ''' </summary>
         Public Function GetCountries() As SortedDictionary(Of Logbook.Country, Integer)
-            ' Keys are ordered by Logbook.Country's own comparison, not by the SQL ORDER BY; the
-            ' ORDER BY only fixes which row reaches the duplicate check first.
+            ' Keys are ordered by Logbook.Country's own comparison, not by the SQL ORDER BY.
             Dim CountryList As New SortedDictionary(Of Logbook.Country, Integer)
             Dim sqlstr As String
 
-            sqlstr = "SELECT Country, Count(Country) AS NumberOfDives FROM Logbook GROUP BY Country ORDER BY Country"
+            sqlstr = "SELECT Country, Count(*) AS NumberOfDives FROM Logbook GROUP BY Country ORDER BY Country"
             ' The loop below reads DBTable as filled by this LoadData call, so each query must be
             ' loaded right before its loop.
             LogDB.LoadData(sqlstr, "Locations")
 
             For Each r As DataRow In LogDB.DBTable.Rows
                 Dim ct As New Logbook.Country(Format.ToNormalString(r("Country")))
-                ' Two rows can yield equal keys. The first count is kept and later ones are
-                ' skipped, because Add would throw on a duplicate key.
-                If Not CountryList.ContainsKey(ct) Then CountryList.Add(ct, CType(r("NumberOfDives"), Integer))
+                ' Two rows can yield equal keys. Their counts are summed, because Add would throw
+                ' on a duplicate key.
+                If CountryList.ContainsKey(ct) Then CountryList(ct) += CType(r("NumberOfDives"), Integer) Else CountryList.Add(ct, CType(r("NumberOfDives"), Integer))
             Next r
 
             Return CountryList
@@ -41,13 +40,13 @@ Namespace Alrevo.Statistics
 
             ' A blank Country matches both '' and NULL, so dives with no country can still be
             ' browsed.
-            sqlstr = $"SELECT City, Count(City) AS NumberOfDives FROM Logbook WHERE {GetWhereString("Country", Country)} GROUP BY City ORDER BY City"
+            sqlstr = $"SELECT City, Count(*) AS NumberOfDives FROM Logbook WHERE {GetWhereString("Country", Country)} GROUP BY City ORDER BY City"
             LogDB.LoadData(sqlstr, "Locations")
 
             For Each r As DataRow In LogDB.DBTable.Rows
                 Dim ct As New Logbook.City(Format.ToNormalString(r("City")))
-                ' The first row wins for equal keys, as in GetCountries.
-                If Not CityList.ContainsKey(ct) Then CityList.Add(ct, CType(r("NumberOfDives"), Integer))
+                ' Counts for equal keys are summed, as in GetCountries.
+                If CityList.ContainsKey(ct) Then CityList(ct) += CType(r("NumberOfDives"), Integer) Else CityList.Add(ct, CType(r("NumberOfDives"), Integer))
             Next r
 
             Return CityList
@@ -62,12 +61,12 @@ Namespace Alrevo.Statistics
 
             ' Country and City must both match, so the same place name in another city is counted
             ' separately.
-            sqlstr = $"SELECT Place, Count(Place) AS NumberOfDives FROM Logbook WHERE {GetWhereString("Country", Country)} AND {GetWhereString("City", City)} GROUP BY Place ORDER BY Place"
+            sqlstr = $"SELECT Place, Count(*) AS NumberOfDives FROM Logbook WHERE {GetWhereString("Country", Country)} AND {GetWhereString("City", City)} GROUP BY Place ORDER BY Place"
             LogDB.LoadData(sqlstr, "Locations")
 
             For Each r As DataRow In LogDB.DBTable.Rows
                 Dim pl As New Logbook.Place(Format.ToNormalString(r("Place")))
-                If Not PlaceList.ContainsKey(pl) Then PlaceList.Add(pl, CType(r("NumberOfDives"), Integer))
+                If PlaceList.ContainsKey(pl) Then PlaceList(pl) += CType(r("NumberOfDives"), Integer) Else PlaceList.Add(pl, CType(r("NumberOfDives"), Integer))
             Next r
 
             Return PlaceList
