@@ -10,6 +10,11 @@ Public Class TreeDiveTypes
     ''' </summary>
     Private DiveTypeDict As New Dictionary(Of String, Integer)
 
+    ''' <summary>
+    ''' This maps each Divetype ID to its type name, so GetDives also finds IDs that share a name.
+    ''' </summary>
+    Private DiveTypeNames As New Dictionary(Of Integer, String)
+
     Public Function GetDiveTypes() As Dictionary(Of String, Integer)
         ' This local dictionary shadows the field and maps name to dive count. Every type starts
         ' at 0, so unused types still show.
@@ -20,6 +25,7 @@ Public Class TreeDiveTypes
         Dim TypeName As String
 
         Me.DiveTypeDict.Clear()
+        Me.DiveTypeNames = DiveTypeNameDict
 
         SQL = "SELECT * FROM Divetype ORDER BY SortOrd"
         LogDB.LoadData(SQL, "Divetypes")
@@ -60,7 +66,7 @@ Public Class TreeDiveTypes
             For Each SingleDivetype In ToNormalString(row("Divetype")).Split(",")
                 ' A name missing from the field dictionary throws KeyNotFoundException as soon as
                 ' a row with a numeric type is reached.
-                If IsNumeric(SingleDivetype) AndAlso CInt(SingleDivetype) = DiveTypeDict(DiveType) Then
+                If IsNumeric(SingleDivetype) AndAlso (CInt(SingleDivetype) = DiveTypeDict(DiveType) OrElse (DiveTypeNames.ContainsKey(CInt(SingleDivetype)) AndAlso DiveTypeNames(CInt(SingleDivetype)) = DiveType)) Then
                     SingleDive = New Dive
                     SingleDive.ID = row("ID")
                     SingleDive.Number = ToNumericInt(row("Number"))
