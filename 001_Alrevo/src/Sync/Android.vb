@@ -271,7 +271,7 @@ Namespace Alrevo.Sync
             For Each strDir As String In Directory.GetLogicalDrives
                 ' Lists every drive and appends the safe folder where it exists.
                 strText += strDir & IIf(Directory.Exists(strDir & AlrevoSafeDir), AlrevoSafeDir, "") & vbNewLine
-                If Directory.Exists(strDir & AlrevoRootDir) Then
+                If Not String.IsNullOrEmpty(AlrevoRootDir) AndAlso Directory.Exists(strDir & AlrevoRootDir) Then
                     strText += strDir & AlrevoRootDir & vbNewLine
                 End If
             Next
@@ -299,7 +299,7 @@ Namespace Alrevo.Sync
             ' m_ExchangeFile and m_ObtaVanFolder end up holding the last match. Each entry keeps
             ' its own path in DevicePath.
             For Each strDir As String In Directory.GetLogicalDrives
-                If Directory.Exists(strDir & AlrevoRootDir) Then
+                If Not String.IsNullOrEmpty(AlrevoRootDir) AndAlso Directory.Exists(strDir & AlrevoRootDir) Then
                     m_ObtaVanFolder = AlrevoRootDir
                     m_ExchangeFile = strDir & m_ObtaVanFolder & "\" & m_ObtaVanFile
                     m_DeviceIsConnected = True
@@ -311,7 +311,7 @@ Namespace Alrevo.Sync
                         .DeviceIcon = Tools.SystemTools.GetImageFromResource("Sync/Images/Drive16x16.png")})
                 End If
 
-                If Directory.Exists(strDir & AlrevoSafeDir) Then
+                If Not String.IsNullOrEmpty(AlrevoSafeDir) AndAlso Directory.Exists(strDir & AlrevoSafeDir) Then
                     m_ObtaVanFolder = AlrevoSafeDir
                     m_ExchangeFile = strDir & m_ObtaVanFolder & "\" & m_ObtaVanFile
                     m_DeviceIsConnected = True
@@ -423,6 +423,7 @@ Namespace Alrevo.Sync
                     m_SelectedDevice.MTPDevice.Disconnect()
 
                 Catch ex As Exception
+                    If m_SelectedDevice.MTPDevice IsNot Nothing AndAlso m_SelectedDevice.MTPDevice.IsConnected Then m_SelectedDevice.MTPDevice.Disconnect()
                     RaiseEvent ConnectionError(ex.Message)
                 End Try
             End If
@@ -446,20 +447,20 @@ Namespace Alrevo.Sync
         End Sub
 
         ''' <summary>
-        ''' Resets m_ObtaVanFolder to the root folder name, then searches each top-level storage
-        ''' object for the safe folder. It returns True only if that folder holds at least one file,
-        ''' and only then switches m_ObtaVanFolder to the safe path. The later MTP loops depend on
-        ''' this side effect. The device is left connected.
+        ''' For the AlreVo format, resets m_ObtaVanFolder to the root folder name. Then searches each
+        ''' top-level storage object for the safe folder. It returns True only if that folder holds
+        ''' at least one file, and only then (AlreVo format only) switches m_ObtaVanFolder to the safe
+        ''' path. The later MTP loops depend on this side effect. The device is left connected.
         ''' </summary>
         Public Function SetAlrevoFolder(Device As PortableDevice) As Boolean
-            m_ObtaVanFolder = AlrevoRootDir
+            If m_AndroidFormat = eAndroidFormat.AlreVo Then m_ObtaVanFolder = AlrevoRootDir
             If Not Device.IsConnected Then Device.Connect()
 
             For Each SubDir As PortableDeviceObject In Device.GetContents.Files
                 Dim Folder As PortableDeviceFolder = Device.GetFolder(SubDir.Name & "\" & AlrevoSafeDir)
                 If Folder IsNot Nothing Then
                     If Folder.Files.Count > 0 Then
-                        m_ObtaVanFolder = AlrevoSafeDir
+                        If m_AndroidFormat = eAndroidFormat.AlreVo Then m_ObtaVanFolder = AlrevoSafeDir
                         Return True
                     End If
                 End If
@@ -586,7 +587,9 @@ Namespace Alrevo.Sync
         ''' raised in every case, including after ConnectionError.
         ''' </summary>
         Private Sub BWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
-            If e.Result = "Export" Then                ' Transfer file to device
+            If e.Error IsNot Nothing Then
+                RaiseEvent ConnectionError(e.Error.Message)
+            ElseIf e.Result = "Export" Then                ' Transfer file to device
                 If m_SelectedDevice.DeviceType = AndroidDevice.eDeviceType.MTP Then
                     Try
                         Dim FileFound As Boolean = False
