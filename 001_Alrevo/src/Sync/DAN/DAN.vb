@@ -170,7 +170,9 @@ Public Class DAN
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
         ' Nothing means no exception ended the run. Per-dive error codes were already shown as
         ' progress.
-        If e.Result Is Nothing Then
+        If e.Error IsNot Nothing Then
+            EventErrorOccurred("Error: " & e.Error.Message)
+        ElseIf e.Result Is Nothing Then
             EventProgressChanged(100, lngDLL.LoadText(12038), False)
             EventTransferComplete()
         Else
