@@ -49,6 +49,7 @@ Public Class Deepblu
     ''' is already busy, the call starts nothing.
     ''' </summary>
     Public Sub DownloadDives()
+        If BWorker.IsBusy Then Exit Sub
         GetLastDive()
         Command = "DownloadDives"
         WebClientSettings()
@@ -73,6 +74,7 @@ Public Class Deepblu
                 JSONString = WebC.UploadString(APILogin, "POST", Newtonsoft.Json.JsonConvert.SerializeObject(LoginBody))
                 DeepbluUser = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DeepbluLogin)(JSONString)
             Catch ex As Exception
+                IO.File.WriteAllText(m_ErrorLog, "Login: " & ex.ToString, System.Text.Encoding.UTF8)
             End Try
             If DeepbluUser.statusCode = 200 Then
                 ' Added after the clear above, so every later page request in this run carries the
@@ -131,6 +133,7 @@ Public Class Deepblu
                 ' dive, or earlier, is skipped.
                 If OnlyNewDives AndAlso DateDiff(DateInterval.Minute, LastDiveDate, DiveDate) <= 0 Then bAddDive = False Else bAddDive = True
             Else
+                DiveDate = Date.MinValue
                 bAddDive = True
             End If
 
@@ -342,7 +345,9 @@ Public Class Deepblu
 
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
         ' An empty or missing Result means the transfer succeeded.
-        If Alrevo.Converter.Format.ToNormalString(e.Result) = "" Then
+        If e.Error IsNot Nothing Then
+            EventErrorOccurred(e.Error.Message)
+        ElseIf Alrevo.Converter.Format.ToNormalString(e.Result) = "" Then
             EventTransferComplete()
         Else
             EventErrorOccurred(e.Result.ToString)
