@@ -499,6 +499,7 @@ Namespace Alrevo.Sync.Dilogs
         End Sub
 
         Public Sub postSite(ByVal Lat As Double, ByVal Lon As Double, ByVal Site As String, ByVal Location As String)
+            ReadFromCache = False
             Dim strCommand As String = "postSite/" & Alrevo.Converter.Format.CommaToPeriod(Lat) & "/"
             strCommand = strCommand & Alrevo.Converter.Format.CommaToPeriod(Lon) & "/"
             strCommand = strCommand & HttpUtility.UrlEncode(Site) & "/"
@@ -524,6 +525,7 @@ Namespace Alrevo.Sync.Dilogs
         End Sub
 
         Public Sub registerUser(ByVal Email As String, ByVal Username As String)
+            ReadFromCache = False
             Dim strCommand As String = "registerUser/"
             strCommand = strCommand & HttpUtility.UrlEncode(Email) & "/"
             strCommand = strCommand & HttpUtility.UrlEncode(Username)
@@ -535,6 +537,7 @@ Namespace Alrevo.Sync.Dilogs
         End Sub
 
         Public Sub deleteUser()
+            ReadFromCache = False
             Dim strCommand As String = "deleteUser"
 #If Not config = "linux" Then
             If DownloadWorker.IsBusy <> True Then
@@ -713,7 +716,12 @@ Namespace Alrevo.Sync.Dilogs
                 DownloadClient.Proxy = wProxy
             End If
 #If Not config = "linux" Then
-            DownloadClient.CancelAsync()
+            If DownloadClient.IsBusy Then
+                Dim oldProxy As IWebProxy = DownloadClient.Proxy
+                DownloadClient.CancelAsync()
+                DownloadClient = New WebClient
+                DownloadClient.Proxy = oldProxy
+            End If
 #End If
             DownloadClient.DownloadDataAsync(New Uri(strFile), TempCommand)
         End Sub
@@ -732,7 +740,12 @@ Namespace Alrevo.Sync.Dilogs
                 DownloadClient.Proxy = wProxy
             End If
 #If Not config = "linux" Then
-            DownloadClient.CancelAsync()
+            If DownloadClient.IsBusy Then
+                Dim oldProxy As IWebProxy = DownloadClient.Proxy
+                DownloadClient.CancelAsync()
+                DownloadClient = New WebClient
+                DownloadClient.Proxy = oldProxy
+            End If
 #End If
             DownloadClient.DownloadFileAsync(New Uri(strURL), strFile, strFile)
         End Sub
@@ -783,7 +796,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -845,7 +858,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -939,7 +952,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -996,7 +1009,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -1054,6 +1067,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -1112,7 +1126,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -1159,7 +1173,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -1193,7 +1207,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -1227,7 +1241,7 @@ Namespace Alrevo.Sync.Dilogs
             Try
                 xmlDoc.LoadXml(strXML)
             Catch ex As Exception
-
+                m_ErrorMessage = ex.Message
                 Exit Sub
             End Try
 
@@ -1326,7 +1340,7 @@ Namespace Alrevo.Sync.Dilogs
             End If
 
             Try
-                Dim webResp As HttpWebResponse = DirectCast(webReq.GetResponse(), HttpWebResponse)
+                Using webResp As HttpWebResponse = DirectCast(webReq.GetResponse(), HttpWebResponse)
                 m_StatusCode = webResp.StatusCode
 
                 If webResp.StatusCode = HttpStatusCode.OK Then
@@ -1353,8 +1367,10 @@ Namespace Alrevo.Sync.Dilogs
                 Else
                     Return ""
                 End If
+                End Using
 
             Catch ex As WebException
+                If ex.Response IsNot Nothing Then ex.Response.Close()
                 m_ErrorID = 1000
                 m_WebExStatus = ex.Status
                 m_ErrorMessage = ex.Message
@@ -1417,6 +1433,10 @@ Namespace Alrevo.Sync.Dilogs
 
             'Upload Dives
             For intCounter = 0 To m_DiveTable.Rows.Count - 1
+                If UploadWorker.CancellationPending Then
+                    e.Cancel = True
+                    Exit Sub
+                End If
                 drRow = m_DiveTable.Rows(intCounter)
 
                 If Not drRow.RowState = DataRowState.Deleted Then
@@ -1620,7 +1640,9 @@ Namespace Alrevo.Sync.Dilogs
         End Sub
 
         Private Sub DownloadWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles DownloadWorker.RunWorkerCompleted
-            If m_ErrorMessage <> "" Then
+            If e.Error IsNot Nothing Then
+                RaiseEvent ConnError(e.Error.Message)
+            ElseIf m_ErrorMessage <> "" Then
                 RaiseEvent ConnError(m_ErrorMessage)
             Else
                 RaiseEvent DownloadComplete(e.Result.ToString)
@@ -1629,6 +1651,11 @@ Namespace Alrevo.Sync.Dilogs
 
         Private Sub DownloadClient_DownloadDataCompleted(ByVal sender As System.Object, ByVal e As System.Net.DownloadDataCompletedEventArgs) Handles DownloadClient.DownloadDataCompleted
             Try
+                If e.Cancelled Then Exit Sub
+                If e.Error IsNot Nothing Then
+                    RaiseEvent ConnError(e.Error.Message)
+                    Exit Sub
+                End If
                 If m_EnableCache And e.UserState.ToString = "getProfileAvatar" Then
                     If Not Directory.Exists(m_CacheDirectory) Then
                         Directory.CreateDirectory(m_CacheDirectory)
@@ -1671,6 +1698,10 @@ Namespace Alrevo.Sync.Dilogs
             m_BulkCount = UBound(strCommands) + 1
 
             For intCounter = 0 To UBound(strCommands)
+                If BulkWorker.CancellationPending Then
+                    e.Cancel = True
+                    Exit Sub
+                End If
                 strResult = Connect(strCommands(intCounter), "GET", "")
                 If strResult.Length = 0 Then
                     If m_ErrorMessage = "" Then m_ErrorMessage = "Empty XML Result"
