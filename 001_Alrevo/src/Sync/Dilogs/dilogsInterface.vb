@@ -296,11 +296,10 @@ Public Class DilogsDive
 
     Public ReadOnly Property ProfileAvailable() As Boolean
         Get
-            ' Reading this needs Profile1 set first, even to an empty string, because a String
-            ' field starts as Nothing and calling Length on Nothing throws a
-            ' NullReferenceException. Only Profile1 is tested, so a dive with only Profile2 filled
+            ' A String field starts as Nothing, so an unset Profile1 is treated the same as an
+            ' empty one. Only Profile1 is tested, so a dive with only Profile2 filled
             ' reports no profile.
-            If m_Profile1.Length > 0 Then Return True
+            If Not String.IsNullOrEmpty(m_Profile1) Then Return True
             Return False
         End Get
     End Property
