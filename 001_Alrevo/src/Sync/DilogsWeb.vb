@@ -75,19 +75,21 @@ Namespace Alrevo.Sync
         End Sub
 
         Public Sub DownloadDiveList()
+            If BWorker.IsBusy Then Exit Sub
             Command = "DownloadList"
             WebClientSettings()
             If Not BWorker.IsBusy Then BWorker.RunWorkerAsync()
         End Sub
 
         Public Sub DownloadDive(ByVal ID As Integer)
+            If BWorker.IsBusy Then Exit Sub
             Command = "DownloadDive"
             WebClientSettings()
-            If Not BWorker.IsBusy Then BWorker.RunWorkerAsync(ID)
+            BWorker.RunWorkerAsync(ID)
         End Sub
 
         Public Sub DownloadDives(ByVal IDs As List(Of Long))
-            If IDs.Count = 0 Then Exit Sub
+            If IDs.Count = 0 OrElse BWorker.IsBusy Then Exit Sub
             m_DiveList.Clear()
             Command = "DownloadDives"
             WebClientSettings()
@@ -95,13 +97,14 @@ Namespace Alrevo.Sync
         End Sub
 
         Public Sub UploadDive(ByVal ID As Integer)
+            If BWorker.IsBusy Then Exit Sub
             Command = "UploadDive"
             WebClientSettings()
             If Not BWorker.IsBusy Then BWorker.RunWorkerAsync(ID)
         End Sub
 
         Public Sub UploadDives(ByVal IDs As List(Of Integer))
-            If IDs.Count = 0 Then Exit Sub
+            If IDs.Count = 0 OrElse BWorker.IsBusy Then Exit Sub
             Command = "UploadDives"
             WebClientSettings()
             If Not BWorker.IsBusy Then BWorker.RunWorkerAsync(IDs)
@@ -109,6 +112,7 @@ Namespace Alrevo.Sync
 
         Public Sub SearchPlace(ByVal Lat As Double, ByVal Lon As Double)
             If Lat = Nothing AndAlso Lon = Nothing Then Exit Sub
+            If BWorker.IsBusy Then Exit Sub
             Command = "SearchSpot"
             m_PlaceList.Clear()
 
@@ -142,7 +146,12 @@ Namespace Alrevo.Sync
             Token = "gettoken"
             Credentials = String.Format("{0}/{1}", m_Username, Calculations.Encryption.CreatePasswordMD5(m_Password))
 
-            sResult = WebC.DownloadString(GetURL("gettoken", Credentials))
+            Try
+                sResult = WebC.DownloadString(GetURL("gettoken", Credentials))
+            Catch
+                Token = ""
+                Throw
+            End Try
             If Not sResult.Contains("<token>") Then
                 If sResult.Contains("Invalid credentials") Then
                     Token = ""
@@ -309,7 +318,7 @@ Namespace Alrevo.Sync
                 Info.Divedate = XML.GetXMLValue(objNode.SelectSingleNode("date-time-start"), XML.NodeType.TypeDate)
                 Info.Updated = XML.GetXMLValue(objNode.SelectSingleNode("updated"), XML.NodeType.TypeDate)
                 m_DiveList.Add(Info)
-                m_IndexList.Add(Info.ID, Info.Updated)
+                m_IndexList(Info.ID) = Info.Updated
             Next
             m_DiveList.Reverse()
         End Sub
@@ -443,7 +452,9 @@ Namespace Alrevo.Sync
         End Sub
 
         Private Sub ProfileWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles ProfileWorker.RunWorkerCompleted
-            If Format.ToNormalString(e.Result) = "" Then
+            If e.Error IsNot Nothing Then
+                EventErrorOccurred(e.Error.Message)
+            ElseIf Format.ToNormalString(e.Result) = "" Then
                 EventProfileComplete()
             Else
                 EventErrorOccurred(e.Result.ToString)
@@ -465,7 +476,12 @@ Namespace Alrevo.Sync
             Dim xmlDoc As New XmlDocument
             xmlDoc.XmlResolver = Nothing
             If Command <> "SearchSpot" Then
-                SetCredentials()
+                Try
+                    SetCredentials()
+                Catch ex As Exception
+                    e.Result = ex.Message
+                    Exit Sub
+                End Try
             End If
 
             Select Case Command
@@ -522,7 +538,7 @@ Namespace Alrevo.Sync
                         Counter += 1
                         BWorker.ReportProgress(CInt((Counter / LstInteger.Count) * 100), "Download Dives")
                     Next
-                    BWorker.ReportProgress(100, "Download Complete")
+                    If e.Result = "" Then BWorker.ReportProgress(100, "Download Complete")
 
                 Case "UploadDive"
                     BWorker.ReportProgress(0, "Upload Dive")
