@@ -74,6 +74,7 @@ Public Class Facebook
             m_LoggedIn = True
             LoadUserInfo()
             If Not CheckPermissions() Then
+                m_LoggedIn = False
                 RaiseEvent ShowLogin()
             End If
         Else
@@ -171,6 +172,7 @@ Public Class Facebook
             MarginProfile = 30
         End If
 
+        Try
         For Each File As String In Photos
             img = System.Drawing.Image.FromFile(File)
             ' Each photo is scaled to the column width. Example: a 400x300 photo at width 200 adds
@@ -229,18 +231,24 @@ Public Class Facebook
         If ProfileImage2 IsNot Nothing Then YProfile3 -= ProfileImage2.Height
         ' YProfile3 ends as the main profile's height and is the top of the first strip.
         If ProfileImage3 IsNot Nothing Then YProfile3 -= ProfileImage3.Height
-        GR.DrawImage(Graphic.BitmapSourceToBitmap(ProfileImage), 0, 0, FinalSize.Width - PhotoWidth, YProfile3)
+        Using ProfileBitmap As System.Drawing.Image = Graphic.BitmapSourceToBitmap(ProfileImage)
+            GR.DrawImage(ProfileBitmap, 0, 0, FinalSize.Width - PhotoWidth, YProfile3)
+        End Using
         If IncludeWebsite Then
             ' Right-aligned 25 px left of the photo column and 40 px above the bottom of the main
             ' profile.
             GR.DrawString("www.logbook.example", fntARIAL, System.Drawing.Brushes.DarkGray, FinalSize.Width - PhotoWidth - 25, YProfile3 - 40, sf)
         End If
         If ProfileImage2 IsNot Nothing Then
-            GR.DrawImage(Graphic.BitmapSourceToBitmap(ProfileImage2), 0, YProfile3, FinalSize.Width - PhotoWidth, CInt(ProfileImage2.Height))
+            Using ProfileBitmap2 As System.Drawing.Image = Graphic.BitmapSourceToBitmap(ProfileImage2)
+                GR.DrawImage(ProfileBitmap2, 0, YProfile3, FinalSize.Width - PhotoWidth, CInt(ProfileImage2.Height))
+            End Using
             YProfile3 += CInt(ProfileImage2.Height)
         End If
         If ProfileImage3 IsNot Nothing Then
-            GR.DrawImage(Graphic.BitmapSourceToBitmap(ProfileImage3), 0, YProfile3, FinalSize.Width - PhotoWidth, CInt(ProfileImage3.Height))
+            Using ProfileBitmap3 As System.Drawing.Image = Graphic.BitmapSourceToBitmap(ProfileImage3)
+                GR.DrawImage(ProfileBitmap3, 0, YProfile3, FinalSize.Width - PhotoWidth, CInt(ProfileImage3.Height))
+            End Using
         End If
 
         'Photos
@@ -258,12 +266,15 @@ Public Class Facebook
         sf.Dispose()
         GR.Dispose()
 
+        Dim Preview As ImageSource = Graphic.Bitmap2BitmapImage(nwImage)
+        nwImage.Dispose()
+        Return Preview
+        Finally
         ' Image.FromFile keeps each file open until the image is disposed.
         For Each photo As System.Drawing.Image In ImageList
             photo.Dispose()
         Next
-
-        Return Graphic.Bitmap2BitmapImage(nwImage)
+        End Try
     End Function
 
     ''' <summary>
