@@ -69,14 +69,18 @@ Public Class ObtaVanPool
             Dim Data = WebC.UploadValues(New Uri(LoginUrl), "POST", oValues)
             e.Result = System.Text.Encoding.Default.GetString(Data)
         Catch ex As Exception
-            e.Result = ex.Message
+            Throw
         End Try
 
     End Sub
 
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
 
-        AsyncComplete(e.Result.ToString)
+        If e.Error IsNot Nothing Then
+            EventErrorOccurred(e.Error.Message)
+        Else
+            AsyncComplete(e.Result.ToString)
+        End If
 
     End Sub
 
