@@ -108,6 +108,7 @@ Class Obtavans
     End Sub
 
     Public Sub DownloadDiveList()
+        If BWorker.IsBusy Then Exit Sub
         Command = "DownloadList"
         WebClientSettings()
         ' Only one job runs at a time. A call while the worker is busy starts nothing.
@@ -115,6 +116,7 @@ Class Obtavans
     End Sub
 
     Public Sub DownloadDives(ByVal CSVIDs As String)
+        If BWorker.IsBusy Then Exit Sub
         Command = "DownloadDives"
         WebClientSettings()
         If BWorker.IsBusy = False Then
@@ -124,7 +126,7 @@ Class Obtavans
 
     Public Sub UploadDives(ByVal IDs As List(Of Integer))
         ' An empty selection is ignored. The upload goes through HTTPWorker, not WebC.
-        If IDs.Count <> 0 Then
+        If IDs.Count <> 0 AndAlso Not BWorker.IsBusy Then
             Command = "UploadDives"
             If BWorker.IsBusy = False Then
                 BWorker.RunWorkerAsync(IDs)
@@ -137,13 +139,14 @@ Class Obtavans
         If PlaceName = "" Then
             Exit Sub
         End If
+        If BWorker.IsBusy Then Exit Sub
         Command = "SearchSpot"
 
         m_PlaceList.Clear()
         WebClientSettings()
         If Not BWorker.IsBusy Then
             ' The argument becomes the query string appended in DoWork.
-            BWorker.RunWorkerAsync("search=" & PlaceName)
+            BWorker.RunWorkerAsync("search=" & Uri.EscapeDataString(PlaceName))
         End If
     End Sub
 
@@ -152,6 +155,7 @@ Class Obtavans
         If Lat = 0 AndAlso Lon = 0 Then
             Exit Sub
         End If
+        If BWorker.IsBusy Then Exit Sub
         Command = "SearchSpot"
 
         m_PlaceList.Clear()
@@ -372,6 +376,7 @@ Class Obtavans
             XmlWriter.WriteEndElement()
 
             XmlWriter.WriteStartElement("WATERVIZIBILITY")
+            VisStr = String.Empty
             Try
                 VisStr = ArrVisibility(Int32.Parse(LogReader.GetValue(16).ToString))
             Catch
@@ -392,6 +397,7 @@ Class Obtavans
             XmlWriter.WriteEndElement()
 
             XmlWriter.WriteStartElement("CYLINDERDESCRIPTION")
+            TankStr = String.Empty
             Try
                 TankStr = ArrTank(Int32.Parse(LogReader.GetValue(10).ToString))
             Catch
@@ -418,6 +424,7 @@ Class Obtavans
                 For Each spR As DataRow In Common.LogDB.DBTable.Rows
                     XmlWriter.WriteStartElement("TANK")
                     XmlWriter.WriteStartElement("CYLINDERDESCRIPTION")
+                    TankStr = String.Empty
                     Try
                         TankStr = ArrTank(Converter.Format.ToNumericInt(spR.Item("Tanktype")))
                     Catch
@@ -476,6 +483,7 @@ Class Obtavans
             ' are never counted.
             BWorker.ReportProgress((z / DiveIDs.Length) * 100, "Export Dives")
         End While
+        LogReader.Close()
 
         ' A failed save is reported with the target path; the original exception is not kept.
         Try
@@ -517,6 +525,7 @@ Class Obtavans
         File.WriteAllBytes(m_TempFile, ArrBytes)
         ZFile = New ZipFile(m_TempFile)
 
+        Try
         'Parse the XML file in the zip file
         For Each XmlFile In ZFile.EntryFileNames
             ' Only entries that resolve to a file inside the extraction folder are processed
@@ -703,8 +712,10 @@ Class Obtavans
             ' The denominator counts all entries, skipped ones included.
             BWorker.ReportProgress((Counter / ZFile.EntryFileNames.Count) * 100, "Import Dives")
         Next
-        ' Disposing releases the zip's file handle so the delete can succeed.
-        ZFile.Dispose()
+        Finally
+            ' Disposing releases the zip's file handle so the delete can succeed.
+            ZFile.Dispose()
+        End Try
         ZFile = Nothing
         File.Delete(m_TempFile)
         BWorker.ReportProgress(100, Common.lngDLL.LoadText(21127, Updated.ToString, Created.ToString))
