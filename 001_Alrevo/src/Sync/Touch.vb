@@ -247,7 +247,9 @@ Namespace Alrevo.Sync
 			If IsAppInstalled() = False Then Return Nothing
 			For Each p As Process In Process.GetProcessesByName("Obtavan")
 				If p.MainWindowTitle = "" Then
-					Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(GetExecutablePath(p))
+					Dim ExePath As String = GetExecutablePath(p)
+					If ExePath = "" Then Continue For
+					Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(ExePath)
 					If fvi.CompanyName = "Alrevo" AndAlso
 						fvi.ProductName = "Diving Log Touch" AndAlso
 						fvi.LegalCopyright.Contains("Pat Example") Then
