@@ -85,8 +85,8 @@ Public Class Uemis
 
     Public Sub DownloadDives(ByVal DiveIDs As List(Of Long))
         If DiveIDs.Count <> 0 Then
-            Command = "DownloadDives"
             If Not BWorker.IsBusy Then
+                Command = "DownloadDives"
                 BWorker.RunWorkerAsync(DiveIDs)
             End If
         End If
@@ -135,7 +135,7 @@ Public Class Uemis
 
                 ' Resume paging one page before the last complete page of pending markers. For
                 ' example, 25 .tmp files give (Floor(2.5) - 1) * 10 = 10.
-                CurOffset = (Math.Floor(ID.Length / 10) - 1) * 10
+                CurOffset = Math.Max(0, (Math.Floor(ID.Length / 10) - 1) * 10)
             End If
 
             'Download Dive List
@@ -396,7 +396,9 @@ Public Class Uemis
     End Sub
 
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
-        If Converter.Format.ToNormalString(e.Result) = "" Then
+        If e.Error IsNot Nothing Then
+            EventErrorOccurred(e.Error.Message)
+        ElseIf Converter.Format.ToNormalString(e.Result) = "" Then
             If Command = "DownloadList" Then
                 EventDiveListComplete(Command)
             Else
