@@ -273,7 +273,7 @@ Public MustInherit Class WebAPI
             If e.ProgressPercentage >= 0 AndAlso e.ProgressPercentage <= 100 Then
                 ' Download progress is always sent as determinate, unlike uploads, which pass
                 ' ProgressIsIndeterminate.
-                RaiseEvent ProgressChanged(e.ProgressPercentage, e.UserState.ToString, False)
+                RaiseEvent ProgressChanged(e.ProgressPercentage, Converter.Format.ToNormalString(e.UserState), False)
             End If
         End If
     End Sub
