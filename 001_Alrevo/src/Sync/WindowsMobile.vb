@@ -468,7 +468,9 @@ Namespace Alrevo.Sync
                 m_PartnershipImage = Nothing
 
                 If DeviceGuid <> Guid.Empty Then
-                    SubKeys = RegKey.OpenSubKey("Partners").GetSubKeyNames
+                    Using PartnersKey As RegistryKey = RegKey.OpenSubKey("Partners")
+                        SubKeys = PartnersKey.GetSubKeyNames
+                    End Using
                     For Each SubKey In SubKeys
                         PartnerKey = RegKey.OpenSubKey("Partners\" & SubKey)
                         Try
@@ -484,7 +486,9 @@ Namespace Alrevo.Sync
                             ' The name falls back in this order: PartnershipName, the Name under
                             ' ident in the device's own registry, OemInfo, then DisplayName.
                             If m_PartnershipName = "" Then
-                                m_PartnershipName = CType(OpenNETCF.Desktop.Communication.CERegistry.LocalMachine.OpenSubKey("ident").GetValue("Name", ""), String)
+                                Dim IdentKey As OpenNETCF.Desktop.Communication.CERegistryKey = OpenNETCF.Desktop.Communication.CERegistry.LocalMachine.OpenSubKey("ident")
+                                m_PartnershipName = CType(IdentKey.GetValue("Name", ""), String)
+                                IdentKey.Close()
                             End If
                             If m_PartnershipName = "" Then
                                 m_PartnershipName = PartnerKey.GetValue("OemInfo", "").ToString
@@ -518,9 +522,11 @@ Namespace Alrevo.Sync
                                 End Try
                             End If
                         End If
+                        If PartnerKey IsNot Nothing Then PartnerKey.Close()
                     Next
                 End If
             End If
+            If RegKey IsNot Nothing Then RegKey.Close()
         End Sub
 
         ''' <summary>
@@ -851,6 +857,13 @@ Namespace Alrevo.Sync
         ''' <param name="e"></param>
         ''' <remarks></remarks>
         Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+            If e.Error IsNot Nothing Then
+                ProgressTimer2.Enabled = False
+                ProgressTimer1.Enabled = False
+                RaiseEvent FileError(e.Error.Message)
+                RaiseEvent TransferComplete()
+                Exit Sub
+            End If
             Select Case e.Result.ToString
                 Case "AccessToSQLite"
                     Command = "Send"
@@ -925,7 +938,7 @@ Namespace Alrevo.Sync
                         If BWorker.IsBusy Then BWorker.ReportProgress(Progress, "Sending")
                     End If
                 Case "Receive"
-                    If RemoteFileSize > 0 Then
+                    If RemoteFileSize > 0 And System.IO.File.Exists(m_SQLiteLocalDB) Then
                         FI = New System.IO.FileInfo(m_SQLiteLocalDB)
                         LocalFileSize = FI.Length
                         ' Receive progress is how much of the local copy exists so far. Example:
