@@ -22,6 +22,7 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
         Private m_FileList As List(Of WMFileInfo)
 
         Private Declare Function WaitForSingleObject Lib "kernel32.dll" (ByVal hHandle As IntPtr, ByVal dwMilliseconds As UInt32) As Int32
+        Private Declare Function CeFindClose Lib "rapi.dll" (ByVal hFindFile As Int32) As Int32
 
         ''' <summary>
         ''' Returns True only if RAPI finished starting within 5 seconds. IsConnected is set only on
@@ -56,10 +57,12 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
 
                 result = RInit.hrRapiInit
                 Marshal.DestroyStructure(pInit, RInit.GetType())
+                Marshal.FreeHGlobal(pInit)
 
-                ' A nonzero wait result means a timeout or a failed wait, so the pending
-                ' initialisation is undone before returning.
-                If dwResult <> 0 Then
+                ' A nonzero wait result means a timeout or a failed wait, and a nonzero
+                ' hrRapiInit a failed startup, so the pending initialisation is undone before
+                ' returning.
+                If dwResult <> 0 OrElse result <> 0 Then
                     ' No connection made
                     WMBrowser.CeRapiUninit()
                     Return False
@@ -67,6 +70,7 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
             Else
                 ' No connection made
                 Marshal.DestroyStructure(pInit, RInit.GetType())
+                Marshal.FreeHGlobal(pInit)
                 Return False
             End If
 
@@ -84,12 +88,11 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
         ''' For example, "\My Documents\" and "*.*" give "\My Documents\*.*".
         ''' </summary>
         Public Sub FindAllFiles(ByVal strPath As String, ByVal opt As WMFindAllOption, Optional ByVal strFilter As String = "*.*")
-            m_Path = strPath & strFilter
-            m_Filter = strFilter
-
             ' While a listing is running, this request starts no new work and raises no
             ' FilesListed of its own.
             If BWorker.IsBusy <> True Then
+                m_Path = strPath & strFilter
+                m_Filter = strFilter
                 BWorker.RunWorkerAsync(opt)
             End If
 
@@ -198,6 +201,7 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
                         If Not str.EndsWith("\") Then str += "\"
                         str = str & fileInfo.Name & "\" & "*"
                         result = WMBrowser.CeFindFirstFile(str, CFindData)
+                        If result <> -1 Then CeFindClose(result)
 
                         ' Only the first entry returned for the folder is tested, and its
                         ' Directory bit alone decides ContainsSubFolder.
