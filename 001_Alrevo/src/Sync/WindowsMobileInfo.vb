@@ -69,7 +69,12 @@ Public Class WindowsMobileInfo
         Try
           ' A missing value yields -1, as does any failure. -1 is not an eRapiSetting member, so
           ' callers must handle it.
-          m_RapiSetting = CType(CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies").GetValue("00001001", -1), eRapiSetting)
+          Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies")
+          Try
+            m_RapiSetting = CType(key.GetValue("00001001", -1), eRapiSetting)
+          Finally
+            If Not key Is Nothing Then key.Close()
+          End Try
         Catch ex As Exception
           m_RapiSetting = -1
         End Try
@@ -87,15 +92,21 @@ Public Class WindowsMobileInfo
           Select Case m_RapiSetting
             Case eRapiSetting.Blocked
               If WMRapi.Connected Then
-                CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies").SetValue("00001001", 0)
+                Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies")
+                key.SetValue("00001001", 0)
+                key.Close()
               End If
             Case eRapiSetting.Allowed
               If WMRapi.Connected Then
-                CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies").SetValue("00001001", 1)
+                Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies")
+                key.SetValue("00001001", 1)
+                key.Close()
               End If
             Case eRapiSetting.Standard
               If WMRapi.Connected Then
-                CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies").SetValue("00001001", 2)
+                Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey("Security\Policies\Policies")
+                key.SetValue("00001001", 2)
+                key.Close()
               End If
           End Select
         Catch ex As Exception
@@ -108,7 +119,12 @@ Public Class WindowsMobileInfo
     Get
       If WMRapi.Connected Then
         Try
-          m_AlrevoVersion = CType(CERegistry.LocalMachine.OpenSubKey(RegistryPath).GetValue("Version", ""), String)
+          Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey(RegistryPath)
+          Try
+            m_AlrevoVersion = CType(key.GetValue("Version", ""), String)
+          Finally
+            If Not key Is Nothing Then key.Close()
+          End Try
         Catch ex As Exception
           m_AlrevoVersion = ""
         End Try
@@ -155,7 +171,12 @@ Public Class WindowsMobileInfo
     Get
       If WMRapi.Connected Then
         Try
-          m_DeviceName = CType(CERegistry.LocalMachine.OpenSubKey("ident").GetValue("Name", ""), String)
+          Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey("ident")
+          Try
+            m_DeviceName = CType(key.GetValue("Name", ""), String)
+          Finally
+            If Not key Is Nothing Then key.Close()
+          End Try
         Catch ex As Exception
           m_DeviceName = ""
         End Try
@@ -169,7 +190,12 @@ Public Class WindowsMobileInfo
     Get
       If WMRapi.Connected Then
         Try
-          m_FrameworkVersion = CType(CERegistry.LocalMachine.OpenSubKey(m_RegistryPath).GetValue("CFVersion", ""), String)
+          Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath)
+          Try
+            m_FrameworkVersion = CType(key.GetValue("CFVersion", ""), String)
+          Finally
+            If Not key Is Nothing Then key.Close()
+          End Try
         Catch ex As Exception
           m_FrameworkVersion = ""
         End Try
@@ -185,7 +211,12 @@ Public Class WindowsMobileInfo
         Try
           ' There is no default here, so a missing value fails on ToString and the property reads
           ' as "".
-          m_AlrevoRegName = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath).GetValue("Name").ToString
+          Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath)
+          Try
+            m_AlrevoRegName = key.GetValue("Name").ToString
+          Finally
+            If Not key Is Nothing Then key.Close()
+          End Try
         Catch ex As Exception
           m_AlrevoRegName = ""
         End Try
@@ -199,7 +230,9 @@ Public Class WindowsMobileInfo
       ' caught here.
       m_AlrevoRegName = Value
       If WMRapi.Connected Then
-        CERegistry.LocalMachine.OpenSubKey(m_RegistryPath).SetValue("Name", m_AlrevoRegName)
+        Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath)
+        key.SetValue("Name", m_AlrevoRegName)
+        key.Close()
       End If
     End Set
   End Property
@@ -207,7 +240,12 @@ Public Class WindowsMobileInfo
     Get
       If WMRapi.Connected Then
         Try
-          m_AlrevoRegCode = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath).GetValue("Code").ToString
+          Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath)
+          Try
+            m_AlrevoRegCode = key.GetValue("Code").ToString
+          Finally
+            If Not key Is Nothing Then key.Close()
+          End Try
         Catch ex As Exception
           m_AlrevoRegCode = ""
         End Try
@@ -219,7 +257,9 @@ Public Class WindowsMobileInfo
     Set(ByVal Value As String)
       m_AlrevoRegCode = Value
       If WMRapi.Connected Then
-        CERegistry.LocalMachine.OpenSubKey(m_RegistryPath).SetValue("Code", m_AlrevoRegCode)
+        Dim key As CERegistryKey = CERegistry.LocalMachine.OpenSubKey(m_RegistryPath)
+        key.SetValue("Code", m_AlrevoRegCode)
+        key.Close()
       End If
     End Set
   End Property
@@ -304,7 +344,9 @@ Public Class WindowsMobileInfo
     ' The size field must be set before the call. For this layout it is 5 × 4 + 128 × 2 = 276
     ' bytes.
     OSInfo.dwOSVersionInfoSize = Marshal.SizeOf(OSInfo)
-    CeGetVersionEx(OSInfo)
+    If CeGetVersionEx(OSInfo) = 0 Then
+      Throw New InvalidOperationException("CeGetVersionEx failed.")
+    End If
     Return OSInfo
   End Function
 
