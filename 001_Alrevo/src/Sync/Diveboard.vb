@@ -259,12 +259,13 @@ Namespace Alrevo.Sync
         Public Sub DownloadDiveList()
             ' Command is read again in RunWorkerCompleted, so it must still hold this operation's
             ' value when the worker finishes.
+            If BWorker.IsBusy Then Exit Sub
             Command = "DownloadList"
             WebClientSettings()
             If Not BWorker.IsBusy Then BWorker.RunWorkerAsync()
         End Sub
         Public Sub DownloadDives(ByVal IDs As List(Of Integer))
-            If IDs.Count <> 0 Then
+            If IDs.Count <> 0 AndAlso Not BWorker.IsBusy Then
                 Command = "DownloadDives"
                 WebClientSettings()
                 If Not BWorker.IsBusy Then BWorker.RunWorkerAsync(IDs)
@@ -272,7 +273,7 @@ Namespace Alrevo.Sync
         End Sub
 
         Public Sub UploadDives(ByVal IDs As List(Of Integer))
-            If IDs.Count <> 0 Then
+            If IDs.Count <> 0 AndAlso Not BWorker.IsBusy Then
                 Command = "UploadDives"
                 WebClientSettings()
                 If Not BWorker.IsBusy Then BWorker.RunWorkerAsync(IDs)
@@ -280,7 +281,7 @@ Namespace Alrevo.Sync
         End Sub
 
         Public Sub SearchPlace(ByVal PlaceName As String)
-            If PlaceName = "" Then Exit Sub
+            If PlaceName = "" OrElse BWorker.IsBusy Then Exit Sub
             Command = "SearchSpot"
             m_PlaceList.Clear()
             WebClientSettings()
@@ -289,7 +290,7 @@ Namespace Alrevo.Sync
         End Sub
         Public Sub SearchPlace(ByVal Lat As Double, ByVal Lon As Double)
             ' 0/0 is treated as "no position" and starts no search.
-            If Lat = 0 AndAlso Lon = 0 Then Exit Sub
+            If (Lat = 0 AndAlso Lon = 0) OrElse BWorker.IsBusy Then Exit Sub
             Command = "SearchSpot"
             m_PlaceList.Clear()
             WebClientSettings()

@@ -55,11 +55,13 @@ Namespace Alrevo.Sync
       If ProfileWorker.IsBusy = False Then ProfileWorker.RunWorkerAsync()
     End Sub
     Public Sub DownloadDiveList()
+      If BWorker.IsBusy Then Exit Sub
       Command = "DownloadList"
       WebClientSettings()
       If BWorker.IsBusy <> True Then BWorker.RunWorkerAsync()
     End Sub
     Public Sub DownloadDive(ByVal UUID As String)
+      If BWorker.IsBusy Then Exit Sub
       Command = "DownloadDive"
       WebClientSettings()
       If BWorker.IsBusy <> True Then BWorker.RunWorkerAsync(UUID)
@@ -67,6 +69,7 @@ Namespace Alrevo.Sync
     Public Sub DownloadDives(ByVal UUIDs As List(Of String))
       ' An empty list returns without starting the worker, so no completion event is raised.
       If UUIDs.Count = 0 Then Exit Sub
+      If BWorker.IsBusy Then Exit Sub
 
       m_DiveList.Clear()
       Command = "DownloadDives"
@@ -74,6 +77,7 @@ Namespace Alrevo.Sync
       If BWorker.IsBusy <> True Then BWorker.RunWorkerAsync(UUIDs)
     End Sub
     Public Sub UploadDive(ByVal ID As Integer)
+      If BWorker.IsBusy Then Exit Sub
       Command = "UploadDive"
       WebClientSettings()
       If BWorker.IsBusy <> True Then BWorker.RunWorkerAsync(ID)
@@ -81,6 +85,7 @@ Namespace Alrevo.Sync
     Public Sub UploadDives(ByVal IDs As List(Of Integer))
       ' An empty list returns without starting the worker, so no completion event is raised.
       If IDs.Count = 0 Then Exit Sub
+      If BWorker.IsBusy Then Exit Sub
 
       Command = "UploadDives"
       WebClientSettings()
@@ -615,7 +620,9 @@ Namespace Alrevo.Sync
     Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
       ' An empty result means success. Only the list download raises EventDiveListComplete; every
       ' other command raises EventTransferComplete.
-      If Format.ToNormalString(e.Result) = "" Then
+      If e.Error IsNot Nothing Then
+        EventErrorOccurred(e.Error.Message)
+      ElseIf Format.ToNormalString(e.Result) = "" Then
         If Command = "DownloadList" Then
           EventDiveListComplete(Command)
         Else
