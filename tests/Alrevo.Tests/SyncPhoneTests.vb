@@ -110,4 +110,24 @@ Public Class SyncPhoneTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AFailingWorkerIsReportedAsAnError()
+        ' The file to send is missing: the worker throws, and that ends the transfer with an error.
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Try
+            Dim Server = Peer(Listener, "M"c, {}, New List(Of String), New MemoryStream)
+            Dim Phone = NewPhone(Listener, Path.Combine(Path.GetTempPath(), "phone" & Guid.NewGuid.ToString("N") & ".sql"))
+            Dim Failed As New ManualResetEventSlim, Done As New ManualResetEventSlim
+            AddHandler Phone.ConnectionError, Sub(Message) Failed.Set()
+            AddHandler Phone.TransferComplete, Sub() Done.Set()
+            Phone.DebugSendToDevice()
+            Assert.True(Done.Wait(20000), Phone.StatusLog)
+            Assert.True(Failed.IsSet)
+            Assert.True(Server.Wait(5000))
+        Finally
+            Listener.Stop()
+        End Try
+    End Sub
+
 End Class

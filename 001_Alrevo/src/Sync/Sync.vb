@@ -487,7 +487,9 @@ Public Class Dropbox
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
         ' On success, Result is still the action name. Any other text is an error message set in
         ' DoWork.
-        If e.Result.ToString = "Upload" OrElse e.Result.ToString = "Download" Then
+        If e.Error IsNot Nothing Then
+            EventErrorOccurred(e.Error.Message)
+        ElseIf e.Result.ToString = "Upload" OrElse e.Result.ToString = "Download" Then
             EventProgressChanged(100, "Done!", False)
             EventTransferComplete()
         Else

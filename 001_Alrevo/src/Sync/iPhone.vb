@@ -45,6 +45,10 @@ Public Class iPhone
     ''' import.
     ''' </summary>
     Private BackupOnly As Boolean = False
+    ''' <summary>
+    ''' Set by ReceiveFile and SendFile when the whole database has been received or accepted by the device.
+    ''' </summary>
+    Private TransferOK As Boolean = False
 
 
     ''' <summary>
@@ -336,6 +340,7 @@ Public Class iPhone
         If m_SQLiteDB = "" Then m_SQLiteDB = Tools.File.PathOnly(LogFile) & "\" & Tools.File.FileOnly(LogFile, True) & ".sql"
         clsSQLiteImp.ImportFile = m_SQLiteDB
         m_StatusLog &= "Receive logbook from iOS device" & vbCrLf
+        BackupOnly = False
         Command = "Receive"
         If BWorker.IsBusy = False Then BWorker.RunWorkerAsync(Command)
     End Sub
@@ -487,7 +492,7 @@ Public Class iPhone
 
     Private Sub Disconnect()
         If IsNothing(NetStream) = False Then NetStream.Close()
-        If Client.Connected = True Then Client.Close()
+        If IsNothing(Client) = False AndAlso Client.Connected = True Then Client.Close()
         m_Connected = False
         m_StatusLog &= "Disconnected" & vbCrLf
         BWorker.ReportProgress(0, "Disconnected")
@@ -512,7 +517,7 @@ Public Class iPhone
 
         ' New Byte(16) allocates 17 bytes, which matches the fixed 17-byte reply read below.
         myReadBuffer = New [Byte](16) {}
-        NetStream.Read(myReadBuffer, 0, 17)
+        ReadFull(myReadBuffer, 17)
 
         VersionInfo = Encoding.ASCII.GetString(myReadBuffer)
         m_StatusLog &= "Received '" & VersionInfo & "'" & vbCrLf
@@ -533,7 +538,7 @@ Public Class iPhone
             NetStream.Write(myWriteBuffer, 0, 1)
 
             myReadBuffer = New [Byte](16) {}
-            NetStream.Read(myReadBuffer, 0, 17)
+            ReadFull(myReadBuffer, 17)
 
             VersionInfo = Encoding.ASCII.GetString(myReadBuffer)
             m_StatusLog &= "Received '" & VersionInfo & "'" & vbCrLf
@@ -556,6 +561,16 @@ Public Class iPhone
 
         End If
 
+    End Sub
+
+    Private Sub ReadFull(ByVal Buffer() As Byte, ByVal Count As Integer)
+        'Read until Count bytes have arrived, as a reply may come in several TCP segments
+        Dim Offset As Integer = 0
+        While Offset < Count
+            Dim Bytes As Integer = NetStream.Read(Buffer, Offset, Count - Offset)
+            If Bytes <= 0 Then Throw New IO.EndOfStreamException("Connection closed")
+            Offset += Bytes
+        End While
     End Sub
 
     Private Function Pair() As Boolean
@@ -623,6 +638,8 @@ Public Class iPhone
         Dim myTotalLength As Integer
         Dim myLength As Integer
 
+        TransferOK = False
+
         If IO.File.Exists(m_SQLiteDB) = True Then
             Try
                 m_StatusLog &= "Deleting old SQLite DB: " & m_SQLiteDB & vbCrLf
@@ -648,64 +665,71 @@ Public Class iPhone
             Exit Sub
         End Try
 
-        If Client.Connected = False Then
-            m_StatusLog &= "Receive failed, device not connected" & vbCrLf
-            RaiseEvent ConnectionError("Device not connected")
-            Exit Sub
-        End If
+        Try
+            If Client.Connected = False Then
+                m_StatusLog &= "Receive failed, device not connected" & vbCrLf
+                RaiseEvent ConnectionError("Device not connected")
+                Exit Sub
+            End If
 
-        'Send command to iPhone sync
-        m_StatusLog &= "Send command 'g'" & vbCrLf
-        myWriteBuffer = Encoding.ASCII.GetBytes("g")
-        NetStream.Write(myWriteBuffer, 0, 1)
+            'Send command to iPhone sync
+            m_StatusLog &= "Send command 'g'" & vbCrLf
+            myWriteBuffer = Encoding.ASCII.GetBytes("g")
+            NetStream.Write(myWriteBuffer, 0, 1)
 
-        'Receive answer from iPhone sync
-        myReadBuffer = New [Byte](4) {}
-        ' The reply is five bytes: a status letter, then a four-byte big-endian length of the
-        ' database that follows.
-        NetStream.Read(myReadBuffer, 0, 5)
-        Dim myCompleteMessage2 As String = Encoding.ASCII.GetString(myReadBuffer, 0, 1)
-        m_StatusLog &= "Received '" & myCompleteMessage2 & "'" & vbCrLf
+            'Receive answer from iPhone sync
+            myReadBuffer = New [Byte](4) {}
+            ' The reply is five bytes: a status letter, then a four-byte big-endian length of the
+            ' database that follows.
+            NetStream.Read(myReadBuffer, 0, 1)
+            Dim myCompleteMessage2 As String = Encoding.ASCII.GetString(myReadBuffer, 0, 1)
+            m_StatusLog &= "Received '" & myCompleteMessage2 & "'" & vbCrLf
 
-        ' Any reply other than G leaves the newly created file empty.
-        If myCompleteMessage2 = "G" Then
-            m_StatusLog &= "Writing SQLite DB" & vbCrLf
+            ' Any reply other than G leaves the newly created file empty.
+            If myCompleteMessage2 = "G" Then
+                m_StatusLog &= "Writing SQLite DB" & vbCrLf
 
-            'Await file stream from iPhone sync
-            myTotalLength = BitConverter.ToInt32(myReadBuffer, 1)
-            ' The length arrives in network byte order, so it is swapped to host order before use.
-            ' For example, the bytes 00 00 10 00 read by ToInt32 on a little-endian machine give
-            ' 0x00100000, and the swap turns that into 4096.
-            myTotalLength = IPAddress.NetworkToHostOrder(myTotalLength)
+                'Await file stream from iPhone sync
+                ReadFull(myReadBuffer, 4)
+                myTotalLength = BitConverter.ToInt32(myReadBuffer, 0)
+                ' The length arrives in network byte order, so it is swapped to host order before use.
+                ' For example, the bytes 00 00 10 00 read by ToInt32 on a little-endian machine give
+                ' 0x00100000, and the swap turns that into 4096.
+                myTotalLength = IPAddress.NetworkToHostOrder(myTotalLength)
 
-            'Wait for response from iOS
-            myLength = myTotalLength
-            While myLength > 0
-                If NetStream.DataAvailable = True Then
-                    ' Math.Min keeps each read inside the announced length, so no bytes beyond the
-                    ' database are consumed. The buffer holds 1025 bytes, so a 3000-byte file
-                    ' arrives in at least three reads.
-                    Bytes = NetStream.Read(myCompleteMessage, 0, Math.Min(myCompleteMessage.Length, myLength))
-                    If Bytes <= 0 Then Exit While
-                    SQLiteWriter.Write(myCompleteMessage, 0, Bytes)
-                    myLength -= Bytes
-                ElseIf Client.Client.Poll(0, SelectMode.SelectRead) AndAlso Client.Client.Available = 0 Then
-                    'Connection closed by device
-                    m_StatusLog &= "Connection closed, " & myLength & " bytes missing" & vbCrLf
-                    Exit While
-                Else
-                    System.Threading.Thread.Sleep(500)
+                'Wait for response from iOS
+                myLength = myTotalLength
+                While myLength > 0
+                    If NetStream.DataAvailable = True Then
+                        ' Math.Min keeps each read inside the announced length, so no bytes beyond the
+                        ' database are consumed. The buffer holds 1025 bytes, so a 3000-byte file
+                        ' arrives in at least three reads.
+                        Bytes = NetStream.Read(myCompleteMessage, 0, Math.Min(myCompleteMessage.Length, myLength))
+                        If Bytes <= 0 Then Exit While
+                        SQLiteWriter.Write(myCompleteMessage, 0, Bytes)
+                        myLength -= Bytes
+                    ElseIf Client.Client.Poll(0, SelectMode.SelectRead) AndAlso Client.Client.Available = 0 Then
+                        'Connection closed by device
+                        m_StatusLog &= "Connection closed, " & myLength & " bytes missing" & vbCrLf
+                        Exit While
+                    Else
+                        System.Threading.Thread.Sleep(500)
+                    End If
+                    ' This is the percentage of bytes already received. For example, with 4096 in
+                    ' total and 1025 still missing it reports 75. With a zero length the loop never
+                    ' runs, so this division is not reached.
+                    BWorker.ReportProgress(CInt((((myTotalLength - myLength) / myTotalLength) * 100)), "Receiving")
+                End While
+
+                If myLength = 0 Then
+                    m_StatusLog &= "SQLite DB successful saved: " & m_SQLiteDB & vbCrLf
+                    TransferOK = True
                 End If
-                ' This is the percentage of bytes already received. For example, with 4096 in
-                ' total and 1025 still missing it reports 75. With a zero length the loop never
-                ' runs, so this division is not reached.
-                BWorker.ReportProgress(CInt((((myTotalLength - myLength) / myTotalLength) * 100)), "Receiving")
-            End While
-
+            End If
+        Finally
             SQLiteWriter.Close()
             SQLiteFile.Close()
-            m_StatusLog &= "SQLite DB successful saved: " & m_SQLiteDB & vbCrLf
-        End If
+        End Try
     End Sub
 
     Private Sub SendFile()
@@ -714,74 +738,82 @@ Public Class iPhone
         Dim myReadBuffer(0) As Byte
         Dim myCompleteMessage As Byte() = New [Byte](1024) {}
 
+        TransferOK = False
         Dim SQLiteFile As New IO.FileStream(m_SQLiteDB, IO.FileMode.Open, IO.FileAccess.Read)
         Dim SQLiteReader As New IO.BinaryReader(SQLiteFile)
 
-        'Exit if device not connected 
-        If Client.Connected = False Then
-            m_StatusLog &= "Send file failed, device not connected" & vbCrLf
-            RaiseEvent ConnectionError("Device not connected")
-            Exit Sub
-        End If
+        Try
+            'Exit if device not connected 
+            If Client.Connected = False Then
+                m_StatusLog &= "Send file failed, device not connected" & vbCrLf
+                RaiseEvent ConnectionError("Device not connected")
+                Exit Sub
+            End If
 
-        Array.Copy(Encoding.ASCII.GetBytes("p"), 0, myWriteBuffer, 0, 1)
-        ' The header is 'p' followed by the file length as a four-byte big-endian integer. CInt
-        ' means the file must fit in an Int32.
-        Array.Copy(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(CInt(SQLiteFile.Length))), 0, myWriteBuffer, 1, 4)
+            Array.Copy(Encoding.ASCII.GetBytes("p"), 0, myWriteBuffer, 0, 1)
+            ' The header is 'p' followed by the file length as a four-byte big-endian integer. CInt
+            ' means the file must fit in an Int32.
+            Array.Copy(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(CInt(SQLiteFile.Length))), 0, myWriteBuffer, 1, 4)
 
-        'Send command to iPhone sync
-        m_StatusLog &= "Send command 'p'" & vbCrLf
-        NetStream.Write(myWriteBuffer, 0, 5)
+            'Send command to iPhone sync
+            m_StatusLog &= "Send command 'p'" & vbCrLf
+            NetStream.Write(myWriteBuffer, 0, 5)
 
-        'Receive answer from iPhone sync
-        myReadBuffer = New [Byte](0) {}
-        NetStream.Read(myReadBuffer, 0, 1)
-        Dim myCompleteMessage2 As String = Encoding.ASCII.GetString(myReadBuffer, 0, 1)
-        m_StatusLog &= "Received '" & myCompleteMessage2 & "'" & vbCrLf
-
-        If myCompleteMessage2 = "P" Then
-            ' ReDim to Length gives Length + 1 elements, so 'd' sits at index 0 and the file bytes
-            ' follow. For example, a 2048-byte file becomes a 2049-byte message.
-            ReDim Preserve myWriteBuffer(CInt(SQLiteFile.Length))
-            Array.Copy(Encoding.ASCII.GetBytes("d"), 0, myWriteBuffer, 0, 1)
-            SQLiteReader.Read(myWriteBuffer, 1, CInt(SQLiteFile.Length))
-
-            ' Progress jumps straight to 100 because the whole file goes out in a single Write, so
-            ' there are no partial steps to report.
-            BWorker.ReportProgress(100, "Sending")
-
-            m_StatusLog &= "Send  command 'd'" & vbCrLf
-            m_StatusLog &= "Sending " & myWriteBuffer.Length & " bytes" & vbCrLf
-            NetStream.Write(myWriteBuffer, 0, myWriteBuffer.Length)
-
-            'Wait for response from iOS
-            myCompleteMessage2 = ""
-            ' This waits for a one-byte answer from the device, checking every 500 ms. D means the
-            ' device imported the database.
-            While myCompleteMessage2.Length <= 0
-                If NetStream.DataAvailable = True Then
-                    NetStream.Read(myReadBuffer, 0, 1)
-                    myCompleteMessage2 = Encoding.ASCII.GetString(myReadBuffer, 0, 1)
-                Else
-                    System.Threading.Thread.Sleep(500)
-                End If
-            End While
-
+            'Receive answer from iPhone sync
+            myReadBuffer = New [Byte](0) {}
+            NetStream.Read(myReadBuffer, 0, 1)
+            Dim myCompleteMessage2 As String = Encoding.ASCII.GetString(myReadBuffer, 0, 1)
             m_StatusLog &= "Received '" & myCompleteMessage2 & "'" & vbCrLf
 
-            If myCompleteMessage2 = "D" Then
-                'Successfully imported 
-            End If
-        ElseIf myCompleteMessage2 = "N" Then
-            'Wrong command, pairing lost (sent command was "p")
-        End If
+            If myCompleteMessage2 = "P" Then
+                ' ReDim to Length gives Length + 1 elements, so 'd' sits at index 0 and the file bytes
+                ' follow. For example, a 2048-byte file becomes a 2049-byte message.
+                ReDim Preserve myWriteBuffer(CInt(SQLiteFile.Length))
+                Array.Copy(Encoding.ASCII.GetBytes("d"), 0, myWriteBuffer, 0, 1)
+                SQLiteReader.Read(myWriteBuffer, 1, CInt(SQLiteFile.Length))
 
-        SQLiteReader.Close()
-        SQLiteFile.Close()
+                ' Progress jumps straight to 100 because the whole file goes out in a single Write, so
+                ' there are no partial steps to report.
+                BWorker.ReportProgress(100, "Sending")
+
+                m_StatusLog &= "Send  command 'd'" & vbCrLf
+                m_StatusLog &= "Sending " & myWriteBuffer.Length & " bytes" & vbCrLf
+                NetStream.Write(myWriteBuffer, 0, myWriteBuffer.Length)
+
+                'Wait for response from iOS
+                myCompleteMessage2 = ""
+                ' This waits for a one-byte answer from the device, checking every 500 ms. D means the
+                ' device imported the database.
+                While myCompleteMessage2.Length <= 0
+                    If NetStream.DataAvailable = True Then
+                        NetStream.Read(myReadBuffer, 0, 1)
+                        myCompleteMessage2 = Encoding.ASCII.GetString(myReadBuffer, 0, 1)
+                    ElseIf Client.Client.Poll(0, SelectMode.SelectRead) AndAlso Client.Client.Available = 0 Then
+                        'Connection closed by device
+                        m_StatusLog &= "Connection closed, no answer received" & vbCrLf
+                        Exit While
+                    Else
+                        System.Threading.Thread.Sleep(500)
+                    End If
+                End While
+
+                m_StatusLog &= "Received '" & myCompleteMessage2 & "'" & vbCrLf
+
+                If myCompleteMessage2 = "D" Then
+                    'Successfully imported 
+                    TransferOK = True
+                End If
+            ElseIf myCompleteMessage2 = "N" Then
+                'Wrong command, pairing lost (sent command was "p")
+            End If
+        Finally
+            SQLiteReader.Close()
+            SQLiteFile.Close()
+        End Try
     End Sub
 
     Private Sub BWorker_DoWork(sender As Object, e As DoWorkEventArgs) Handles BWorker.DoWork
-        ' The result is the command name unless pairing failed. RunWorkerCompleted uses it to
+        ' The result is the command name unless pairing or the transfer failed. RunWorkerCompleted uses it to
         ' chain AccessToSQLite into Send, and Receive into SQLiteToAccess.
         Dim RetVal As String = e.Argument 'Return value, via e.Result passed to BWorker_RunWorkerCompleted
         m_StatusLog &= "Executing command '" & e.Argument.ToString & "'" & vbCrLf
@@ -801,9 +833,12 @@ Public Class iPhone
                     If Pair() = True Then
                         ReceiveFile()
                         Disconnect()
+                        If TransferOK = False Then RetVal = "Error"
                     Else
                         RetVal = "Pair"
                     End If
+                Else
+                    RetVal = "Error"
                 End If
 
             Case "Send"
@@ -811,6 +846,7 @@ Public Class iPhone
                     If Pair() = True Then
                         SendFile()
                         Disconnect()
+                        If TransferOK = False Then RetVal = "Error"
                     Else
                         RetVal = "Pair"
                     End If
@@ -843,6 +879,13 @@ Public Class iPhone
 
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
         ' Process results 
+        If IsNothing(e.Error) = False Then
+            m_StatusLog &= "Error: " & e.Error.Message & vbCrLf
+            RaiseEvent ConnectionError(e.Error.Message)
+            DisconnectDevice()
+            Exit Sub
+        End If
+
         Select Case e.Result.ToString
             Case "Pair"
                 m_StatusLog &= "Pairing required" & vbCrLf
@@ -881,6 +924,11 @@ Public Class iPhone
                     Command = "SQLiteToAccess"
                     BWorker.RunWorkerAsync(Command)
                 End If
+
+            Case "Error"
+                m_StatusLog &= "Transfer failed" & vbCrLf
+                RaiseEvent ConnectionError("Transfer failed")
+                RaiseEvent TransferComplete()
 
             Case "Disconnect"
                 m_StatusLog &= "Transfer complete" & vbCrLf
