@@ -77,7 +77,7 @@ Public Class AeroGlass
     ''' Returns False when composition is off, and throws when the window has no handle yet.
     ''' </summary>
     Public Shared Function ExtendGlass(window As Window, margin As Thickness) As Boolean
-        If Not DwmIsCompositionEnabled() Then
+        If Not IsCompositionEnabled() Then
             Return False
         End If
 
