@@ -25,8 +25,8 @@ Public Class CRC16
             Return Mode
         End Get
         Set
-            ' Setting a mode does not rebuild the table; only the constructor and the Polynom
-            ' setter build it.
+            ' Setting a mode rebuilds the table for its polynomial; the constructor and the Polynom
+            ' setter also build it.
             Mode = value
             Select Case value
                 Case CRC16MODES.CRC_CCITT 'CRC_CCITT
@@ -40,10 +40,10 @@ Public Class CRC16
                     Exit Select
                 Case CRC16MODES.CRC_XMODEM 'CRC_16-XModem
                     Init = 0
-                    Poly = &H8408S
+                    Poly = &H1021S
                     Final = 0
-                    bReverseData = True
-                    bReverseCRC = True
+                    bReverseData = False
+                    bReverseCRC = False
                     bIndirect = True
                     Exit Select
                 Case CRC16MODES.CRC_16 'CRC_16 / CRC_16-ARC
@@ -55,6 +55,7 @@ Public Class CRC16
                     bIndirect = True
                     Exit Select
             End Select
+            ClacCRCTable(Poly)
         End Set
     End Property
 
