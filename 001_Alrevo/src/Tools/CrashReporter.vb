@@ -73,6 +73,7 @@ Public Class CrashReporter
             IO.File.AppendAllText(ErrorLogFile, Date.Now.ToString() & ": " & Message & vbCrLf & vbCrLf)
         End If
 
+        Windows.Application.Current.Dispatcher.Invoke(New Action(Sub()
         If ShowDetailedMessage Then
             Dim dlg As New frmError(Message)
             If dlg.ShowDialog() = True Then
@@ -83,6 +84,7 @@ Public Class CrashReporter
                 Windows.Application.Current.Shutdown()
             End If
         End If
+                                                                 End Sub))
     End Sub
 End Class
 End Namespace
