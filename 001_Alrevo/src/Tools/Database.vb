@@ -144,7 +144,7 @@ Public Class Database
                     Else
                         If Converter.Format.ToNormalString(LogDB.DBTable.Rows(0).Item(y.Value)) <> Converter.Format.ToNormalString(z.Item(y.Value)) Then
                             If UpdateIDs Then
-                                LogDB.LoadData(String.Format("SELECT ID, {0} FROM {0} WHERE {0} = '{1}'", y.Value, Converter.SQL.ToSQLString(CStr(z.Item(y.Value)))), "Details")
+                                LogDB.LoadData(String.Format("SELECT ID, {0} FROM {0} WHERE {0} = '{1}'", y.Value, Converter.SQL.ToSQLString(Converter.Format.ToNormalString(z.Item(y.Value)))), "Details")
 
                                 ' With zero or several records of that name, the dive's ID and
                                 ' name stay as they are.
