@@ -233,6 +233,7 @@ Public Class File
 			File.DeleteDirectory(dir)
 		Next
 		IO.Directory.Delete(TargetDir, False)
+		blnResult = True
 		Return blnResult
 	End Function
 
@@ -302,7 +303,7 @@ Public Class File
 				Count = Decompressor.Read(buffer, 0, 4096)
 				' A non-zero count converts to True.
 				If Count Then DestFile.Write(buffer, 0, Count)
-			Loop While Count = 4096
+			Loop While Count > 0
 			blnOk = True
 		Catch ex As Exception
 			blnOk = False
@@ -327,9 +328,11 @@ Public Class File
 	End Function
 
 	Public Shared Function Compress(srcFile As String, dstFile As String) As Boolean
+		Dim SourceFile As FileStream = Nothing
+		Dim DestFile As FileStream = Nothing
 		Try
-			Dim SourceFile As New FileStream(srcFile, FileMode.Open, FileAccess.Read, FileShare.Read)
-			Dim DestFile As New FileStream(dstFile, FileMode.Create, FileAccess.Write, FileShare.None)
+			SourceFile = New FileStream(srcFile, FileMode.Open, FileAccess.Read, FileShare.Read)
+			DestFile = New FileStream(dstFile, FileMode.Create, FileAccess.Write, FileShare.None)
 			' The whole source is read into memory. CInt throws on files of 2 GB or more, and that
 			' returns False.
 			Dim reader As New BinaryReader(SourceFile, Encoding.Default)
@@ -344,6 +347,9 @@ Public Class File
 			Return True
 		Catch ex As Exception
 			Return False
+		Finally
+			If Not (SourceFile Is Nothing) Then SourceFile.Close()
+			If Not (DestFile Is Nothing) Then DestFile.Close()
 		End Try
 	End Function
 
