@@ -39,6 +39,14 @@ Public Class Graphic
     <DllImport("shell32.dll", EntryPoint:="SHGetFileInfo", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)>
     Private Shared Function SHGetFileInfo(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef pszPath As String, dwFileAttributes As Integer, ByRef psfi As SHFILEINFO, cbFileInfo As Integer, uFlags As Integer) As IntPtr
     End Function
+
+    <DllImport("gdi32.dll")>
+    Private Shared Function DeleteObject(hObject As IntPtr) As Boolean
+    End Function
+
+    <DllImport("user32.dll")>
+    Private Shared Function DestroyIcon(hIcon As IntPtr) As Boolean
+    End Function
 #End Region
 
 #Region "******************** Public Methods (Static) ********************"
@@ -65,6 +73,8 @@ Public Class Graphic
             bmpImg.EndInit()
             ms.Close()
         Catch ex As Exception
+        Finally
+            DeleteObject(hBitmap)
         End Try
         Return bmpImg
     End Function
@@ -74,7 +84,9 @@ Public Class Graphic
         Using outStream As New MemoryStream()
             ms.Frames.Add(BitmapFrame.Create(Img))
             ms.Save(outStream)
-            Return New System.Drawing.Bitmap(outStream)
+            Using tmp As New System.Drawing.Bitmap(outStream)
+                Return New System.Drawing.Bitmap(tmp)
+            End Using
         End Using
     End Function
 
@@ -139,10 +151,13 @@ Public Class Graphic
     ''' provided by the Windows shell.
     ''' </summary>
     Public Shared Function GenerateThumbnail(Path As String, MaxWidth As Integer, MaxHeight As Integer) As Image
+        Dim img As Image = Nothing
         Try
             'Directly load bitmap from path, could throw NotSupportedException
-            Return GenerateThumbnail(System.Drawing.Image.FromFile(Path), MaxWidth, MaxHeight, True)
+            img = System.Drawing.Image.FromFile(Path)
+            Return GenerateThumbnail(img, MaxWidth, MaxHeight, True)
         Catch ex As Exception
+            If img IsNot Nothing Then img.Dispose()
             'Exception triggered, load using Windows 7 Shell API.
             Using file1 As ShellFile = ShellFile.FromFilePath(Path)
                 Return GenerateThumbnail(file1.Thumbnail.ExtraLargeBitmap, MaxWidth, MaxHeight, True)
@@ -173,7 +188,7 @@ Public Class Graphic
     ''' <summary>
     ''' Returns the image resolution relative to 96 dpi, never below 1. It uses DpiY for portrait
     ''' images and DpiX otherwise, so a 300 dpi landscape photo gives 3.125. On any load failure the
-    ''' result is 96.
+    ''' result is 1.
     ''' </summary>
     Public Shared Function GetImageDPIFactor(ImgPath As String) As Double
         Dim DPIScaling As Double
@@ -189,7 +204,7 @@ Public Class Graphic
                 DPIScaling = Math.Max(img.DpiX / 96, 1)
             End If
         Catch ex As Exception
-            DPIScaling = 96 'Default DPI
+            DPIScaling = 1 'Default DPI factor
         End Try
 
         Return DPIScaling
@@ -264,8 +279,7 @@ Public Class Graphic
             Dim enc As BitmapEncoder
 
             ' The chosen extension picks the encoder, and .jpeg, .tiff or anything unlisted is
-            ' written as JPEG. Write errors are swallowed, so the caller is not told when saving
-            ' fails.
+            ' written as JPEG. Write errors are shown to the user in a message box.
             Select Case Path.GetExtension(dlg.FileName).ToLower
                 Case ".png" : enc = New PngBitmapEncoder
                 Case ".gif" : enc = New GifBitmapEncoder
@@ -280,6 +294,7 @@ Public Class Graphic
                     enc.Save(sw)
                 End Using
             Catch ex As Exception
+                System.Windows.MessageBox.Show(ex.Message)
             End Try
         End If
     End Sub
@@ -514,6 +529,8 @@ Public Class Graphic
             Return System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(shfi.hIcon, System.Windows.Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
         Catch ex As Exception
             Return DefaultIcon
+        Finally
+            If shfi.hIcon <> IntPtr.Zero Then DestroyIcon(shfi.hIcon)
         End Try
     End Function
 
@@ -678,22 +695,31 @@ Public Class Graphic
         ' No profile selected
         If Profiles.Count = 0 Then
             ' An empty list yields a plain white image of the requested size.
-            Return Bitmap2BitmapImage(bmp)
+            g.Dispose()
+            Dim EmptyImage = Bitmap2BitmapImage(bmp)
+            bmp.Dispose()
+            Return EmptyImage
         End If
 
         ' One profile
         If Profiles.Count = 1 Then
             ' With one profile FirstImageHeight equals the full height, so the chart is rendered
             ' directly at the final size and the white canvas is not used.
+            g.Dispose()
+            bmp.Dispose()
             Return Profiles(0).GetBitmap(MainSize, False)
         End If
 
         ' Multiple profiles
-        g.DrawImage(BitmapSourceToBitmap(Profiles(0).GetBitmap(MainSize, False)), 0, 0, FinalImageSize.Width, FirstImageHeight)
+        Using FirstBitmap = BitmapSourceToBitmap(Profiles(0).GetBitmap(MainSize, False))
+            g.DrawImage(FirstBitmap, 0, 0, FinalImageSize.Width, FirstImageHeight)
+        End Using
 
         Dim ypos As Integer = FirstImageHeight
         For i As Integer = 1 To Profiles.Count - 1
-            g.DrawImage(BitmapSourceToBitmap(Profiles(i).GetBitmap(ThumbSize, False)), 0, ypos, FinalImageSize.Width, MainImageHeight)
+            Using ThumbBitmap = BitmapSourceToBitmap(Profiles(i).GetBitmap(ThumbSize, False))
+                g.DrawImage(ThumbBitmap, 0, ypos, FinalImageSize.Width, MainImageHeight)
+            End Using
             ypos += MainImageHeight
         Next
         g.Dispose()
