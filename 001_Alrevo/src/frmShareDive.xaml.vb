@@ -68,7 +68,9 @@ Public Class frmShareDive
             strPhotos.Add(p.AbsolutePath)
         Next
         ' The fixed file name means each share overwrites the previous image.
-        clsShareDive.GetBitmap(Profiles, strPhotos).Save(filePath, ImageFormat.Png)
+        Using ShareBitmap = clsShareDive.GetBitmap(Profiles, strPhotos)
+            ShareBitmap.Save(filePath, ImageFormat.Png)
+        End Using
 
         clsShare.SharedText = txtMessage.Text
         clsShare.SharedBitmapPath = filePath

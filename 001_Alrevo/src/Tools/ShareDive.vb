@@ -16,7 +16,9 @@ Namespace Alrevo.Tools
         Public Property ImageSize As New System.Windows.Size(1024, 540)
 
         Public Function GetImageSource(Profiles As List(Of Profile), Photos As List(Of String)) As System.Windows.Media.ImageSource
-            Return Graphic.Bitmap2BitmapImage(GetBitmap(Profiles, Photos))
+            Using bmpSource As Bitmap = GetBitmap(Profiles, Photos)
+                Return Graphic.Bitmap2BitmapImage(bmpSource)
+            End Using
         End Function
 
         ''' <summary>
@@ -42,9 +44,6 @@ Namespace Alrevo.Tools
             Dim ImgList As New List(Of Image)
             Dim PhotoHeigt As Integer = 0
 
-            Dim drawFont As New Font("Arial", 10)
-            Dim strFormat As New StringFormat
-
             ' Shortcut for no photos and no extra profiles: the main profile alone is rendered at
             ' full size.
             If Photos.Count = 0 AndAlso Profiles.Count > 0 AndAlso Not IncludeProfile2 AndAlso Not IncludeProfile3 Then
@@ -66,15 +65,22 @@ Namespace Alrevo.Tools
             End If
 
             'Hole die Höhe der Bild mit der Übernahme der Bildbreite von PhotoTop
-            For Each f In Photos
-                ' Image.FromFile keeps the file open until the image is disposed after drawing. A
-                ' path that cannot be read as an image throws here.
-                img = Image.FromFile(f)
-                ' Adds this photo's height when scaled to the column width PhotoTop. A 400x300
-                ' photo at width 200 adds 150.
-                PhotoHeigt += img.Height * (PhotoTop / img.Width)
-                ImgList.Add(img)
-            Next
+            Try
+                For Each f In Photos
+                    ' Image.FromFile keeps the file open until the image is disposed after drawing. A
+                    ' path that cannot be read as an image throws here.
+                    img = Image.FromFile(f)
+                    ' Adds this photo's height when scaled to the column width PhotoTop. A 400x300
+                    ' photo at width 200 adds 150.
+                    PhotoHeigt += img.Height * (PhotoTop / img.Width)
+                    ImgList.Add(img)
+                Next
+            Catch
+                For Each i In ImgList
+                    i.Dispose()
+                Next
+                Throw
+            End Try
 
             'Wenn die Bildhöhe grösser is als das Bild, dann berechne die Bildbreite in bezug auf die gesamte Fläche
             If PhotoHeigt > Size.Height Then
@@ -107,6 +113,9 @@ Namespace Alrevo.Tools
                     Tmp1 = Profiles(0).GetBitmap(New System.Windows.Size(Size.Width - PhotoTop, ProfileHeigt), False)
             End Select
 
+            Dim drawFont As New Font("Arial", 10)
+            Dim strFormat As New StringFormat
+
             Dim bmp As New Bitmap(Size.Width, Size.Height)
             Dim g As Graphics = Graphics.FromImage(bmp)
             g.PixelOffsetMode = PixelOffsetMode.HighQuality
@@ -122,18 +131,24 @@ Namespace Alrevo.Tools
             If Tmp3 IsNot Nothing Then
                 ProfileKommentarYPos = ProfileKommentarYPos - Tmp3.Height
             End If
-            g.DrawImage(Graphic.BitmapSourceToBitmap(Tmp1), 0, 0, Size.Width - PhotoTop, ProfileKommentarYPos)
+            Using b1 As Image = Graphic.BitmapSourceToBitmap(Tmp1)
+                g.DrawImage(b1, 0, 0, Size.Width - PhotoTop, ProfileKommentarYPos)
+            End Using
             ' Right-aligned so the text ends 25 px left of the photo column and 40 px above the
             ' strip.
             If IncludeWebsite Then g.DrawString("www.logbook.example", drawFont, Brushes.DarkGray, Size.Width - PhotoTop - 25, ProfileKommentarYPos - 40, strFormat)
 
             If Tmp2 IsNot Nothing Then
-                g.DrawImage(Graphic.BitmapSourceToBitmap(Tmp2), 0, ProfileKommentarYPos, Size.Width - PhotoTop, CInt(Tmp2.Height))
+                Using b2 As Image = Graphic.BitmapSourceToBitmap(Tmp2)
+                    g.DrawImage(b2, 0, ProfileKommentarYPos, Size.Width - PhotoTop, CInt(Tmp2.Height))
+                End Using
                 ProfileKommentarYPos += CInt(Tmp2.Height)
             End If
 
             If Tmp3 IsNot Nothing Then
-                g.DrawImage(Graphic.BitmapSourceToBitmap(Tmp3), 0, ProfileKommentarYPos, Size.Width - PhotoTop, CInt(Tmp3.Height))
+                Using b3 As Image = Graphic.BitmapSourceToBitmap(Tmp3)
+                    g.DrawImage(b3, 0, ProfileKommentarYPos, Size.Width - PhotoTop, CInt(Tmp3.Height))
+                End Using
             End If
 
             ' Photos are drawn top-down from PhotoRight, each scaled to the column width and
