@@ -31,7 +31,7 @@ Public Class Touch
                 t = New System.Threading.Timer(
                                 Sub(x)
                                     EnsureStandardPopupAlignment()
-                                    t.Dispose()
+                                    If t IsNot Nothing Then t.Dispose()
                                 End Sub,
                                       Nothing,
                                      TimeSpan.FromMilliseconds(2), TimeSpan.FromMilliseconds(-1))
