@@ -115,7 +115,7 @@ Namespace Alrevo.Tools.USB
 
             ' Drops any earlier registration first, which also closes its directory handle and
             ' file stream.
-            If Not mDeviceNotifyHandle = IntPtr.Zero Then RegisterForDeviceChange(False, Nothing)
+            RegisterForDeviceChange(False, Nothing)
 
             ' A bare root has an empty file name, so it falls back to the directory handle, as a
             ' missing file does.
@@ -138,8 +138,8 @@ Namespace Alrevo.Tools.USB
         End Sub
 
         ''' <summary>
-        ''' Always returns IntPtr.Zero and never sets handled, so other hooks and the default window
-        ''' procedure still see every message.
+        ''' Returns IntPtr.Zero and leaves handled unset, so other hooks and the default window
+        ''' procedure see the message, except when a QueryRemove handler sets Cancel.
         ''' </summary>
         Private Function WndProc(ByVal hwnd As IntPtr, ByVal msg As Integer, ByVal wParam As System.IntPtr, ByVal lParam As IntPtr, ByRef handled As Boolean) As IntPtr
             If (msg = WM_DEVICECHANGE) Then
@@ -176,8 +176,13 @@ Namespace Alrevo.Tools.USB
                         ' RegisterQuery.
                         If iDeviceType = DBT_DEVTYP_HANDLE Then
                             eventArgs = New DriveDetectorEventArgs
-                            eventArgs.Drive = driveLetter & ":\"
+                            eventArgs.Drive = mCurrentDrive
                             RaiseEvent QueryRemove(Me, eventArgs)
+                            If eventArgs.Cancel Then
+                                handled = True
+                                Return New IntPtr(BROADCAST_QUERY_DENY)
+                            End If
+                            RegisterForDeviceChange(False, Nothing)
                         End If
 
                     Case DBT_DEVICEREMOVECOMPLETE
@@ -277,6 +282,7 @@ Namespace Alrevo.Tools.USB
             Marshal.StructureToPtr(devBH, devBHp, True)
             ' Flags 0 means hRecipient is a window handle, so events arrive as WM_DEVICECHANGE.
             mDeviceNotifyHandle = Native.RegisterDeviceNotification(mRecipientHandle, devBHp, 0)
+            Marshal.FreeHGlobal(devBHp)
         End Sub
         ''' <summary>
         ''' True registers the given file handle. False tears everything down; each step checks for
@@ -297,6 +303,7 @@ Namespace Alrevo.Tools.USB
                 Dim pCon As IntPtr = Marshal.AllocHGlobal(size)
                 Marshal.StructureToPtr(Con, pCon, True)
                 mDeviceNotifyHandle = Native.RegisterDeviceNotification(mRecipientHandle, pCon, 0)
+                Marshal.FreeHGlobal(pCon)
             Else
                 If Not mDirHandle = IntPtr.Zero Then
                     Native.CloseDirectoryHandle(mDirHandle)
