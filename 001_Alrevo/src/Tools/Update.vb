@@ -90,6 +90,7 @@ Public Class Update
     Private WithEvents BWorker As New BackgroundWorker
     Private WithEvents WebC As New WebClient
     Private WithEvents WebCDocs As New WebClient
+    Private WithEvents WebCChangelog As New WebClient
 
     Private frmProgress As frmTaskDialog
 
@@ -101,6 +102,7 @@ Public Class Update
 
     Public Sub New()
         WebC.Encoding = Encoding.UTF8
+        WebCChangelog.Encoding = Encoding.UTF8
     End Sub
 
     Public Property OwnerForm As Window
@@ -108,6 +110,7 @@ Public Class Update
     Public Sub SetupProxy()
         WebC.Proxy = Web.GetProxy
         WebCDocs.Proxy = Web.GetProxy
+        WebCChangelog.Proxy = Web.GetProxy
     End Sub
 
     Public Sub DownloadVersionInfo()
@@ -194,6 +197,8 @@ Public Class Update
             If FailCount >= 10 Then UpdateFailed = True
         Catch ex As Exception
             m_DesktopVersion = New VersionInfo
+
+            UpdateFailed = True
         End Try
     End Sub
 
@@ -526,7 +531,7 @@ Public Class Update
                     frm.ShowWebsite = True
 
                     'download changelog
-                    WebC.DownloadStringAsync(New Uri(GetChangelogURL()), frm)
+                    WebCChangelog.DownloadStringAsync(New Uri(GetChangelogURL()), frm)
                 Else
                     frm.ShowWebsite = False
                 End If
@@ -611,6 +616,9 @@ Public Class Update
             'save value
             Settings.SaveString("Update", "CheckAuto", Converter.Format.ToBooleanString(frm.chkOption.IsChecked, "1", "0"))
         Catch ex As Exception
+            If frmProgress IsNot Nothing Then frmProgress.Close()
+            MessageBox.Show(lngDLL.LoadText(3121), lngDLL.LoadText(3117), MessageBoxButton.OK, MessageBoxImage.Error)
+            OpenUpdateWebsite(eProgram.Desktop)
         End Try
     End Sub
 
@@ -641,8 +649,11 @@ Public Class Update
                 If FileName.ToLower.EndsWith(".zip") AndAlso Not DebugCheck Then
                     Dim ZipFile As New Ionic.Zip.ZipFile(FileName)
 
-                    ZipFile.ExtractAll(Common.AppUpdatePath, True)
-                    ZipFile.Dispose()
+                    Try
+                        ZipFile.ExtractAll(Common.AppUpdatePath, True)
+                    Finally
+                        ZipFile.Dispose()
+                    End Try
 
                     'delete zip file
                     IO.File.Delete(FileName)
@@ -700,7 +711,9 @@ Public Class Update
         End If
     End Sub
 
-    Private Sub WebC_DownloadStringCompleted(sender As Object, e As System.Net.DownloadStringCompletedEventArgs) Handles WebC.DownloadStringCompleted
+    Private Sub WebC_DownloadStringCompleted(sender As Object, e As System.Net.DownloadStringCompletedEventArgs) Handles WebCChangelog.DownloadStringCompleted
+        If e.Error IsNot Nothing OrElse e.Cancelled Then Exit Sub
+
         Dim frm As frmUpdate = DirectCast(e.UserState, frmUpdate)
 
         frm.lblChangelog.Text = lngDLL.LoadText(3118) & vbCrLf & vbCrLf & e.Result.Replace("<br />", "")
