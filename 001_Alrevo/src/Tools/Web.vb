@@ -36,9 +36,10 @@ Public Class Web
     ''' errors propagate to the caller.
     ''' </summary>
     Public Shared Function WebDownload(ByVal URL As String) As Stream
-        Dim objWeb As New System.Net.WebClient()
-        Dim raw As Byte() = objWeb.DownloadData(URL)
-        Return New MemoryStream(raw)
+        Using objWeb As New System.Net.WebClient()
+            Dim raw As Byte() = objWeb.DownloadData(URL)
+            Return New MemoryStream(raw)
+        End Using
     End Function
 #End Region
 
@@ -79,7 +80,7 @@ Public Class Web
             Dim tmp As String = System.Text.RegularExpressions.Regex.Replace(System.Text.RegularExpressions.Regex.Match(match.Value, attr_pattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline).Value, "href\s*=\s*[""']", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline)
             tmp = System.Text.RegularExpressions.Regex.Replace(tmp, "[""']", "")
 
-            If Not tmp.ToLower.StartsWith("http://") AndAlso Not tmp.ToLower.StartsWith("javascript:") Then tmp = BaseUrl & tmp
+            If Not tmp.ToLower.StartsWith("http://") AndAlso Not tmp.ToLower.StartsWith("https://") AndAlso Not tmp.ToLower.StartsWith("javascript:") Then tmp = BaseUrl & tmp
             tmplist.Add(tmp)
         Next
         Return tmplist
@@ -141,11 +142,11 @@ Public Class Web
             If tmpMatch.Success Then
                 Dim VideoID = tmpMatch.Groups(1).Value
 
-                Dim Client = New WebClient With {.Encoding = System.Text.Encoding.UTF8}
-                ' Blocking lookup of the canonical watch URL through noembed. Any network or JSON
-                ' error leaves Title as "".
-                Title = CType(JObject.Parse(Client.DownloadString($"https://noembed.com/embed?url=https://www.youtube.com/watch?v={VideoID}"))("title"), String)
-                Client.Dispose()
+                Using Client As New WebClient With {.Encoding = System.Text.Encoding.UTF8}
+                    ' Blocking lookup of the canonical watch URL through noembed. Any network or JSON
+                    ' error leaves Title as "".
+                    Title = CType(JObject.Parse(Client.DownloadString($"https://noembed.com/embed?url=https://www.youtube.com/watch?v={VideoID}"))("title"), String)
+                End Using
             End If
         Catch ex As Exception
 
