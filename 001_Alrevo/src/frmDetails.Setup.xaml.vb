@@ -22,7 +22,11 @@ Namespace Alrevo
                     ' opened with ShowDialog. So the modal state is checked first, and a modeless
                     ' window is simply closed.
                     If System.Windows.Interop.ComponentDispatcher.IsThreadModal Then
-                        Me.DialogResult = True
+                        Try
+                            Me.DialogResult = True
+                        Catch ex As InvalidOperationException
+                            Me.Close()
+                        End Try
                     Else
                         Me.Close()
                     End If
@@ -471,6 +475,9 @@ Namespace Alrevo
             ' lstData_CheckedChanged and puts each startup item into m_CheckedItems.
             If m_StartupIDsDict.Count > 0 Then
                 For Each itm As Controls.CheckedListViewItem In m_StartupIDsDict.Values
+                    For Each old As Controls.CheckedListViewItem In m_CheckedItems.Where(Function(e) CStr(e.Tag) = CStr(itm.Tag)).ToList()
+                        m_CheckedItems.Remove(old)
+                    Next
                     itm.IsChecked = True
                 Next
             End If
