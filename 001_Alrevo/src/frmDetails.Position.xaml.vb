@@ -398,7 +398,7 @@ Partial Public Class frmDetails
                         dlgMapWindowAdd.Show()
                     Else
                         If dlgMapWindowAdd.WindowState = System.Windows.WindowState.Minimized Then dlgMapWindowAdd.WindowState = System.Windows.WindowState.Normal
-                        dlgMapWindowAdd.BringIntoView()
+                        dlgMapWindowAdd.Activate()
                     End If
 
                     dlgMapWindowAdd.ZoomTo(dblLat, dblLon)

@@ -260,7 +260,7 @@ Partial Public Class frmMain
             If win.WindowState = WindowState.Minimized Then
                 win.WindowState = WindowState.Normal
             End If
-            win.BringIntoView()
+            win.Activate()
         End If
         Mouse.OverrideCursor = Nothing
     End Sub
