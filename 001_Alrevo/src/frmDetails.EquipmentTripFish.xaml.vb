@@ -654,10 +654,11 @@ Partial Public Class frmDetails
             LogDB.LoadData("SELECT * FROM Fish WHERE ID=" & CurrentID, "Details")
 
             ' Edit mode needs the update box checked and exactly one row loaded for CurrentID.
-            ' Otherwise a new row with the next free ID is built, and lngID stays 0 in edit mode.
+            ' Otherwise a new row with the next free ID is built. lngID holds the ID of the row saved.
             blnEdit = dlgImpEOL.chkUpdate.IsChecked And LogDB.DBTable.Rows.Count = 1
             If blnEdit Then
                 dtrRow = LogDB.DBTable.Rows(0)
+                lngID = CType(dtrRow("ID"), Integer)
             Else
                 lngID = LogDB.GetNextID("Fish")
                 dtrRow = LogDB.DBTable.NewRow
