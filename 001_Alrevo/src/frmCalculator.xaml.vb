@@ -250,7 +250,7 @@ Public Class frmCalculator
 
         ' Non-numeric or empty input skips the conversion and leaves the previous result in
         ' txtUnits2.
-        If IsNumeric(Me.txtUnits1.Text) = True Then
+        If Me.clsUnits IsNot Nothing AndAlso IsNumeric(Me.txtUnits1.Text) = True Then
 
             Dim d As Double = Me.clsUnits.Calculate(DirectCast(Me.cmbUnits1.SelectedItem, Calculations.UnitCalculator.Unit), DirectCast(Me.cmbUnits2.SelectedItem, Calculations.UnitCalculator.Unit), CType(Me.txtUnits1.Text, Double))
 
@@ -273,7 +273,7 @@ Public Class frmCalculator
         lstNav.Items.Clear()
         lstNav.Items.Add(New NavListBoxItem(SystemTools.GetImageFromResource("Calculations/Images/Nitrox.png"), "Nitrox Calculator"))
         lstNav.Items.Add(New NavListBoxItem(SystemTools.GetImageFromResource("Calculations/Images/SAC.png"), "SAC Calculator"))
-        lstNav.SelectedIndex = 0
+        lstNav.SelectedIndex = If(Me.m_Display = eDisplay.SACCalculator, 1, 0)
 
         'translation and icon
         With Common.lngDLL
