@@ -39,7 +39,6 @@ Public Class frmDeco
         Tools.SystemTools.SetWindowBackground(Me)
 
         Timer1.Interval = 500
-        cmbModel.SelectedIndex = 2
         tbbGrid.IsChecked = Converter.Format.ToBoolean(Settings.GetString("DecoCalc", "Grid", "0"))
         tbbCrosshair.IsChecked = Converter.Format.ToBoolean(Settings.GetString("DecoCalc", "Crosshair", "0"))
         tbbAverage.IsChecked = Converter.Format.ToBoolean(Settings.GetString("DecoCalc", "Average", "0"))
@@ -58,6 +57,7 @@ Public Class frmDeco
         cmbModel.Items.Add("ZH-L16A")
         cmbModel.Items.Add("ZH-L16B")
         cmbModel.Items.Add("ZH-L16C")
+        cmbModel.SelectedIndex = 2
 
         ' Called directly to apply the restored toggle states; neither handler reads sender or e.
         tbbProfileGas_Click(Nothing, Nothing)
@@ -341,6 +341,7 @@ Public Class frmDeco
             ' Assigning a WithEvents field moves the handlers to the new instance, so events from
             ' the replaced one are no longer handled here.
             clsDeco = New DecoCalc With {.CalcMode = DecoCalc.eCalcMode.Profile}
+            clsDeco.DecoModel.Model = cmbModel.SelectedIndex
             clsDeco.DivePlan = DivePlan.FromProfileBuilder(PB)
             ' Slider percent becomes a fraction, e.g. 30 gives 0.30.
             clsDeco.DivePlan.GFLow = sldGFLow.Value / 100
@@ -836,7 +837,7 @@ Public Class frmDeco
         tbbDataComp.IsChecked = True
         tabGas.IsEnabled = False
         tabGF.IsEnabled = False
-        DisplayDiveplan()
+        If clsDeco.DivePlan IsNot Nothing Then DisplayDiveplan()
         RefreshGFLabels()
         RefreshGasList()
     End Sub
@@ -858,7 +859,7 @@ Public Class frmDeco
         cmbGas.ItemsSource = Nothing
         If tbbDataComp.IsChecked Then
             cmbGas.ItemsSource = Logbook.Collections.GetTankList(DiveID)
-        Else
+        ElseIf clsDeco.DivePlan IsNot Nothing Then
             cmbGas.ItemsSource = clsDeco.DivePlan.ProfileB.TankList
         End If
 
@@ -867,6 +868,7 @@ Public Class frmDeco
     End Sub
 
     Private Sub UpdateGas()
+        If clsDeco.DivePlan Is Nothing Then Exit Sub
         ' GasMixtures, ProfileB.TankList and the cmbGas items are all addressed by the same index,
         ' so the three lists must stay in the same order.
         Dim Gas As DivePlan.GasMix = clsDeco.DivePlan.GasMixtures(cmbGas.SelectedIndex)
@@ -977,10 +979,10 @@ Public Class frmDeco
     ''' </summary>
     Private Sub sldGFLow_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         clsDeco.CancelCalculation()
-        clsDeco.DivePlan.GFLow = sldGFLow.Value / 100
+        If clsDeco.DivePlan IsNot Nothing Then clsDeco.DivePlan.GFLow = sldGFLow.Value / 100
         If sldGFHigh.Value < sldGFLow.Value Then
             sldGFHigh.Value = sldGFLow.Value
-            clsDeco.DivePlan.GFHigh = sldGFHigh.Value / 100
+            If clsDeco.DivePlan IsNot Nothing Then clsDeco.DivePlan.GFHigh = sldGFHigh.Value / 100
         End If
         RefreshGFLabels()
         StartCalculation()
@@ -991,10 +993,10 @@ Public Class frmDeco
     ''' </summary>
     Private Sub sldGFHigh_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         clsDeco.CancelCalculation()
-        clsDeco.DivePlan.GFHigh = sldGFHigh.Value / 100
+        If clsDeco.DivePlan IsNot Nothing Then clsDeco.DivePlan.GFHigh = sldGFHigh.Value / 100
         If sldGFHigh.Value < sldGFLow.Value Then
             sldGFLow.Value = sldGFHigh.Value
-            clsDeco.DivePlan.GFLow = sldGFLow.Value / 100
+            If clsDeco.DivePlan IsNot Nothing Then clsDeco.DivePlan.GFLow = sldGFLow.Value / 100
         End If
         RefreshGFLabels()
         StartCalculation()
