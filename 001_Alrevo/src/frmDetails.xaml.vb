@@ -74,9 +74,9 @@ Partial Public Class frmDetails
         If ShowCheckboxes AndAlso SelectedIDs <> "" Then
             SelectItem(SelectedIDs.Split(","))
         End If
-        ' This selects the first item whose text is NewText. The new row is found by its
-        ' placeholder name, not by its ID.
-        If SelectItem(NewText) Then
+        ' This selects the newly inserted row. The new row is found by its ID, not by its
+        ' placeholder name.
+        If SQLVars(0).ToString <> "" AndAlso SelectItem(CInt(SQLVars(0))) Then
             ' When checkboxes are shown, the new entry is checked as well as selected.
             If ShowCheckboxes Then CType(lstData.SelectedItem, CheckedListViewItem).IsChecked = True
             If Not IsNothing(ControlToFocus) Then
@@ -140,7 +140,7 @@ Partial Public Class frmDetails
             ' If no single row is found for the ID, no DeletedRecords entry is written, but the
             ' delete statement still runs.
             If LogDB.DBTable.Rows.Count = 1 Then
-                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), DateTime.UtcNow))
+                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
             End If
             LogDB.SQLQuery(String.Format(DelCmd, TableName, Item.Tag))
 
@@ -172,25 +172,25 @@ Partial Public Class frmDetails
                 If RemoveText Then
                     ' Updated is set on every touched dive so the change is stamped like any other
                     ' edit.
-                    SQLString = String.Format("UPDATE Logbook SET Country='', CountryID=Null, Updated='{0}' WHERE CountryID={1}", DateTime.UtcNow, ID)
+                    SQLString = String.Format("UPDATE Logbook SET Country='', CountryID=Null, Updated='{0}' WHERE CountryID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 Else
-                    SQLString = String.Format("UPDATE Logbook SET CountryID=Null, Updated='{0}' WHERE CountryID={1}", DateTime.UtcNow, ID)
+                    SQLString = String.Format("UPDATE Logbook SET CountryID=Null, Updated='{0}' WHERE CountryID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 End If
                 LogDB.SQLQuery(SQLString)
 
             Case eDataType.City
                 If RemoveText Then
-                    SQLString = String.Format("UPDATE Logbook SET City='', CityID=Null, Updated='{0}' WHERE CityID={1}", DateTime.UtcNow, ID)
+                    SQLString = String.Format("UPDATE Logbook SET City='', CityID=Null, Updated='{0}' WHERE CityID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 Else
-                    SQLString = String.Format("UPDATE Logbook SET CityID=Null, Updated='{0}' WHERE CityID={1}", DateTime.UtcNow, ID)
+                    SQLString = String.Format("UPDATE Logbook SET CityID=Null, Updated='{0}' WHERE CityID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 End If
                 LogDB.SQLQuery(SQLString)
 
             Case eDataType.Place
                 If RemoveText Then
-                    SQLString = String.Format("UPDATE Logbook SET Place='', PlaceID=Null, Updated='{0}' WHERE PlaceID={1}", DateTime.UtcNow, ID)
+                    SQLString = String.Format("UPDATE Logbook SET Place='', PlaceID=Null, Updated='{0}' WHERE PlaceID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 Else
-                    SQLString = String.Format("UPDATE Logbook SET PlaceID=Null, Updated='{0}' WHERE PlaceID={1}", DateTime.UtcNow, ID)
+                    SQLString = String.Format("UPDATE Logbook SET PlaceID=Null, Updated='{0}' WHERE PlaceID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 End If
                 LogDB.SQLQuery(SQLString)
 
@@ -216,9 +216,9 @@ Partial Public Class frmDetails
                                 ' When the deleted buddy was the only one and text is kept, only
                                 ' the ID link is cleared. The Buddy name text stays on the dive.
                                 If (Not RemoveText AndAlso BuddyIDs.Length = 1) Then
-                                    SQLString = String.Format("UPDATE Logbook SET BuddyIDs='', Updated='{0}' WHERE ID=", DateTime.UtcNow) & DBRow("ID").ToString
+                                    SQLString = String.Format("UPDATE Logbook SET BuddyIDs='', Updated='{0}' WHERE ID=", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")) & DBRow("ID").ToString
                                 Else
-                                    SQLString = String.Format("UPDATE Logbook SET Buddy='{0}', BuddyIDs='{1}', Updated='{2}' WHERE ID=", SQL.ToSQLString(Group.ToString), Group.ToIDString, DateTime.UtcNow) & DBRow("ID").ToString
+                                    SQLString = String.Format("UPDATE Logbook SET Buddy='{0}', BuddyIDs='{1}', Updated='{2}' WHERE ID=", SQL.ToSQLString(Group.ToString), Group.ToIDString, DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")) & DBRow("ID").ToString
                                 End If
                                 LogDB.SQLQuery(SQLString)
                                 ' Only the first matching position is removed per dive row.
@@ -229,11 +229,11 @@ Partial Public Class frmDetails
                 End If
 
             Case eDataType.Shop
-                SQLString = String.Format("UPDATE Logbook SET ShopID=Null, Updated='{0}' WHERE ShopID={1}", DateTime.UtcNow, ID)
+                SQLString = String.Format("UPDATE Logbook SET ShopID=Null, Updated='{0}' WHERE ShopID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 LogDB.SQLQuery(SQLString)
 
             Case eDataType.Trip
-                SQLString = String.Format("UPDATE Logbook SET TripID=Null, Updated='{0}' WHERE TripID={1}", DateTime.UtcNow, ID)
+                SQLString = String.Format("UPDATE Logbook SET TripID=Null, Updated='{0}' WHERE TripID={1}", DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss"), ID)
                 LogDB.SQLQuery(SQLString)
 
             Case eDataType.Fish
@@ -243,7 +243,7 @@ Partial Public Class frmDetails
                 LogDB.LoadData(SQLString, "FishRel")
                 If LogDB.DBTable.Rows.Count > 0 Then
                     For Each DBRow As DataRow In LogDB.DBTable.Rows
-                        LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), DBRow("UUID"), DateTime.UtcNow))
+                        LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), DBRow("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                         DBRow.Delete()
                     Next
                     LogDB.UpdateData(LogDB.DBTable)

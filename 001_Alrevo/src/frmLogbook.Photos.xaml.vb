@@ -448,7 +448,7 @@ Partial Public Class frmLogbook
             LogDB.LoadData("SELECT UUID FROM Pictures WHERE LogID=" & DiveID.ToString, "Pictures")
 
             For Each TempRow In LogDB.DBTable.Rows
-                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), TempRow("UUID"), DateTime.UtcNow))
+                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), TempRow("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
             Next
 
             LogDB.SQLQuery(String.Format("DELETE From Pictures WHERE LogID={0}", DiveID))
@@ -462,7 +462,7 @@ Partial Public Class frmLogbook
                 LogDB.LoadData("SELECT UUID FROM Pictures WHERE ID=" & DeleteID.ToString, "Pictures")
 
                 For Each TempRow In LogDB.DBTable.Rows
-                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), TempRow("UUID"), DateTime.UtcNow))
+                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), TempRow("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                 Next
 
                 ' LogID is also matched, so only pictures of this dive are deleted.

@@ -295,7 +295,7 @@ Partial Public Class frmLogbook
                 ' used here. The UUID goes to DeletedRecords before the row is removed.
                 If dlg.DeleteClicked Then
                     Profile1.SetMarker(CurBookmark.GetProfileIndex(Profile1.ProfileB.Interval), False)
-                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), DBRow("UUID"), Date.UtcNow))
+                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), DBRow("UUID"), Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                     DBRow.Delete()
                 Else
                     DBRow("Bookmark") = dlg.cmbBookmark.Text
@@ -343,7 +343,7 @@ Partial Public Class frmLogbook
             ' deleted. If the row is no longer there, nothing changes.
             LogDB.LoadData("SELECT UUID FROM Bookmarks WHERE ID=" & CurBookmark.ID, "Bookmarks")
             If LogDB.DBTable.Rows.Count = 1 Then
-                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), Date.UtcNow))
+                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                 LogDB.SQLQuery("DELETE FROM Bookmarks WHERE ID=" & CurBookmark.ID)
                 Profile1.SetMarker(CurBookmark.GetProfileIndex(Profile1.ProfileB.Interval), False)
                 LoadBookmarks()

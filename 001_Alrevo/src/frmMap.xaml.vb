@@ -930,7 +930,7 @@ Public Class frmMap
             ' deleted below.
             LogDB.LoadData("SELECT UUID FROM Place WHERE ID=" & PlaceID, "Place")
             If LogDB.DBTable.Rows.Count = 1 Then
-                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0).Item("UUID"), Date.UtcNow))
+                LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0).Item("UUID"), Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
             End If
             LogDB.SQLQuery("DELETE FROM Place WHERE ID=" & PlaceID)
             ' Dives at the deleted site are kept and only unlinked. Their Updated time is

@@ -691,7 +691,7 @@ Public Class frmProfileEditor
                 If tFrm.DeleteClicked Then
                     ProfileMain.SetMarker(CurBookmark.GetProfileIndex(ProfileMain.ProfileB.Interval), False)
                     Common.LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) " & _
-                                                        "VALUES({0}, '{1}', '{2}')", Common.LogDB.GetNextID("DeletedRecords"), tRow("UUID"), DateTime.UtcNow))
+                                                        "VALUES({0}, '{1}', '{2}')", Common.LogDB.GetNextID("DeletedRecords"), tRow("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                     tRow.Delete()
                 Else
                     tRow("Bookmark") = tFrm.cmbBookmark.Text
@@ -2206,7 +2206,7 @@ Public Class frmProfileEditor
             Common.LogDB.LoadData("SELECT UUID FROM Bookmarks WHERE ID=" & CurBookmark.ID, "Bookmarks")
             If Common.LogDB.DBTable.Rows.Count = 1 Then
                 Common.LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) " & _
-                                                    "VALUES({0}, '{1}', '{2}')", Common.LogDB.GetNextID("DeletedRecords"), Common.LogDB.DBTable.Rows(0)("UUID"), DateTime.UtcNow))
+                                                    "VALUES({0}, '{1}', '{2}')", Common.LogDB.GetNextID("DeletedRecords"), Common.LogDB.DBTable.Rows(0)("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                 Common.LogDB.SQLQuery("DELETE FROM Bookmarks WHERE ID=" & CurBookmark.ID)
                 ProfileMain.SetMarker(CurBookmark.GetProfileIndex(ProfileMain.ProfileB.Interval), False)
                 LoadBookmarks()

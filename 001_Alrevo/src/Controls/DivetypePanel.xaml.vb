@@ -293,7 +293,7 @@ Namespace Alrevo.Controls
                 ' Record the deleted ID
                 If LogDB.DBTable.Rows.Count = 1 Then
                     ' Record the deleted divetype
-                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0).Item("UUID"), DateTime.UtcNow))
+                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0).Item("UUID"), DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                 End If
 
                 ' Now delete it from data

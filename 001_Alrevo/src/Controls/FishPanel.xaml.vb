@@ -98,7 +98,7 @@ Public Class FishPanel
                 FishIDs.Remove(CInt(row("FishID")))
             Else
                 If Remove Then
-                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), row("UUID"), Date.UtcNow))
+                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), row("UUID"), Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                     ' Delete only marks the loaded row as deleted, so the For Each over Rows can
                     ' go on.
                     row.Delete()
@@ -210,7 +210,7 @@ Public Class FishPanel
                 If LogDB.DBTable.Rows.Count = 1 Then
                     ' The UUID is recorded before the link row is deleted, and only when exactly
                     ' one link row matches.
-                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), Date.UtcNow))
+                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                 End If
                 LogDB.SQLQuery("DELETE FROM FishRel WHERE LogID=" & m_DiveID & " AND FishID=" & i.ID)
             Next

@@ -343,7 +343,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM Tank WHERE LogID=" & ID.ToString
@@ -355,7 +355,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM Userdefined WHERE LogID=" & ID.ToString
@@ -367,7 +367,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM Pictures WHERE LogID=" & ID.ToString
@@ -379,7 +379,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM Bookmarks WHERE LogID=" & ID.ToString
@@ -391,7 +391,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM FishRel WHERE LogID=" & ID.ToString
@@ -403,7 +403,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM Signature WHERE LogID=" & ID.ToString
@@ -415,7 +415,7 @@ Public Class Data
             LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         DataRowToDelete.Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
         Next
 
         strSQL = "DELETE FROM Logbook WHERE ID=" & ID.ToString
@@ -824,7 +824,7 @@ Public Class Data
                 LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')",
                                         LogDB.GetNextID("DeletedRecords"),
                                         LogDB.DBTable.Rows(0).Item("UUID"),
-                                        DateTime.UtcNow))
+                                        DateTime.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
             End If
 
             Dim strSQL As String = "DELETE FROM Tank WHERE ID=" & TankID.ToString
