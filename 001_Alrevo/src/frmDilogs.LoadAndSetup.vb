@@ -9,8 +9,10 @@ Partial Class frmDilogs
         Me.Translate()
         Dim RendererOffice As Alrevo.Controls.ToolbarRenderer = New ToolbarRenderer(Common.ToolbarStyle)
         ToolStrip1.Renderer = RendererOffice
-        ToolStrip1.ImageScalingSize = Tools.Graphic.GetDPIFactor(Me.CreateGraphics, 16).ToSize
-        ToolStrip1.Scale(Tools.Graphic.GetDPIFactor(Me.CreateGraphics))
+        Using g As System.Drawing.Graphics = Me.CreateGraphics
+            ToolStrip1.ImageScalingSize = Tools.Graphic.GetDPIFactor(g, 16).ToSize
+            ToolStrip1.Scale(Tools.Graphic.GetDPIFactor(g))
+        End Using
 
         Grid1.ReadOnly = True
         Grid2.ReadOnly = True
@@ -217,6 +219,7 @@ Partial Class frmDilogs
                 If txtUsername.Text = "" Then txtUsername.Text = frmNewUser.txtUsername.Text
             End If
         End If
+        frmNewUser.Dispose()
     End Sub
 
     Private Sub LockToolbar(Optional ByVal Unlock As Boolean = False)
