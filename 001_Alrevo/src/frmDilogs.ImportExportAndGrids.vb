@@ -113,7 +113,9 @@ Partial Public Class frmDilogs
             clsDilogs.getUserProfile(False)
             ' The avatar size is 90 pixels scaled by the screen DPI. For example, a factor of 1.25
             ' gives CInt(112.5) = 112.
-            clsDilogs.getProfileAvatar(CInt(90 * Tools.Graphic.GetDPIFactor(Me.CreateGraphics()).Width), False)
+            Using g As System.Drawing.Graphics = Me.CreateGraphics()
+                clsDilogs.getProfileAvatar(CInt(90 * Tools.Graphic.GetDPIFactor(g).Width), False)
+            End Using
         End If
     End Sub
 
@@ -209,7 +211,7 @@ Partial Public Class frmDilogs
                             ImportRow = LogDB.DBTable.NewRow
                         End If
 
-                        Number = Number + 1
+                        If Not MergeRow Then Number = Number + 1
 
                         ' Fill rowinfo
 
@@ -330,6 +332,10 @@ Partial Public Class frmDilogs
                         If MergeRow Then
                             ' A merged row already exists in the table, so it is written here and
                             ' counted. It is not added again, which would duplicate its key.
+                            If clsDilogs.ProfileImperial = True Then
+                                LogDB.DBTable = Calculations.Units.DataTableToMetric(LogDB.DBTable, DataRowState.Added)
+                                LogDB.DBTable = Calculations.Units.DataTableToMetric(LogDB.DBTable, DataRowState.Modified)
+                            End If
                             LogDB.UpdateData(LogDB.DBDataSet, "ImportTable", LogDB.DBDataAdapterOle)
                             MergeCount = MergeCount + 1
 
@@ -477,6 +483,7 @@ Partial Public Class frmDilogs
 
                 If frmProgress.DialogResult = Windows.Forms.DialogResult.Cancel Then
                     clsDilogs.CancelUpload()
+                    frmProgress.Dispose()
                     Exit Sub
 
                 ElseIf frmProgress.DialogResult = Windows.Forms.DialogResult.OK Then
@@ -487,6 +494,8 @@ Partial Public Class frmDilogs
 
                     MessageBox.Show(strReturn, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End If
+
+                frmProgress.Dispose()
         End Select
     End Sub
 #End Region ' Export
