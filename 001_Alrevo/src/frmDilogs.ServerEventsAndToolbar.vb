@@ -193,7 +193,9 @@ Partial Public Class frmDilogs
                     strProfile += clsDilogs.ProfileDiveCount & " dives online"
                     ' The avatar size is 90 pixels scaled by the DPI factor. At a factor of 1.5 it
                     ' requests 135 pixels.
-                    clsDilogs.getProfileAvatar(CInt(90 * Tools.Graphic.GetDPIFactor(Me.CreateGraphics).Width), True)
+                    Using g As Graphics = Me.CreateGraphics
+                        clsDilogs.getProfileAvatar(CInt(90 * Tools.Graphic.GetDPIFactor(g).Width), True)
+                    End Using
                 Case "getDives"
                     ' Unbinding first drops the columns generated for the previous content type,
                     ' so the format routine only sees columns of the new list.
