@@ -81,7 +81,9 @@ Partial Public Class frmDilogs
                 lblStatus.Text = "Downloading Sites..."
                 clsDilogs.getSitesNear(lat, lon, dist, False)
             Catch ex As Exception
-
+                ProgressBar1.Visible = False
+                lblStatus.Text = ex.Message
+                MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
     End Sub
@@ -114,7 +116,7 @@ Partial Public Class frmDilogs
             ' With no bracket IndexOf returns -1 and the first two characters are used instead.
             strLang = strLang.Substring(strLang.IndexOf("(") + 1, 2)
 
-            Tools.Web.OpenWebsite(Converter.Geo.GetGoogleMapsURL(lat, lon, CInt(site), strLang))
+            Tools.Web.OpenWebsite(Converter.Geo.GetGoogleMapsURL(lat, lon, 15, site, strLang))
         Catch ex As Exception
 
         End Try
@@ -145,6 +147,9 @@ Partial Public Class frmDilogs
 #Region " My Home "
     Private Sub cmnuDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmnuDelete.Click
         Dim strStatus As String
+
+        'Parse site row
+        If Grid1.SelectedRows.Count = 0 OrElse Grid1.CurrentRow Is Nothing Then Exit Sub
 
         ' Nothing is deleted unless the current row has a numeric ID, even when several rows are
         ' selected.
@@ -323,7 +328,7 @@ Partial Public Class frmDilogs
                 frmSetting.cmbCachespan.SelectedIndex = 2
             Case New TimeSpan(7, 0, 0, 0)
                 frmSetting.cmbCachespan.SelectedIndex = 3
-            Case New TimeSpan(30, 0, 0)
+            Case New TimeSpan(30, 0, 0, 0)
                 frmSetting.cmbCachespan.SelectedIndex = 4
             Case Else
                 frmSetting.cmbCachespan.SelectedIndex = 2
@@ -352,7 +357,7 @@ Partial Public Class frmDilogs
                 Case 3
                     clsDilogs.CacheSpan = New TimeSpan(7, 0, 0, 0)
                 Case 4
-                    clsDilogs.CacheSpan = New TimeSpan(30, 0, 0)
+                    clsDilogs.CacheSpan = New TimeSpan(30, 0, 0, 0)
                 Case Else
                     clsDilogs.CacheSpan = New TimeSpan(1, 0, 0, 0)
             End Select
@@ -558,6 +563,13 @@ Partial Public Class frmDilogs
             .DrawString(strProfile, FontStats, SolidBrush, 5, 50 + ProfileImage.Height)
             ' The image is centred horizontally and kept 10 pixels from the top edge.
             .DrawImage(ProfileImage, CInt((racOutline.Width / 2) - (ProfileImage.Width / 2)), 10)
+
+            ProfileBorder.Dispose()
+            LinearBrush.Dispose()
+            SolidBrush.Dispose()
+            FontBrush.Dispose()
+            FontTitle.Dispose()
+            FontStats.Dispose()
         End With
     End Sub
 
