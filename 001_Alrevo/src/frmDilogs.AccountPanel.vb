@@ -13,7 +13,7 @@ Partial Public Class frmDilogs
     ''' </summary>
     Private Sub PanUserInfo_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles PanUserInfo.Paint
 
-        Dim DPI As Single = Tools.Graphic.GetDPIFactor(CreateGraphics).Width
+        Dim DPI As Single = Tools.Graphic.GetDPIFactor(e.Graphics).Width
         Dim ImgSize As Size = New Size(70 * DPI, 70 * DPI)
         ' With no picture, a blank bitmap of the box size is used, so the thumbnail and centering
         ' steps below always get an image.
@@ -56,6 +56,12 @@ Partial Public Class frmDilogs
         Else
             gra.DrawImage(UserImage, CSng(ImgRect.X + (ImgRect.Width / 2) - (UserImage.Width / 2)), ImgRect.Y)
         End If
+        DrawPen.Dispose()
+        DrawBrush.Dispose()
+        DrawBrush3.Dispose()
+        DrawBrush4.Dispose()
+        HeaderFont.Dispose()
+        TextFont.Dispose()
 
     End Sub
     Private Sub picCreateUser_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles picCreateUser.Click
@@ -84,6 +90,11 @@ Partial Public Class frmDilogs
         gra.DrawString("Create user account", HeaderFont, DrawBrush3, 55, 10)
         gra.DrawString("Sign up for a free Dilogs account", TextFont, DrawBrush3, 57, 35)
         gra.DrawImage(picCreateUser.Image, 5, CSng((picCreateUser.Height / 2) - (picCreateUser.Image.Height / 2)))
+        DrawPen.Dispose()
+        DrawBrush.Dispose()
+        DrawBrush3.Dispose()
+        HeaderFont.Dispose()
+        TextFont.Dispose()
 
     End Sub
 
