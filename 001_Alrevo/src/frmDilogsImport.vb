@@ -22,9 +22,10 @@ Public Class frmDilogsImport
     Private Sub frmDilogsImport_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         Dim DrawColor As Color = Color.FromArgb(255, 223, 223, 223)
         Dim gra As Graphics = e.Graphics
-        Dim DrawPen As Pen = New Pen(DrawColor)
-        ' Separator sits one pixel above the button panel and follows its position.
-        gra.DrawLine(DrawPen, 0, Panel1.Location.Y - 1, Me.Width, Panel1.Location.Y - 1)
+        Using DrawPen As Pen = New Pen(DrawColor)
+            ' Separator sits one pixel above the button panel and follows its position.
+            gra.DrawLine(DrawPen, 0, Panel1.Location.Y - 1, Me.Width, Panel1.Location.Y - 1)
+        End Using
     End Sub
 
 End Class
