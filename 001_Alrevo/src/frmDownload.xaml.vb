@@ -698,7 +698,7 @@ Partial Public Class frmDownload
     ''' 1 and reopens the options for another try. Otherwise the wizard advances to step 3.
     ''' </summary>
     Private Sub DownloadComplete()
-        If clsDownload.WriteToLogfile AndAlso DownloadError = False Then
+        If CurrentDownload Is clsDownload AndAlso clsDownload.WriteToLogfile AndAlso DownloadError = False Then
             lnkErrorLog.Visibility = Visibility.Visible
             If clsDownload.WriteToBinary = False Then Tools.File.OpenFile(clsDownload.Logfile)
         End If
@@ -713,7 +713,7 @@ Partial Public Class frmDownload
         cmbManufacturer.IsEnabled = True
         cmbDevice.IsEnabled = True
         Me.Cursor = Nothing
-        If clsDownload.WriteToBinary Then
+        If CurrentDownload Is clsDownload AndAlso clsDownload.WriteToBinary Then
             ImportStep -= 1
             panOptions.Visibility = Visibility.Visible
             clsDownload.SaveDumpZipFile()
@@ -822,7 +822,7 @@ Partial Public Class frmDownload
                 DBDiveNr = ImportBase.GetLastDiveNumber(LogDB.DBTable) + 1
                 CurDive.Number = DBDiveNr
                 ' Reparsing the short date string drops the time part from Divedate.
-                If Date.TryParse(CurDive.Divedate.ToShortDateString, ImportDate) Then CurDive.Divedate = ImportDate Else CurDive.Divedate = ToDateWithoutTime(ImportDate)
+                If Date.TryParse(CurDive.Divedate.ToShortDateString, ImportDate) Then CurDive.Divedate = ImportDate Else CurDive.Divedate = ToDateWithoutTime(CurDive.Divedate)
                 CurDive.Computer = CurrentDownload.DiveComputerName
                 If optUpdate.IsChecked AndAlso UpdateIDs.Count > 0 Then
                     DBDiveNr = ImportBase.AddDiveToTable(CurDive, LogDB.DBTable, UpdateIDs.Item(0), chkOverwrite.IsChecked)
