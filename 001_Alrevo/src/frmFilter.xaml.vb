@@ -208,10 +208,13 @@ Partial Public Class frmFilter
         Dim PrevMonth As Date = Date.Now.AddMonths(-1)                  'previous month
         Dim DaysCurrMonth As Integer = Date.DaysInMonth(Date.Now.Year, Date.Now.Month)  'days current month
         Dim DaysPrevMonth As Integer = Date.DaysInMonth(PrevMonth.Year, PrevMonth.Month)    'days previous month
+        tbbQuick.Items.Clear()
+        tbbQuick.Visibility = Windows.Visibility.Visible
+        Sep2.Visibility = Windows.Visibility.Visible
         Select Case clsFilter.DBTable
             Case "Logbook"
-                ' Only the Logbook and Place cases clear the menu first, while the other cases add
-                ' to the items already there.
+                ' The menu is cleared before the Select for every table, so no case keeps the
+                ' items already there.
                 tbbQuick.Items.Clear()
                 'this year
                 tbbQuick.Items.Add(GetQuickFilter(lngDLL.LoadText(4034), "Divedate", Search.SearchField.FieldType.ftDate, 6, New DateTime(Date.Now.Year, 1, 1), New DateTime(Date.Now.Year, 12, 31, 23, 59, 59)))
