@@ -55,17 +55,19 @@ Public Class frmFilterEdit
                 Else
                     DateValue1.EditValue = Converter.Format.ToNothingOrDate(m_SelectedFilter.Value1)
                     DateValue2.EditValue = Converter.Format.ToNothingOrDate(m_SelectedFilter.Value2)
+                    DateValue2.Visibility = Converter.Format.BooleanToVisibility(m_SelectedFilter.HasTwoValues)
                 End If
-                DateValue2.Visibility = Converter.Format.BooleanToVisibility(m_SelectedFilter.HasTwoValues)
             End If
 
             If value.Field.ItemFieldType = Logbook.Search.SearchField.FieldType.ftBoolean Then
                 ' If Value1 matches neither True nor False, both radio buttons stay as they are.
-                If m_SelectedFilter.Value1 = True Then
-                    BooleanTrue.IsChecked = True
-                End If
-                If m_SelectedFilter.Value1 = False Then
-                    BooleanFalse.IsChecked = True
+                If m_SelectedFilter.Value1 Is Nothing OrElse m_SelectedFilter.Value1.ToString() <> "" Then
+                    If m_SelectedFilter.Value1 = True Then
+                        BooleanTrue.IsChecked = True
+                    End If
+                    If m_SelectedFilter.Value1 = False Then
+                        BooleanFalse.IsChecked = True
+                    End If
                 End If
             End If
 
