@@ -108,6 +108,13 @@ Public Class frmImageViewer
         Translate()
     End Sub
 
+    Private Sub frmImageViewer_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Closed
+        If SlideshowTimer IsNot Nothing Then
+            SlideshowTimer.Stop()
+            SlideshowTimer.Dispose()
+        End If
+    End Sub
+
     Private Sub frmImageViewer_KeyUp(ByVal sender As Object, ByVal e As Input.KeyEventArgs) Handles MyBase.KeyUp
         ' Escape leaves fullscreen first and closes the window only when it is not fullscreen, so
         ' one press never does both.
@@ -414,12 +421,12 @@ Public Class frmImageViewer
             If picImage.Source IsNot Nothing Then picImage.Height = CType(picImage.Source, BitmapSource).PixelHeight * NewFactor
             ' OldFactor is the ratio of new size to old size, used below to keep the view centred.
             ' On the shrinking side the ratio is old/new: going from −2 to −3 gives 2/3.
-            OldFactor = e.NewValue / e.OldValue
+            OldFactor = ZoomFactor(e.NewValue) / ZoomFactor(e.OldValue)
         ElseIf sldZoom.Value < -1 Then
             NewFactor = 1 / -sldZoom.Value
             If picImage.Source IsNot Nothing Then picImage.Width = CType(picImage.Source, BitmapSource).PixelWidth * NewFactor
             If picImage.Source IsNot Nothing Then picImage.Height = CType(picImage.Source, BitmapSource).PixelHeight * NewFactor
-            OldFactor = e.OldValue / e.NewValue
+            OldFactor = ZoomFactor(e.NewValue) / ZoomFactor(e.OldValue)
         Else
             NewFactor = 1
             If picImage.Source IsNot Nothing Then picImage.Width = CType(picImage.Source, BitmapSource).PixelWidth
@@ -427,9 +434,9 @@ Public Class frmImageViewer
             ' Back at 1:1 the ratio depends on the side the slider came from: 2 → 1 gives 1/2, −2
             ' → −1 gives 2.
             If e.OldValue > 1 Then
-                OldFactor = e.NewValue / e.OldValue
+                OldFactor = ZoomFactor(e.NewValue) / ZoomFactor(e.OldValue)
             ElseIf e.OldValue < -1 Then
-                OldFactor = e.OldValue / e.NewValue
+                OldFactor = ZoomFactor(e.NewValue) / ZoomFactor(e.OldValue)
             Else
                 OldFactor = 1
             End If
@@ -445,6 +452,12 @@ Public Class frmImageViewer
         NewOffset = (scrImage.HorizontalOffset + Center) * OldFactor - Center
         scrImage.ScrollToHorizontalOffset(NewOffset)
     End Sub
+
+    Private Function ZoomFactor(ByVal Value As Double) As Double
+        If Value > 1 Then Return Value
+        If Value < -1 Then Return 1 / -Value
+        Return 1
+    End Function
 
     Private Sub picImage_MouseLeftButtonUp(sender As Object, e As Input.MouseButtonEventArgs) Handles picImage.MouseLeftButtonUp
         If MouseWasDragged Then MouseWasDragged = False
