@@ -116,6 +116,7 @@ Public Class frmImportAlrevo
         If tbbMerge.IsChecked AndAlso tbbMerge.IsEnabled Then
             ' Import SQLite
 
+            btnImport.IsEnabled = False
             BWorker.RunWorkerAsync()
         Else
             If ExchangeF IsNot Nothing Then
@@ -228,6 +229,10 @@ Public Class frmImportAlrevo
     End Sub
 
     Private Sub clsAlrevo_ImportError(ByVal ErrorMessage As String) Handles clsAlrevo.ImportError
+        panProgress.Visibility = Visibility.Collapsed
+        SystemTools.TaskbarHideProgress()
+        Me.Cursor = Nothing
+
         MessageBox.Show(ErrorMessage, Title, MessageBoxButton.OK, MessageBoxImage.Error)
 
         btnImport.IsEnabled = False
@@ -719,6 +724,11 @@ Public Class frmImportAlrevo
     End Sub
 
     Private Sub BWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+        btnImport.IsEnabled = True
+        If e.Error IsNot Nothing Then
+            clsAlrevo_ImportError(e.Error.Message)
+            Exit Sub
+        End If
         ' Reuses the database completion handler to reset the progress display and cursor and to
         ' raise DataHasChanged.
         clsAlrevo_ImportComplete()
