@@ -276,6 +276,7 @@ Public Class frmImportEOL
   ''' </summary>
   Private Sub clsEOL_PageComplete(Result As EOL.EOLPage) Handles clsEOL.PageComplete
     Dim FirstName As CommonItem
+    Dim DefaultName As CommonItem = Nothing
     Dim CommonNames As New List(Of CommonItem)
     Dim DefaultLanguage As String = System.Globalization.CultureInfo.CurrentUICulture.TwoLetterISOLanguageName
 
@@ -293,17 +294,18 @@ Public Class frmImportEOL
           FirstName.CommonName = WebUtility.HtmlDecode(FirstName.CommonName)
         End If
         CommonNames.Add(FirstName)
-        ' The first name in the UI language is preselected. The check on SelectedItem keeps later
+        ' The first name in the UI language is preselected. The check on DefaultName keeps later
         ' names in that language from replacing it. If none matches, index 0 of the sorted list is
         ' used.
-        If commonName.language = DefaultLanguage AndAlso Me.cmbLanguage.SelectedItem Is Nothing Then
-          Me.cmbLanguage.SelectedItem = FirstName
+        If commonName.language = DefaultLanguage AndAlso DefaultName Is Nothing Then
+          DefaultName = FirstName
         End If
       Next
       ' The sort compares by language only, and List.Sort is not stable, so several names in one
       ' language may change their relative order.
       CommonNames.Sort()
       Me.cmbLanguage.ItemsSource = CommonNames
+      Me.cmbLanguage.SelectedItem = DefaultName
       If Me.cmbLanguage.SelectedItem Is Nothing Then
         Me.cmbLanguage.SelectedIndex = 0
       End If
