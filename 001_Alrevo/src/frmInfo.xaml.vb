@@ -34,7 +34,7 @@ Public Class frmInfo
 
 
         Dim d As New System.IO.StreamReader(Tools.SystemTools.GetResourceStream("Credits.txt"), System.Text.Encoding.UTF8)
-        txtCredits.Text = d.ReadToEnd
+        txtCredits.Text = d.ReadToEnd & txtCredits.Text
         d.Close()
         d.Dispose()
 
