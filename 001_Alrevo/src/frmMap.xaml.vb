@@ -148,6 +148,8 @@ Public Class frmMap
         If e.Key = Key.F5 Then tbbRefresh.PerformClick()
 
         ' Accepts both the numeric keypad keys and the main keyboard plus and minus keys.
+        ' While the search box has focus, these keys are typed text and do not zoom.
+        If txtSearch.IsKeyboardFocusWithin Then Exit Sub
         If e.Key = Key.Add OrElse e.Key = Key.OemPlus Then tbbZoomIn.PerformClick()
         If e.Key = Key.Subtract OrElse e.Key = Key.OemMinus Then tbbZoomOut.PerformClick()
     End Sub
@@ -162,6 +164,7 @@ Public Class frmMap
             SaveString("Map", "MapIcon", Format.ToBooleanString(AlphaFlag, "1", "0"))
             SaveString("Map", "NoDivesFlag", NoDivesFlag)
             SaveString("Map", "TripOverlay", TripOverlay)
+            If clsGPS IsNot Nothing Then clsGPS.StopGPS()
             ' Background tile caching is stopped before the control is disposed.
             GMap1.Manager.CancelTileCaching()
             GMap1.Dispose()
@@ -581,7 +584,7 @@ Public Class frmMap
         ' visited.
         For i = GMap1.Markers.Count - 1 To 0 Step -1
             Dim marker = GMap1.Markers(i)
-            If CInt(marker.Tag) = MarkerType Then GMap1.Markers.Remove(marker)
+            If TypeOf marker.Tag Is eMarkerType AndAlso CType(marker.Tag, eMarkerType) = MarkerType Then GMap1.Markers.Remove(marker)
         Next
     End Sub
 
