@@ -33,7 +33,11 @@ Public Class frmOstcFirmware
         ' Setting DialogResult also closes the window, but it throws unless the window was opened
         ' with ShowDialog, so a modeless window is closed directly.
         If ComponentDispatcher.IsThreadModal = True Then
-            Me.DialogResult = False
+            Try
+                Me.DialogResult = False
+            Catch ex As InvalidOperationException
+                Me.Close()
+            End Try
         Else
             Me.Close()
         End If
