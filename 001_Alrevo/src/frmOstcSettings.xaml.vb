@@ -92,6 +92,7 @@ Public Class frmOstcSettings
     Private Sub LoadPorts()
         Dim myData() As String = SystemTools.GetPortNames()
         Dim I As Integer
+        Dim Current As Object = cmbPort.SelectedItem
 
         ' Clearing the list fires SelectionChanged with no selection. cmbPort_SelectionChanged
         ' ignores that case.
@@ -103,7 +104,11 @@ Public Class frmOstcSettings
         ' A stored port that is no longer present leaves the selection empty. The fallback below
         ' then picks the first port.
         Try
-            cmbPort.SelectedItem = Settings.GetString("Download", "COM", "")
+            If Current IsNot Nothing AndAlso cmbPort.Items.Contains(Current) Then
+                cmbPort.SelectedItem = Current
+            Else
+                cmbPort.SelectedItem = Settings.GetString("Download", "COM", "")
+            End If
         Catch
         End Try
         If cmbPort.Items.Count > 0 AndAlso cmbPort.SelectedIndex = -1 Then cmbPort.SelectedIndex = 0
@@ -896,6 +901,10 @@ Public Class frmOstcSettings
     End Sub
 
     Private Sub clsOstc_DownloadError(ByVal ErrNr As Integer, ByVal ErrMsg As String) Handles clsOstc.DownloadError
+        If Not Dispatcher.CheckAccess Then
+            Dispatcher.Invoke(New Action(Sub() clsOstc_DownloadError(ErrNr, ErrMsg)))
+            Exit Sub
+        End If
         Dim Msg As String = "Error " & ErrNr.ToString
         Select Case ErrNr
             Case 1
@@ -1047,7 +1056,7 @@ Public Class frmOstcSettings
         If Right <> "" Then
             ' Each line becomes one print row. The tab splits the label from its value, so header
             ' lines produce a single column.
-            For Each Line As String In Right.Split(vbNewLine)
+            For Each Line As String In Right.Split(New String() {vbNewLine}, StringSplitOptions.None)
                 mylist.Add(Line.Split(vbTab))
             Next
             myCol.Add(New GridViewColumn With {.Header = "Field", .Width = 280})
