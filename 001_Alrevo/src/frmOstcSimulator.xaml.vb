@@ -167,6 +167,7 @@ Public Class frmOstcSimulator
 
     Private Sub LoadPorts()
         Dim PortNames As String() = Tools.SystemTools.GetPortNames()
+        Dim PrevPort As Object = cmbPort.SelectedItem
 
         ' Verfügbare Ports
         cmbPort.Items.Clear()
@@ -177,7 +178,11 @@ Public Class frmOstcSimulator
 
         ' Letzten ausgewählten COM-Port wieder anzeigen
         Try
-            cmbPort.SelectedItem = Settings.GetString("Download", "COM", "")
+            If PrevPort IsNot Nothing AndAlso cmbPort.Items.Contains(PrevPort) Then
+                cmbPort.SelectedItem = PrevPort
+            Else
+                cmbPort.SelectedItem = Settings.GetString("Download", "COM", "")
+            End If
         Catch
         End Try
         ' If the saved port is not in the list, fall back to the first available one.
@@ -316,6 +321,10 @@ Public Class frmOstcSimulator
             Simulate()
 
             If optManual.IsChecked Then
+                btnAutodive.Content = lngDLL.LoadText(20054)
+                txtDepth.IsEnabled = True
+                txtTime.IsEnabled = True
+                sldDepth.IsEnabled = True
                 ' Appends a final 0 m point so the recorded manual profile ends at the surface.
                 ProfileB.Append1(CurDepth)
                 DrawProfile()
@@ -718,8 +727,8 @@ Public Class frmOstcSimulator
     End Sub
 
     Private Sub DeviceWatcher_DeviceArrived(sender As Object, e As Tools.USB.DriveDetectorEventArgs) Handles DeviceWatcher.DeviceArrived
-        ' Reloading restores the port stored in settings, which is written only when the window
-        ' closes.
+        ' Reloading keeps the current port if it is still present; otherwise it restores the port
+        ' stored in settings, which is written only when the window closes.
         If e.DeviceType = Tools.USB.DriveDetectorEventArgs.eDeviceType.Serial Then LoadPorts()
     End Sub
 
