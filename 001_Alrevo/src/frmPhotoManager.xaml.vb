@@ -450,13 +450,13 @@ Public Class frmPhotoManager
                     txtDescription.Text = ""
                 End If
             Else
-                txtPath.Text = Path.GetDirectoryName(Grid1.GetFocusedRowCellValue(PathColName1).ToString)
+                txtPath.Text = If(Grid1.GetFocusedRowCellValue(PathColName1).ToString = "", "", Path.GetDirectoryName(Grid1.GetFocusedRowCellValue(PathColName1).ToString))
                 btnOpen1.IsEnabled = False
                 btnOpen2.IsEnabled = False
                 ' In multi-select, Logbook descriptions are not shown, because a folder view makes
                 ' no sense for free text.
                 If CurData = eDataType.Brevets OrElse CurData = eDataType.Personal Then
-                    txtDescription.Text = Path.GetDirectoryName(Grid1.GetFocusedRowCellValue(PathColName2).ToString)
+                    txtDescription.Text = If(Grid1.GetFocusedRowCellValue(PathColName2).ToString = "", "", Path.GetDirectoryName(Grid1.GetFocusedRowCellValue(PathColName2).ToString))
                 Else
                     txtDescription.Text = ""
                 End If
@@ -638,8 +638,10 @@ Public Class frmPhotoManager
                 ' on every keystroke.
                 For RowIndex As Integer = 0 To rows.Count - 1
                     Dim myPath As String = CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName1).ToString
-                    myPath = txtPath.Text & "\" & Path.GetFileName(myPath)
-                    CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName1) = myPath
+                    If myPath <> "" Then
+                        myPath = txtPath.Text & "\" & Path.GetFileName(myPath)
+                        CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName1) = myPath
+                    End If
                 Next
             End If
         End If
@@ -661,8 +663,10 @@ Public Class frmPhotoManager
                         CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName2) = txtDescription.Text
                     Else
                         Dim myPath As String = CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName2).ToString
-                        myPath = txtDescription.Text & "\" & Path.GetFileName(myPath)
-                        CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName2) = myPath
+                        If myPath <> "" Then
+                            myPath = txtDescription.Text & "\" & Path.GetFileName(myPath)
+                            CType(Grid1.GetRow(rows(RowIndex)), DataRowView).Item(PathColName2) = myPath
+                        End If
                     End If
                 Next
             End If
