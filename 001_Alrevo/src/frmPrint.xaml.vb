@@ -258,6 +258,7 @@ Class frmPrint
         txtTo.Visibility = Windows.Visibility.Collapsed
         chkDuplex.Visibility = Windows.Visibility.Collapsed
         lblNoData.Visibility = Windows.Visibility.Collapsed
+        DataAvailable()
 
         Select Case lstNav.SelectedIndex
             Case 0 ' Logbook
