@@ -1166,7 +1166,7 @@ Public Class frmProfileEditor
             ' Each case loops over the slot its series lives in, using the same slot mapping as
             ' SetDrawMaxMin.
             Case Controls.Profile.eProfileType.Depth
-                For tIdx = 0 To ProfileB.ProfilePoints(1) - 2
+                For tIdx = 0 To ProfileB.ProfilePoints(1) - 1
                     ProfileB.SetDepth(tIdx, ProfileB.GetDepth(tIdx, True) * Factor + Offset)
                 Next
 
@@ -1594,6 +1594,7 @@ Public Class frmProfileEditor
                 For Each tCell In GridView1.GetSelectedCells
                     Grid1.SetCellValue(tCell.RowHandle, tCell.Column, 0)
                 Next
+                SetDataChanged(True)
                 UpdateProfiles(True)
                 e.Handled = True
 
