@@ -24,6 +24,7 @@ Public Class frmSettings
         Divelist
         Logbook
         Widgets
+        Folders
         Proxy
     End Enum
 
@@ -147,8 +148,8 @@ Public Class frmSettings
             ' Item 0 and item 1 are the two sort directions. LoadDiveList and SaveDiveList rely on
             ' these positions.
             cmbSortOrder.Items.Clear()
-            cmbSortOrder.Items.Add(.LoadText(7100))                                             'Aufsteigend
             cmbSortOrder.Items.Add(.LoadText(7101))                                             'Absteigend
+            cmbSortOrder.Items.Add(.LoadText(7100))                                             'Aufsteigend
 
             ' Logbook
             lblLogLists.Text = .LoadText(7115)                                                  'Logbuch (Seite 1)
@@ -758,6 +759,9 @@ Public Class frmSettings
     ''' SelectionChanged event handler for lstNav.
     ''' </summary>
     Private Sub lstNav_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lstNav.SelectionChanged
+
+        ' Nothing is selected, so the current page stays as it is
+        If lstNav.SelectedIndex < 0 Then Exit Sub
 
         ' The page index follows the add order in LoadMenu. Exactly one panel is made visible for
         ' each case.
