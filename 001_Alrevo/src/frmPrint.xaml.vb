@@ -252,6 +252,9 @@ Class frmPrint
     ''' </summary>
     Private Sub lstNav_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles lstNav.SelectionChanged
 
+        ' Nothing is selected, so the current page stays as it is
+        If lstNav.SelectedIndex < 0 Then Exit Sub
+
         lblFrom.Visibility = Windows.Visibility.Collapsed
         lblTo.Visibility = Windows.Visibility.Collapsed
         txtFrom.Visibility = Windows.Visibility.Collapsed

@@ -140,9 +140,12 @@ Public Class frmStatistics
   ''' </summary>
   Private Sub lstNav_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lstNav.SelectionChanged
 
+    ' Nothing is selected, so the current page stays as it is
+    If lstNav.SelectedIndex < 0 Then Exit Sub
+
     ' Horizontal scrollbar step
     Dim step1 As Integer
-    ' Index 0 and any index not covered by a case still show the general grid.
+    ' Index 0 shows the general grid.
     Dim bDrawChart As Boolean = True
 
     Select Case lstNav.SelectedIndex
