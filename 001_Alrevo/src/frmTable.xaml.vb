@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports System.Linq
 Imports System.Media
+Imports System.Text.RegularExpressions
 Imports DevExpress.Data
 Imports DevExpress.Xpf.Core.Native
 Imports DevExpress.Xpf.Grid
@@ -158,6 +159,7 @@ Public Class frmTable
                   frmSearch.Close()
                Case MessageBoxResult.Cancel
                   e.Cancel = True
+                  MeIsOpen = True
                Case Else
                   frmSearch.Close()
             End Select
@@ -1517,7 +1519,7 @@ Public Class frmTable
    Private Sub frmSearch_SearchClicked(e As frmTableSearch.SearchEventArgs) Handles frmSearch.SearchClicked
       Cursor = Cursors.Wait
 
-      If Grid1.VisibleRowCount = 0 OrElse GridView1.VisibleColumns.Count = 0 Then Exit Sub
+      If Grid1.VisibleRowCount = 0 OrElse GridView1.VisibleColumns.Count = 0 Then Cursor = Nothing : frmSearch.SearchEnded() : Exit Sub
 
       'Search for text data only:
       Dim r As Integer
@@ -1617,7 +1619,7 @@ Public Class frmTable
       If e.CaseSensitive Then
          oldstring = oldstring.Replace(e.SearchString, e.ReplaceString)
       Else
-         oldstring = oldstring.ToLower.Replace(e.SearchString.ToLower, e.ReplaceString)
+         oldstring = Regex.Replace(oldstring, Regex.Escape(e.SearchString), e.ReplaceString.Replace("$", "$$"), RegexOptions.IgnoreCase)
       End If
 
       Grid1.SetFocusedRowCellValue(Grid1.CurrentColumn, oldstring)
