@@ -263,7 +263,7 @@ Public Class frmTableSearch
     ''' Search Start on enter
     ''' </summary>        
     Private Sub cmbSearch_KeyDown(sender As Object, e As KeyEventArgs) Handles cmbSearch.KeyDown
-        If e.Key = Key.Return Then
+        If e.Key = Key.Return AndAlso btnSearch.IsEnabled AndAlso cmbSearch.Text <> "" Then
             ' The KeyEventArgs is not forwarded because btnSearch_Click does not use its argument.
             btnSearch_Click(cmbSearch, Nothing)
         End If
