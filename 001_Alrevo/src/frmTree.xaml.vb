@@ -702,6 +702,8 @@ Public Class frmTree
 						Case "Month"
 							CurDate = New DateTime(CInt(CType(CurNode.ParentNode.Tag, NodeData).Text), CInt(CType(CurNode.Tag, NodeData).Text), CInt(CType(cntNode.Tag, NodeData).Text))
 							NodeText = CurDate.ToShortDateString
+						Case "Equipment"
+							NodeText = EquipTree.FormatEquipment(PlaceData.Text)    ' Equipment
 						Case Else
 							NodeText = PlaceData.Text
 					End Select
