@@ -887,8 +887,9 @@ Public Class frmUser
 
         Header = Format.CombineNames(txtFirstname.Text, txtLastname.Text)
 
-        ' Falls back to the page label when the name or brevet name is empty. A nav item must be
-        ' selected.
+        ' Falls back to the page label when the name or brevet name is empty. With no nav item
+        ' selected, the header stays as it is.
+        If lstNav.SelectedIndex < 0 Then Exit Sub
         If lstNav.SelectedIndex = 0 AndAlso Header <> "" Then
             panContent.Header = Header
         ElseIf lstNav.SelectedIndex = 2 AndAlso txtBrevet.Text <> "" Then
@@ -1094,7 +1095,7 @@ Public Class frmUser
                 ' because it cannot be read afterwards.
                 LogDB.LoadData("SELECT UUID FROM Brevets WHERE ID=" & CType(lstBrevets.SelectedItem, Brevet).ID.ToString, "Brevets")
                 If LogDB.DBTable.Rows.Count = 1 Then
-                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), Date.UtcNow))
+                    LogDB.SQLQuery(String.Format("INSERT INTO DeletedRecords (ID, UUID, Updated) VALUES({0}, '{1}', '{2}')", LogDB.GetNextID("DeletedRecords"), LogDB.DBTable.Rows(0)("UUID"), Date.UtcNow.ToString("yyyy-MM-dd HH:mm:ss")))
                 End If
 
                 SQL = String.Format("DELETE FROM Brevets WHERE ID={0}", CType(lstBrevets.SelectedItem, Brevet).ID.ToString)
