@@ -442,6 +442,7 @@ Partial Public Class frmWeb
             Exit Sub
         End If
 
+        SyncInProgress = False
         lblStatus.Text = Result
         HideStatus(True, True)  ' Use a delayed hide to avoid flickering
         If SyncType = eSyncType.Diveboard Then lnkErrorLog.Visibility = Visibility.Visible
