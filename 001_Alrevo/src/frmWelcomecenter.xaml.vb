@@ -109,8 +109,8 @@ Public Class frmWelcomecenter
                 wpButton.Margin = New Thickness(10, 0, 0, 0)
             Next
 
-            ' Fixed height that leaves room for the equipment header and list.
-            Me.Height = 490
+            ' Height that leaves room for the equipment header and list, plus the top row when shown.
+            Me.Height = 460 + GlassSizeTop
             EquipmentHeader.Visibility = Windows.Visibility.Visible
             lstEquipment.Visibility = Windows.Visibility.Visible
 
