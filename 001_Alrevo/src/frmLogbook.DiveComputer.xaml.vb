@@ -66,7 +66,7 @@ Partial Public Class frmLogbook
         Try
             If Not File.Exists(XAMLFile) Then Exit Sub
             Dim ctrl As System.Windows.Controls.UserControl
-            Using fs As New FileStream(XAMLFile, FileMode.Open)
+            Using fs As New FileStream(XAMLFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                 ctrl = DirectCast(System.Windows.Markup.XamlReader.Load(fs), System.Windows.Controls.UserControl)
             End Using
             If File.Exists(System.IO.Path.ChangeExtension(XAMLFile, "png")) Then

@@ -392,7 +392,7 @@ Partial Public Class frmLogbook
             End If
 
             Try
-                Stream = New FileStream(LayoutFile, FileMode.Open)
+                Stream = New FileStream(LayoutFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                 ' With DtdProcessing set to Ignore, a DOCTYPE in the layout file is skipped
                 ' instead of making the reader throw.
                 XmlSettings.DtdProcessing = DtdProcessing.Ignore
