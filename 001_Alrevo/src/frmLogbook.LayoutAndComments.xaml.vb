@@ -343,10 +343,11 @@ Partial Public Class frmLogbook
 
             Try
                 If IO.File.Exists(Filename) Then
-                    Dim fs As New FileStream(Filename, FileMode.Open)
-                    RTFRange.Load(fs, DataFormat)
-                    fs.Close()
-                    fs.Dispose()
+                    Using fs As New FileStream(Filename, FileMode.Open, FileAccess.Read, FileShare.Read)
+                        RTFRange.Load(fs, DataFormat)
+                        fs.Close()
+                        fs.Dispose()
+                    End Using
                 Else
                     RTFRange.Text = ""
                 End If
@@ -509,6 +510,9 @@ Partial Public Class frmLogbook
 
                         imgPhoto.MaxWidth = iSource.PixelWidth
                         imgPhoto.MaxHeight = iSource.PixelHeight
+                    Else
+                        imgPhoto.MaxWidth = Double.PositiveInfinity
+                        imgPhoto.MaxHeight = Double.PositiveInfinity
                     End If
 
                     imgPhoto.Source = iSource
