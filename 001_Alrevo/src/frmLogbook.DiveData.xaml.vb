@@ -379,6 +379,8 @@ Partial Public Class frmLogbook
 
         cmbPGStart.ItemsSource = Nothing
         cmbPGEnd.ItemsSource = Nothing
+        cmbPGStart.Items.Clear()
+        cmbPGEnd.Items.Clear()
     End Sub
 
     Private Sub LoadComboItems()
