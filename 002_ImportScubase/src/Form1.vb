@@ -50,10 +50,9 @@ Public Class Form1
 
         ' Commad Line Args
         Dim CmdLArgs As String() = System.Environment.GetCommandLineArgs
-        ' Index 0 is the program path, so UBound > 0 means at least one argument. With exactly one
-        ' argument, CmdLArgs(2) throws, the empty Catch swallows it, and the registry default
-        ' below is not loaded either.
-        If UBound(CmdLArgs) > 0 Then
+        ' Index 0 is the program path, so UBound > 1 means at least two arguments, which the
+        ' token check below needs. With fewer, the registry default below is loaded.
+        If UBound(CmdLArgs) > 1 Then
 
             Try
                 ' When the second argument matches this fixed token, the logbook path comes from
@@ -141,6 +140,8 @@ Public Class Form1
         Dim key As String
         Dim ergstr As String
         Dim strLog As String
+        Dim PictureID As Integer
+        Dim PicSQL As New List(Of String)
 
         ' Fortschrittsanzeige
         ergstr = "%1 of %2 Dive(s) Imported."
@@ -155,7 +156,7 @@ Public Class Form1
 
         ' Open Logbook
         TargetDB.DBType = DBConn.DBTypes.AccessDB
-        TargetDB.DBFile = txtAlreVo.Text
+        TargetDB.DBFile = Logfile
         If Not TargetDB.OpenDB Then
             MsgBox("Error open Diving Log logbook file.", MsgBoxStyle.Exclamation, Me.Text)
             Exit Sub
@@ -163,6 +164,7 @@ Public Class Form1
         ' The first free ID is fetched once and then incremented per imported dive, so the new
         ' rows do not collide with each other within one run.
         LogbookID = CInt(TargetDB.GetNextID("Logbook"))
+        PictureID = CInt(TargetDB.GetNextID("Pictures"))
 
         ' The rows are sorted by Number, so the last row holds the highest number. The dataset and
         ' adapter kept here are the ones UpdateData uses after the dive loop.
@@ -404,16 +406,14 @@ Public Class Form1
 
                         ' Bild einfuegen
                         SbDB.LoadData("SELECT * FROM PicturesDive WHERE ParentID = " & dt.Rows(IntCount).Item("DiveID"), "Pictures")
-                        If SbDB.DBTable.Rows.Count > 0 Then
+                        If ImpPic AndAlso SbDB.DBTable.Rows.Count > 0 Then
                             For Each dr0 In SbDB.DBTable.Rows
-                                ' Picture rows are inserted into the logbook at once with the
-                                ' not-yet-saved LogbookID. The dive rows themselves are only
-                                ' written by UpdateData after the loop. All pictures of the dive
-                                ' are imported here, whether or not ImpPic is set.
-                                Dim PictureID As Integer = CInt(TargetDB.GetNextID("Pictures"))
+                                ' Picture rows are collected with the LogbookID of this dive and
+                                ' written only after UpdateData has saved the dive rows.
                                 ' Apostrophes in the file name are doubled so the SQL string
                                 ' literal stays intact.
-                                TargetDB.SQLQuery(String.Format("INSERT INTO Pictures (ID, LogID, Path) VALUES ({0}, {1}, '{2}')", PictureID, LogbookID, dr0.Item("FileName").ToString.Replace("'", "''")))
+                                PicSQL.Add(String.Format("INSERT INTO Pictures (ID, LogID, Path) VALUES ({0}, {1}, '{2}')", PictureID, LogbookID, dr0.Item("FileName").ToString.Replace("'", "''")))
+                                PictureID += 1
                             Next
                         End If
 
@@ -423,7 +423,7 @@ Public Class Form1
                         SbDB.LoadData("SELECT * FROM Profiles WHERE DiveID = " & dt.Rows(IntCount).Item("DiveID") & " AND Series = 2 ORDER BY DiveTime", "Profile")
 
                         ' Single data in profile (profile starts always with ProfileInt)
-                        If SbDB.DBTable.Rows.Count > 0 Then
+                        If SbDB.DBTable.Rows.Count > 1 Then
 
                             ' Time int
                             ProfilSec = CInt(SbDB.DBTable.Rows(1).Item("DiveTime") - SbDB.DBTable.Rows(0).Item("DiveTime"))
@@ -475,6 +475,7 @@ Public Class Form1
                             If dtt.Rows.Count > 0 Then
                                 LastTemp = True
                                 sTemp = CSng(dtt.Rows(0).Item("ProfileValue"))
+                                If optImperial.Checked Then sTemp = CSng(ImpConv.impConv(sTemp, ImperialConvert.impConvert.FahrenhToCelsius, 2, False, False))
                             Else
                                 LastTemp = False
                                 sTemp = 0
@@ -486,6 +487,7 @@ Public Class Form1
                             If dtp.Rows.Count > 0 Then
                                 LastTank = True
                                 sTank = CSng(dtp.Rows(0).Item("ProfileValue"))
+                                If optImperial.Checked Then sTank = CSng(ImpConv.impConv(sTank, ImperialConvert.impConvert.PsiToBar, 2, False, False))
                             Else
                                 LastTank = False
                                 sTank = 0
@@ -555,6 +557,7 @@ Public Class Form1
                             If dtn.Rows.Count > 0 Then
                                 LastNDL = True
                                 sNDL = CSng(dtn.Rows(0).Item("ProfileValue"))
+                                If optImperial.Checked Then sNDL = CSng(ImpConv.impConv(sNDL, ImperialConvert.impConvert.FeetToMeter, 2, False, False))
                             Else
                                 LastNDL = False
                                 sNDL = 0
@@ -654,17 +657,19 @@ Public Class Form1
                     ' Save data
                     BWorker.ReportProgress(0, "Please wait, storing data...")
                     ' All dive rows are written in this one call; nothing reaches the logbook
-                    ' table before it.
+                    ' table before it. The collected picture rows follow it.
                     TargetDB.UpdateData(ds, "Logbook", Adapter)
+                    For Each PicQuery As String In PicSQL
+                        TargetDB.SQLQuery(PicQuery)
+                    Next
 
                 End If
 
             End If
 
-            ' From here on any error silently continues with the next statement. This includes the
-            ' optional site, buddy, equipment, trip and organism imports below, and ErrorHandler
-            ' is no longer reached.
-            On Error Resume Next
+            ' From here on errors still go to ErrorHandler. This includes the optional site,
+            ' buddy, equipment, trip and organism imports below.
+            On Error GoTo ErrorHandler
 
             If SkipedDives > 0 Then
                 ' Uses floating division, giving the average number of skipped reads per selected
@@ -941,8 +946,8 @@ Public Class Form1
         Exit Sub
 
 ' Error 5 is what DataRow.Item raises here for an unknown column name. It is counted and execution
-' resumes on the next statement. Any other error shows its number and text and leaves Import. Rows
-' not yet handed to UpdateData are then not written, and the close calls above are skipped.
+' resumes on the next statement. Any other error shows its number and text, closes both databases
+' and leaves Import. Rows not yet handed to UpdateData are then not written.
 ErrorHandler:
 
         Select Case Err.Number
@@ -956,6 +961,8 @@ ErrorHandler:
 
                 MessageBox.Show("Error " & Err.Number & vbCrLf & vbCrLf & Err.Description, Me.Text,
                 MessageBoxButtons.OK, MessageBoxIcon.Error)
+                SbDB.CloseDB()
+                TargetDB.CloseDB()
 
         End Select
 
@@ -1031,10 +1038,10 @@ ErrorHandler:
                     ListBox1.Items.Add(strData)
                 Next
 
-                ' Verbindung trennen
-                SbDB.CloseDB()
-
             End If
+
+            ' Verbindung trennen
+            SbDB.CloseDB()
 
         ElseIf (RunsOnVista() And Not (Main.HasAdminRights())) Then
             MessageBox.Show("Try to run the program as administrator on Windows Vista or later.", Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -1115,6 +1122,7 @@ ErrorHandler:
                 ToImport = ListBox1.SelectedItems.Count
 
                 ' The option flags are copied into fields before the worker starts.
+                Logfile = txtAlreVo.Text
                 ImpPlace = chkImpPlace.Checked
                 ImpBuddy = chkImpBuddy.Checked
                 ImpEquipment = chkImpEquipment.Checked
