@@ -101,6 +101,7 @@ Partial Public Class BluetoothLE
                 Else
                     RaiseEvent DeviceReceived(BluetoothLEDevice.Name, BluetoothLEDevice.DeviceId, False)
                 End If
+                BluetoothLEDevice.Dispose()
             End If
         End If
     End Sub
