@@ -12,6 +12,8 @@ Namespace Download
     Partial Public Class BluetoothLE
         Implements IDisposable
 
+        Private CreditsPending As Integer
+
 
 #Region "PROTECTED FUNCTIONS"
 
@@ -27,10 +29,14 @@ Namespace Download
 
             RaiseEvent DataReceived(RxData)
 
-            ' This checks for equality rather than <=, so a top-up is requested once, when the
-            ' count reaches MinCredits.
-            If CreditsTX = MinCredits Then
-                Await OSTCSendCredits()
+            ' A top-up is requested whenever the count is at or below MinCredits and no other
+            ' top-up is in progress.
+            If CreditsTX <= MinCredits AndAlso System.Threading.Interlocked.Exchange(CreditsPending, 1) = 0 Then
+                Try
+                    Await OSTCSendCredits()
+                Finally
+                    System.Threading.Interlocked.Exchange(CreditsPending, 0)
+                End Try
             End If
 
         End Sub
