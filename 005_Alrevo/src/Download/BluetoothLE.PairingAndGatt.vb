@@ -26,7 +26,10 @@ Partial Public Class BluetoothLE
                     ' thread of OwnerForm.
                     Await OwnerForm.Dispatcher.InvokeAsync(
                     Sub()
-                        args.Accept()
+                        Dim fpin As String = InputBox("Enter the PIN Code which is displayed on the device:", "PIN Code")
+                        If fpin <> "" Then
+                            args.Accept(fpin)
+                        End If
                         deferral.Complete()
                     End Sub)
                 Else
@@ -82,6 +85,7 @@ Partial Public Class BluetoothLE
                     Dim pr As DevicePairingResult
                     Try
                         pr = Await cpa.Custom.PairAsync(PairingKinds, DevicePairingProtectionLevel.Default)
+                        RemoveHandler CustomPairing.PairingRequested, AddressOf CustomPairing_PairingRequested
                     Catch ex As Exception
                         pr = Nothing
                         RemoveHandler CustomPairing.PairingRequested, AddressOf CustomPairing_PairingRequested
@@ -127,6 +131,7 @@ Partial Public Class BluetoothLE
                     ' status returns at once.
                     If gdsr.Status = GattCommunicationStatus.AccessDenied Then
                         RaiseEvent StatusChanged(gdsr.Status.ToString + String.Format(" {0}", i))
+                        If i = 2 Then Return DeviceStatusEnum.CouldNotConnect
                         System.Threading.Thread.Sleep(1000)
                     Else
                         RaiseEvent StatusChanged(gdsr.Status.ToString + String.Format(" {0}", i))
