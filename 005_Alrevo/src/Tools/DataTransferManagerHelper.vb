@@ -10,8 +10,8 @@ Namespace Tools
         ''' <summary>
         ''' Each method below takes one slot in this COM interface, in the order it is declared.
         ''' </summary>
-        Sub ShowShareUIForWindow(AppWindow As IntPtr)
         Sub GetForWindow(AppWindow As IntPtr, ByRef riid As Guid, <Out> ByRef DataTransferManager As DataTransferManager)
+        Sub ShowShareUIForWindow(AppWindow As IntPtr)
     End Interface
 
     '////////////////////////////////////////////////////////////////////////////////////////////////////
