@@ -19,6 +19,9 @@ Namespace Windows.ApplicationModel.DataTransfer
         Public Function GetDeferral() As DataRequestDeferral
             Return New DataRequestDeferral
         End Function
+
+        Public Sub FailWithDisplayText(Value As String)
+        End Sub
     End Class
 
     Public Class DataRequestDeferral

@@ -41,8 +41,8 @@ Public Class Share
 
     Private Async Sub OnDataRequested(sender As DataTransferManager, args As DataRequestedEventArgs)
         Dim requestData As DataPackage = args.Request.Data
-        ' The deferral keeps the request open across the Awaits below. Complete runs only after
-        ' every set item has been added.
+        ' The deferral keeps the request open across the Awaits below. Complete runs after
+        ' every set item has been added, or after a file could not be read.
         Dim requestDataDeferral As DataRequestDeferral = args.Request.GetDeferral()
 
         requestData.Properties.ApplicationName = ApplicationName
@@ -54,6 +54,7 @@ Public Class Share
         ' New Uri throws on a relative or malformed string, so SharedLink must be an absolute URI.
         If SharedLink IsNot Nothing Then requestData.SetWebLink(New Uri(SharedLink))
 
+        Try
         ' Each bitmap source that is set calls SetBitmap in turn: path, then URI, then stream.
         If SharedBitmapPath IsNot Nothing Then
             Dim F As StorageFile = Await StorageFile.GetFileFromPathAsync(SharedBitmapPath)
@@ -69,7 +70,11 @@ Public Class Share
             A.Add(F)
             requestData.SetStorageItems(A)
         End If
-        requestDataDeferral.Complete()
+        Catch ex As Exception
+            args.Request.FailWithDisplayText(ex.Message)
+        Finally
+            requestDataDeferral.Complete()
+        End Try
     End Sub
 End Class
 End Namespace
