@@ -13,11 +13,13 @@ Namespace Tools
         ''' <returns>   The real version. </returns>
         Public Shared Function GetRealVersion() As Version
             ' Only when 6.2 or higher is reported is the value checked against the registry. The
-            ' version is built as "CurrentVersion.CurrentBuild". For example, "6.3" and "9600"
-            ' give 6.3.9600.
+            ' version is built as "CurrentVersion.CurrentBuild", or as "Major.Minor.CurrentBuild"
+            ' where CurrentMajorVersionNumber exists. For example, "6.3" and "9600" give 6.3.9600.
             If Environment.OSVersion.Version >= New Version(6, 2) Then
                 ' The "6.2" and "0" defaults apply when a value is absent, which gives 6.2.0.
                 Dim ReleaseId As String = CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "CurrentVersion", "6.2"))
+                Dim Major As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "CurrentMajorVersionNumber", Nothing)
+                If Major IsNot Nothing Then ReleaseId = CStr(Major) & "." & CStr(Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "CurrentMinorVersionNumber", 0))
                 ReleaseId = ReleaseId & "." & Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion", "CurrentBuild", "0")
                 Return New Version(ReleaseId)
             End If
@@ -71,7 +73,7 @@ Namespace Tools
             If Environment.OSVersion.Version >= New Version(10, 0) Then
                 Return True
             ElseIf Environment.OSVersion.Version >= New Version(6, 2) Then
-                Return (GetRealVersion() >= New Version(6, 3))
+                Return (GetRealVersion() >= New Version(10, 0))
             Else
                 Return False
             End If
@@ -154,8 +156,11 @@ Namespace Tools
                                     Return "Windows 7"
                                 Case 2
                                     ' A reported 6.2 may be the compatibility value, so the
-                                    ' registry chooses between 8 and 8.1.
-                                    If GetRealVersion() >= New Version(6, 3) Then
+                                    ' registry chooses between 8, 8.1 and later versions.
+                                    Dim Real As Version = GetRealVersion()
+                                    If Real.Major = 10 Then
+                                        Return If(Real.Build >= 22000, $"Windows 11 ({GetWindows11Build(Real.Build)} | Build {Real.Build})", $"Windows 10 ({GetWindows10Build(Real.Build)} | Build {Real.Build})")
+                                    ElseIf Real >= New Version(6, 3) Then
                                         Return "Windows 8.1"
                                     Else
                                         Return "Windows 8"
@@ -171,6 +176,7 @@ Namespace Tools
                                     ' For example, build 17763 gives "Windows 10 (1809 | Build
                                     ' 17763)". Builds missing from the table leave the parentheses
                                     ' with no name.
+                                    If y.Version.Build >= 22000 Then Return $"Windows 11 ({GetWindows11Build(y.Version.Build)} | Build {y.Version.Build})"
                                     Return $"Windows 10 ({GetWindows10Build(y.Version.Build)} | Build {y.Version.Build})"
                                 Case Else
                                     Return "Unknown"
