@@ -716,12 +716,7 @@ Namespace Alrevo.Sync.Dilogs
                 DownloadClient.Proxy = wProxy
             End If
 #If Not config = "linux" Then
-            If DownloadClient.IsBusy Then
-                Dim oldProxy As IWebProxy = DownloadClient.Proxy
-                DownloadClient.CancelAsync()
-                DownloadClient = New WebClient
-                DownloadClient.Proxy = oldProxy
-            End If
+            ReplaceBusyDownloadClient()
 #End If
             DownloadClient.DownloadDataAsync(New Uri(strFile), TempCommand)
         End Sub
@@ -740,14 +735,22 @@ Namespace Alrevo.Sync.Dilogs
                 DownloadClient.Proxy = wProxy
             End If
 #If Not config = "linux" Then
+            ReplaceBusyDownloadClient()
+#End If
+            DownloadClient.DownloadFileAsync(New Uri(strURL), strFile, strFile)
+        End Sub
+
+        ''' <summary>
+        ''' CancelAsync ends the running download later, so a busy client is replaced by a new one
+        ''' with the same proxy before the next download starts.
+        ''' </summary>
+        Private Sub ReplaceBusyDownloadClient()
             If DownloadClient.IsBusy Then
                 Dim oldProxy As IWebProxy = DownloadClient.Proxy
                 DownloadClient.CancelAsync()
                 DownloadClient = New WebClient
                 DownloadClient.Proxy = oldProxy
             End If
-#End If
-            DownloadClient.DownloadFileAsync(New Uri(strURL), strFile, strFile)
         End Sub
 
         Public Sub Refresh()
