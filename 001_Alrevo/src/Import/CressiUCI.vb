@@ -221,7 +221,7 @@ Namespace Alrevo.Import
                     End If
 
                     'add location
-                    DB.LoadData("SELECT * FROM siti WHERE ID = " & CLng(Format.ToNumericLng(myrecord("ID_Sito"))).ToString, "Place")
+                    DB.LoadData("SELECT * FROM siti WHERE ID = " & Format.ToNumericLng(myrecord("ID_Sito")).ToString, "Place")
                     ' The site is applied only when exactly one row matches. Otherwise the place
                     ' and coordinates stay empty.
                     If DB.DBTable.Rows.Count = 1 Then
@@ -241,7 +241,7 @@ Namespace Alrevo.Import
 
                     ' Points are ordered by Sequence so samples are appended in time order. The
                     ' key column is named after the type, for example ID_scubaDive.
-                    DB.LoadData("SELECT * FROM " & TableDict(m_LogbookID) & "profilepoint WHERE ID_" & TableDict(m_LogbookID) & "Dive = " & CLng(Format.ToNumericLng(myrecord("ID"))).ToString & " ORDER BY Sequence", "Profile")
+                    DB.LoadData("SELECT * FROM " & TableDict(m_LogbookID) & "profilepoint WHERE ID_" & TableDict(m_LogbookID) & "Dive = " & Format.ToNumericLng(myrecord("ID")).ToString & " ORDER BY Sequence", "Profile")
                     For Each profilepoint In DB.DBTable.Rows
                         Depth = CSng(profilepoint("Depth"))
                         Temp = CSng(profilepoint("Temperature"))
