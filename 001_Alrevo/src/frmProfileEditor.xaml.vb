@@ -835,7 +835,7 @@ Public Class frmProfileEditor
 
             ' The focused handle is the grid's new-item row handle, so the start row is placed
             ' after the second-to-last visible row.
-            If CType(GridView1.FocusedRowHandle, Integer) = Integer.MinValue + 1 Then
+            If CType(GridView1.FocusedRowHandle, Integer) = GridControl.NewItemRowHandle Then
                 tGridRowIdx = Grid1.GetRowHandleByVisibleIndex(Grid1.VisibleRowCount - 2) + 1
             End If
 

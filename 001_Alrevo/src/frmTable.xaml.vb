@@ -1009,7 +1009,7 @@ Public Class frmTable
          End If
 
          ' Paste at the end if last row is selected
-         If GridView1.FocusedRowHandle = Integer.MinValue + 1 Then
+         If GridView1.FocusedRowHandle = GridControl.NewItemRowHandle Then
             copy_rowstart = Grid1.GetRowHandleByVisibleIndex(Grid1.VisibleRowCount - 2) + 1
          End If
 
@@ -1551,7 +1551,7 @@ Public Class frmTable
       For r = sr To rowcount - 1
          Dim CurRowCellHandle As Integer = Grid1.GetRowHandleByVisibleIndex(r)
          ' Only data rows are searched; group rows have negative handles.
-         If CurRowCellHandle >= 0 AndAlso CurRowCellHandle <> Integer.MinValue AndAlso CurRowCellHandle <> Integer.MinValue + 1 Then
+         If CurRowCellHandle >= 0 AndAlso CurRowCellHandle <> GridControl.InvalidRowHandle AndAlso CurRowCellHandle <> GridControl.NewItemRowHandle Then
 
             For c = sc To ec
                found = False

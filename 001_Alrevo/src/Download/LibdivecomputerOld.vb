@@ -186,9 +186,9 @@ Namespace Alrevo.Download
         '3. Device öffnen
         '4. Deviceveränderung ermitte, und Callback-Funtion registrieren, die bei Veränderung aufgerufen wird
         Private Function DLSensusUltra() As DeviceStatusEnum
-            ' New Byte(24) has 25 elements, and UBound passes 24 as the size, matching
-            ' SensusUltraHandshakeSize. The last element is never filled.
-            m_Handshake = New Byte(24) {}
+            ' New Byte(SensusUltraHandshakeSize) has one element more than the size that UBound
+            ' passes. The last element is never filled.
+            m_Handshake = New Byte(SensusUltraHandshakeSize) {}
             Dim res As Integer
             Dim device As New IntPtr
             Dim cancallback As dive_callback
@@ -248,7 +248,7 @@ Namespace Alrevo.Download
             Dim events As UInteger
             Dim ReferenceTimeBegin As DateTime = New DateTime(2000, 1, 1)
             'Buffer/Speicherbereiche für die Werteübertragung vorbereiten
-            m_Handshake = New Byte(9 - 1) {}
+            m_Handshake = New Byte(SmartVersionSize - 1) {}
 
             'Register call back function
             cancallback = New dive_callback(AddressOf UwatecSmartCallback)
@@ -328,7 +328,7 @@ Namespace Alrevo.Download
         End Function
         Private Function DLUwatecAladin() As DeviceStatusEnum
             ' 2050 elements, with UBound passing 2049 (AladinDataSize) as the buffer size.
-            m_Data = New Byte(2049) {}
+            m_Data = New Byte(AladinDataSize) {}
             Dim res As Integer
             Dim device As New IntPtr
             Dim EventFunc As device_event_callback
@@ -370,7 +370,7 @@ Namespace Alrevo.Download
             EventFunc = New device_event_callback(AddressOf EventCallback)
             events = 7
             ' 32768 elements, with UBound passing 32767 (MemomouseDataSize) as the buffer size.
-            m_Data = New Byte(32767) {}
+            m_Data = New Byte(MemomouseDataSize) {}
 
 
             'Logfile einstellen
@@ -712,7 +712,7 @@ Namespace Alrevo.Download
 
             Select Case devType
                 Case DeviceTypeEnum.DEVICE_TYPE_UWATEC_SMART
-                    m_Handshake = r.ReadBytes(9)
+                    m_Handshake = r.ReadBytes(SmartVersionSize)
                     RaiseEvent HandshakeReceived()
                     ' Replay format: 9 version bytes, then blocks whose bytes 4..7 hold the full
                     ' block length including those first 8 bytes. The reader peeks 8 bytes,

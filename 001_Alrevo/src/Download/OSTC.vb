@@ -2543,16 +2543,16 @@ Namespace Alrevo.Download
 				End If
 
 				'Read EEPROM2
-				If fi.Length >= m_Headersize + m_LogbookSize + 256 Then
+				If fi.Length >= m_Headersize + m_LogbookSize + SizeEEPROM2 Then
 					' EEPROM blocks are parsed without events, so ReadHeader below alone reports
 					' completion.
-					ArrEEPROM2 = binreader.ReadBytes(256)
+					ArrEEPROM2 = binreader.ReadBytes(SizeEEPROM2)
 					ParseEEPROM2(False)
 				End If
 
 				'Read EEPROM3
-				If fi.Length >= m_Headersize + m_LogbookSize + 256 + 256 Then
-					ArrEEPROM3 = binreader.ReadBytes(256)
+				If fi.Length >= m_Headersize + m_LogbookSize + SizeEEPROM2 + SizeEEPROM3 Then
+					ArrEEPROM3 = binreader.ReadBytes(SizeEEPROM3)
 					ParseEEPROM3(False)
 				End If
 

@@ -303,7 +303,7 @@ Public Class Cochran
                 ' number is 301.
                 TempDive.Number = EntryArr(CMD_NUMBER) + EntryArr(&H47) * EMC_END_OFFSET + 1
                 TempDive.Divetime = EntryArr(CMD_BT) + EntryArr(&HA7) * EMC_END_OFFSET
-                TempDive.Surfint = Converter.Format.ToSurfaceInterval(TimeSpan.FromMinutes(EntryArr(&H44) + EntryArr(&H45) * EMC_END_OFFSET))
+                TempDive.Surfint = Converter.Format.ToSurfaceInterval(TimeSpan.FromMinutes(EntryArr(CMD_SIT) + EntryArr(&H45) * EMC_END_OFFSET))
                 ' The raw 16-bit value divided by 4 is what ToMeter converts. For example, raw 300
                 ' gives 75.
                 TempDive.Depth = Calculations.Units.ToMeter(((EntryArr(CMD_MAX_DEPTH) + EntryArr(&HA9) * EMC_END_OFFSET) / 4))
