@@ -640,7 +640,9 @@ Namespace Alrevo.Sync
         End Sub
 
         Private Sub BWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
-            If Format.ToNormalString(e.Result) = "" Then
+            If e.Error IsNot Nothing Then
+                EventErrorOccurred(e.Error.Message)
+            ElseIf Format.ToNormalString(e.Result) = "" Then
                 If Command = "DownloadList" Then
                     EventDiveListComplete(Command)
                 Else
