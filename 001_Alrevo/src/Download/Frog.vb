@@ -298,9 +298,11 @@ Namespace Alrevo.Download
                     FrogDive.Altitude = Converter.Geo.AirPressureToAltitude(tmpInt32)
 
                     tmpInt32 = bwrDiveheader.ReadUInt16 'Surface-Interval in Minuten (20)
-                    If m_DiveList.Count > 0 Then
-                        Dim ts As TimeSpan = GefundeneZeit.Subtract(m_DiveList.Item(m_DiveList.Count - 1).Divedate)
-                        ts = ts.Subtract(TimeSpan.FromMinutes(m_DiveList.Item(m_DiveList.Count - 1).Divetime))
+                    ' m_DiveList is filled only after this loop, so the earlier dive comes from those read so far.
+                    Dim PrevDive As Dive = DiveDict.Values.LastOrDefault(Function(d) d.Divedate < GefundeneZeit)
+                    If PrevDive IsNot Nothing Then
+                        Dim ts As TimeSpan = GefundeneZeit.Subtract(PrevDive.Divedate)
+                        ts = ts.Subtract(TimeSpan.FromMinutes(PrevDive.Divetime))
                         If ts.TotalMinutes < tmpInt32 Then
                             FrogDive.Rep = True
                             FrogDive.Surfint = Converter.Format.ToSurfaceInterval(ts)
