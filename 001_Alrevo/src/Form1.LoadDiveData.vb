@@ -151,6 +151,9 @@ Partial Public Class Form1
 
         EditDB.AddField("Number", EditData.FTyp.Zahl, Nothing)
         EditDB.AddField("Divedate", EditData.FTyp.Datum, Nothing)
+        If IsDate(DetView1.Items("Entrytime").Value) Then
+            EditDB.AddField("Entrytime", EditData.FTyp.Text, CDate(DetView1.Items("Entrytime").Value).ToString("HH:mm"))
+        End If
         EditDB.AddField("Country", EditData.FTyp.Text, Nothing)
         EditDB.AddField("City", EditData.FTyp.Text, Nothing)
         EditDB.AddField("Place", EditData.FTyp.Text, Nothing)
