@@ -700,9 +700,11 @@ Namespace Alrevo.Sync
 
 
                     buddies = ""
-                    For Each b As JDBDive.JDBDiveBuddy In d.buddies
-                        buddies &= b.nickname & ", "
-                    Next
+                    If d.buddies IsNot Nothing Then
+                        For Each b As JDBDive.JDBDiveBuddy In d.buddies
+                            buddies &= b.nickname & ", "
+                        Next
+                    End If
                     ' TrimEnd strips the trailing separator. For example, "Ann, Bob, " becomes
                     ' "Ann, Bob".
                     row("Buddy") = buddies.TrimEnd(", ".ToCharArray)
