@@ -461,10 +461,10 @@ Public Class Dropbox
             CreateMetadataFile()
             ReadMetadataFile()
         ElseIf Action = "Download" Then
-            ' An index entry holds only a file name, which File.Exists resolves against the
-            ' working directory. The fallback is the sync-folder copy named after the local
-            ' logbook.
-            clsSQLiteImp.ImportFile = SyncInfo.SqliteFile
+            ' An index entry holds only a file name, which is taken from the sync folder; a full
+            ' path passed to ImportFromCloud stays as it is. The fallback is the sync-folder copy
+            ' named after the local logbook.
+            clsSQLiteImp.ImportFile = System.IO.Path.Combine(m_ObtavanFolder, Converter.Format.ToNormalString(SyncInfo.SqliteFile))
             If Not System.IO.File.Exists(clsSQLiteImp.ImportFile) Then clsSQLiteImp.ImportFile = System.IO.Path.ChangeExtension(SyncFile, "sql")
             If System.IO.File.Exists(clsSQLiteImp.ImportFile) Then
                 clsSQLiteImp.Import()
