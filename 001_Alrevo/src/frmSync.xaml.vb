@@ -401,6 +401,8 @@ Public Class frmSync
         ' The code is stored under the device name by PairingRequired, so each device keeps its
         ' own code. "0000" is used until one has been entered.
         If IsNothing(PairCode) Then PairCode = "0000"
+        ' An empty path is the default file beside the logbook, not one chosen for a backup or restore.
+        iPhoneSync.SQLiteDB = ""
         iPhoneSync.DeleteSQLiteDB = False
         iPhoneSync.PairCode = PairCode
 
@@ -444,6 +446,7 @@ Public Class frmSync
         ' Get the last code that the user entered
         Dim PairCode As String = Settings.GetString("Sync\iPhone", strDeviceName, "0000")
         If IsNothing(PairCode) Then PairCode = "0000"
+        iPhoneSync.SQLiteDB = ""
         iPhoneSync.DeleteSQLiteDB = False
         iPhoneSync.PairCode = PairCode
 
