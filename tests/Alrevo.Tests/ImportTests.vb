@@ -81,6 +81,13 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub SubsurfaceReadsDiveWithOneSampleAtZero()
+        Dim Dives = Run(New Subsurface, "SubsurfaceOneSample.ssrf")
+        Assert.Single(Dives)
+        Assert.Equal(1, Points(Dives(0).Profile))
+    End Sub
+
+    <Fact>
     Public Sub VmsReadsRebreatherDive()
         Dim Dives = Run(New VMS, "VMS.xml")
         AssertDive(Dives, New Date(2021, 6, 5), 30.5, 3)

@@ -276,7 +276,7 @@ Public Class Subsurface
                         ' The interval is the time of the first sample, or of the second when the
                         ' first is at zero: samples at "0:00" and "0:10 min" give 10 seconds.
                         TimeSpan.TryParse("0:" & Converter.XML.GetXMLValue(nodeSamples(0).Attributes("time"), Converter.XML.NodeType.TypeString).ToString.Replace(" min", ""), rdTimeSpan)
-                        If rdTimeSpan.TotalSeconds = 0 Then
+                        If rdTimeSpan.TotalSeconds = 0 AndAlso nodeSamples.Count > 1 Then
                             TimeSpan.TryParse("0:" & Converter.XML.GetXMLValue(nodeSamples(1).Attributes("time"), Converter.XML.NodeType.TypeString).ToString.Replace(" min", ""), rdTimeSpan)
                         End If
 
