@@ -217,6 +217,25 @@ Public Class ImportTests
         Assert.Equal(10, Dives(0).ProfileInt)
     End Sub
 
+    ''' <summary>
+    ''' The third record of the file reads only with the byte scan, so the first pass fails after the
+    ''' first two dives: the rescan writes each dive once, the first again into the row to update.
+    ''' </summary>
+    <Fact>
+    Public Sub LiquivisionRescanWritesEachDiveOnceWithItsUpdateID()
+        Using Logbook As New TestLogbook
+            Dim Table = LogbookTable()
+            Table.Rows.Add(5, 1, New Date(2020, 1, 1), DBNull.Value, "Old")
+            ImportBase.NextID = 10
+            Dim Importer As New Liquivision With {.DiveTable = Table, .UpdateDives = True, .ImportFile = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "LiquivisionRescan.lvd")}
+            Importer.UpdateIDs.Add(5)
+            Importer.CreatePreview()
+            Importer.ImportAll = True
+            Importer.Import()
+            Assert.Equal(3, Table.Rows.Count)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SensusManagerReadsTheDatFilesOfAFolder()
         Dim Dives = Run(New SensusManager With {.AdjustDepth = False}, "Sensus")

@@ -407,6 +407,8 @@ Namespace Alrevo.Import
             Dim o2 As Single
             Dim he As Single
             Dim seliter As Integer
+            Dim iRowCount As Integer = If(m_AddToTable, m_DiveTable.Rows.Count, 0)
+            Dim listUpdateIDs As New List(Of Integer)(UpdateIDs)
 
             Do
                 ClearDives()
@@ -862,11 +864,20 @@ Namespace Alrevo.Import
                     Exit Do
                 Catch ex As Exception
                     ' Same two-pass scheme as the preview. ClearDives at the top of the loop drops
-                    ' the list entries from the failed pass before the rescan.
+                    ' the list entries from the failed pass before the rescan; the rows and tanks
+                    ' it added to the table go here, and its update IDs are given back.
                     If l2 = 0 Then
                         'try other format
                         oBinaryReader.BaseStream.Position = 0
                         l2 += 1
+                        If m_AddToTable = True Then
+                            Do While m_DiveTable.Rows.Count > iRowCount
+                                Common.LogDB.SQLQuery("DELETE FROM Tank WHERE LogID=?", m_DiveTable.Rows(iRowCount)("ID"))
+                                m_DiveTable.Rows.RemoveAt(iRowCount)
+                            Loop
+                        End If
+                        UpdateIDs.Clear()
+                        UpdateIDs.AddRange(listUpdateIDs)
                     Else
                         RaiseEvent ImportError(ex.Message)
                         Exit Do
