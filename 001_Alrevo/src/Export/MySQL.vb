@@ -183,7 +183,7 @@ Namespace Alrevo.Export
                         If Command.ToString.EndsWith(", ") AndAlso PrimaryKey = "" Then
                             Command.Remove(Command.Length - 2, 2)
                         End If
-                        Command.Append(PrimaryKey & ") ENGINE=MyISAM DEFAULT CHARSET=" & Me.Encoding.ToString() & ";")
+                        Command.Append(PrimaryKey & ") ENGINE=MyISAM DEFAULT CHARSET=" & If(Me.Encoding = eEncoding.ANSI, "latin1", Me.Encoding.ToString()) & ";")
                         SQLCommands.Add(Command.ToString)
                     End If
                     If ExportData Then
