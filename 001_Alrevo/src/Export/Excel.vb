@@ -138,11 +138,16 @@ Namespace Alrevo.Export
 
         ''' <summary>
         ''' Runs on a thread-pool thread, so an ExportError raised here reaches handlers on that
-        ''' thread. An empty ExportFile leaves before any workbook is created.
+        ''' thread. An empty ExportFile quits Excel and leaves before any workbook is created.
         ''' </summary>
         Private Sub BWorker_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BWorker.DoWork
 
-            If m_ExportFile = "" Then Exit Sub
+            If m_ExportFile = "" Then
+                ExcelApp.Application.Quit()
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
+                ExcelApp = Nothing
+                Exit Sub
+            End If
             ' Removes an existing target only when DeleteExportFile is set. A file that cannot be
             ' deleted does not stop the export.
             DeleteFile()
