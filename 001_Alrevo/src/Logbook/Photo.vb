@@ -286,8 +286,8 @@ Namespace Alrevo.Logbook
         End Function
 
         ''' <summary>
-        ''' With the default TempFileName every call shares one cache file, so DownloadOnlinePhoto
-        ''' returns whatever was cached first under that name.
+        ''' Online photos are downloaded to a cache file named by TempFileName and the tick count,
+        ''' so each call gets its own download.
         ''' </summary>
         Public Function GetImage(Optional TempFileName As String = "TempPhoto", Optional MaxSize As Integer = 1000) As System.Drawing.Image
             Try
@@ -295,11 +295,11 @@ Namespace Alrevo.Logbook
 
                 If IsYouTubeVideo() Then
                     ' Its a YouTube Video, get the midsize thumbnail
-                    strPath = DownloadOnlinePhoto(Web.GetYouTubeThumbnail(strPath, 4), TempFileName)
+                    strPath = DownloadOnlinePhoto(Web.GetYouTubeThumbnail(strPath, 4), TempFileName & Date.Now.Ticks)
                 Else
                     If IsOnlinePhoto() Then
                         ' Its an online photo, download it
-                        strPath = DownloadOnlinePhoto(strPath, TempFileName)
+                        strPath = DownloadOnlinePhoto(strPath, TempFileName & Date.Now.Ticks)
                     End If
                 End If
 
@@ -338,11 +338,11 @@ Namespace Alrevo.Logbook
 
                 If IsYouTubeVideo() Then
                     ' Its a YouTube Video, get the midsize thumbnail
-                    strPath = DownloadOnlinePhoto(Web.GetYouTubeThumbnail(strPath, 4), TempFileName)
+                    strPath = DownloadOnlinePhoto(Web.GetYouTubeThumbnail(strPath, 4), TempFileName & Date.Now.Ticks)
                 Else
                     If IsOnlinePhoto() Then
                         ' Its an online photo, download it
-                        strPath = DownloadOnlinePhoto(strPath, TempFileName)
+                        strPath = DownloadOnlinePhoto(strPath, TempFileName & Date.Now.Ticks)
                     End If
                 End If
 
