@@ -453,7 +453,7 @@ Partial Public Class frmLogbook
     End Sub
 
     Private Sub tbbPhotoOpenDefault_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoOpenDefault.ItemClick
-        If cmbPhotoDropdown.Items.Count > 0 Then
+        If cmbPhotoDropdown.SelectedItem IsNot Nothing Then
             ' Online photos open in the browser, and local files open with their default program.
             Dim atPath As String = CType(cmbPhotoDropdown.SelectedItem, Photo).AbsolutePath
             If Photo.IsOnlinePhoto(atPath) Then
