@@ -465,7 +465,7 @@ Partial Public Class frmLogbook
     End Sub
 
     Private Sub tbbPhotoOpenFolder_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoOpenFolder.ItemClick
-        If cmbPhotoDropdown.Items.Count > 0 Then File.OpenFolder(CType(cmbPhotoDropdown.SelectedItem, Photo).AbsolutePath)
+        If cmbPhotoDropdown.SelectedItem IsNot Nothing Then File.OpenFolder(CType(cmbPhotoDropdown.SelectedItem, Photo).AbsolutePath)
     End Sub
 
     Private Sub tbbPhotoSlideshow_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoSlideshow.ItemClick
