@@ -337,9 +337,10 @@ Partial Public Class frmLogbook
                 End If
         End Select
 
-        ' A cancelled or rejected dialog leaves both strings empty, so nothing is inserted. A
-        ' string that is not an absolute URI makes New Uri throw.
-        If sText <> "" AndAlso sURI <> "" Then
+        ' A cancelled or rejected dialog leaves both strings empty, so nothing is inserted. Nor is
+        ' anything inserted for a string that is not an absolute URI, such as an address without
+        ' its scheme.
+        If sText <> "" AndAlso sURI <> "" AndAlso Uri.TryCreate(sURI, UriKind.Absolute, Nothing) Then
             ' The Hyperlink constructor inserts the link at the selection start. Selected text is
             ' not replaced.
             Dim lnkLink As New Documents.Hyperlink(New Documents.Run(sText), txtCommentsRTF.Selection.Start) With {.NavigateUri = New Uri(sURI)}
