@@ -967,6 +967,10 @@ Public Class frmSync
         cmdReceiveiPhone.IsEnabled = False
         btnBackup.IsEnabled = False
         btnRestore.IsEnabled = False
+        ' The connection is closed at the end of each transfer. A device that Bonjour still lists,
+        ' or the address entered through btnConfigure, stays chosen, and TransferComplete enables
+        ' the buttons again. Only a device that left while connected is taken off the form.
+        If iPhoneSync.DeviceList.ContainsKey(strDeviceName) OrElse strDeviceName = "iPhone" Then Exit Sub
         strDeviceName = ""
         piciPhone.Source = SystemTools.GetImageFromResource("Sync\Images\iPhone1.png")
         cmbDevice.Items.Clear()
@@ -1021,6 +1025,10 @@ Public Class frmSync
     Private Sub iPhoneSync_TransferComplete() Handles iPhoneSync.TransferComplete
 
         ' Set the form settings
+        cmdSendiPhone.IsEnabled = strDeviceName <> ""
+        cmdReceiveiPhone.IsEnabled = strDeviceName <> ""
+        btnBackup.IsEnabled = strDeviceName <> ""
+        btnRestore.IsEnabled = strDeviceName <> ""
         ProgressiPhone.Value = 0
         ProgressiPhone.Visibility = Visibility.Collapsed
         SystemTools.TaskbarHideProgress()
@@ -1300,8 +1308,8 @@ Public Class frmSync
 
     End Sub
     ''' <summary>
-    ''' Every selection change, including the one from Items.Clear, disables the buttons. Only
-    ''' DeviceResolved turns them back on for the chosen device.
+    ''' Every selection change, including the one from Items.Clear, disables the buttons.
+    ''' DeviceResolved turns them back on for the chosen device, and so does the end of a transfer.
     ''' </summary>
     Private Sub cmbDevice_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmbDevice.SelectionChanged
 
