@@ -37,7 +37,14 @@ Partial Public Class frmLogbook
             ' The next dive number follows the highest one in the logbook, e.g. 57 becomes 58.
             row("Number") = Logbook.Info.LastDive + 1
         Else
-            If Common.LogDB.DBTable.Rows.Count = 0 Then Exit Sub
+            If Common.LogDB.DBTable.Rows.Count = 0 Then
+                ' No such dive, for example a deleted one: the action begun above is ended
+                Try
+                    LayoutCtrl.EndInit()
+                Catch ex As System.Exception
+                End Try
+                Exit Sub
+            End If
             row = Common.LogDB.DBTable.Rows(0)
         End If
 
