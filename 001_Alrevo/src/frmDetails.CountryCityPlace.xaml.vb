@@ -72,10 +72,14 @@ Partial Public Class frmDetails
         End If
 
         ' DialogResult can only be set on a window opened with ShowDialog and throws on a modeless
-        ' one, so a modeless window is closed directly instead. Setting DialogResult also closes
-        ' the window.
+        ' one, so a modeless window is closed directly instead, also while another window's dialog
+        ' makes the thread modal. Setting DialogResult also closes the window.
         If ComponentDispatcher.IsThreadModal Then
-            DialogResult = True
+            Try
+                DialogResult = True
+            Catch ex As InvalidOperationException
+                Me.Close()
+            End Try
         Else
             Me.Close()
         End If
@@ -83,7 +87,11 @@ Partial Public Class frmDetails
 
     Private Sub btnCancel_Click(sender As Object, e As RoutedEventArgs) Handles btnCancel.Click
         If ComponentDispatcher.IsThreadModal Then
-            DialogResult = False
+            Try
+                DialogResult = False
+            Catch ex As InvalidOperationException
+                Me.Close()
+            End Try
         Else
             Me.Close()
         End If
