@@ -74,6 +74,30 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub ExcelReportsAWriteThatThrows()
+        ' A tank size in cubic feet is worked out from PresW, which these columns leave out.
+        Dim Exp As New Export.Excel With {.ExportFile = TempFile(".xls")}
+        Dim Done As New ManualResetEventSlim
+        Dim ErrorText As String = Nothing
+        AddHandler Exp.ExportComplete, Sub() Done.Set()
+        AddHandler Exp.ExportError, Sub(Message)
+                                        ErrorText = Message
+                                        Done.Set()
+                                    End Sub
+        Exp.DiveTable = Logbook()
+        Exp.DiveTable.Columns.Remove("PresW")
+        Dim Cuft As Boolean = Common.UnitCuft
+        Common.UnitCuft = True
+        Try
+            Exp.Export()
+            Assert.True(Done.Wait(20000), "export did not complete")
+        Finally
+            Common.UnitCuft = Cuft
+        End Try
+        Assert.Contains("PresW", ErrorText)
+    End Sub
+
+    <Fact>
     Public Sub DanWritesHeaderProfileAndTrailerOfEachDive()
         Dim Exp As New Export.DAN With {.ExportFile = TempFile(".zxu")}
         Dim Done As New ManualResetEventSlim

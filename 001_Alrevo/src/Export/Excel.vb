@@ -144,7 +144,7 @@ Namespace Alrevo.Export
 
             If m_ExportFile = "" Then
                 ExcelApp.Application.Quit()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
+                If System.Runtime.InteropServices.Marshal.IsComObject(ExcelApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
                 ExcelApp = Nothing
                 Exit Sub
             End If
@@ -287,8 +287,8 @@ Namespace Alrevo.Export
             ExcelApp.Application.Quit()
 
             ' Quitting first and then releasing the Application reference lets the Excel process
-            ' end.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
+            ' end. A stand-in that is no COM object has no reference to release.
+            If System.Runtime.InteropServices.Marshal.IsComObject(ExcelApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
 
             wb = Nothing
 
@@ -308,9 +308,13 @@ Namespace Alrevo.Export
         End Sub
 
         ''' <summary>
-        ''' Fires after every run, including one where DoWork threw.
+        ''' Fires after every run: one where DoWork threw reports its error instead of completing.
         ''' </summary>
         Private Sub BWorker_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
+            If e.Error IsNot Nothing Then
+                RaiseEvent ExportError(e.Error.Message)
+                Return
+            End If
             RaiseEvent ExportComplete()
             OpenFile()
         End Sub
