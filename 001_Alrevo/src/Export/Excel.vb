@@ -180,98 +180,109 @@ Namespace Alrevo.Export
             wb = ExcelApp.Workbooks.Add(TemplateBook)
 
             Dim SheetsCnt As Integer = 0
-            For Each DT As DataTable In m_DiveTables
+            Try
+                For Each DT As DataTable In m_DiveTables
 
-                Length = DT.Select().Length
-                i = 0
+                    Length = DT.Select().Length
+                    i = 0
 
-                ' SheetsCnt is the number of sheets already filled. Each further table adds one
-                ' new sheet after the last one.
-                If SheetsCnt >= wb.Sheets.Count Then
-                    wb.Sheets.Add(, wb.Sheets(wb.Sheets.Count))
-                End If
+                    ' SheetsCnt is the number of sheets already filled. Each further table adds one
+                    ' new sheet after the last one.
+                    If SheetsCnt >= wb.Sheets.Count Then
+                        wb.Sheets.Add(, wb.Sheets(wb.Sheets.Count))
+                    End If
 
-                ' This is always the last sheet, which is the one just added or the initial one.
-                ws = CType(wb.Sheets(wb.Sheets.Count), Microsoft.Office.Interop.Excel.Worksheet)
+                    ' This is always the last sheet, which is the one just added or the initial one.
+                    ws = CType(wb.Sheets(wb.Sheets.Count), Microsoft.Office.Interop.Excel.Worksheet)
 
-                ' An empty table name keeps the name Excel gave the sheet.
-                If DT.TableName <> "" Then
-                    ws.Name = DT.TableName
-                End If
+                    ' An empty table name keeps the name Excel gave the sheet.
+                    If DT.TableName <> "" Then
+                        ws.Name = DT.TableName
+                    End If
 
-                ' Headers go in row 1. Data always starts in row 2, so row 1 stays empty when
-                ' headers are off.
-                If m_ColumnHeaders Then
-                    For pos = 0 To DT.Columns.Count - 1
-                        ws.Cells(1, pos + 1).value = DT.Columns(pos).ColumnName
-                    Next
-                End If
-
-                For j = 0 To DT.Rows.Count - 1
-                    iRow = DT.Rows(j)
-                    If iRow.RowState <> DataRowState.Deleted Then
-
+                    ' Headers go in row 1. Data always starts in row 2, so row 1 stays empty when
+                    ' headers are off.
+                    If m_ColumnHeaders Then
                         For pos = 0 To DT.Columns.Count - 1
-                            FieldValue = iRow(pos)
-
-                            ' A value is converted only when the user's unit setting and
-                            ' ConvertUnits are both on.
-                            Select Case DT.Columns(pos).ColumnName
-                                Case "Depth", "DepthAvg"
-                                    If Common.UnitFeet Then
-                                        If m_ConvertUnits Then FieldValue = Calculations.Units.ToFeet(Converter.Format.ToNumericSng(FieldValue))
-                                    End If
-                                Case "Tanksize"
-                                    If Common.UnitCuft Then
-                                        ' Reads PresW from the row itself, not from the converted
-                                        ' value, so a Tanksize column needs a PresW column in the
-                                        ' same table.
-                                        If m_ConvertUnits Then FieldValue = Calculations.Units.ToCuFt(Converter.Format.ToNumericSng(FieldValue), Converter.Format.ToNumericSng(iRow("PresW")))
-                                    End If
-                                Case "PresS", "PresE", "PresW"
-                                    If Common.UnitPsi Then
-                                        If m_ConvertUnits Then FieldValue = Calculations.Units.ToPSI(Converter.Format.ToNumericSng(FieldValue))
-                                    End If
-                                Case "Weight"
-                                    If Common.UnitLbs Then
-                                        If m_ConvertUnits Then FieldValue = Calculations.Units.ToLbs(Converter.Format.ToNumericSng(FieldValue))
-                                    End If
-                                Case "Airtemp", "Watertemp"
-                                    If Common.UnitFahrenh Then
-                                        If m_ConvertUnits Then FieldValue = Calculations.Units.ToFahrenheit(Converter.Format.ToNumericSng(FieldValue))
-                                    End If
-                                Case "Comments"
-                                    ' Comments are turned from RTF into plain text. Only LF is
-                                    ' replaced, so "a" CR LF "b" becomes "a", CR, space, "b".
-                                    FieldValue = Converter.RTF.ToText(Converter.Format.ToNormalString(FieldValue))
-                                    If Not m_LineFeedComments Then
-                                        FieldValue = FieldValue.ToString.Replace(vbLf, " ")
-                                    End If
-                                Case "UUID"
-                                    FieldValue = Converter.Format.ToNormalString(iRow(pos))
-                            End Select
-
-                            ' Excel cells are 1-based, so the first written row and first column
-                            ' land in A2. Because i counts only the rows written, deleted rows
-                            ' leave no gaps.
-                            ws.Cells(i + 2, pos + 1).Value = FieldValue
+                            ws.Cells(1, pos + 1).value = DT.Columns(pos).ColumnName
                         Next
-                        i += 1
-                        ' Select() skips deleted rows, so Length matches i at the end. Each table
-                        ' restarts at 0. CInt rounds half to even, so 1 of 8 rows reports 12.
-                        BWorker.ReportProgress(CInt(i / Length * 100), Common.lngDLL.LoadText(12036) & " " & DT.TableName & " " & i.ToString & "/" & Length.ToString)
+                    End If
+
+                    For j = 0 To DT.Rows.Count - 1
+                        iRow = DT.Rows(j)
+                        If iRow.RowState <> DataRowState.Deleted Then
+
+                            For pos = 0 To DT.Columns.Count - 1
+                                FieldValue = iRow(pos)
+
+                                ' A value is converted only when the user's unit setting and
+                                ' ConvertUnits are both on.
+                                Select Case DT.Columns(pos).ColumnName
+                                    Case "Depth", "DepthAvg"
+                                        If Common.UnitFeet Then
+                                            If m_ConvertUnits Then FieldValue = Calculations.Units.ToFeet(Converter.Format.ToNumericSng(FieldValue))
+                                        End If
+                                    Case "Tanksize"
+                                        If Common.UnitCuft Then
+                                            ' Reads PresW from the row itself, not from the converted
+                                            ' value, so a Tanksize column needs a PresW column in the
+                                            ' same table.
+                                            If m_ConvertUnits Then FieldValue = Calculations.Units.ToCuFt(Converter.Format.ToNumericSng(FieldValue), Converter.Format.ToNumericSng(iRow("PresW")))
+                                        End If
+                                    Case "PresS", "PresE", "PresW"
+                                        If Common.UnitPsi Then
+                                            If m_ConvertUnits Then FieldValue = Calculations.Units.ToPSI(Converter.Format.ToNumericSng(FieldValue))
+                                        End If
+                                    Case "Weight"
+                                        If Common.UnitLbs Then
+                                            If m_ConvertUnits Then FieldValue = Calculations.Units.ToLbs(Converter.Format.ToNumericSng(FieldValue))
+                                        End If
+                                    Case "Airtemp", "Watertemp"
+                                        If Common.UnitFahrenh Then
+                                            If m_ConvertUnits Then FieldValue = Calculations.Units.ToFahrenheit(Converter.Format.ToNumericSng(FieldValue))
+                                        End If
+                                    Case "Comments"
+                                        ' Comments are turned from RTF into plain text. Only LF is
+                                        ' replaced, so "a" CR LF "b" becomes "a", CR, space, "b".
+                                        FieldValue = Converter.RTF.ToText(Converter.Format.ToNormalString(FieldValue))
+                                        If Not m_LineFeedComments Then
+                                            FieldValue = FieldValue.ToString.Replace(vbLf, " ")
+                                        End If
+                                    Case "UUID"
+                                        FieldValue = Converter.Format.ToNormalString(iRow(pos))
+                                End Select
+
+                                ' Excel cells are 1-based, so the first written row and first column
+                                ' land in A2. Because i counts only the rows written, deleted rows
+                                ' leave no gaps.
+                                ws.Cells(i + 2, pos + 1).Value = FieldValue
+                            Next
+                            i += 1
+                            ' Select() skips deleted rows, so Length matches i at the end. Each table
+                            ' restarts at 0. CInt rounds half to even, so 1 of 8 rows reports 12.
+                            BWorker.ReportProgress(CInt(i / Length * 100), Common.lngDLL.LoadText(12036) & " " & DT.TableName & " " & i.ToString & "/" & Length.ToString)
+                        End If
+
+                    Next
+
+                    SheetsCnt += 1
+
+                    If m_AutosizeColumns Then
+                        ' Only the first 52 columns, A to AZ, are autofitted.
+                        ws.Columns("A:AZ").AutoFit
                     End If
 
                 Next
-
-                SheetsCnt += 1
-
-                If m_AutosizeColumns Then
-                    ' Only the first 52 columns, A to AZ, are autofitted.
-                    ws.Columns("A:AZ").AutoFit
-                End If
-
-            Next
+            Catch ex As Exception
+                ' A write that throws, such as a table name that Excel refuses as a sheet name,
+                ' closes the workbook unsaved and quits Excel before the error goes on to
+                ' RunWorkerCompleted.
+                CType(ExcelApp.ActiveWorkbook, Microsoft.Office.Interop.Excel._Workbook).Close(False)
+                ExcelApp.Application.Quit()
+                If System.Runtime.InteropServices.Marshal.IsComObject(ExcelApp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
+                ExcelApp = Nothing
+                Throw
+            End Try
 
             Try
                 ' Saves the active workbook, which is the one added above, in the chosen format.
