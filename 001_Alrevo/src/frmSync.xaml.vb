@@ -1189,6 +1189,16 @@ Public Class frmSync
         ImportTouch(True)
 
     End Sub
+    ''' <summary>
+    ''' TransferComplete follows, and ErrorHappened keeps it from showing success.
+    ''' </summary>
+    Private Sub TouchSync_ConnectionError(ErrMessage As String) Handles clsTouch.ConnectionError
+
+        ' Show error message
+        lblStatusTouch.Text = ErrMessage
+        ErrorHappened = True
+
+    End Sub
     Private Sub TouchSync_ProgressChanged(Progress As Integer, Message As String) Handles clsTouch.ProgressChanged
 
         ' Set the progress bar and percentage

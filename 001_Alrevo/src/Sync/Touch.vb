@@ -10,6 +10,7 @@ Namespace Alrevo.Sync
 
 		Public Event ProgressChanged(Progress As Integer, Message As String)
 		Public Event TransferComplete()
+		Public Event ConnectionError(ErrMessage As String)
 
 		Private WithEvents BWorker As New System.ComponentModel.BackgroundWorker
 		Private WithEvents clsSQLiteExp As New Export.SQLite
@@ -228,7 +229,8 @@ Namespace Alrevo.Sync
 		End Sub
 
 		Private Sub BWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BWorker.RunWorkerCompleted
-			' Raised after every run, including failed ones. e.Error is not inspected.
+			' Raised after every run; a failed one reports its error first.
+			If e.Error IsNot Nothing Then RaiseEvent ConnectionError(e.Error.Message)
 			RaiseEvent TransferComplete()
 		End Sub
 
