@@ -421,14 +421,14 @@ Namespace Alrevo.Export
                 If Not Line.ToUpper.StartsWith("CREATE TABLE") Then
                     If Line.ToUpper.StartsWith("DROP TABLE") Then
                         Table = Line.Substring(Line.LastIndexOf(" ") + 1)
-                        Table = Table.Replace(";", "")
+                        Table = Table.Replace(";", "").Replace("`", "")
                         If Table.Contains("_") Then Table = Table.Substring(Table.IndexOf("_") + 1)
                         If IsKnownTable(KnownTables, Table) Then Common.LogDB.SQLQuery("DELETE FROM " & Table)
                     End If
                     If Line.ToUpper.StartsWith("INSERT INTO") OrElse command <> "" Then
                         If Line.EndsWith(";") Then
                             command &= Line
-                            Table = command.Substring(12, command.IndexOf("VALUES") - 13)
+                            Table = command.Substring(12, command.IndexOf("VALUES") - 13).Replace("`", "")
                             If Table.Contains("_") Then
                                 Table = Table.Substring(Table.IndexOf("_") + 1)
                                 command = "INSERT INTO " & Table & command.Substring(command.IndexOf("VALUES") - 1)
