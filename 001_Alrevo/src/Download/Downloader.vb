@@ -797,9 +797,13 @@ Namespace Alrevo.Download
 
         'Device close
         Private Function CloseDevice() As dc_status_t
-            ' The device is closed before its stream.
+            ' The device is closed before its stream. Both handles are cleared, so a later close
+            ' does not free them again.
             dc_device_close(m_Device)
-            Return dc_iostream_close(m_Stream)
+            m_Device = IntPtr.Zero
+            Dim Status As dc_status_t = dc_iostream_close(m_Stream)
+            m_Stream = IntPtr.Zero
+            Return Status
         End Function
 
         Private Sub CloseBLE()
