@@ -2132,12 +2132,14 @@ Namespace Alrevo.Download
                 Case DC_IOCTL_BLE_GET_ACCESSCODE
                     Dim AccessCode As String = ""
                     ' Access codes reuse the fingerprint store under the table "Accesscode".
-                    ' Success is returned even when nothing is stored, in which case the buffer is
-                    ' left untouched.
+                    ' Success is returned even when nothing is stored for this serial, in which
+                    ' case the buffer is left untouched.
                     If FingerprintAvailable(Me.DevDevice.Manufacturer, Me.DevDevice.DeviceName, "Accesscode") = True Then
                         Dim bytes() As Byte = GetFingerprint("Accesscode")
-                        AccessCode = BitConverter.ToString(bytes).Replace("-", "")
-                        Marshal.Copy(bytes, 0, data, bytes.Length)
+                        If bytes IsNot Nothing Then
+                            AccessCode = BitConverter.ToString(bytes).Replace("-", "")
+                            Marshal.Copy(bytes, 0, data, bytes.Length)
+                        End If
                     End If
                     WriteErrorLog("INFO: DC_IOCTL_BLE_GET_ACCESSCODE: size=" & size.ToUInt32 & ", data=" & New String("*"c, AccessCode.Length))
                     Return dc_status_t.DC_STATUS_SUCCESS
