@@ -325,7 +325,9 @@ Namespace Alrevo.Download
         Private Function DcDownloadAsync(ByVal Desc As Descriptor) As dc_status_t
             ' Runs on the BackgroundWorker thread, so it reports status only through
             ' ReportProgress. The order is fixed: context, stream, device, events, then dump or
-            ' foreach, then close.
+            ' foreach, then close. A failure after the stream opened also closes it. m_Device holds
+            ' the listed device until dc_device_open replaces it with the open device (Zero when
+            ' that fails); it is cleared where no stream opened, so no close takes it for a device.
             Dim Status As dc_status_t
             Dim events As UInteger
 
@@ -357,7 +359,7 @@ Namespace Alrevo.Download
                 m_Device = DevList(0)
                 'Open the data stream
                 Status = OpenStream(Desc)
-                If ConfirmSuccess(Status) = False Then Return Status
+                If ConfirmSuccess(Status) = False Then m_Device = IntPtr.Zero : Return Status
                 Status = dc_device_open(m_Device, m_Context, Desc.Descriptor, m_Stream)
             Else
                 'Multiple devices
@@ -369,16 +371,17 @@ Namespace Alrevo.Download
                         Status = dc_device_open(m_Device, m_Context, Desc.Descriptor, m_Stream)
                         Exit For
                     End If
+                    m_Device = IntPtr.Zero
                 Next
-                If ConfirmSuccess(Status) = False Then Return Status
+                If ConfirmSuccess(Status) = False Then CloseDevice() : Return Status
             End If
 
             'Open the device
-            If ConfirmSuccess(Status) = False Then Return Status
+            If ConfirmSuccess(Status) = False Then CloseDevice() : Return Status
 
             'Register the event handler
             Status = dc_device_set_events(m_Device, events, EventCB, Nothing)
-            If ConfirmSuccess(Status) = False Then Return Status
+            If ConfirmSuccess(Status) = False Then CloseDevice() : Return Status
 
             If Me.WriteToBinary Then
                 'Dump
