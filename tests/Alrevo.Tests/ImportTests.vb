@@ -236,6 +236,13 @@ Public Class ImportTests
         End Using
     End Sub
 
+    ''' <summary>A 3.0 record with pressure notes of two transmitters gets one more tank, not two.</summary>
+    <Fact>
+    Public Sub LiquivisionGivesEachRecordItsOwnTanks()
+        Dim Dives = Run(New Liquivision, "LiquivisionV3.lvd")
+        Assert.Single(Dives(0).TankList)
+    End Sub
+
     <Fact>
     Public Sub SensusManagerReadsTheDatFilesOfAFolder()
         Dim Dives = Run(New SensusManager With {.AdjustDepth = False}, "Sensus")

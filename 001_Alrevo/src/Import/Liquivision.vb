@@ -699,8 +699,9 @@ Namespace Alrevo.Import
                                 tpCur = 0
                                 iLastDecoStop = 0
                                 ' A zero placeholder keeps index 0 valid for the walk below when
-                                ' only one of tanks 2 and 3 has notes. After these two lines both
-                                ' lists are non-empty, so both tank blocks below run.
+                                ' only one of tanks 2 and 3 has notes. The tank-3 block below runs
+                                ' only when tank 3 had notes of its own.
+                                Dim bTank3 As Boolean = listTPtank3.Count > 0
                                 If listTPtank2.Count = 0 Then listTPtank2.Add(New TankPoint(0, 0, 0, 0, 0))
                                 If listTPtank3.Count = 0 Then listTPtank3.Add(New TankPoint(0, 0, 0, 0, 0))
                                 For ul = 0 To listTPperT.Count - 1
@@ -731,7 +732,7 @@ Namespace Alrevo.Import
                                         oDive.TankList.Add(tank)
                                     End If
                                 End If
-                                If listTPtank3.Count > 0 Then
+                                If bTank3 Then
                                     If oDive.TankList.Count >= 2 Then
                                         oDive.TankList(1).PresS = oProfileBuilder.MaxPress3(True)
                                         oDive.TankList(1).PresE = oProfileBuilder.MinPress3(True)
