@@ -236,11 +236,16 @@ Public Class ImportTests
         End Using
     End Sub
 
-    ''' <summary>A 3.0 record with pressure notes of two transmitters gets one more tank, not two.</summary>
+    ''' <summary>
+    ''' A 3.0 record with pressure notes of two transmitters gets one more tank, not two; the next
+    ''' record, without a gas switch, keeps the start gas and not the switch of the one before.
+    ''' </summary>
     <Fact>
-    Public Sub LiquivisionGivesEachRecordItsOwnTanks()
+    Public Sub LiquivisionGivesEachRecordItsOwnGasAndTanks()
         Dim Dives = Run(New Liquivision, "LiquivisionV3.lvd")
         Assert.Single(Dives(0).TankList)
+        Assert.Equal(32.0, Dives(0).O2.Value)
+        Assert.Equal(0.0, Dives(1).O2.Value)
     End Sub
 
     <Fact>

@@ -440,6 +440,9 @@ Namespace Alrevo.Import
                             oDive.Number = iDiveID
                             seliter = l + 1
                             oProfileBuilder.Clear()
+                            o2 = 0
+                            he = 0
+                            iTankID = 0
 
                             'computer
                             lType = oBinaryReader.ReadByte
@@ -690,8 +693,8 @@ Namespace Alrevo.Import
                                 For ul = 0 To listTPperT.Count - 1
                                     oProfileBuilder.Append2(listTPperT(ul))
                                 Next
-                                ' o2 and he hold the last gas-switch values read, from this record
-                                ' or an earlier one in the file.
+                                ' o2 and he hold the last gas-switch values read in this record, or
+                                ' 0 when it has none.
                                 oDive.O2 = o2
                                 oDive.He = he
                             End If
