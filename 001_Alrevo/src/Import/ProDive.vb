@@ -230,9 +230,9 @@ Public Class ProDive
                     C2 = Format.ToNormalString(DR("DURATION"))
                     Dim DurParts = C2.Split(":"c)
                     ' TimeSpan takes (hours, minutes, seconds), so the text is read as
-                    ' minutes:seconds. "45:20" gives 45.33 minutes, stored as 45. A value without
-                    ' a colon throws here.
-                    CurDive.Divetime = CInt(New TimeSpan(0, DurParts(0), DurParts(1)).TotalMinutes)
+                    ' minutes:seconds. "45:20" gives 45.33 minutes, stored as 45. An empty value or
+                    ' one without a colon leaves the dive time at 0.
+                    If DurParts.Length > 1 Then CurDive.Divetime = CInt(New TimeSpan(0, DurParts(0), DurParts(1)).TotalMinutes)
                     AssignLocation(CurDive, Format.ToNormalString(DR("Site")))
 
                     C2 = "Dive Note:" & vbCrLf & Format.ToNormalString(DR("Divenote")) & vbCrLf & vbCrLf
