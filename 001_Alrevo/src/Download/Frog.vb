@@ -441,6 +441,7 @@ Namespace Alrevo.Download
                 ' by 7. Samples start at offset 256.
                 For p As Integer = DurBlock To ArrProfile.Length - 7
                     Dim BlockSize As Integer = 0
+                    GasBlock = False
 
                     ' This is the sample's first UInt16 in hundredths, divided by SalFac. For
                     ' example, 1030 with SalFac 1.03 gives 10.0.
