@@ -552,7 +552,7 @@ Namespace Alrevo.Sync
             Dim RawResult As String
             Try
                 strArr = WebC.UploadValues(New Uri(m_APIUrl & "login_email"), "POST", col)
-                RawResult = Encoding.Default.GetString(strArr)
+                RawResult = Encoding.UTF8.GetString(strArr)
                 UserAccount = JsonConvert.DeserializeObject(Of JDBLogin)(RawResult)
                 If UserAccount.success = True Then
                     m_UserToken = UserAccount.token
@@ -806,7 +806,7 @@ Namespace Alrevo.Sync
                         BWorker.ReportProgress(0, "Download Dive List")
                         Try
                             strArr = WebC.UploadValues(New Uri(m_APIUrl & "V2/user/me?flavour=user_with_dives"), "POST", col)
-                            RawResult = Encoding.Default.GetString(strArr)
+                            RawResult = Encoding.UTF8.GetString(strArr)
                             If m_SaveJSON Then IO.File.WriteAllText(AppDataPath & "DiveboardList.txt", RawResult)
                             User = JsonConvert.DeserializeObject(Of JDBUser)(RawResult)
                             If User.success Then
@@ -837,7 +837,7 @@ Namespace Alrevo.Sync
                             RawResult = RawResult.TrimEnd(","c) & "]"
                             col.Add("arg", RawResult)
                             strArr = WebC.UploadValues(New Uri(m_APIUrl & "V2/dive?flavour=private,public,dive_profile"), "POST", col)
-                            RawResult = Encoding.Default.GetString(strArr)
+                            RawResult = Encoding.UTF8.GetString(strArr)
                             If m_SaveJSON Then IO.File.WriteAllText(AppDataPath & "DiveboardDownload.txt", RawResult)
                             Dives = JsonConvert.DeserializeObject(Of JDBDives)(RawResult)
                             If Dives.success Then
@@ -867,7 +867,7 @@ Namespace Alrevo.Sync
                                 col("arg") = RawResult
 
                                 strArr = WebC.UploadValues(New Uri(m_APIUrl & "V2/dive"), "POST", col)
-                                RawResult = Encoding.Default.GetString(strArr)
+                                RawResult = Encoding.UTF8.GetString(strArr)
                                 Result = JsonConvert.DeserializeObject(Of JDBDiveResult)(RawResult)
                                 ' A refused dive records its error and the loop continues with the
                                 ' next ID. An exception stops the remaining uploads.
@@ -892,7 +892,7 @@ Namespace Alrevo.Sync
                         BWorker.ReportProgress(0, "Download Dive List")
                         Try
                             strArr = WebC.UploadValues(New Uri(m_APIUrl & "search/spot?" & e.Argument.ToString), "POST", col)
-                            RawResult = Encoding.Default.GetString(strArr)
+                            RawResult = Encoding.UTF8.GetString(strArr)
                             Result = JsonConvert.DeserializeObject(Of JDBSearchSpotResult)(RawResult)
                             If Result.success Then
                                 ParseSearchResult(Result)
