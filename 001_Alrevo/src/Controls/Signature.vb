@@ -452,10 +452,11 @@ Public Class Signature
         'if the ctrl is too small nothing is rendered
         If InnerRec.Width <= 0 OrElse InnerRec.Height <= 0 Then Exit Sub
 
-        ' Strokes are drawn only after Freeze has run; until then only background, border and hint
-        ' appear. A normal string needs at least two points (8 characters). A high-res string
-        ' needs the prefix plus two points (4 + 16 characters).
-        If (SignatureString.Length >= 8 OrElse SignatureStringHighRes.Length >= 20) AndAlso IsFrozen Then
+        ' Until Freeze has run, brushes and pens are rebuilt on every render so that property
+        ' changes take effect. A normal string needs at least two points (8 characters). A
+        ' high-res string needs the prefix plus two points (4 + 16 characters).
+        If Not IsFrozen Then InitBrushes()
+        If SignatureString.Length >= 8 OrElse SignatureStringHighRes.Length >= 20 Then
             DrawBackground(gr)
             DrawBorder(gr)
             DrawSignHere(gr)
