@@ -200,11 +200,15 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
                         If str.EndsWith(m_Filter) AndAlso str.Length >= m_Filter.Length Then str = str.Substring(0, str.Length - m_Filter.Length)
                         If Not str.EndsWith("\") Then str += "\"
                         str = str & fileInfo.Name & "\" & "*"
+                        ' Entries are read until one is a folder or none is left, so CFindData
+                        ' ends on a folder only if the folder has one.
                         result = WMBrowser.CeFindFirstFile(str, CFindData)
-                        If result <> -1 Then CeFindClose(result)
+                        If result <> -1 Then
+                            Do While (CFindData.dwFileAttributes And IO.FileAttributes.Directory) = 0 AndAlso WMBrowser.CeFindNextFile(result, CFindData) <> 0
+                            Loop
+                            CeFindClose(result)
+                        End If
 
-                        ' Only the first entry returned for the folder is tested, and its
-                        ' Directory bit alone decides ContainsSubFolder.
                         If (CFindData.dwFileAttributes And IO.FileAttributes.Directory) Then
                             fileInfo.ContainsSubFolder = True
                         Else
@@ -279,6 +283,9 @@ Namespace Alrevo.Sync.WindowsMobileBrowser
         End Function
         <DllImport("rapi.dll", CharSet:=CharSet.Unicode, SetLastError:=True)> _
         Public Shared Function CeFindFirstFile(ByVal s As String, ByRef results As CE_FIND_DATA) As Int32
+        End Function
+        <DllImport("rapi.dll", CharSet:=CharSet.Unicode)> _
+        Public Shared Function CeFindNextFile(ByVal hFindFile As Int32, ByRef results As CE_FIND_DATA) As Int32
         End Function
 
         ''' <summary>
