@@ -337,9 +337,10 @@ Partial Public Class frmLogbook
                 End If
         End Select
 
-        ' A cancelled or rejected dialog leaves both strings empty, so nothing is inserted. A
-        ' string that is not an absolute URI makes New Uri throw.
-        If sText <> "" AndAlso sURI <> "" Then
+        ' A cancelled or rejected dialog leaves both strings empty, so nothing is inserted. Nor is
+        ' anything inserted for a string that is not an absolute URI, such as an address without
+        ' its scheme.
+        If sText <> "" AndAlso sURI <> "" AndAlso Uri.TryCreate(sURI, UriKind.Absolute, Nothing) Then
             ' The Hyperlink constructor inserts the link at the selection start. Selected text is
             ' not replaced.
             Dim lnkLink As New Documents.Hyperlink(New Documents.Run(sText), txtCommentsRTF.Selection.Start) With {.NavigateUri = New Uri(sURI)}
@@ -453,7 +454,7 @@ Partial Public Class frmLogbook
     End Sub
 
     Private Sub tbbPhotoOpenDefault_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoOpenDefault.ItemClick
-        If cmbPhotoDropdown.Items.Count > 0 Then
+        If cmbPhotoDropdown.SelectedItem IsNot Nothing Then
             ' Online photos open in the browser, and local files open with their default program.
             Dim atPath As String = CType(cmbPhotoDropdown.SelectedItem, Photo).AbsolutePath
             If Photo.IsOnlinePhoto(atPath) Then
@@ -465,7 +466,7 @@ Partial Public Class frmLogbook
     End Sub
 
     Private Sub tbbPhotoOpenFolder_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoOpenFolder.ItemClick
-        If cmbPhotoDropdown.Items.Count > 0 Then File.OpenFolder(CType(cmbPhotoDropdown.SelectedItem, Photo).AbsolutePath)
+        If cmbPhotoDropdown.SelectedItem IsNot Nothing Then File.OpenFolder(CType(cmbPhotoDropdown.SelectedItem, Photo).AbsolutePath)
     End Sub
 
     Private Sub tbbPhotoSlideshow_ItemClick(sender As Object, e As ItemClickEventArgs) Handles tbbPhotoSlideshow.ItemClick

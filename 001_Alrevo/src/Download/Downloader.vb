@@ -325,7 +325,9 @@ Namespace Alrevo.Download
         Private Function DcDownloadAsync(ByVal Desc As Descriptor) As dc_status_t
             ' Runs on the BackgroundWorker thread, so it reports status only through
             ' ReportProgress. The order is fixed: context, stream, device, events, then dump or
-            ' foreach, then close.
+            ' foreach, then close. A failure after the stream opened also closes it. m_Device holds
+            ' the listed device until dc_device_open replaces it with the open device (Zero when
+            ' that fails); it is cleared where no stream opened, so no close takes it for a device.
             Dim Status As dc_status_t
             Dim events As UInteger
 
@@ -357,7 +359,7 @@ Namespace Alrevo.Download
                 m_Device = DevList(0)
                 'Open the data stream
                 Status = OpenStream(Desc)
-                If ConfirmSuccess(Status) = False Then Return Status
+                If ConfirmSuccess(Status) = False Then m_Device = IntPtr.Zero : Return Status
                 Status = dc_device_open(m_Device, m_Context, Desc.Descriptor, m_Stream)
             Else
                 'Multiple devices
@@ -369,16 +371,17 @@ Namespace Alrevo.Download
                         Status = dc_device_open(m_Device, m_Context, Desc.Descriptor, m_Stream)
                         Exit For
                     End If
+                    m_Device = IntPtr.Zero
                 Next
-                If ConfirmSuccess(Status) = False Then Return Status
+                If ConfirmSuccess(Status) = False Then CloseDevice() : Return Status
             End If
 
             'Open the device
-            If ConfirmSuccess(Status) = False Then Return Status
+            If ConfirmSuccess(Status) = False Then CloseDevice() : Return Status
 
             'Register the event handler
             Status = dc_device_set_events(m_Device, events, EventCB, Nothing)
-            If ConfirmSuccess(Status) = False Then Return Status
+            If ConfirmSuccess(Status) = False Then CloseDevice() : Return Status
 
             If Me.WriteToBinary Then
                 'Dump
@@ -797,9 +800,13 @@ Namespace Alrevo.Download
 
         'Device close
         Private Function CloseDevice() As dc_status_t
-            ' The device is closed before its stream.
+            ' The device is closed before its stream. Both handles are cleared, so a later close
+            ' does not free them again.
             dc_device_close(m_Device)
-            Return dc_iostream_close(m_Stream)
+            m_Device = IntPtr.Zero
+            Dim Status As dc_status_t = dc_iostream_close(m_Stream)
+            m_Stream = IntPtr.Zero
+            Return Status
         End Function
 
         Private Sub CloseBLE()
@@ -2128,12 +2135,14 @@ Namespace Alrevo.Download
                 Case DC_IOCTL_BLE_GET_ACCESSCODE
                     Dim AccessCode As String = ""
                     ' Access codes reuse the fingerprint store under the table "Accesscode".
-                    ' Success is returned even when nothing is stored, in which case the buffer is
-                    ' left untouched.
+                    ' Success is returned even when nothing is stored for this serial, in which
+                    ' case the buffer is left untouched.
                     If FingerprintAvailable(Me.DevDevice.Manufacturer, Me.DevDevice.DeviceName, "Accesscode") = True Then
                         Dim bytes() As Byte = GetFingerprint("Accesscode")
-                        AccessCode = BitConverter.ToString(bytes).Replace("-", "")
-                        Marshal.Copy(bytes, 0, data, bytes.Length)
+                        If bytes IsNot Nothing Then
+                            AccessCode = BitConverter.ToString(bytes).Replace("-", "")
+                            Marshal.Copy(bytes, 0, data, bytes.Length)
+                        End If
                     End If
                     WriteErrorLog("INFO: DC_IOCTL_BLE_GET_ACCESSCODE: size=" & size.ToUInt32 & ", data=" & New String("*"c, AccessCode.Length))
                     Return dc_status_t.DC_STATUS_SUCCESS
